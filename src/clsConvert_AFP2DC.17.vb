@@ -1,0 +1,454 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.IO
+
+
+Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
+
+    '==================================================================================================================
+    Private Function AFP2DC_DoBPT(imageDC As IntPtr, pgWidth As Integer, pgHeight As Integer, afpFileNumber As Long, ByRef afpFileOffset As Long, afpFileSize As Long _
+                                  , ByRef mcfAFPfontArray() As AFPfont, PageDPIx As Integer, PageDPIy As Integer, imageDPIx As Integer, imageDPIy As Integer, mmapSupressionID As Integer, lndOffsetIL As Integer, lndOffsetBL As Integer _
+                                  , lndOrientIL As Integer, lndOrientBL As Integer) As Boolean
+        '==================================================================================================================
+        ' @-DESC:
+        '   A Begin Presentation Text Object is used to create presentable, line-by-line text. Text lines are first constructed
+        '   in presentation space with a text-orientation that is parallel to the presentation page X or Y axes. Line, character,
+        '   and variable spacing properties are established at the Begin Text Object command. Information needed to place the text
+        '   object on the page is provided by other commands. A Begin Presentation Text Object must be paired with an End Presentation
+        '   Text Object in a presentation text data object. One or more script data can be nested between the Begin Presentation Text Object
+        '   and End Presentation Text Object.
+        ' 
+        ' @-NOTE:
+        '   BPT      EBCDIC      ASCII
+        '   hex      Character   Character
+        '  --------------------------------------
+        '   11       DC1         DC1
+
+
+
+        'Clear the AFP2DC text state structure
+        AFP2DC_ClearTextState(AFP2DC_CurrTextState)
+
+        'Copy LineNord object LND offset and direcion values - these values should not change for this BPT
+        AFP2DC_CurrTextState.LND_OffsetIL = lndOffsetIL : lndOffsetIL = 0
+        AFP2DC_CurrTextState.LND_OffsetBL = lndOffsetBL : lndOffsetBL = 0
+        AFP2DC_CurrTextState.LND_OrientIL = lndOrientIL
+        AFP2DC_CurrTextState.LND_OrientBL = lndOrientBL
+
+        'Loop through all subcommands - starting with the BPT header 
+        Dim origFileOffset As Long = afpFileOffset
+
+        'Get font array-based upper bound idx value 
+        Dim objArrayId As Integer = ArrayAFPfont_GetUBound(mcfAFPfontArray)
+
+        'Declare text tempvars
+        Dim colorR As Integer, colorG As Integer, colorB As Integer
+        Dim varColorSpec As String = ""
+        Dim TRN_Byte(0) As Byte, TRN_Length As Integer
+        Dim MCFlocalLanguage As Integer
+        Dim DRplane As Integer
+        Dim tempAFPfont As AFPfont
+
+        Dim psfLocalDPIx As Single = CSng(PageDPIx / imageDPIx)
+        Dim psfLocalDPIy As Single = CSng(PageDPIy / imageDPIy)
+        pgWidth = CInt(pgWidth * psfLocalDPIx)
+        pgHeight = CInt(pgHeight * psfLocalDPIy)
+
+        Dim SF As Integer, thisLength As Integer, tempLength As Integer
+
+        While True
+            If afpFileOffset > afpFileSize Then Exit While
+
+            'Read the field type 
+            modAFP.AFPfile_ReadField("", afpFileOffset, SF, thisLength, afpFileNumber)
+            Dim segmentLength As Integer = thisLength
+
+            'Process the correct control sequence function based on datatype and datafield contents
+            If SF = &HD3A99B Then
+                Exit While
+            ElseIf SF = &HD3EE9B Then
+                'Create data arrary to hold complete data object (which may be segmented)
+                Dim objectData() As Byte : ReDim objectData(thisLength - 1)
+
+                'Read all object data - including segmented object data
+                Dim tmpLengthRead As Integer
+                modAFP.AFPfile_ReadFieldData_Segmented("", afpFileOffset, objectData, thisLength, tmpLengthRead, segmentLength, afpFileNumber)
+
+                'Loop through data object one objField at a time (one subcommand)
+                Dim currOffset As Integer = 0
+                If tmpLengthRead > 1 Then tmpLengthRead = tmpLengthRead
+                While currOffset < thisLength - 1
+                    'Get the position of the next subcommand
+                    Dim OBJfunction As Integer, FieldLength As Integer, ExtensionFlag As Boolean
+                    modAFP.AFPfield_ReadControlSequence_Bytes(objectData, currOffset, OBJfunction, FieldLength, ExtensionFlag)
+                    Dim idx As Integer, idy As Integer
+
+                    'Get the suppression flag status if it is enabled
+                    Dim SupVal As Integer
+                    Dim SuiVal As Integer
+                    Dim tempBLdelta As Integer
+                    Dim tempBLresetSpace As Boolean
+
+                    Select Case OBJfunction
+                        Case &HF2
+                            modAFP.PTOCA_GetBSUinfo_Bytes(objectData, currOffset, SupVal)
+                            If SupVal > 0 And SupVal = mmapSupressionID Then AFP2DC_CurrTextState.SupressionEnabled = True
+                        Case &HF4
+                            modAFP.PTOCA_GetESUinfo_Bytes(objectData, currOffset, SuiVal)
+                            AFP2DC_CurrTextState.SupressionEnabled = False
+
+                        Case &HC6
+                            modAFP.PTOCA_GetAMIinfo_Bytes(objectData, currOffset, SuiVal)
+                            AFP2DC_CurrTextState.ILposition = SuiVal
+
+                        Case &HD2
+                            modAFP.PTOCA_GetAMBinfo_Bytes(objectData, currOffset, SuiVal)
+                            AFP2DC_CurrTextState.BLposition = SuiVal
+
+                        Case &HC8
+                            modAFP.PTOCA_GetRMIinfo_Bytes(objectData, currOffset, SuiVal)
+                            AFP2DC_CurrTextState.ILposition = AFP2DC_CurrTextState.ILposition + SuiVal
+
+                        Case &HD4
+                            modAFP.PTOCA_GetRMBinfo_Bytes(objectData, currOffset, SuiVal)
+                            AFP2DC_CurrTextState.BLposition = AFP2DC_CurrTextState.BLposition + SuiVal
+
+                        Case &HF6
+                            modAFP.PTOCA_GetSTOinfo_Bytes(objectData, currOffset, idx, idy)
+
+                            Dim textIL As Double, textBL As Double
+                            AFP2DC_GetXYfromIB(AFP2DC_CurrTextState.ILposition, AFP2DC_CurrTextState.BLposition, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, pgWidth, pgHeight, textIL, textBL)
+
+                            AFP2DC_CurrTextState.ILRotation = idx
+                            AFP2DC_CurrTextState.BLrotation = idy
+
+                            AFP2DC_GetIBfromXY(textIL, textBL, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, pgWidth, pgHeight, AFP2DC_CurrTextState.ILposition, AFP2DC_CurrTextState.BLposition)
+
+                        Case &HC0
+                            modAFP.PTOCA_GetSIMinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.ILmargin)
+
+                        Case &HD0
+                            modAFP.PTOCA_GetSBIinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.BLincrement)
+
+                        Case &HD8
+                            AFP2DC_CurrTextState.BLposition = AFP2DC_CurrTextState.BLposition + AFP2DC_CurrTextState.BLincrement
+                            AFP2DC_CurrTextState.ILposition = AFP2DC_CurrTextState.ILmargin
+
+                        Case &HE6
+                            modAFP.PTOCA_GetDBRinfo_Bytes(objectData, currOffset, tempLength, DRplane)
+
+                            If Not AFP2DC_CurrTextState.SupressionEnabled Then
+                                AFP2DC_DoBPT_DrawDBR(imageDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, tempLength, DRplane, AFP2DC_CurrTextState.ColorRGB, psfLocalDPIx, psfLocalDPIy, lndOffsetIL, lndOffsetBL)
+                            End If
+
+                        Case &HE4
+                            modAFP.PTOCA_GetDIRinfo_Bytes(objectData, currOffset, tempLength, DRplane)
+
+                            If Not AFP2DC_CurrTextState.SupressionEnabled Then
+                                AFP2DC_DoBPT_DrawDIR(imageDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, tempLength, DRplane, AFP2DC_CurrTextState.ColorRGB, psfLocalDPIx, psfLocalDPIy, lndOffsetIL, lndOffsetBL)
+                            End If
+
+                        Case &HDA
+                            modAFP.PTOCA_GetTRNinfo_Bytes(objectData, currOffset, TRN_Byte, TRN_Length)
+
+                            AFP2DC_DoBPT_DrawText(imageDC, TRN_Byte, TRN_Length, tempAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, TRN_Length)
+                            If AFP2DC_CurrTextState.FontNumber >= 0 AndAlso AFP2DC_CurrTextState.FontNumber <= objArrayId Then
+                                mcfAFPfontArray(AFP2DC_CurrTextState.FontNumber) = tempAFPfont
+                            End If
+
+                        Case &HEE
+                            modAFP.PTOCA_GetRPSinfo_Bytes(objectData, currOffset, TRN_Byte, TRN_Length, MCFlocalLanguage)
+
+                            AFP2DC_DoBPT_DrawText(imageDC, TRN_Byte, TRN_Length, tempAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, MCFlocalLanguage)
+
+                        Case &HC2
+                            modAFP.PTOCA_GetSIAinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.CharIncAdjust)
+
+                        Case &H74
+                            modAFP.PTOCA_GetSTCinfo_Bytes(objectData, currOffset, colorR, colorG, colorB, varColorSpec)
+                            If varColorSpec = "BROWN" Then colorR = AFP2DC_CurrFileState.colorForSpot.R : colorG = AFP2DC_CurrFileState.colorForSpot.G : colorB = AFP2DC_CurrFileState.colorForSpot.B
+                            If varColorSpec = "UNKNOWN" Or varColorSpec = "" Then colorR = 100 : colorG = 125 : colorB = 100
+                            AFP2DC_CurrTextState.ColorRGB = RGB(colorR, colorG, colorB)
+
+                        Case &H80
+                            Dim colormodel As Byte, byteSpec1 As Integer, byteSpec2 As Integer, byteSpec3 As Integer, byteSpec4 As Integer
+                            modAFP.PTOCA_GetSECinfo_Bytes(objectData, currOffset, colorR, colorG, colorB, colormodel, byteSpec1, byteSpec2, byteSpec3, byteSpec4)
+                            AFP2DC_CurrTextState.ColorRGB = RGB(colorR, colorG, colorB)
+
+                        Case &H72
+                            modAFP.PTOCA_GetOVSinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.OS_CharVal, AFP2DC_CurrTextState.OS_Enabled, AFP2DC_CurrTextState.OS_BypassRMI, AFP2DC_CurrTextState.OS_BypassAMI, AFP2DC_CurrTextState.OS_BypassSpace)
+
+                        Case &H76
+                            modAFP.PTOCA_GetUSCinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.UL_Enabled, AFP2DC_CurrTextState.UL_BypassRMI, AFP2DC_CurrTextState.UL_BypassAMI, AFP2DC_CurrTextState.UL_BypassSpace)
+
+                        Case &HC4
+                            modAFP.PTOCA_GetSVIinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.VarSpaceInc)
+
+                        Case &HF0
+                            modAFP.PTOCA_GetSCFLinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.FontNumber)
+
+                            'Reset Current Font variable
+                            If AFP2DC_CurrTextState.FontNumber >= 0 AndAlso AFP2DC_CurrTextState.FontNumber <= objArrayId Then
+                                tempAFPfont = mcfAFPfontArray(AFP2DC_CurrTextState.FontNumber)
+                            Else
+                                AFP2DC_GetEmptyAFPfont(tempAFPfont)
+                            End If
+
+                        Case &HF8
+
+                        Case &H2B
+
+                        Case &H78
+                            modAFP.PTOCA_GetTBMinfo_Bytes(objectData, currOffset, tempBLdelta, tempBLresetSpace)
+                            If tempBLresetSpace = False Then
+                                AFP2DC_CurrTextState.tempBLoffset = 0
+                            Else
+                                AFP2DC_CurrTextState.tempBLoffset = AFP2DC_CurrTextState.tempBLoffset + tempBLdelta
+                            End If
+
+
+                        Case Else
+                            'The either TLE or TRN
+                            'Then the start of a raw byte datastream inside the BTP
+                            If ExtensionFlag = False Then
+                                'All subsequent bytes until the '2B D3' end of TLE/TRN OR next TLE/TRN are datastream
+
+                                'Look for the next 2B D3 to end the loop
+                                Dim idxe As Integer = 1, foundFirstPctBytes2 As Integer = -1
+                                For idx = (currOffset + 1) To (thisLength - 1 - 1)
+                                    If objectData(idx) = &H2B Then
+                                        If objectData(idx + 1) = &HD3 Then
+                                            foundFirstPctBytes2 = idx
+                                            Exit For
+                                        End If
+                                    End If
+                                    idxe = idxe + 1
+                                Next idx
+                                If foundFirstPctBytes2 = -1 Then idxe = idxe + 1
+
+                                ReDim TRN_Byte(idxe - 1)
+                                Array.Copy(objectData, currOffset, TRN_Byte, 0, TRN_Byte.Length)
+
+                                AFP2DC_DoBPT_DrawText(imageDC, TRN_Byte, TRN_Length, tempAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, TRN_Length)
+                                If AFP2DC_CurrTextState.FontNumber >= 0 AndAlso AFP2DC_CurrTextState.FontNumber <= objArrayId Then
+                                    mcfAFPfontArray(AFP2DC_CurrTextState.FontNumber) = tempAFPfont
+                                End If
+
+                                FieldLength = idxe
+
+                            Else
+                                'The type of structured field that follows the BPT is unknown - and should be skipped
+
+                            End If
+
+                            Exit Select
+                    End Select
+
+                    'Increment the internal fields read ptr
+                    currOffset = currOffset + FieldLength
+                End While
+            End If
+
+            afpFileOffset = afpFileOffset + segmentLength
+        End While
+
+        afpFileOffset = afpFileOffset + thisLength
+
+        Return True
+    End Function
+
+    Public Sub AFP2DC_GetIBfromXY(coordinateX As Double, coordinateY As Double, RotationIL As Integer, RotationBL As Integer, pageWidth As Integer, pageHeight As Integer, ByRef coordinateIL As Double, ByRef coordinateBL As Double)
+        '==================================================================================================================
+        '
+        ' @-NOTE:
+        '   Change the coordiantes from Reference Corner (x,y) into the current text Inline (IL) and Baseline (BL) values.
+        '   This is only done when a BL/IL position is updated; so the value can be reused when needed - sig performance improvements.
+        '==================================================================================================================
+        Select Case RotationIL
+            Case 0
+                If RotationBL = 90 Then
+                    coordinateIL = coordinateX
+                    coordinateBL = coordinateY
+                ElseIf RotationBL = 270 Then
+                    coordinateIL = coordinateX
+                    coordinateBL = pageHeight - coordinateY
+                End If
+            Case 90
+                If RotationBL = 180 Then
+                    coordinateBL = pageWidth - coordinateX
+                    coordinateIL = coordinateY
+                ElseIf RotationBL = 0 Then
+                    coordinateBL = coordinateX
+                    coordinateIL = coordinateY
+                End If
+            Case 180
+                If RotationBL = 270 Then
+                    coordinateIL = pageWidth - coordinateX
+                    coordinateBL = pageHeight - coordinateY
+                ElseIf RotationBL = 90 Then
+                    coordinateIL = pageWidth - coordinateX
+                    coordinateBL = coordinateY
+                End If
+            Case 270
+                If RotationBL = 0 Then
+                    coordinateBL = coordinateX
+                    coordinateIL = pageHeight - coordinateY
+                ElseIf RotationBL = 180 Then
+                    coordinateBL = pageWidth - coordinateX
+                    coordinateIL = pageHeight - coordinateY
+                End If
+
+            Case Else
+                coordinateIL = coordinateX
+                coordinateBL = coordinateY
+        End Select
+    End Sub
+
+    Private Function ArrayB_GetString(ByRef byteArray() As Byte, strStartPos As Integer, strLength As Integer) As String
+        If strLength < 1 Then Return ""
+
+        Dim tempString As String = Text.Encoding.Default.GetString(byteArray)
+
+        Return tempString
+    End Function
+
+    Private Sub AFP2DC_ClearTextState(ByRef currTextState As AFP2DC_PTOCAstate)
+        currTextState.SupressionEnabled = False
+        currTextState.tempBLoffset = 0
+
+        'Inline Direction = left to right; Baseline Direction = bottom to top
+        currTextState.ILposition = 0
+        currTextState.BLposition = 0
+        currTextState.ILRotation = 0
+        currTextState.BLrotation = 90
+
+
+        currTextState.ILmargin = 0
+
+        currTextState.FontNumber = 0
+
+        'DEFAULT COLOR IS BLACK
+        currTextState.ColorRGB = ColorTranslator.ToOle(Color.Black)
+        currTextState.VarSpaceInc = &HFFFF
+        currTextState.CharIncAdjust = 0
+        currTextState.UL_Enabled = False
+        currTextState.UL_BypassRMI = False
+        currTextState.UL_BypassAMI = False
+        currTextState.UL_BypassSpace = False
+        currTextState.OS_Enabled = False
+        currTextState.OS_BypassRMI = False
+        currTextState.OS_BypassAMI = False
+        currTextState.OS_BypassSpace = False
+        currTextState.OS_CharVal = -1
+
+        'Reset the inter-BPT LND splines offset values to zero (no IL/BL offset)
+        currTextState.LND_OffsetBL = 0
+        currTextState.LND_OffsetIL = 0
+        currTextState.LND_OrientIL = 0
+        currTextState.LND_OrientBL = 90
+    End Sub
+
+    'These are the two main entry points (functions) that allow external code to convert AFP objects to various image formats
+    Public Function Convert_AFPtoDC(ByVal afpFileName As String, imageDC As IntPtr, ByVal afpFileOffset As Long, ByVal afpPageWidth As Integer, ByVal afpPageHeight As Integer, Optional ByVal scaleImageDPIx As Integer = 0, Optional ByVal scaleImageDPIy As Integer = 0, Optional ByVal imageOffsetX As Integer = 0, Optional ByVal imageOffsetY As Integer = 0, Optional ByVal ExternalResourcePaths As String = "", Optional pvtCurrAFPobjType As Integer = 13871279, Optional colorForSpot As Integer = -1, Optional openFileNum As Long = -1) As Boolean
+        Return AFP2DC_GDIplus_AFPtoDC_Loader(afpFileName, imageDC, afpFileOffset, afpPageWidth, afpPageHeight, scaleImageDPIx, scaleImageDPIy, imageOffsetX, imageOffsetY, ExternalResourcePaths, pvtCurrAFPobjType, colorForSpot, openFileNum)
+
+    End Function
+
+    Public Function AFP2DC_GDIplus_AFPtoDC_Loader(ByVal afpFileName As String, imageDC As IntPtr, ByVal afpFileOffset As Long, ByVal afpPageWidth As Integer, ByVal afpPageHeight As Integer, Optional ByVal scaleImageDPIx As Integer = 0, Optional ByVal scaleImageDPIy As Integer = 0, Optional ByVal imageOffsetX As Integer = 0, Optional ByVal imageOffsetY As Integer = 0, Optional ByVal ExternalResourcePaths As String = "", Optional pvtCurrAFPobjType As Integer = 13871279, Optional colorForSpot As Integer = -1, Optional openFileNum As Long = -1) As Boolean
+        Dim bmhBitMap As IntPtr = modDC.hDC_GetHBitMap(imageDC)
+        Dim bmpBitMap As Bitmap = Image.FromHbitmap(bmhBitMap)
+        Dim boolRes As Boolean = AFP2DC_GDIplus_AFPtoDC(afpFileName, bmpBitMap, afpFileOffset, afpPageWidth, afpPageHeight, scaleImageDPIx, scaleImageDPIy, imageOffsetX, imageOffsetY, ExternalResourcePaths, pvtCurrAFPobjType, colorForSpot, openFileNum)
+        modDC.hDC_DrawImageObjectScaled(imageDC, bmpBitMap, 0, 0, 0, 0, False)
+        bmpBitMap.Dispose() : bmpBitMap = Nothing
+        Return boolRes
+    End Function
+
+    Public Sub AFP2DC_SetAFPfileResourceArray_FromObject(objAFP As clsAFP)
+        modAFP.SetFileResourceArray_FromObject(objAFP)
+    End Sub
+
+    'Creates an individual image file for each AFP page (and renames it)
+    Public Function Convert_AFPtoTIF(ByVal afpFileName As String, ByVal tifFileName As String, ByRef afpAllPageOffsets As Long(), ByVal afpPgStartIdx As Integer, ByVal numPagesToConvert As Integer, Optional ByVal scaleImageDPI As Integer = 0, Optional ByVal colorForSpot As Integer = -1, Optional openFileNum As Long = -1, Optional tifEncodingType As System.Windows.Media.Imaging.TiffCompressOption = System.Windows.Media.Imaging.TiffCompressOption.Ccitt4, Optional doShading As Boolean = True) As Boolean
+        Dim pvtCurrAFPobjType As Integer = 13871279
+
+        Dim pgImage As Drawing.Image = Nothing
+
+        Dim fs As FileStream = New FileStream(tifFileName, FileMode.Create, FileAccess.ReadWrite)
+
+        Dim i As Integer = 0
+
+        Dim res As Boolean = True
+
+        For i = afpPgStartIdx To afpPgStartIdx + numPagesToConvert - 1
+
+            Dim pgWidth As Integer, pgHeight As Integer, pgDPIx As Integer, pgDPIy As Integer
+            modAFP.AFPread_GetPageDimensions(afpFileName, afpAllPageOffsets(i), pgWidth, pgHeight, pgDPIx, pgDPIy, , , openFileNum)
+
+            Dim bmpWidth As Integer = pgWidth
+            Dim bmpHeight As Integer = pgHeight
+            Dim bmpDPIx As Integer = pgDPIx
+            Dim bmpDPIy As Integer = pgDPIy
+
+            'Change the page image dimmensions if a scaling factor is required
+            If scaleImageDPI > 0 AndAlso scaleImageDPI < pgDPIx AndAlso scaleImageDPI < pgDPIy Then
+                bmpWidth = CInt((pgWidth * scaleImageDPI) / pgDPIx)
+                bmpHeight = CInt((pgHeight * scaleImageDPI) / pgDPIy)
+                bmpDPIx = scaleImageDPI
+                bmpDPIy = scaleImageDPI
+
+                pgWidth = bmpWidth
+                pgHeight = bmpHeight
+                pgDPIx = bmpDPIx
+                pgDPIy = bmpDPIy
+            End If
+
+            Dim bmpApgImage As Bitmap
+            bmpApgImage = New Bitmap(pgWidth, pgHeight, Imaging.PixelFormat.Format24bppRgb)
+            modDC.Image_Clear(bmpApgImage, Color.White)
+            bmpApgImage.SetResolution(pgDPIx, pgDPIy)
+
+            res = AFP2DC_GDIplus_AFPtoDC(afpFileName, bmpApgImage, afpAllPageOffsets(i), pgWidth, pgHeight, pgDPIx, pgDPIy, 0, 0, "", pvtCurrAFPobjType, colorForSpot, openFileNum)
+            If res = False Then Exit For
+
+            If tifEncodingType = System.Windows.Media.Imaging.TiffCompressOption.Ccitt3 Or tifEncodingType = System.Windows.Media.Imaging.TiffCompressOption.Ccitt4 Then
+                If Not doShading Then
+                    'NO SHADING HALFTONE
+                    Dim tempImg As System.Drawing.Image = Nothing
+                    modDC.Image_24bit_ToBlackAndWhite24bit(bmpApgImage, tempImg, 128)
+                    bmpApgImage.Dispose() : bmpApgImage = tempImg
+                End If
+            End If
+
+            bmpApgImage.SetResolution(pgDPIx, pgDPIy)
+            Dim bms As System.Windows.Media.Imaging.BitmapImage = modWPFimaging.BitmapImage_FromBitmap(bmpApgImage)
+            bmpApgImage.Dispose() : bmpApgImage = modWPFimaging.BitmapImage2Bitmap(bms)
+
+            Dim tempImgObj As System.Drawing.Image = Nothing
+            modDC.Image_24bit_ToBlackAndWhite1bit(bmpApgImage, tempImgObj)
+            bmpApgImage.Dispose() : bmpApgImage = tempImgObj
+
+            Dim encoderParams As Imaging.EncoderParameters = Nothing
+            Dim imgCodecInfo As Imaging.ImageCodecInfo = Nothing
+            bmpApgImage.SetResolution(pgDPIx, pgDPIy)
+            modDC.Image_GetTIFFCodec(1, encoderParams, imgCodecInfo, True)
+
+            If i = afpPgStartIdx Then
+                pgImage = New System.Drawing.Bitmap(bmpApgImage)
+                CType(pgImage, Bitmap).SetResolution(pgDPIx, pgDPIy)
+                pgImage.Save(fs, imgCodecInfo, encoderParams)
+            Else
+                'Append the current page to the multipage image
+                pgImage.SaveAdd(bmpApgImage, encoderParams)
+            End If
+        Next
+
+        fs.Flush() : fs.Close() : fs.Dispose()
+        Return res
+    End Function
+
+    Public Function Convert_AFPtoImage(ByVal afpFileName As String, ByVal pgImageObject As Drawing.Image, ByVal afpFileOffset As Long, ByVal afpPageWidth As Integer, ByVal afpPageHeight As Integer, Optional ByVal scaleImageDPIx As Integer = 0, Optional ByVal scaleImageDPIy As Integer = 0, Optional ByVal imageOffsetX As Integer = 0, Optional ByVal imageOffsetY As Integer = 0, Optional ByVal ExternalResourcePaths As String = "", Optional pvtCurrAFPobjType As Integer = 13871279, Optional colorForSpot As Integer = -1, Optional openFileNum As Long = -1) As Boolean
+        Return AFP2DC_GDIplus_AFPtoDC(afpFileName, pgImageObject, afpFileOffset, afpPageWidth, afpPageHeight, scaleImageDPIx, scaleImageDPIy, imageOffsetX, imageOffsetY, ExternalResourcePaths, pvtCurrAFPobjType, colorForSpot, openFileNum)
+    End Function
+
+End Class
