@@ -13,7 +13,6 @@ Partial Module modFileAPI
 
 	Private FileAPI_OpenFileCount As Integer
 
-	Private Const SECURITY_ATTRIBUTES_UDTsize As Integer = 4 * 3 ' actually Number of BYTES, but there are 3 LONGS in the UDT
 	Private Const SHFILEINFO_UDTsize As Integer = 352  'hIcon = 1st Long (4 bytes), iIcon = 2nd, dwAttributes = 3rd, szDisplayName = 260 char string, szTypeName = 80 char string
 	Private Const OVERLAPPED_UDTsize As Integer = 4 * 5
 

@@ -2,7 +2,6 @@ Partial Friend Class clsConvert_AFP2DC
     Implements IDisposable
 
     Private Const SRCPAINT As Integer = 15597702
-    Private Const SRCAND As Integer = &H8800C6
     Private Const SRCCOPY As Integer = &HCC0020
 
     Private AFPread_RES_CurrentFN As String

@@ -4,7 +4,6 @@ Module modAFPexplorer
     Public AFPexp_FileName As String
     Public AFPexp_FileNumber As Long
 
-    Public modAFP As clsAFP
     '--------------------------------------------------------------------------------------------------------------------
     Public Sub AFPexp_GetFieldExplanation(theFieldTypeLONG As Integer, theFieldTypeSTR As String, ByRef theMachineCode As String, ByRef theExplanation As String, ByRef theIndentChange As Integer _
      , Optional ByVal dmfOffset As Long = 0)

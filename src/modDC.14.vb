@@ -13,12 +13,6 @@ Partial Module modDC
         Dim byte3 As Byte
     End Structure
 
-    Private Structure Curve3pts
-        Dim pt1 As PointF
-        Dim pt2 As PointF
-        Dim pt3 As PointF
-    End Structure
-
     Private Enum GCPFlags As UInteger
         GCP_DBCS = &H1
         GCP_REORDER = &H2
@@ -244,8 +238,6 @@ Partial Module modDC
 
 #Region "GDI+"
 
-    Private Declare Function SetArcDirection Lib "gdi32" Alias "SetArcDirection" (ByVal hdc As IntPtr, ByVal ArcDirection As Integer) As Integer
-    Private Declare Function GetArcDirection Lib "gdi32" Alias "GetArcDirection" (ByVal hdc As IntPtr) As Integer
 
     Public Function hDC_SetArcDirection(hDC As IntPtr, dirClockwise As Boolean) As Boolean
 
@@ -281,37 +273,6 @@ Partial Module modDC
 
 #Region "Font Metrics"
 
-    ' for Win95+
-    <DllImport("gdi32.dll", EntryPoint:="GetCharABCWidthsI")>
-    Private Function GetCharABCWidthsI(ByVal hdc As IntPtr, ByVal giFirst As UInteger, ByVal cgi As UInteger, ByVal pgi() As UShort, <[In], Out> ByVal lpabc() As ABC) As Integer
-    End Function
-
-    <DllImport("gdi32.dll", EntryPoint:="GetCharABCWidthsW", CharSet:=CharSet.Unicode)>
-    Private Function GetCharABCWidthsW(ByVal hdc As IntPtr, ByVal giFirst As UInteger, ByVal giLast As UInteger, <[In], Out> ByVal lpabc() As ABC) As Integer
-    End Function
-
-    <DllImport("gdi32.dll", EntryPoint:="GetCharABCWidthsA", CharSet:=CharSet.Ansi)>
-    Private Function GetCharABCWidthsA(ByVal hdc As IntPtr, ByVal giFirst As UInteger, ByVal giLast As UInteger, <[In], Out> ByVal lpabc() As ABC) As Integer
-    End Function
-
-    <DllImport("gdi32.dll", EntryPoint:="GetCharABCWidths", CharSet:=CharSet.Auto)>
-    Private Function GetCharABCWidths(ByVal hdc As IntPtr, ByVal giFirst As UInteger, ByVal giLast As UInteger, <[In], Out> ByVal lpabc() As ABC) As Integer
-    End Function
-
-    ''' <summary>
-    ''' SetLastError lets Marshal.GetLastWin32Error report the reason for a failed call.
-    ''' </summary>
-    <DllImport("GDI32", EntryPoint:="GetCharABCWidthsFloat", SetLastError:=True)>
-    Private Function GetCharABCWidthsFloat(ByVal hdc As IntPtr, ByVal iFirstChar As UInteger, ByVal iLastChar As UInteger, <[In], Out> ByVal lpABCF() As ABCFLOAT) As Integer
-    End Function
-
-    <DllImport("gdi32.dll", EntryPoint:="GetTextMetricsA", CharSet:=CharSet.Ansi)>
-    Private Function GetTextMetricsA(ByVal hdc As IntPtr, <Out> ByRef lptm As TEXTMETRICA) As Boolean
-    End Function
-
-    <DllImport("gdi32.dll", EntryPoint:="SetTextAlign")>
-    Private Function SetTextAlign(ByVal hdc As IntPtr, ByVal iAlign As UInteger) As Boolean
-    End Function
 
     ''' <summary>
     ''' Must match the Win32 ABC layout: the A and C spaces are signed and can be negative
@@ -531,9 +492,6 @@ Partial Module modDC
 
 #End Region
 
-    <DllImport("user32.dll", EntryPoint:="GetDpiForWindow", SetLastError:=True)>
-    Private Function GetDpiForWindow(ByVal hWnd As IntPtr) As Integer
-    End Function
 
     Public Function Display_GetScalingFactorPct(hWnd As IntPtr) As Double
 

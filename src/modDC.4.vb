@@ -38,7 +38,6 @@ Partial Module modDC
 
     End Sub
 
-    Private Const Tau As Double = 2 * Math.PI
 
 
     ''' <summary>

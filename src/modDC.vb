@@ -189,7 +189,6 @@ Partial Module modDC
     Private Const NUMPENS As Integer = 18
     Private Const NUMMARKERS As Integer = 20
     Private Const NUMFONTS As Integer = 22
-    Private Const numColors As Integer = 24
     Private Const PDEVICESIZE As Integer = 26
     Private Const CURVECAPS As Integer = 28
     Private Const LINECAPS As Integer = 30
@@ -226,7 +225,6 @@ Partial Module modDC
     Private Const DIB_RGB_COLORS As Integer = 0
     Private Const DIB_PAL_COLORS As Integer = 1
     'FONT CONSTANTS
-    Private Const LOGFONT_UDTsize As Integer = 60
     'PALETTEENTRY CONSTANTS
     Private Const PALETTEENTRY_UDTsize As Integer = 4
     ''' <summary>

@@ -5,7 +5,6 @@ Imports System.Text
 
 Partial Module modFileAPI
 
-    Private Const SHGFI_ICON As Integer = 256
     Private LogFile_SyncObject As Object
 
 #Region "Stream Compress/Decompress Functions"

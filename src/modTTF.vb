@@ -41,7 +41,6 @@ Partial Module modTTF
     Private Const GLYFflag_WE_HAVE_A_SCALE As Integer = &H8
     Private Const GLYFflag_RESERVED As Integer = &H10
     Private Const GLYFflag_MORE_COMPONENTS As Integer = &H20
-    Private Const GLYFflag_WE_HAVE_AN_X_AND_Y_SCALE As Integer = &H40
     Private Const GLYFflag_WE_HAVE_A_TWO_BY_TWO As Integer = &H80
     Private Const GLYFflag_WE_HAVE_INSTRUCTIONS As Integer = &H100
     Private Const GLYFflag_USE_MY_METRICS As Integer = &H200

@@ -1,0 +1,18 @@
+#!/bin/bash
+# Builds AFPexplorer and its tests, then runs the tests under Mono (in Xvfb, for the forms).
+set -e
+cd "$(dirname "$0")/.."
+if [ -f stubs/win32/build.sh ]; then bash stubs/win32/build.sh; fi
+dotnet build tests/AFPexplorer.Tests.vbproj -c Release -nologo -v q
+export MONO_IOMAP=all
+out=$(mktemp)
+set +e
+xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
+    tests/bin/Release/net48/AFPexplorer.Tests.dll -parallel none 2>&1 | tee "$out"
+rc=${PIPESTATUS[0]}
+set -e
+total=$(grep -oP 'Total: \K[0-9]+' "$out" | tail -1)
+failed=$(( $(grep -oP 'Failed: \K[0-9]+' "$out" | tail -1) + $(grep -oP 'Errors: \K[0-9]+' "$out" | tail -1) ))
+echo "$(( ${total:-0} - failed )) passed, $failed failed"
+rm -f "$out"
+exit $rc
