@@ -32,8 +32,8 @@ Partial Module modAFPexplorer
         Dim currMonthStr As String, currDayStr As String
         Dim sPos As Integer
 
-        tmpDate = FileAPI_GetFileModDate(aFileName)
-        tmpTime = FileAPI_GetFileModTime(aFileName)
+        tmpDate = File_GetDateModified(aFileName)
+        tmpTime = File_GetTimeModified(aFileName)
 
         ' Convert date string to valid order
         tmpDate = Replace(tmpDate, "/", "-")

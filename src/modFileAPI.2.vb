@@ -12,7 +12,7 @@ Partial Module modFileAPI
    ''' In-memory files, indexed by the number that FileMem_OpenFile hands out, as
    ''' FileNum_OpenBINARY_ReadOnly uses it.
    ''' </summary>
-   Private FileAPI_MemFiles() As FileAPI_MemFile
+   Private FileAPI_MemFiles(FileAPI_MemCount - 1) As FileAPI_MemFile
 
    ''' <summary>
    ''' Code page 1252 maps every character to exactly one byte, so theByteCount from Len matches the

@@ -1,6 +1,72 @@
 Imports System.IO
 Partial Module modFileAPI
 
+    ' Number of in-memory file slots; file numbers below it may be memory files.
+    Private Const FileAPI_MemCount As Integer = 64
+    Private Const GENERIC_READ As Integer = &H80000000
+
+    Private Declare Unicode Function CreateFile_NoUDT Lib "kernel32" Alias "CreateFileW" (ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As IntPtr
+    Private Declare Function ReadFile_NoUDT Lib "kernel32" Alias "ReadFile" (ByVal hFile As IntPtr, ByVal lpBuffer() As Byte, ByVal nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer, ByVal lpOverlapped As IntPtr) As Integer
+    Private Declare Function WriteFile_NoUDT Lib "kernel32" Alias "WriteFile" (ByVal hFile As IntPtr, ByVal lpBuffer() As Byte, ByVal nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, ByVal lpOverlapped As IntPtr) As Integer
+    Private Declare Function SetFilePointerEx Lib "kernel32" (ByVal hFile As IntPtr, ByVal liDistanceToMove As Long, ByRef lpNewFilePointer As ULong, ByVal dwMoveMethod As Integer) As Integer
+    Private Declare Function SetEndOfFile Lib "kernel32" (ByVal hFile As IntPtr) As Integer
+    Private Declare Function GetFileSizeEx Lib "kernel32" (ByVal hFile As IntPtr, ByRef lpFileSize As Long) As Boolean
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
+    Private Declare Ansi Function GetDiskFreeSpace Lib "kernel32" Alias "GetDiskFreeSpaceA" (ByVal lpRootPathName As String, ByRef lpSectorsPerCluster As Integer, ByRef lpBytesPerSector As Integer, ByRef lpNumberOfFreeClusters As Integer, ByRef lpTotalNumberOfClusters As Integer) As Integer
+    Private Declare Ansi Function SHGetFileInfo_NoUDT Lib "shell32" Alias "SHGetFileInfoA" (ByVal pszPath As String, ByVal dwFileAttributes As Integer, ByVal psfi() As Byte, ByVal cbFileInfo As Integer, ByVal uFlags As Integer) As IntPtr
+
+    Public Function FileAPI_4BytesToLONG(ByVal ByteHigh As Byte, ByVal ByteMidH As Byte, ByVal ByteMidL As Byte, ByVal ByteLow As Byte, ByVal NumBitsForSIGN As Integer, ByVal reverseBytes As Boolean) As Integer
+        Return PFA_4BytesToLONG(ByteHigh, ByteMidH, ByteMidL, ByteLow, NumBitsForSIGN, reverseBytes)
+    End Function
+
+    Public Function TempFile_GetTempFile() As String
+        Return System.IO.Path.GetTempFileName()
+    End Function
+
+    Public Function Dir_Create(ByVal theDirName As String) As Boolean
+        Try
+            System.IO.Directory.CreateDirectory(theDirName)
+        Catch ex As Exception
+        End Try
+        Return System.IO.Directory.Exists(theDirName)
+    End Function
+
+    Public Function File_CopyFile(ByVal srcFile As String, ByVal dstFile As String, ByVal overwriteFile As Boolean) As Boolean
+        Try
+            System.IO.File.Copy(srcFile, dstFile, overwriteFile)
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Public Function FileNum_OpenAPPEND_File(ByVal theFileName As String) As Long
+        Dim retFileNumber As Long = 0
+        FileNum_OpenOUTPUT_APPEND(theFileName, retFileNumber)
+        Return retFileNumber
+    End Function
+
+    Public Sub FileNum_Write_X(ByVal theFileNumber As Long, ByVal theText As String)
+        FileNum_Binary_PutString(theFileNumber, -1, theText & vbCrLf)
+    End Sub
+
+    Public Sub DisplayHere(ByVal displayText As String)
+        Debug.WriteLine(displayText)
+    End Sub
+
+    Public Sub StringArraySorted_AddItem(ByRef theArray() As String, ByRef itemCount As Integer, ByVal newItem As String, ByVal allowDuplicates As Boolean)
+        'Inserts newItem into the first itemCount entries of theArray, which are kept sorted.
+        Dim insertAt As Integer = 0
+        Do While insertAt < itemCount AndAlso String.CompareOrdinal(theArray(insertAt), newItem) < 0
+            insertAt += 1
+        Loop
+        If Not allowDuplicates AndAlso insertAt < itemCount AndAlso theArray(insertAt) = newItem Then Exit Sub
+        If itemCount > UBound(theArray) Then ReDim Preserve theArray(itemCount)
+        Array.Copy(theArray, insertAt, theArray, insertAt + 1, itemCount - insertAt)
+        theArray(insertAt) = newItem
+        itemCount += 1
+    End Sub
+
     Public Function Path_RemoveInvalidChars(ByVal inpPath As String) As String
         'Prevent error trapping on invalid chars.
         Dim i As Integer

@@ -1157,7 +1157,7 @@ Module modPFA
         Return tempString
     End Function
 
-    Private Function PFA_4BytesToLONG(ByRef ByteHigh As Byte, ByRef ByteMidH As Byte, ByRef ByteMidL As Byte, ByRef ByteLow As Byte, ByVal NumBitsForSIGN As Integer, ByVal reverseBytes As Boolean) As Integer
+    Friend Function PFA_4BytesToLONG(ByRef ByteHigh As Byte, ByRef ByteMidH As Byte, ByRef ByteMidL As Byte, ByRef ByteLow As Byte, ByVal NumBitsForSIGN As Integer, ByVal reverseBytes As Boolean) As Integer
         PFA_4BytesToLONG = 0
         Dim wrk_Long As UInteger
         Dim Int32_bytes(0 To 3) As Byte
