@@ -160,6 +160,299 @@ Partial Module modAFPexplorer
     End Sub
 
     '-------------------------------------------------------------------------------------------------------------------
+    ' Procedure : AFPexp_OpenFile
+    ' Purpose   : Opens a file, counts its fields, pages and documents, and shows the first fields
+    ' Notes     : Offsets are 1-based, as modFileAPI's FileNum functions use them
+    '-------------------------------------------------------------------------------------------------------------------
+    Public Sub AFPexp_OpenFile(ByVal theFileName As String)
+        Dim nextStart As Long
+        Dim fieldType As Integer, fieldTypeStr As String = "", fieldLen As Integer, bytesRead As Integer
+        Dim fieldParam As String = "", isChained As Boolean
+        Dim machineCode As String = "", explanation As String = "", indentChange As Integer, indentLevel As Integer
+
+        AFPexp_CloseFile()
+
+        AFPexp_FileTypeString = AFPexp_GetFileTypeString(theFileName)
+        If AFPexp_FileTypeString = "" Then
+            If Not AFPexp_IsDoingCmdLineExport Then MsgBox("Unable to read '" & theFileName & "' as an AFP, IPDS, PCL or DMF file.", MsgBoxStyle.Exclamation, "AFPexplorer")
+            Exit Sub
+        End If
+
+        ' Opened for editing where possible; otherwise read-only, and the edit menus are disabled.
+        AFPexp_FileIsReadOnly = False
+        Try
+            FileNum_OpenBINARY(theFileName, AFPexp_FileNumber)
+        Catch ex As Exception
+            AFPexp_FileIsReadOnly = True
+            Try
+                FileNum_OpenBINARY_ReadOnly(theFileName, AFPexp_FileNumber)
+            Catch ex2 As Exception
+                AFPexp_FileNumber = 0
+                AFPexp_FileTypeString = ""
+                If Not AFPexp_IsDoingCmdLineExport Then MsgBox("Unable to open '" & theFileName & "'.", MsgBoxStyle.Exclamation, "AFPexplorer")
+                Exit Sub
+            End Try
+        End Try
+
+        AFPexp_FileName = theFileName
+        AFPexp_FileTitle = Mid(theFileName, Math.Max(InStrRev(theFileName, "\"), InStrRev(theFileName, "/")) + 1)
+        AFPexp_FilePath = Left(theFileName, Len(theFileName) - Len(AFPexp_FileTitle))
+        AFPexp_FileSize = FileNum_GetFileSize(AFPexp_FileNumber)
+
+        ReDim AFPexp_FileFieldOffsets100(0)
+        ReDim AFPexp_FilePageOffsets(0)
+        ReDim AFPexp_FileDocumentOffsets(0)
+        ReDim AFPexp_FileFieldIndents(0)
+        AFPexp_IsCounting = True
+        nextStart = 1
+        Do While nextStart <= AFPexp_FileSize
+            If Not AFPexp_ReadFileField(AFPexp_FileName, nextStart, fieldType, fieldTypeStr, fieldLen, bytesRead, fieldParam, AFPexp_FileNumber, isChained) Then Exit Do
+            If bytesRead < 1 Then Exit Do
+
+            ' Every 100th field offset is kept, for AFPexp_FindFieldNumber and AFPexp_FindFieldOffset.
+            If AFPexp_FileFieldCount Mod 100 = 0 Then
+                ReDim Preserve AFPexp_FileFieldOffsets100(AFPexp_FileFieldCount \ 100)
+                AFPexp_FileFieldOffsets100(AFPexp_FileFieldCount \ 100) = nextStart
+            End If
+
+            ' An End field is shown at the level of its Begin field.
+            indentChange = 0
+            AFPexp_GetFieldExplanation(fieldType, fieldTypeStr, machineCode, explanation, indentChange, nextStart)
+            If indentChange < 0 Then indentLevel = Math.Max(0, indentLevel + indentChange)
+            ReDim Preserve AFPexp_FileFieldIndents(AFPexp_FileFieldCount)
+            AFPexp_FileFieldIndents(AFPexp_FileFieldCount) = Math.Min(indentLevel, 255)
+            If indentChange > 0 Then indentLevel = indentLevel + indentChange
+
+            If AFPexp_IsPageStart(fieldType, machineCode) Then
+                ReDim Preserve AFPexp_FilePageOffsets(AFPexp_FilePageCount)
+                AFPexp_FilePageOffsets(AFPexp_FilePageCount) = nextStart
+                AFPexp_FilePageCount = AFPexp_FilePageCount + 1
+            End If
+            If AFPexp_IsDocumentStart(fieldType, machineCode) Then
+                ReDim Preserve AFPexp_FileDocumentOffsets(AFPexp_FileDocumentCount)
+                AFPexp_FileDocumentOffsets(AFPexp_FileDocumentCount) = nextStart
+                AFPexp_FileDocumentCount = AFPexp_FileDocumentCount + 1
+            End If
+
+            AFPexp_FileFieldCount = AFPexp_FileFieldCount + 1
+            nextStart = nextStart + bytesRead
+            AFPexp_BytesLoaded = nextStart - 1
+        Loop
+        AFPexp_IsCounting = False
+
+        If AFPexp_IsDoingCmdLineExport Then Exit Sub
+
+        frmMain.Text = "AFPexplorer - " & AFPexp_FileTitle
+        Form_AddMRUitem(AFPexp_MRUfileNames, theFileName)
+        Form_SaveMRUList("AFPexplorer", AFPexp_MRUfileNames, AFPexp_MaxMRU)
+        AFPexp_UpdateMRUList()
+        AFPexp_UpdateFileInfo()
+
+        AFPexp_TopFieldNum = -1
+        AFPexp_DisplayFields(0, 1)
+        AFPexp_SetCurrField(0, 0)
+    End Sub
+
+    Private Function AFPexp_IsPageStart(ByVal fieldType As Integer, ByVal machineCode As String) As Boolean
+        Select Case AFPexp_FileTypeString
+            Case "AFP" : Return fieldType = &HD3A8AF
+            Case "IPDS" : Return fieldType = IPDS_BP
+            Case "PCL" : Return machineCode = "FF"
+            Case "DMF" : Return fieldType = -1
+        End Select
+        Return False
+    End Function
+
+    Private Function AFPexp_IsDocumentStart(ByVal fieldType As Integer, ByVal machineCode As String) As Boolean
+        Select Case AFPexp_FileTypeString
+            Case "AFP" : Return fieldType = &HD3A8A8
+            Case "PCL" : Return machineCode = "E"
+            Case "DMF" : Return fieldType = -1
+        End Select
+        Return False
+    End Function
+
+    '-------------------------------------------------------------------------------------------------------------------
+    ' Procedure : AFPexp_DisplayFields
+    ' Purpose   : Fills the field list from field number fieldNum, or from the field at startOffset when fieldNum is -1
+    ' Notes     : Row i shows the type (aFTtext, Tag = the type code), the size (aFStext, Tag = the offset and
+    '             the chained flag) and the data (aFDtext, Tag = the explanation)
+    '-------------------------------------------------------------------------------------------------------------------
+    Public Sub AFPexp_DisplayFields(ByVal fieldNum As Integer, Optional ByVal startOffset As Long = -1)
+        Dim i As Integer
+        Dim offset As Long
+        Dim fieldType As Integer, fieldTypeStr As String = "", fieldLen As Integer, bytesRead As Integer
+        Dim fieldParam As String = "", isChained As Boolean
+        Dim machineCode As String = "", explanation As String = "", indentChange As Integer
+        Dim fieldData() As Byte
+
+        If AFPexp_FileName = "" Or AFPexp_FileFieldCount < 1 Or AFPexp_IsDoingCmdLineExport Then Exit Sub
+
+        ' An offset inside the field gives that field's number (see AFPexp_FindFieldNumber).
+        If fieldNum = -1 Then fieldNum = AFPexp_FindFieldNumber(startOffset + 1)
+        If fieldNum > AFPexp_FileFieldCount - 1 Then fieldNum = AFPexp_FileFieldCount - 1
+        If fieldNum < 0 Then fieldNum = 0
+        If fieldNum = AFPexp_TopFieldNum Then Exit Sub
+        If startOffset < 1 Then startOffset = AFPexp_FindFieldOffset(fieldNum)
+
+        ' The rows that fit in the window.
+        AFPexp_VisLines = 0
+        For i = 0 To AFPexp_MaxLines - 1
+            If frmMain.aFTtext(i).Top + frmMain.aFTtext(i).Height > frmMain.Frame1.ClientSize.Height Then Exit For
+            AFPexp_VisLines = i + 1
+        Next i
+
+        offset = startOffset
+        For i = 0 To AFPexp_MaxLines - 1
+            If i < AFPexp_VisLines And fieldNum + i < AFPexp_FileFieldCount Then
+                AFPexp_ReadFileField(AFPexp_FileName, offset, fieldType, fieldTypeStr, fieldLen, bytesRead, fieldParam, AFPexp_FileNumber, isChained)
+                indentChange = 0
+                AFPexp_GetFieldExplanation(fieldType, fieldTypeStr, machineCode, explanation, indentChange, offset)
+                ReDim fieldData(Math.Max(fieldLen, 1) - 1)
+                If fieldLen > 0 Then FileNum_Binary_GetBytes(AFPexp_FileNumber, offset, fieldLen, fieldData)
+
+                frmMain.aFTtext(i).Text = " " & Space(2 * AFPexp_FileFieldIndents(fieldNum + i)) & machineCode
+                Select Case AFPexp_FileTypeString
+                    Case "AFP" : frmMain.aFTtext(i).Tag = Chr((fieldType >> 16) And &HFF) & Chr((fieldType >> 8) And &HFF) & Chr(fieldType And &HFF)
+                    Case "IPDS" : frmMain.aFTtext(i).Tag = Chr((fieldType >> 8) And &HFF) & Chr(fieldType And &HFF)
+                    Case "PCL" : frmMain.aFTtext(i).Tag = fieldTypeStr
+                    Case Else : frmMain.aFTtext(i).Tag = CStr(fieldType)
+                End Select
+                frmMain.aFStext(i).Text = " " & CStr(bytesRead)
+                frmMain.aFStext(i).Tag = CStr(offset) & " " & CStr(isChained)
+                frmMain.aFDtext(i).Text = AFPexp_GetFieldInformation(fieldType, fieldTypeStr, fieldData, fieldLen, fieldParam, frmMain.mnuView_Ebcdic.Checked, isChained)
+                frmMain.aFDtext(i).Tag = explanation
+                AFPexp_SetFieldColor(machineCode, i)
+                offset = offset + bytesRead
+            Else
+                frmMain.aFTtext(i).Text = "" : frmMain.aFTtext(i).Tag = ""
+                frmMain.aFStext(i).Text = "" : frmMain.aFStext(i).Tag = ""
+                frmMain.aFDtext(i).Text = "" : frmMain.aFDtext(i).Tag = ""
+            End If
+        Next i
+
+        AFPexp_TopFieldNum = fieldNum
+    End Sub
+
+    '-------------------------------------------------------------------------------------------------------------------
+    ' Procedure : AFPexp_SetCurrField / AFPexp_UnsetCurrField
+    ' Purpose   : Selects (highlights and focuses) a row and column of the field list and shows its details
+    '-------------------------------------------------------------------------------------------------------------------
+    Public Sub AFPexp_SetCurrField(ByVal txtIndex As Integer, ByVal txtColumn As Integer)
+        If AFPexp_FileName = "" Or AFPexp_FileFieldCount < 1 Or AFPexp_IsDoingCmdLineExport Then Exit Sub
+        ' Focusing a row raises its Enter event, which calls back here.
+        If AFPexp_IsSettingField Then Exit Sub
+        AFPexp_IsSettingField = True
+
+        If txtIndex > AFPexp_VisLines - 1 Then txtIndex = AFPexp_VisLines - 1
+        If txtIndex > AFPexp_FileFieldCount - AFPexp_TopFieldNum - 1 Then txtIndex = AFPexp_FileFieldCount - AFPexp_TopFieldNum - 1
+        If txtIndex < 0 Then txtIndex = 0
+        If txtColumn < 0 Or txtColumn > 2 Then txtColumn = 0
+
+        AFPexp_UnsetCurrField(AFPexp_SelLine, AFPexp_SelColumn)
+        AFPexp_SelLine = txtIndex
+        AFPexp_SelColumn = txtColumn
+        frmMain.aFTtext(txtIndex).BackColor = SystemColors.Highlight
+        frmMain.aFStext(txtIndex).BackColor = SystemColors.Highlight
+        Select Case txtColumn
+            Case 0 : frmMain.aFTtext(txtIndex).Focus()
+            Case 1 : frmMain.aFStext(txtIndex).Focus()
+            Case 2 : frmMain.aFDtext(txtIndex).Focus()
+        End Select
+
+        AFPexp_UpdateFieldInfo(txtIndex)
+        Select Case Trim(frmMain.aFTtext(txtIndex).Text)
+            Case "BPG", "BIM", "BII", "BMO", "BPS", "BGR", "BBC", "BOC"
+                frmMain.btnRender.Visible = (AFPexp_FileTypeString = "AFP")
+            Case Else
+                frmMain.btnRender.Visible = False
+        End Select
+
+        AFPexp_IsSettingField = False
+    End Sub
+
+    Public Sub AFPexp_UnsetCurrField(ByVal txtIndex As Integer, ByVal txtColumn As Integer)
+        If txtIndex < 0 Or AFPexp_IsDoingCmdLineExport Then Exit Sub
+        If txtIndex > UBound(frmMain.aFTtext) Then Exit Sub
+        If frmMain.aFTtext(txtIndex) Is Nothing Then Exit Sub
+        frmMain.aFTtext(txtIndex).BackColor = frmMain.Label1.BackColor
+        frmMain.aFStext(txtIndex).BackColor = frmMain.Label2.BackColor
+    End Sub
+
+    '-------------------------------------------------------------------------------------------------------------------
+    ' Procedure : ObjRender_AFP_LoadImage
+    ' Purpose   : Renders the page or object at afpFileOffset (1-based) into frmRender's picture
+    '-------------------------------------------------------------------------------------------------------------------
+    Public Sub ObjRender_AFP_LoadImage(ByVal afpFileOffset As Long)
+        Dim pgWidth As Integer, pgHeight As Integer, pgDPIx As Integer, pgDPIy As Integer
+        Dim objType As Integer, objLen As Integer
+        Dim scaledDPIx As Integer, scaledDPIy As Integer
+
+        If AFPexp_FileName = "" Or AFPexp_FileTypeString <> "AFP" Then Exit Sub
+        If modConvert_AFP2DC Is Nothing Then modConvert_AFP2DC = New clsConvert_AFP2DC
+
+        modAFP.AFPfile_ReadField(AFPexp_FileName, afpFileOffset, objType, objLen, AFPexp_FileNumber, False)
+        modAFP.AFPread_GetPageDimensions(AFPexp_FileName, afpFileOffset, pgWidth, pgHeight, pgDPIx, pgDPIy, , , AFPexp_FileNumber)
+        If pgWidth < 1 Or pgHeight < 1 Or pgDPIx < 1 Or pgDPIy < 1 Then Exit Sub
+
+        ' Large pages are drawn at a lower resolution, so the image stays within AFPexp_RenderMaxPixels.
+        scaledDPIx = pgDPIx
+        scaledDPIy = pgDPIy
+        Do While CDbl(pgWidth) * scaledDPIx / pgDPIx * pgHeight * scaledDPIy / pgDPIy > AFPexp_RenderMaxPixels
+            scaledDPIx = scaledDPIx \ 2
+            scaledDPIy = scaledDPIy \ 2
+        Loop
+        Dim imgWidth As Integer = CInt(pgWidth * scaledDPIx / pgDPIx)
+        Dim imgHeight As Integer = CInt(pgHeight * scaledDPIy / pgDPIy)
+
+        Dim pgImage As New Bitmap(imgWidth, imgHeight, Imaging.PixelFormat.Format24bppRgb)
+        modDC.Image_Clear(pgImage, Color.White)
+        pgImage.SetResolution(scaledDPIx, scaledDPIy)
+        modConvert_AFP2DC.Convert_AFPtoImage(AFPexp_FileName, pgImage, afpFileOffset, imgWidth, imgHeight, scaledDPIx, scaledDPIy, 0, 0, AFPexp_FilePath, objType, -1, AFPexp_FileNumber)
+
+        AFPexp_RenderOffset = afpFileOffset
+        AFPexp_RenderTrueDPIx = pgDPIx
+        AFPexp_RenderTrueDPIy = pgDPIy
+        AFPexp_RenderScaledDPIx = scaledDPIx
+        AFPexp_RenderScaledDPIy = scaledDPIy
+        AFPexp_RenderSize = New Size(imgWidth, imgHeight)
+        AFPexp_RenderZoomPct = 100
+        If Not frmRender.PictureBox1.Image Is Nothing Then frmRender.PictureBox1.Image.Dispose()
+        frmRender.PictureBox1.Image = pgImage
+    End Sub
+
+    '-------------------------------------------------------------------------------------------------------------------
+    ' Procedure : AFPfile_AddEmptyField
+    ' Purpose   : Writes outFileName as the AFP file with a new, zero-filled field of fieldType and fieldDataLength data
+    '             bytes inserted before the field at insertOffset (1-based); with or without the 5A carriage control and
+    '             a CR LF after it
+    '-------------------------------------------------------------------------------------------------------------------
+    Public Function AFPfile_AddEmptyField(ByVal afpFileName As String, ByVal insertOffset As Long, ByVal fieldType As Integer, ByVal fieldDataLength As Integer, ByVal addX5A As Boolean, ByVal addCrLf As Boolean, ByVal outFileName As String) As Boolean
+        Dim fieldLength As Integer = 8 + fieldDataLength
+        Dim newField As New List(Of Byte)
+
+        If insertOffset < 1 Or fieldDataLength < 0 Or fieldLength > 32767 Then Return False
+        If addX5A Then newField.Add(&H5A)
+        newField.AddRange({CByte(fieldLength \ 256), CByte(fieldLength Mod 256), CByte((fieldType >> 16) And &HFF), CByte((fieldType >> 8) And &HFF), CByte(fieldType And &HFF)})
+        newField.AddRange(New Byte(2 + fieldDataLength) {})
+        If addCrLf Then newField.AddRange({13, 10})
+
+        ' outFileName is an existing (temporary) file; the front part, the new field and the rest are written in turn.
+        Try
+            If insertOffset > 1 Then FileNum_AppendFileWithFile(outFileName, afpFileName, 1, insertOffset - 1, -1)
+            Dim outFileNum As Long
+            Dim fieldBytes() As Byte = newField.ToArray()
+            FileNum_OpenBINARY(outFileName, outFileNum)
+            FileNum_Binary_PutBytes(outFileNum, insertOffset, fieldBytes)
+            FileNum_Close(outFileNum)
+            FileNum_AppendFileWithFile(outFileName, afpFileName, insertOffset, -1, -1)
+        Catch ex As Exception
+            Return False
+        End Try
+        Return True
+    End Function
+
+    '-------------------------------------------------------------------------------------------------------------------
     ' Procedure : AFPexp_ConvertHexToLong
     ' Purpose   : Converts string containing hex values to a long integer
     ' Notes     :

@@ -8,7 +8,7 @@ Imports VB = Microsoft.VisualBasic
 Partial Module modAFPexplorer
 
     Public modAFP As New clsAFP
-    Private modConvert_AFP2DC As New clsConvert_AFP2DC
+    Private modConvert_AFP2DC As clsConvert_AFP2DC
 
     ''################################################################################
     '' MODULE VARIABLES   
@@ -156,7 +156,7 @@ Partial Module modAFPexplorer
             Dim filesize As Long = FileNum_GetFileSize(reshandle)
             resgroupStr = modAFP.AFP_BuildERGstring(fnSingleResGroup)
             status = FileNum_Binary_PutString(reshandle, filesize + 1, resgroupStr)
-            status = FileNum_Close(reshandle)
+            FileNum_Close(reshandle)
         End If
 
         AFPexp_IsProcessing = False
