@@ -2,7 +2,6 @@
 # Builds AFPexplorer and its tests, then runs the tests under Mono (in Xvfb, for the forms).
 set -e
 cd "$(dirname "$0")/.."
-if [ -f stubs/win32/build.sh ]; then bash stubs/win32/build.sh; fi
 dotnet build tests/AFPexplorer.Tests.vbproj -c Release -nologo -v q
 export MONO_IOMAP=all
 out=$(mktemp)
