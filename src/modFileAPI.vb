@@ -243,8 +243,9 @@ Partial Module modFileAPI
     Private Sub PVT_FileAPI_ByteArrayToString(ByRef theByteArray() As Byte, ByVal firstByteIdx As Integer, ByVal theByteCount As Integer, ByRef retString As String)
         'The correct way to process bytes to strings is to make the conversion explicit EVERY TIME, so that
         ' no unexpected clipping occurs.
-        'This forces the conversion to ANSI each time.
-        retString = System.Text.Encoding.Default.GetString(theByteArray, firstByteIdx, theByteCount)
+        'This forces the conversion to code page 1252 each time, the one PVT_FileAPI_StringToByteArray writes with,
+        ' so that every byte comes back unchanged (under Mono Encoding.Default is UTF-8).
+        retString = System.Text.Encoding.GetEncoding(1252).GetString(theByteArray, firstByteIdx, theByteCount)
         Exit Sub
     End Sub
 
