@@ -14,6 +14,79 @@ Partial Module modDC
     'HDC Draw functions - Paths  ++++ http://msdn.microsoft.com/en-us/library/windows/desktop/dd317746(v=vs.85).aspx
     '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
+    ''' <summary>
+    ''' Selects hObject (pen, brush, font or bitmap) into hDC and returns the object it replaces, to
+    ''' be selected back when done.
+    ''' </summary>
+    Public Function hDC_SelectObject(ByVal hDC As IntPtr, ByVal hObject As IntPtr) As IntPtr
+        Return SelectObject(hDC, hObject)
+    End Function
+
+    Public Function hDC_Path_Begin(ByVal hDC As IntPtr) As Integer
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        'BeginPath opens a path bracket: the moveTo/lineTo/arc calls that follow only record the path
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        Dim i As Integer = BeginPath(hDC)
+        Return i
+    End Function
+
+    Public Function hDC_Path_MoveTo(ByVal hDC As IntPtr, ByVal posX As Integer, ByVal posY As Integer) As Integer
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        'moves the current position without drawing; in a path this starts a new figure
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        Dim lpPoint() As Byte = {0}
+        Call UDT_InitPOINTAPI(lpPoint)
+        Dim i As Integer = MoveToEx_NoUDT(hDC, posX, posY, lpPoint)
+        Return i
+    End Function
+
+    Public Function hDC_Path_LineTo(ByVal hDC As IntPtr, ByVal posX As Integer, ByVal posY As Integer) As Integer
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        'a line from the current position to posX,posY, which becomes the current position
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        Dim i As Integer = LineTo(hDC, posX, posY)
+        Return i
+    End Function
+
+    ''' <summary>
+    ''' Angles in degrees, counterclockwise from the positive x axis. A line joins the current
+    ''' position to the start of the arc, and the end of the arc becomes the current position.
+    ''' </summary>
+    Public Function hDC_Path_AngleArcTo(ByVal hDC As IntPtr, ByVal centerX As Integer, ByVal centerY As Integer, ByVal arcRadius As Integer, ByVal startAngle As Single, ByVal sweepAngle As Single) As Integer
+        Dim i As Integer = AngleArc(hDC, centerX, centerY, arcRadius, startAngle, sweepAngle)
+        Return i
+    End Function
+
+    Public Sub hDC_Path_GetCurrentXY(ByVal hDC As IntPtr, ByRef retX As Integer, ByRef retY As Integer)
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        'gets the current position (where the next lineTo/arc starts)
+        '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
+        Dim currPt As New Point
+        GetCurrentPositionEx(hDC, currPt)
+        retX = currPt.X
+        retY = currPt.Y
+    End Sub
+
+    ''' <summary>
+    ''' Closes the path bracket, turns its curves into line segments and returns the points of the
+    ''' flattened path in drawing order. retNumPoints is 0 when the DC holds no path.
+    ''' </summary>
+    Public Sub hDC_Path_FlattenAndGetPoints(ByVal hDC As IntPtr, ByRef retPtArray() As Point, ByRef retNumPoints As Integer)
+        Call EndPath(hDC)
+        Call FlattenPath(hDC)
+        ' The first call, with nSize 0, only counts the points.
+        retNumPoints = GetPath(hDC, Nothing, Nothing, 0)
+        If retNumPoints < 1 Then
+            retNumPoints = 0
+            retPtArray = New Point(0) {}
+            Exit Sub
+        End If
+        Dim ptTypes(retNumPoints - 1) As Byte
+        ReDim retPtArray(retNumPoints - 1)
+        retNumPoints = GetPath(hDC, retPtArray, ptTypes, retNumPoints)
+        If retNumPoints < 0 Then retNumPoints = 0
+    End Sub
+
     Public Sub hDC_Path_AngleArcTo_AsPolyBezier(ByVal imageDC As IntPtr, ByVal startX As Integer, ByVal startY As Integer, ByVal endX As Integer, ByVal endY As Integer, ByVal centerX As Integer, ByVal centerY As Integer, ByVal arcRadius As Integer, ByVal startAngle As Single, ByVal sweepAngle As Single)
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'draws an ARC segment after the last (current) "moveTo/lineTo/curveTo" operation
@@ -879,6 +952,78 @@ Partial Module modDC
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         Return ImageBytes_Compare_GetComparedImage_TEST(imgWidth, imgHeight, imgStrideABS, img1Bytes, img2Bytes, imgPixelFormat, highlightColor, highlightRadiusPixels, retComparedImage, retMatchedPct, rectsIgnoreAreas, rectCount, returnNothingIfMatch100pct, tolerance_XYpixels, tolerance_ColorPct, compareWhitePixels, compareGrayPixels, getPctOnly)
+    End Function
+
+    ''' <summary>
+    ''' Compares two images given as top-down pixel bytes of imgPixelFormat (3 or 4 bytes per pixel,
+    ''' blue first) and returns True when every compared pixel matches. Pixels inside
+    ''' rectsIgnoreAreas, pixels within the XY and colour tolerances, and, when not asked for,
+    ''' white or grey pixels are not counted. retMatchedPct is the share of matching pixels. Unless
+    ''' getPctOnly, retComparedImage shows image 2 with its differences marked on highlight boxes of
+    ''' highlightRadiusPixels; it is Nothing for a full match with returnNothingIfMatch100pct.
+    ''' </summary>
+    Public Function ImageBytes_Compare_GetComparedImage_TEST(ByVal imgWidth As Integer, ByVal imgHeight As Integer, ByVal imgStrideABS As Integer, ByRef img1Bytes() As Byte, ByRef img2Bytes() As Byte, ByVal imgPixelFormat As PixelFormat, ByVal highlightColor As Color, ByVal highlightRadiusPixels As Integer, ByRef retComparedImage As Image, ByRef retMatchedPct As Double, ByRef rectsIgnoreAreas() As Rectangle, ByVal rectCount As Integer, ByVal returnNothingIfMatch100pct As Boolean, ByVal tolerance_XYpixels As Integer, ByVal tolerance_ColorPct As Double, Optional ByVal compareWhitePixels As Boolean = True, Optional ByVal compareGrayPixels As Boolean = True, Optional ByVal getPctOnly As Boolean = False) As Boolean
+        retComparedImage = Nothing
+        retMatchedPct = 0
+        If imgWidth < 1 OrElse imgHeight < 1 Then Return False
+
+        Dim imgBPP As Integer = hDC_GetBitsPerPixel_FromPixelFormat(imgPixelFormat)
+        Dim bytesPerPixel As Integer = imgBPP \ 8
+        If bytesPerPixel < 3 Then bytesPerPixel = 3
+        If highlightRadiusPixels < 1 Then highlightRadiusPixels = 20
+        Dim col_tol As Integer = CInt(tolerance_ColorPct * 256 / 100)
+
+        Dim diffPoints As New List(Of Point)
+        Dim pos As Integer
+        Dim ig As Integer
+        Dim isIgnored As Boolean
+        For y As Integer = 0 To imgHeight - 1
+            For x As Integer = 0 To imgWidth - 1
+                pos = y * imgStrideABS + x * bytesPerPixel
+                If img1Bytes(pos) = img2Bytes(pos) AndAlso img1Bytes(pos + 1) = img2Bytes(pos + 1) AndAlso img1Bytes(pos + 2) = img2Bytes(pos + 2) Then Continue For
+                isIgnored = False
+                If Not compareWhitePixels Then
+                    If (img1Bytes(pos) = 255 AndAlso img1Bytes(pos + 1) = 255 AndAlso img1Bytes(pos + 2) = 255) OrElse (img2Bytes(pos) = 255 AndAlso img2Bytes(pos + 1) = 255 AndAlso img2Bytes(pos + 2) = 255) Then isIgnored = True
+                End If
+                If Not compareGrayPixels Then
+                    If (img1Bytes(pos) = img1Bytes(pos + 1) AndAlso img1Bytes(pos + 1) = img1Bytes(pos + 2)) OrElse (img2Bytes(pos) = img2Bytes(pos + 1) AndAlso img2Bytes(pos + 1) = img2Bytes(pos + 2)) Then isIgnored = True
+                End If
+                For ig = 0 To rectCount - 1
+                    If rectsIgnoreAreas(ig).Contains(x, y) Then isIgnored = True : Exit For
+                Next
+                If Not isIgnored AndAlso (tolerance_XYpixels > 0 OrElse col_tol > 0) Then
+                    If hdc_Compare_GetComparedImage_ComparePixelWithTolerance(img1Bytes, img2Bytes, imgStrideABS, imgStrideABS, x, y, imgWidth, imgHeight, col_tol, tolerance_XYpixels) = 0 Then isIgnored = True
+                End If
+                If Not isIgnored Then diffPoints.Add(New Point(x, y))
+            Next
+        Next
+
+        Dim totalPxCount As Integer = imgWidth * imgHeight
+        retMatchedPct = (totalPxCount - diffPoints.Count) / totalPxCount * 100
+        If getPctOnly Then Return diffPoints.Count = 0
+        If diffPoints.Count = 0 AndAlso returnNothingIfMatch100pct Then Return True
+
+        ' image 2 in grey, highlight boxes around each difference, then the differing pixels in
+        ' image 2's own colours
+        Dim outBytes(imgStrideABS * imgHeight - 1) As Byte
+        For y As Integer = 0 To imgHeight - 1
+            For x As Integer = 0 To imgWidth - 1
+                pos = y * imgStrideABS + x * bytesPerPixel
+                outBytes(pos) = img2Bytes(pos + 1) : outBytes(pos + 1) = img2Bytes(pos + 1) : outBytes(pos + 2) = img2Bytes(pos + 1)
+                If bytesPerPixel = 4 Then outBytes(pos + 3) = 255
+            Next
+        Next
+        For Each diffPt As Point In diffPoints
+            ImageBytes_Compare_GetComparedImage_DrawHighlightOnBytes(outBytes, diffPt, bytesPerPixel * 8, imgStrideABS, highlightColor, highlightRadiusPixels)
+        Next
+        For Each diffPt As Point In diffPoints
+            pos = diffPt.Y * imgStrideABS + diffPt.X * bytesPerPixel
+            Array.Copy(img2Bytes, pos, outBytes, pos, bytesPerPixel)
+        Next
+        Dim outBmp As New Bitmap(imgWidth, imgHeight, If(bytesPerPixel = 4, PixelFormat.Format32bppArgb, PixelFormat.Format24bppRgb))
+        Image_PutBytes(outBmp, outBytes)
+        retComparedImage = outBmp
+        Return diffPoints.Count = 0
     End Function
 
     Public Sub ImageBytes_Compare_GetComparedImage_DrawHighlightOnBytes(ByVal imageBytes() As Byte, ByVal centerPxl As Point, ByVal imgBPP As Integer, ByVal imgStrideABS As Integer, ByVal hlColor As Color, ByVal hlRadiusPxls As Integer)

@@ -1188,6 +1188,70 @@ Partial Module modDC
         Return bmp
     End Function
 
+    ''' <summary>
+    ''' Returns a new 24-bit image of the same size and resolution holding only black and white: a
+    ''' pixel whose luminance is below bwCutoff becomes black, any other white.
+    ''' </summary>
+    Public Sub Image_24bit_ToBlackAndWhite24bit(ByVal srcImage As Image, ByRef retImage As Image, Optional ByVal bwCutoff As Integer = 128)
+        Dim srcBmp As New Bitmap(srcImage)
+        Dim imgBytes(0) As Byte
+        Dim imgStride As Integer
+        Image_GetBytes(srcBmp, imgBytes, Imaging.PixelFormat.Format24bppRgb, imgStride)
+        srcBmp.Dispose()
+        Dim imgStrideABS As Integer = Math.Abs(imgStride)
+        Dim yValue As Double
+        Dim p As Integer
+        For y As Integer = 0 To srcImage.Height - 1
+            p = y * imgStrideABS
+            For x As Integer = 0 To srcImage.Width - 1
+                ' bytes are blue, green, red
+                Color_RGB_2_YCbCr(imgBytes(p + 2), imgBytes(p + 1), imgBytes(p), yValue)
+                Dim bwByte As Byte = If(yValue < bwCutoff, CByte(0), CByte(255))
+                imgBytes(p) = bwByte : imgBytes(p + 1) = bwByte : imgBytes(p + 2) = bwByte
+                p += 3
+            Next
+        Next
+        Dim retBmp As New Bitmap(srcImage.Width, srcImage.Height, Imaging.PixelFormat.Format24bppRgb)
+        retBmp.SetResolution(srcImage.HorizontalResolution, srcImage.VerticalResolution)
+        Image_PutBytes(retBmp, imgBytes)
+        retImage = retBmp
+    End Sub
+
+    ''' <summary>
+    ''' Returns a new 1-bit image (index 0 black, 1 white) of the same size and resolution. Grey
+    ''' levels become a halftone: each pixel's luminance is compared with a 4x4 ordered-dither
+    ''' threshold (8 to 248), so black and white stay as they are and mid grey turns every other
+    ''' pixel black.
+    ''' </summary>
+    Public Sub Image_24bit_ToBlackAndWhite1bit(ByVal srcImage As Image, ByRef retImage As Image)
+        Dim ditherMatrix() As Integer = {0, 8, 2, 10, 12, 4, 14, 6, 3, 11, 1, 9, 15, 7, 13, 5}
+        Dim srcBmp As New Bitmap(srcImage)
+        Dim imgBytes(0) As Byte
+        Dim imgStride As Integer
+        Image_GetBytes(srcBmp, imgBytes, Imaging.PixelFormat.Format24bppRgb, imgStride)
+        srcBmp.Dispose()
+        Dim imgStrideABS As Integer = Math.Abs(imgStride)
+
+        Dim retBmp As New Bitmap(srcImage.Width, srcImage.Height, Imaging.PixelFormat.Format1bppIndexed)
+        retBmp.SetResolution(srcImage.HorizontalResolution, srcImage.VerticalResolution)
+        Dim bwStrideABS As Integer = Image_GetBytesPerScanLine(srcImage.Width, 1, 4)
+        Dim bwBytes(bwStrideABS * srcImage.Height - 1) As Byte
+        Dim yValue As Double
+        Dim p As Integer
+        For y As Integer = 0 To srcImage.Height - 1
+            p = y * imgStrideABS
+            For x As Integer = 0 To srcImage.Width - 1
+                Color_RGB_2_YCbCr(imgBytes(p + 2), imgBytes(p + 1), imgBytes(p), yValue)
+                If yValue >= ditherMatrix((y Mod 4) * 4 + (x Mod 4)) * 16 + 8 Then
+                    bwBytes(y * bwStrideABS + x \ 8) = bwBytes(y * bwStrideABS + x \ 8) Or CByte(128 >> (x Mod 8))
+                End If
+                p += 3
+            Next
+        Next
+        Image_PutBytes(retBmp, bwBytes)
+        retImage = retBmp
+    End Sub
+
     Public Sub Image_Clear(ByVal imgDC As Image, ByVal imgFillColor As Color)
         'Fills an image of the GDI+ version of a device with a background color.
 

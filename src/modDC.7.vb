@@ -390,6 +390,123 @@ Partial Module modDC
     End Function
 
 
+    Public Function hDC_DrawImageDataS_Raster_IMGBYTES(ByVal imageDC As IntPtr, ByRef rasterData As String, ByVal rasterWidth As Integer, ByVal rasterHeight As Integer, ByVal rasterBitDepth As Integer, ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal rasterRotation As Integer, ByRef ColorTable() As Integer, ByVal PadRowTo_Bits As Integer, ByVal rasterTransparentColor As Integer, ByVal resumeFromPreviousXY As Boolean, Optional ByVal onlyDraw1bits As Boolean = False) As Boolean
+        ' rasterData holds one character per image byte.
+        Dim rasterBytes(Len(rasterData) - 1) As Byte
+        For i As Integer = 0 To rasterBytes.Length - 1
+            rasterBytes(i) = CByte(Asc(rasterData.Chars(i)) And &HFF)
+        Next
+        Return hDC_DrawImageBytes_Raster(imageDC, rasterBytes, rasterBytes.Length, rasterWidth, rasterHeight, rasterBitDepth, dcXoffset, dcYoffset, rasterRotation, ColorTable, PadRowTo_Bits, rasterTransparentColor, resumeFromPreviousXY, onlyDraw1bits)
+    End Function
+
+    Public Function hDC_DrawImageDataS_Raster_BitString(ByVal imageDC As IntPtr, ByRef rasterBits As String, ByVal rasterWidth As Integer, ByVal rasterHeight As Integer, ByVal rasterBitDepth As Integer, ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal rasterRotation As Integer, ByRef ColorTable() As Integer, ByVal PadRowTo_Bits As Integer, ByVal rasterTransparentColor As Integer, ByVal resumeFromPreviousXY As Boolean, Optional ByVal onlyDraw1bits As Boolean = False) As Boolean
+        ' rasterBits holds one "0" or "1" character per bit; they are packed 8 to a byte, first bit
+        ' in bit 7, exactly as they come.
+        Dim numBits As Integer = Len(rasterBits)
+        Dim rasterBytes((numBits + 7) \ 8 - 1) As Byte
+        For i As Integer = 0 To numBits - 1
+            If rasterBits.Chars(i) = "1"c Then rasterBytes(i \ 8) = rasterBytes(i \ 8) Or CByte(128 >> (i Mod 8))
+        Next
+        Return hDC_DrawImageBytes_Raster(imageDC, rasterBytes, rasterBytes.Length, rasterWidth, rasterHeight, rasterBitDepth, dcXoffset, dcYoffset, rasterRotation, ColorTable, PadRowTo_Bits, rasterTransparentColor, resumeFromPreviousXY, onlyDraw1bits)
+    End Function
+
+    ''' <summary>
+    ''' Draws uncompressed raster data, rows top-down and pixels left to right, first pixel in the
+    ''' high bits. Depths up to 8 index ColorTable (COLORREF values); 24 is three bytes R, G, B.
+    ''' Each row is padded to a multiple of PadRowTo_Bits bits (0: no padding). The raster is
+    ''' turned clockwise by rasterRotation (0, 90, 180, 270) onto the DC at the offsets. Pixels of
+    ''' rasterTransparentColor, and with onlyDraw1bits the pixels of value 0, are not drawn. With
+    ''' resumeFromPreviousXY, data that follows on an unfinished raster on the same DC goes on
+    ''' where the previous call stopped, at its offsets.
+    ''' </summary>
+    Public Function hDC_DrawImageBytes_Raster(ByVal imageDC As IntPtr, ByRef rasterBytes() As Byte, ByVal rasterNumBytes As Integer, ByVal rasterWidth As Integer, ByVal rasterHeight As Integer, ByVal rasterBitDepth As Integer, ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal rasterRotation As Integer, ByRef ColorTable() As Integer, ByVal PadRowTo_Bits As Integer, ByVal rasterTransparentColor As Integer, ByVal resumeFromPreviousXY As Boolean, Optional ByVal onlyDraw1bits As Boolean = False) As Boolean
+        If rasterWidth < 1 OrElse rasterHeight < 1 Then Return False
+        If rasterBitDepth < 1 Then rasterBitDepth = 1
+        If rasterNumBytes > rasterBytes.Length Then rasterNumBytes = rasterBytes.Length
+
+        Dim currX As Integer = 0
+        Dim currY As Integer = 0
+        If resumeFromPreviousXY AndAlso imageDC = hdcDraw_PrevDC AndAlso hdcDraw_PrevImgY < rasterHeight Then
+            currX = hdcDraw_PrevImgX
+            currY = hdcDraw_PrevImgY
+            dcXoffset = hdcDraw_PrevCrX
+            dcYoffset = hdcDraw_PrevCrY
+        End If
+
+        Dim totalBits As Long = CLng(rasterNumBytes) * 8
+        Dim bitPos As Long = 0
+        Dim rowStartBit As Long = 0
+        Dim pxlValue As Integer
+        Dim pxlColor As Integer
+        Dim pxlDraw As Boolean
+        Dim runStart As Integer = -1
+        Dim runColor As Integer = 0
+        Dim b As Integer
+
+        Do While currY < rasterHeight
+            If bitPos + rasterBitDepth > totalBits Then Exit Do
+            ' read one pixel, high bits first
+            If rasterBitDepth = 24 Then
+                b = CInt(bitPos \ 8)
+                pxlValue = RGB(rasterBytes(b), rasterBytes(b + 1), rasterBytes(b + 2))
+                pxlColor = pxlValue
+            Else
+                pxlValue = 0
+                For i As Integer = 0 To rasterBitDepth - 1
+                    b = CInt((bitPos + i) \ 8)
+                    pxlValue = (pxlValue << 1) Or ((rasterBytes(b) >> (7 - CInt((bitPos + i) Mod 8))) And 1)
+                Next
+                If pxlValue <= UBound(ColorTable) Then pxlColor = ColorTable(pxlValue) Else pxlColor = ColorTable(UBound(ColorTable))
+            End If
+            bitPos += rasterBitDepth
+            pxlDraw = (pxlColor <> rasterTransparentColor) AndAlso Not (onlyDraw1bits AndAlso pxlValue = 0)
+
+            ' pixels of one colour in a row are drawn as one line
+            If runStart >= 0 AndAlso (Not pxlDraw OrElse pxlColor <> runColor) Then
+                hDC_DrawImageBytes_Raster_DrawRun(imageDC, runStart, currX - 1, currY, rasterWidth, rasterHeight, dcXoffset, dcYoffset, rasterRotation, runColor)
+                runStart = -1
+            End If
+            If pxlDraw AndAlso runStart < 0 Then
+                runStart = currX
+                runColor = pxlColor
+            End If
+
+            currX += 1
+            If currX >= rasterWidth Then
+                If runStart >= 0 Then hDC_DrawImageBytes_Raster_DrawRun(imageDC, runStart, currX - 1, currY, rasterWidth, rasterHeight, dcXoffset, dcYoffset, rasterRotation, runColor)
+                runStart = -1
+                currX = 0
+                currY += 1
+                If PadRowTo_Bits > 0 AndAlso (bitPos - rowStartBit) Mod PadRowTo_Bits <> 0 Then bitPos += PadRowTo_Bits - (bitPos - rowStartBit) Mod PadRowTo_Bits
+                rowStartBit = bitPos
+            End If
+        Loop
+        If runStart >= 0 Then hDC_DrawImageBytes_Raster_DrawRun(imageDC, runStart, currX - 1, currY, rasterWidth, rasterHeight, dcXoffset, dcYoffset, rasterRotation, runColor)
+
+        hdcDraw_PrevDC = imageDC
+        hdcDraw_PrevImgX = currX
+        hdcDraw_PrevImgY = currY
+        hdcDraw_PrevCrX = dcXoffset
+        hdcDraw_PrevCrY = dcYoffset
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Draws pixels x1 to x2 of raster row y, turned clockwise by rasterRotation.
+    ''' </summary>
+    Private Sub hDC_DrawImageBytes_Raster_DrawRun(ByVal imageDC As IntPtr, ByVal x1 As Integer, ByVal x2 As Integer, ByVal y As Integer, ByVal rasterWidth As Integer, ByVal rasterHeight As Integer, ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal rasterRotation As Integer, ByVal runColor As Integer)
+        Select Case rasterRotation
+            Case 90
+                hDC_DrawLine(imageDC, dcXoffset + rasterHeight - 1 - y, dcYoffset + x1, dcXoffset + rasterHeight - 1 - y, dcYoffset + x2, 1, runColor)
+            Case 180
+                hDC_DrawLine(imageDC, dcXoffset + rasterWidth - 1 - x2, dcYoffset + rasterHeight - 1 - y, dcXoffset + rasterWidth - 1 - x1, dcYoffset + rasterHeight - 1 - y, 1, runColor)
+            Case 270
+                hDC_DrawLine(imageDC, dcXoffset + y, dcYoffset + rasterWidth - 1 - x2, dcXoffset + y, dcYoffset + rasterWidth - 1 - x1, 1, runColor)
+            Case Else
+                hDC_DrawLine(imageDC, dcXoffset + x1, dcYoffset + y, dcXoffset + x2, dcYoffset + y, 1, runColor)
+        End Select
+    End Sub
+
     Public Function hDC_Flip(ByVal imageDC As IntPtr, Optional ByVal FlipVertical As Boolean = False) As Boolean
 
         Dim retVal As Integer
@@ -651,6 +768,33 @@ Partial Module modDC
 
     End Sub
 
+    ''' <summary>
+    ''' Rotates the point (pointX, pointY) around (centerX, centerY) and returns it in retX, retY.
+    ''' In y-down device coordinates a positive angle turns clockwise when PositiveIsClockWise is
+    ''' True and counterclockwise when it is False: (10, 0) around (0, 0) by 90 gives (0, 10) and
+    ''' (0, -10) respectively.
+    ''' </summary>
+    Public Sub Rotation_RotatePointAroundPoint(ByVal pointX As Double, ByVal pointY As Double, ByVal RotateAngle As Single, ByRef retX As Double, ByRef retY As Double, ByVal centerX As Double, ByVal centerY As Double, ByVal PositiveIsClockWise As Boolean)
+        Dim tmpRadians As Double = Convert_Deg2Rad(RotateAngle)
+        If Not PositiveIsClockWise Then tmpRadians = -tmpRadians
+        Dim dX As Double = pointX - centerX
+        Dim dY As Double = pointY - centerY
+        retX = centerX + dX * Math.Cos(tmpRadians) - dY * Math.Sin(tmpRadians)
+        retY = centerY + dX * Math.Sin(tmpRadians) + dY * Math.Cos(tmpRadians)
+    End Sub
+
+    ''' <summary>
+    ''' Rotates the rectangle's two corners (X, Y) and (X + Width, Y + Height) around the centre.
+    ''' The result keeps the rotated first corner as its origin, so its width or height can come
+    ''' out negative (Rectangle_ResolveNegativeSizes puts that right).
+    ''' </summary>
+    Public Sub Rotation_RotateRectAroundPoint(ByVal srcRect As RectangleF, ByVal RotateAngle As Single, ByRef retRect As RectangleF, ByVal centerX As Double, ByVal centerY As Double, ByVal PositiveIsClockWise As Boolean)
+        Dim x1 As Double, y1 As Double, x2 As Double, y2 As Double
+        Rotation_RotatePointAroundPoint(srcRect.X, srcRect.Y, RotateAngle, x1, y1, centerX, centerY, PositiveIsClockWise)
+        Rotation_RotatePointAroundPoint(srcRect.X + srcRect.Width, srcRect.Y + srcRect.Height, RotateAngle, x2, y2, centerX, centerY, PositiveIsClockWise)
+        retRect = New RectangleF(CSng(x1), CSng(y1), CSng(x2 - x1), CSng(y2 - y1))
+    End Sub
+
     Public Function Rotation_GetRotateFlip_FromDegreesClockwise(ByVal inpRotate As Integer) As RotateFlipType
 
         ' Adding 360 once only covers -359 to -1; Mod keeps the sign, so -450 stays -90 and, like
@@ -743,6 +887,197 @@ Partial Module modDC
         ' the end can give False.
         Return retVal
 
+    End Function
+
+    ''' <summary>
+    ''' Decodes CCITT Group 4 (T.6) data held one character per byte and draws its black runs in
+    ''' pxlColor (with BlackIsZERO, its white runs). The parameters are those of
+    ''' hDC_DrawImageBytes_Group4_NEW.
+    ''' </summary>
+    Public Function hDC_DrawImageDataS_Group4(ByVal imageDC As IntPtr, ByRef imgData As String, ByVal imgWidth As Integer, ByVal imgHeight As Integer, Optional ByVal dcXoffset As Integer = 0, Optional ByVal dcYoffset As Integer = 0, Optional ByVal rasterRotation As Integer = 0, Optional ByVal BlackIsZERO As Boolean = False, Optional ByVal StartNewImage As Boolean = True, Optional ByVal pxlColor As Integer = 0, Optional ByVal reverseBits As Boolean = False) As Boolean
+        Dim bitStr As New System.Text.StringBuilder(Len(imgData) * 8)
+        For i As Integer = 1 To Len(imgData)
+            bitStr.Append(Convert_Dec2Bin(Asc(Mid(imgData, i, 1)) And &HFF, reverseBits))
+        Next
+        Return hDC_DrawImageBits_Group4(imageDC, bitStr.ToString, imgWidth, imgHeight, dcXoffset, dcYoffset, BlackIsZERO, StartNewImage, pxlColor)
+    End Function
+
+    ''' <summary>
+    ''' IBM MMR (IOCA compression 1) codes its scan lines with the two-dimensional T.6 modes and
+    ''' is decoded as Group 4.
+    ''' </summary>
+    Public Function hDC_DrawImageDataS_IBM_MMR(ByVal imageDC As IntPtr, ByRef imgData As String, ByVal imgWidth As Integer, ByVal imgHeight As Integer, Optional ByVal dcXoffset As Integer = 0, Optional ByVal dcYoffset As Integer = 0, Optional ByVal rasterRotation As Integer = 0, Optional ByVal BlackIsZERO As Boolean = False, Optional ByVal StartNewImage As Boolean = True, Optional ByVal pxlColor As Integer = 0, Optional ByVal reverseBits As Boolean = False) As Boolean
+        Return hDC_DrawImageDataS_Group4(imageDC, imgData, imgWidth, imgHeight, dcXoffset, dcYoffset, rasterRotation, BlackIsZERO, StartNewImage, pxlColor, reverseBits)
+    End Function
+
+    ''' <summary>
+    ''' Decodes CCITT Group 4 (T.6) image bytes onto imageDC at the offsets, each black run as one
+    ''' line in pxlColor; white runs leave the DC as it is (BlackIsZERO swaps the two). reverseBits
+    ''' reads each byte from its low bit (fill order 2). StartNewImage False goes on with the image
+    ''' that the previous call left unfinished on the same DC: the next row, its reference line, and
+    ''' the bits of a row that was cut off.
+    ''' </summary>
+    Public Function hDC_DrawImageBytes_Group4_NEW(ByVal imageDC As IntPtr, ByRef imgBytes() As Byte, ByVal imgWidth As Integer, ByVal imgHeight As Integer, Optional ByVal dcXoffset As Integer = 0, Optional ByVal dcYoffset As Integer = 0, Optional ByVal rasterRotation As Integer = 0, Optional ByVal BlackIsZERO As Boolean = False, Optional ByVal StartNewImage As Boolean = True, Optional ByVal pxlColor As Integer = 0, Optional ByVal reverseBits As Boolean = False) As Boolean
+        Dim bitStr As New System.Text.StringBuilder(imgBytes.Length * 8)
+        For i As Integer = 0 To imgBytes.Length - 1
+            bitStr.Append(Convert_Dec2Bin(imgBytes(i), reverseBits))
+        Next
+        Return hDC_DrawImageBits_Group4(imageDC, bitStr.ToString, imgWidth, imgHeight, dcXoffset, dcYoffset, BlackIsZERO, StartNewImage, pxlColor)
+    End Function
+
+    Private Function hDC_DrawImageBits_Group4(ByVal imageDC As IntPtr, ByVal bitStr As String, ByVal imgWidth As Integer, ByVal imgHeight As Integer, ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal BlackIsZERO As Boolean, ByVal StartNewImage As Boolean, ByVal pxlColor As Integer) As Boolean
+        ' Changing elements: refChanges of the line above, currChanges of the line being decoded.
+        ' Even entries start a black run, odd entries start a white one.
+        Dim refChanges As New List(Of Integer)
+        Dim currChanges As New List(Of Integer)
+        Dim destinationY As Integer = 0
+        If Not StartNewImage AndAlso imageDC = hdcDraw_PrevDC AndAlso hdcDraw_PrevImgY < imgHeight Then
+            bitStr = hdcDraw_PrevBuffer & bitStr
+            refChanges.AddRange(hdcDraw_PrevPrevRunPos)
+            destinationY = hdcDraw_PrevImgY
+        End If
+
+        Dim bitLen As Integer = Len(bitStr)
+        Dim rowX As Integer = 1
+        Dim rowStartX As Integer = 1
+        Dim a0 As Integer = -1
+        Dim isBlack As Boolean = False
+        Dim b1 As Integer, b2 As Integer
+        Dim runLen As Integer, runLenLen As Integer
+        Dim run2Len As Integer, run2LenLen As Integer
+        Dim vShift As Integer
+        Dim codeLen As Integer
+        Dim i As Integer
+        Dim endOfData As Boolean = False
+
+        Do While destinationY < imgHeight And Not endOfData
+            ' b1: first change on the reference line right of a0 into the opposite colour; b2 the
+            ' change after it
+            b1 = imgWidth : b2 = imgWidth
+            For i = 0 To refChanges.Count - 1
+                If refChanges(i) > a0 AndAlso ((i Mod 2 = 0) <> isBlack) Then
+                    b1 = refChanges(i)
+                    If i + 1 < refChanges.Count Then b2 = refChanges(i + 1)
+                    Exit For
+                End If
+            Next
+
+            vShift = 99
+            If Mid(bitStr, rowX, 1) = "1" Then
+                vShift = 0 : codeLen = 1
+            ElseIf Mid(bitStr, rowX, 3) = "011" Then
+                vShift = 1 : codeLen = 3
+            ElseIf Mid(bitStr, rowX, 3) = "010" Then
+                vShift = -1 : codeLen = 3
+            ElseIf Mid(bitStr, rowX, 3) = "001" Then
+                ' horizontal mode: two runs, the first in the colour of a0
+                If CCITT_GetHuffmanRunLength(bitStr, rowX + 3, isBlack, runLen, runLenLen) AndAlso CCITT_GetHuffmanRunLength(bitStr, rowX + 3 + runLenLen, Not isBlack, run2Len, run2LenLen) Then
+                    rowX += 3 + runLenLen + run2LenLen
+                    If a0 < 0 Then a0 = 0
+                    currChanges.Add(a0 + runLen)
+                    currChanges.Add(a0 + runLen + run2Len)
+                    a0 = a0 + runLen + run2Len
+                Else
+                    endOfData = True
+                End If
+                codeLen = 0
+            ElseIf Mid(bitStr, rowX, 4) = "0001" Then
+                ' pass mode: a0 moves under b2, the colour stays
+                rowX += 4
+                a0 = b2
+                codeLen = 0
+            ElseIf Mid(bitStr, rowX, 6) = "000011" Then
+                vShift = 2 : codeLen = 6
+            ElseIf Mid(bitStr, rowX, 6) = "000010" Then
+                vShift = -2 : codeLen = 6
+            ElseIf Mid(bitStr, rowX, 7) = "0000011" Then
+                vShift = 3 : codeLen = 7
+            ElseIf Mid(bitStr, rowX, 7) = "0000010" Then
+                vShift = -3 : codeLen = 7
+            Else
+                ' end of facsimile block, fill bits or data cut short
+                endOfData = True
+                codeLen = 0
+            End If
+
+            If vShift <> 99 Then
+                ' vertical mode: a1 lies vShift pixels right of b1, and the colour changes there
+                rowX += codeLen
+                a0 = b1 + vShift
+                If a0 < 0 Then a0 = 0
+                currChanges.Add(a0)
+                isBlack = Not isBlack
+            End If
+
+            If Not endOfData AndAlso a0 >= imgWidth Then
+                ' the row is complete: draw its runs of the drawn colour
+                For i = If(BlackIsZERO, -1, 0) To currChanges.Count - 1 Step 2
+                    Dim runFrom As Integer = If(i < 0, 0, currChanges(i))
+                    Dim runTo As Integer = If(i + 1 < currChanges.Count, currChanges(i + 1), imgWidth)
+                    If runTo > imgWidth Then runTo = imgWidth
+                    If runTo > runFrom Then hDC_DrawLine(imageDC, dcXoffset + runFrom, dcYoffset + destinationY, dcXoffset + runTo - 1, dcYoffset + destinationY, 1, pxlColor)
+                Next
+                refChanges = currChanges
+                currChanges = New List(Of Integer)
+                a0 = -1
+                isBlack = False
+                destinationY += 1
+                rowStartX = rowX
+            End If
+        Loop
+
+        ' keep what the next block needs to finish an unfinished image
+        hdcDraw_PrevDC = imageDC
+        hdcDraw_PrevImgY = destinationY
+        hdcDraw_PrevPrevRunPos = refChanges.ToArray
+        hdcDraw_PrevBuffer = If(rowStartX <= bitLen, Mid(bitStr, rowStartX), "")
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Decodes RL4 run-length data (IOCA compression 6), held one character per byte: each scan
+    ''' line is a series of run lengths, white first and then alternating, in the prefix classes
+    ''' of RL4_GetRunLength; an end-of-line code or a full line starts the next one. Black runs are
+    ''' drawn in pxlColor (with BlackIsZERO, the white ones).
+    ''' </summary>
+    Public Function hDC_DrawImageDataS_RL4(ByVal imageDC As IntPtr, ByRef imgData As String, ByVal imgWidth As Integer, ByVal imgHeight As Integer, Optional ByVal dcXoffset As Integer = 0, Optional ByVal dcYoffset As Integer = 0, Optional ByVal rasterRotation As Integer = 0, Optional ByVal BlackIsZERO As Boolean = False, Optional ByVal pxlColor As Integer = 0, Optional ByVal reverseBits As Boolean = False) As Boolean
+        Dim bitStr As New System.Text.StringBuilder(Len(imgData) * 8)
+        For i As Integer = 1 To Len(imgData)
+            bitStr.Append(Convert_Dec2Bin(Asc(Mid(imgData, i, 1)) And &HFF, reverseBits))
+        Next
+        Dim rowAdd As String = bitStr.ToString
+        Dim rowX As Integer = 1
+        Dim destinationX As Integer = 0
+        Dim destinationY As Integer = 0
+        Dim fillBlack As Boolean = False
+        Dim runLen As Integer = 0
+        Dim runLenLen As Integer = 0
+
+        Do While destinationY < imgHeight
+            If Not RL4_GetRunLength(rowAdd, rowX, runLen, runLenLen) Then Exit Do
+            rowX += runLenLen
+            If runLen = -1 Then
+                ' end of line; a line already ended by its width has moved on
+                If destinationX > 0 Then
+                    destinationX = 0
+                    destinationY += 1
+                    fillBlack = False
+                End If
+            Else
+                If runLen > 0 AndAlso fillBlack <> BlackIsZERO Then
+                    Call hDC_DrawLine(imageDC, dcXoffset + destinationX, dcYoffset + destinationY, dcXoffset + Math.Min(destinationX + runLen, imgWidth) - 1, dcYoffset + destinationY, 1, pxlColor)
+                End If
+                destinationX += runLen
+                fillBlack = Not fillBlack
+                If destinationX >= imgWidth Then
+                    destinationX = 0
+                    destinationY += 1
+                    fillBlack = False
+                End If
+            End If
+        Loop
+
+        Return True
     End Function
 
     Public Function hDC_DrawImageDataS_Group3(ByVal imageDC As IntPtr, ByRef imgData As String, ByVal imgWidth As Integer, ByVal imgHeight As Integer, Optional ByVal dcXoffset As Integer = 0, Optional ByVal dcYoffset As Integer = 0, Optional ByVal rasterRotation As Integer = 0, Optional ByVal BlackIsZERO As Boolean = False, Optional ByVal pxlColor As Integer = 0, Optional ByVal reverseBits As Boolean = False) As Boolean

@@ -19,7 +19,7 @@ Partial Module modDC
     '               CrValue:  the value of the red-difference component in YCbCr color space
     'Comments：       See a RGB to YCbCr comparison table in Joint Photographic Experts Group
     '******************************************************
-    Public Sub Color_RGB_2_YCbCr(ByVal Rvalue As Integer, ByVal Gvalue As Integer, ByVal Bvalue As Integer, ByRef yValue As Double, ByRef CbValue As Double, ByRef CrValue As Double)
+    Public Sub Color_RGB_2_YCbCr(ByVal Rvalue As Integer, ByVal Gvalue As Integer, ByVal Bvalue As Integer, ByRef yValue As Double, Optional ByRef CbValue As Double = 0, Optional ByRef CrValue As Double = 0)
         ' With inputs of 0-255, white RGB(255,255,255) gives Y 255 with Cb and Cr 128, and black
         ' gives Y 0 with Cb and Cr 128.
         yValue = Rvalue * 0.2989 + Gvalue * 0.5866 + Bvalue * 0.1145
@@ -748,6 +748,69 @@ L0:
 
     End Function
 
+
+    ''' <summary>
+    ''' The bar graph's frame, grid and labels with each value drawn as a dot of its colour at the
+    ''' top of where its bar would stand. Returns a 24-bit DC that the caller releases with
+    ''' hDC_Destroy.
+    ''' </summary>
+    Public Function hDC_BuildGraph_DotGraph(ByVal numHorzElements As Integer, ByRef horzElementLabels() As String, ByVal numVertLines As Integer, ByRef vertLineLabels() As String,
+                                                                ByVal vertValMAX As Integer, ByVal vertValMIN As Integer,
+                                                                ByVal horzNumValsPerElement As Integer, ByRef valColors() As Integer, ByRef valValues() As Double,
+                                                                ByVal imgWidth_Pixels As Integer, ByVal imgHeight_Pixels As Integer, ByVal imgBackColor As Integer,
+                                                                ByRef labelFont As Font, ByVal labelFontColor As Integer,
+                                                                ByVal graphBorderThickness_Pixels As Integer, ByVal graphBorderColor As Integer) As IntPtr
+        ' The bar graph with every value 0 draws no bars: only its frame, grid and labels.
+        Dim totalHorzItems As Integer = numHorzElements * horzNumValsPerElement
+        Dim noValues(totalHorzItems) As Double
+        Dim imgDC As IntPtr = hDC_BuildGraph_BarGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, noValues,
+                                                      imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
+
+        ' the same plot area as the bar graph
+        Dim i As Integer
+        Dim ttfTextWidth As Integer = 0, ttfTextHeight As Integer = 0
+        Dim maxGraphValueWidth As Integer = 0, maxGraphValueHeight As Integer = 0
+        Dim maxLabelHeight As Integer = 0
+        For i = 0 To numHorzElements - 1
+            TTF_GetTextDimensions(horzElementLabels(i), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, ttfTextWidth, ttfTextHeight)
+            If ttfTextHeight > maxLabelHeight Then maxLabelHeight = ttfTextHeight
+        Next
+        For i = 0 To numVertLines - 1
+            TTF_GetTextDimensions(vertLineLabels(i), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, ttfTextWidth, ttfTextHeight)
+            If ttfTextWidth > maxGraphValueWidth Then maxGraphValueWidth = ttfTextWidth
+            If ttfTextHeight > maxGraphValueHeight Then maxGraphValueHeight = ttfTextHeight
+        Next
+        If numVertLines = 0 Then
+            TTF_GetTextDimensions(CStr(vertValMIN), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, maxGraphValueWidth, maxGraphValueHeight)
+            TTF_GetTextDimensions(CStr(vertValMAX), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, ttfTextWidth, ttfTextHeight)
+            If ttfTextWidth > maxGraphValueWidth Then maxGraphValueWidth = ttfTextWidth
+            If ttfTextHeight > maxGraphValueHeight Then maxGraphValueHeight = ttfTextHeight
+        End If
+        If maxLabelHeight = 0 Then maxLabelHeight = maxGraphValueHeight
+        Dim imgGraphValueWidth As Integer = CInt(imgWidth_Pixels - maxGraphValueWidth * 1.2)
+        Dim imgGraphHeight As Integer = CInt(imgHeight_Pixels - maxLabelHeight * 2)
+        Dim barGraphStartX As Integer = imgWidth_Pixels - imgGraphValueWidth + graphBorderThickness_Pixels
+        Dim barGraphStartY As Integer = imgGraphHeight - graphBorderThickness_Pixels - 1 + maxLabelHeight
+        Dim imgBarGraphW As Integer = imgGraphValueWidth - graphBorderThickness_Pixels * 2
+        Dim imgBarGraphH As Integer = imgGraphHeight - graphBorderThickness_Pixels * 2
+        Dim barWidthGraduation As Double = imgBarGraphW / ((numHorzElements) * (horzNumValsPerElement + 1))
+
+        ' one dot per value, centred in its bar slot, as wide as the slot allows
+        Dim dotRadius As Integer = CInt(barWidthGraduation / 2)
+        If dotRadius < 1 Then dotRadius = 1
+        Dim renderDotX As Double = barGraphStartX + barWidthGraduation
+        Dim clrIdx As Integer
+        For i = 0 To totalHorzItems - 1
+            clrIdx = (i Mod horzNumValsPerElement)
+            Dim dotY As Double = barGraphStartY - (valValues(i) - vertValMIN) / (vertValMAX - vertValMIN) * imgBarGraphH
+            Call hDC_DrawCircle(imgDC, CInt(renderDotX), CInt(dotY), dotRadius, valColors(clrIdx))
+            renderDotX += barWidthGraduation
+            If clrIdx = horzNumValsPerElement - 1 Then renderDotX += barWidthGraduation
+        Next
+
+        Return imgDC
+
+    End Function
 
     Public Function hDC_BuildGraphStream_BarGraph(ByVal numHorzElements As Integer, ByRef horzElementLabels() As String, ByVal numVertLines As Integer, ByRef vertLineLabels() As String,
                                                                 ByVal vertValMAX As Integer, ByVal vertValMIN As Integer,

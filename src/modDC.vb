@@ -235,6 +235,82 @@ Partial Module modDC
 
     Private Const hDC_MaxHandles As Integer = 250
 
+    ''' <summary>
+    ''' STRETCH_HALFTONE is the HALFTONE stretch mode; CLIP_DEFAULT_PRECIS is the CreateFont clip
+    ''' precision that leaves clipping to GDI.
+    ''' </summary>
+    Private Const STRETCH_HALFTONE As Integer = 4
+    Private Const CLIP_DEFAULT_PRECIS As Integer = 0
+
+    ''' <summary>
+    ''' Bits per pixel of the DIB sections that modDC creates.
+    ''' </summary>
+    Public Enum BitDepth As Integer
+        BPP_16 = 16
+        BPP_24 = 24
+        BPP_32 = 32
+    End Enum
+
+    ''' <summary>
+    ''' Colour depth of a new DC; val24 is the 24-bit RGB that the character rasters are drawn on.
+    ''' </summary>
+    Public Enum ColorDepth As Integer
+        val24 = 24
+    End Enum
+
+    Public Enum PenStyle As Integer
+        PS_SOLID = &H0
+    End Enum
+
+    ''' <summary>
+    ''' Brush kinds for hBrush_CreateHatchBrush: HS_SOLID a solid brush, HATCH_BITMAP_1 to 8 a
+    ''' pattern brush from a bit string, ALTERNATE_OFF an all-white pattern. Any other value is a
+    ''' native CreateHatchBrush style (HS_HORIZONTAL to HS_DIAGCROSS).
+    ''' </summary>
+    Public Enum HatchBrushConstants As Integer
+        ALTERNATE_OFF = -1
+        HS_SOLID = 8
+        HATCH_BITMAP_1 = 101
+        HATCH_BITMAP_2 = 102
+        HATCH_BITMAP_3 = 103
+        HATCH_BITMAP_4 = 104
+        HATCH_BITMAP_5 = 105
+        HATCH_BITMAP_6 = 106
+        HATCH_BITMAP_7 = 107
+        HATCH_BITMAP_8 = 108
+    End Enum
+
+    Public Enum MapModeConstants As Integer
+        MM_TEXT = 1
+    End Enum
+
+    ''' <summary>
+    ''' The CreateFont output precision, quality, pitch and family values that hDC_DrawText uses;
+    ''' each default lets the font mapper choose.
+    ''' </summary>
+    Public Enum OutPrecision As Integer
+        OUT_DEFAULT_PRECIS = 0
+    End Enum
+
+    Public Enum Quality As Integer
+        DEFAULT_QUALITY = 0
+    End Enum
+
+    Public Enum VariantPitch As Integer
+        DEFAULT_PITCH = 0
+    End Enum
+
+    Public Enum FamilyFont As Integer
+        FF_DONTCARE = 0
+    End Enum
+
+    ''' <summary>
+    ''' SetBkMode value: TRANSPARENT leaves the background behind text untouched.
+    ''' </summary>
+    Public Enum OneTwoThree As Integer
+        TRANSPARENT = BM_TRANSPARENT
+    End Enum
+
 
     ''' <summary>
     ''' This must run before any window is created.
