@@ -258,6 +258,53 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
         Return True
     End Function
 
+    Public Sub AFP2DC_GetXYfromIB(coordinateIL As Double, coordinateBL As Double, RotationIL As Integer, RotationBL As Integer, pageWidth As Integer, pageHeight As Integer, ByRef coordinateX As Double, ByRef coordinateY As Double)
+        '==================================================================================================================
+        '
+        ' @-NOTE:
+        '   Change the current text Inline (IL) and Baseline (BL) values into Reference Corner (x,y) coordinates; the
+        '   reverse of AFP2DC_GetIBfromXY.
+        '==================================================================================================================
+        Select Case RotationIL
+            Case 0
+                If RotationBL = 90 Then
+                    coordinateX = coordinateIL
+                    coordinateY = coordinateBL
+                ElseIf RotationBL = 270 Then
+                    coordinateX = coordinateIL
+                    coordinateY = pageHeight - coordinateBL
+                End If
+            Case 90
+                If RotationBL = 180 Then
+                    coordinateX = pageWidth - coordinateBL
+                    coordinateY = coordinateIL
+                ElseIf RotationBL = 0 Then
+                    coordinateX = coordinateBL
+                    coordinateY = coordinateIL
+                End If
+            Case 180
+                If RotationBL = 270 Then
+                    coordinateX = pageWidth - coordinateIL
+                    coordinateY = pageHeight - coordinateBL
+                ElseIf RotationBL = 90 Then
+                    coordinateX = pageWidth - coordinateIL
+                    coordinateY = coordinateBL
+                End If
+            Case 270
+                If RotationBL = 0 Then
+                    coordinateX = coordinateBL
+                    coordinateY = pageHeight - coordinateIL
+                ElseIf RotationBL = 180 Then
+                    coordinateX = pageWidth - coordinateBL
+                    coordinateY = pageHeight - coordinateIL
+                End If
+
+            Case Else
+                coordinateX = coordinateIL
+                coordinateY = coordinateBL
+        End Select
+    End Sub
+
     Public Sub AFP2DC_GetIBfromXY(coordinateX As Double, coordinateY As Double, RotationIL As Integer, RotationBL As Integer, pageWidth As Integer, pageHeight As Integer, ByRef coordinateIL As Double, ByRef coordinateBL As Double)
         '==================================================================================================================
         '
@@ -450,5 +497,181 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
     Public Function Convert_AFPtoImage(ByVal afpFileName As String, ByVal pgImageObject As Drawing.Image, ByVal afpFileOffset As Long, ByVal afpPageWidth As Integer, ByVal afpPageHeight As Integer, Optional ByVal scaleImageDPIx As Integer = 0, Optional ByVal scaleImageDPIy As Integer = 0, Optional ByVal imageOffsetX As Integer = 0, Optional ByVal imageOffsetY As Integer = 0, Optional ByVal ExternalResourcePaths As String = "", Optional pvtCurrAFPobjType As Integer = 13871279, Optional colorForSpot As Integer = -1, Optional openFileNum As Long = -1) As Boolean
         Return AFP2DC_GDIplus_AFPtoDC(afpFileName, pgImageObject, afpFileOffset, afpPageWidth, afpPageHeight, scaleImageDPIx, scaleImageDPIy, imageOffsetX, imageOffsetY, ExternalResourcePaths, pvtCurrAFPobjType, colorForSpot, openFileNum)
     End Function
+
+    '==================================================================================================================
+    ' AFP2DC_GDIplus_AFPtoDC: draws the page or object that starts at afpFileOffset onto pgImageObject.
+    '   afpPageWidth/afpPageHeight are the image's size in pixels at scaleImageDPIx/Y (0: the page's own resolution);
+    '   imageOffsetX/Y move everything drawn, in pixels. pvtCurrAFPobjType is the type of the field at afpFileOffset
+    '   (BPG by default). colorForSpot replaces the spot colour brown (-1 keeps it). openFileNum is an open file
+    '   number of afpFileName, or -1 to open it here.
+    '==================================================================================================================
+    Public Function AFP2DC_GDIplus_AFPtoDC(ByVal afpFileName As String, ByVal pgImageObject As Drawing.Image, ByVal afpFileOffset As Long, ByVal afpPageWidth As Integer, ByVal afpPageHeight As Integer, Optional ByVal scaleImageDPIx As Integer = 0, Optional ByVal scaleImageDPIy As Integer = 0, Optional ByVal imageOffsetX As Integer = 0, Optional ByVal imageOffsetY As Integer = 0, Optional ByVal ExternalResourcePaths As String = "", Optional pvtCurrAFPobjType As Integer = 13871279, Optional colorForSpot As Integer = -1, Optional openFileNum As Long = -1) As Boolean
+        If pgImageObject Is Nothing Or afpFileOffset < 1 Then Return False
+
+        Dim afpFileNumber As Long = openFileNum
+        If afpFileNumber < 1 Then
+            If Not FileNum_OpenBINARY_ReadOnly(afpFileName, afpFileNumber, 0) Then Return False
+        End If
+        Dim afpFileSize As Long = FileNum_GetFileSize(afpFileNumber)
+
+        AFP2DC_CurrFileState.afpFileName = afpFileName
+        AFP2DC_CurrFileState.afpFileSize = afpFileSize
+        AFP2DC_CurrFileState.afpFileNumber = afpFileNumber
+        AFP2DC_CurrFileState.startFieldType = pvtCurrAFPobjType
+        If colorForSpot = -1 Then
+            AFP2DC_CurrFileState.colorForSpot = ColorTranslator.FromOle(modAFP.AFP_ColorCode2ColorRGB(8, 0, 0, 0))
+        Else
+            AFP2DC_CurrFileState.colorForSpot = ColorTranslator.FromOle(colorForSpot)
+        End If
+
+        'Page resolution (L-units per inch) and the image resolution it is drawn at
+        Dim pgWidth As Integer, pgHeight As Integer, PageDPIx As Integer, PageDPIy As Integer
+        modAFP.AFPread_GetPageDimensions(afpFileName, afpFileOffset, pgWidth, pgHeight, PageDPIx, PageDPIy, , , afpFileNumber)
+        If scaleImageDPIx < 1 Then scaleImageDPIx = PageDPIx
+        If scaleImageDPIy < 1 Then scaleImageDPIy = PageDPIy
+        If PageDPIx < 1 Then PageDPIx = scaleImageDPIx
+        If PageDPIy < 1 Then PageDPIy = scaleImageDPIy
+        If PageDPIx < 1 Or PageDPIy < 1 Then
+            If openFileNum < 1 Then FileNum_Close(afpFileNumber)
+            Return False
+        End If
+
+        Dim pageFontMap() As AFPfont = AFPread_PageFontMap
+        AFP2DC_GDIplus_DrawFields(afpFileName, afpFileNumber, afpFileSize, pgImageObject, afpFileOffset, afpPageWidth, afpPageHeight, PageDPIx, PageDPIy, scaleImageDPIx, scaleImageDPIy, imageOffsetX, imageOffsetY, ExternalResourcePaths, pageFontMap)
+
+        If openFileNum < 1 Then FileNum_Close(afpFileNumber)
+        Return True
+    End Function
+
+    '==================================================================================================================
+    ' Walks the structured fields from afpFileOffset to the end field of the one found there (a page, overlay, page
+    ' segment or resource) and draws what they hold. A single data object (image, graphics, bar code, object
+    ' container) found there is drawn alone. Positions are page L-units at PageDPIx/Y; the image is at imageDPIx/Y.
+    '==================================================================================================================
+    Private Sub AFP2DC_GDIplus_DrawFields(ByVal afpFileName As String, ByVal afpFileNumber As Long, ByVal afpFileSize As Long, ByVal pgImage As Drawing.Image, ByVal afpFileOffset As Long,
+                                         ByVal pgWidth As Integer, ByVal pgHeight As Integer, ByVal PageDPIx As Integer, ByVal PageDPIy As Integer, ByVal imageDPIx As Integer, ByVal imageDPIy As Integer,
+                                         ByVal imageOffsetX As Integer, ByVal imageOffsetY As Integer, ByVal ExternalResourcePaths As String, ByRef pageFontMap() As AFPfont)
+        Dim sfType As Integer, sfLen As Integer
+        Dim startType As Integer = -1
+        Dim endType As Integer = -1
+        Dim objStartOffset As Long
+        Dim objBytesRead As Integer
+        Dim retDC As IntPtr, retMaskDC As IntPtr
+        Dim dcWidth As Integer, dcHeight As Integer, dcDPIx As Integer, dcDPIy As Integer
+        Dim objXpos As Integer, objYpos As Integer, objXrot As Integer, transColor As Integer
+        Dim bbcBytesRead As Long
+        Dim resName As String = "", resFile As String = ""
+        Dim resOffset As Long
+        Dim posX As Integer, posY As Integer, posRot As Integer
+
+        Do While afpFileOffset <= afpFileSize - 7
+            modAFP.AFPfile_ReadField("", afpFileOffset, sfType, sfLen, afpFileNumber, False)
+            If sfLen < 1 Then Exit Do
+            If startType = -1 Then
+                ' the field found first sets where the walk ends: its End field (D3A8xx -> D3A9xx)
+                startType = sfType
+                endType = (sfType And &HFF00FF) Or &HA900
+            ElseIf sfType = endType Then
+                Exit Do
+            End If
+            objStartOffset = afpFileOffset
+            objBytesRead = 0
+            retDC = IntPtr.Zero : retMaskDC = IntPtr.Zero
+
+            Select Case sfType
+                Case &HD3AB8A, &HD3B18A 'MCF
+                    Dim mcfData(sfLen - 1) As Byte
+                    FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, mcfData)
+                    AFP2DC_DoMCF(mcfData, sfLen, pageFontMap, afpFileName, afpFileNumber, ExternalResourcePaths)
+                Case &HD3ABC3 'MDR
+                    Dim mdrData(sfLen - 1) As Byte
+                    FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, mdrData)
+                    AFP2DC_DoMDR(mdrData, sfLen, pageFontMap, afpFileName, afpFileNumber, ExternalResourcePaths)
+                Case &HD3A89B 'BPT: text, read up to and past its EPT
+                    AFP2DC_GDIplus_DoBPT(pgImage, pgWidth, pgHeight, afpFileNumber, afpFileOffset, afpFileSize, pageFontMap, PageDPIx, PageDPIy, imageDPIx, imageDPIy, 0, 0, 0, 0, 90)
+                Case &HD3A87B 'BII: IM image, read up to and past its EII
+                    AFP2DC_GDIplus_DoBII(afpFileName, pgImage, afpFileNumber, afpFileOffset, sfType, afpFileSize, PageDPIx, PageDPIy, imageDPIx, imageDPIy, objBytesRead, imageOffsetX, imageOffsetY)
+                Case &HD3A8FB 'BIM: IOCA image
+                    AFP2DC_DrawBIM_v3(afpFileNumber, afpFileOffset, afpFileSize, retDC, dcWidth, dcHeight, dcDPIx, dcDPIy, objXpos, objYpos, objXrot, objBytesRead, transColor, retMaskDC)
+                    AFP2DC_GDIplus_DrawDC(pgImage, retDC, dcWidth, dcHeight, dcDPIx, dcDPIy, objXpos, objYpos, PageDPIx, PageDPIy, imageDPIx, imageDPIy, imageOffsetX, imageOffsetY, transColor)
+                    modDC.hDC_Destroy(retMaskDC)
+                Case &HD3A892 'BOC: object container
+                    AFP2DC_DrawBOC(afpFileNumber, afpFileOffset, afpFileSize, 0, retDC, dcWidth, dcHeight, dcDPIx, dcDPIy, objXpos, objYpos, objXrot, objBytesRead)
+                    AFP2DC_GDIplus_DrawDC(pgImage, retDC, dcWidth, dcHeight, dcDPIx, dcDPIy, objXpos, objYpos, PageDPIx, PageDPIy, imageDPIx, imageDPIy, imageOffsetX, imageOffsetY, -1)
+                Case &HD3A8BB 'BGR: GOCA graphics, drawn straight onto the image
+                    AFP2DC_DrawBGR_3(afpFileNumber, afpFileOffset, afpFileSize, pgImage, imageDPIx, imageDPIy, PageDPIx, PageDPIy, objBytesRead)
+                Case &HD3A8EB 'BBC: bar code, drawn straight onto the image
+                    AFP2DC_DrawBBC_3(afpFileNumber, afpFileOffset, afpFileSize, pgImage, imageDPIx, imageDPIy, PageDPIx, PageDPIy, bbcBytesRead)
+                    objBytesRead = CInt(bbcBytesRead)
+                Case &HD3AF5F, &HD3AFD8 'IPS, IPO: a page segment or an overlay from the resources, at its position
+                    Dim incData(sfLen - 1) As Byte
+                    FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, incData)
+                    If sfType = &HD3AF5F Then
+                        modAFP.AFP_GetIPSinfo_Bytes(incData, resName, posX, posY)
+                    Else
+                        modAFP.AFP_GetIPOinfo_Bytes(incData, sfLen, resName, posX, posY, posRot)
+                    End If
+                    If modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, resName, resFile, resOffset, 0, ExternalResourcePaths, False, If(sfType = &HD3AF5F, &H5F, &HDF)) AndAlso resOffset > 0 Then
+                        AFP2DC_GDIplus_DrawResource(resFile, resOffset, afpFileName, afpFileNumber, pgImage, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy,
+                                                    imageOffsetX + CInt(posX * imageDPIx / PageDPIx), imageOffsetY + CInt(posY * imageDPIy / PageDPIy), ExternalResourcePaths)
+                    End If
+            End Select
+
+            ' The object drawers move afpFileOffset past what they read, or give the bytes they read; any other field
+            ' is passed by its length. A data object found first is drawn alone.
+            If afpFileOffset <= objStartOffset Then afpFileOffset = objStartOffset + If(objBytesRead > 0, objBytesRead, sfLen)
+            If sfType = startType Then
+                Select Case sfType
+                    Case &HD3A89B, &HD3A87B, &HD3A8FB, &HD3A892, &HD3A8BB, &HD3A8EB
+                        Exit Do
+                End Select
+            End If
+        Loop
+    End Sub
+
+    '==================================================================================================================
+    ' Draws a page segment or overlay resource, which may sit in another file, with its origin at imageOffsetX/Y.
+    '==================================================================================================================
+    Private Sub AFP2DC_GDIplus_DrawResource(ByVal resFileName As String, ByVal resOffset As Long, ByVal afpFileName As String, ByVal afpFileNumber As Long, ByVal pgImage As Drawing.Image,
+                                            ByVal pgWidth As Integer, ByVal pgHeight As Integer, ByVal PageDPIx As Integer, ByVal PageDPIy As Integer, ByVal imageDPIx As Integer, ByVal imageDPIy As Integer,
+                                            ByVal imageOffsetX As Integer, ByVal imageOffsetY As Integer, ByVal ExternalResourcePaths As String)
+        Dim resFileNumber As Long = afpFileNumber
+        If StrComp(resFileName, afpFileName, CompareMethod.Text) <> 0 Then
+            If Not FileNum_OpenBINARY_ReadOnly(resFileName, resFileNumber, 0) Then Exit Sub
+        End If
+        ' the resource has its own font maps
+        Dim resFontMap() As AFPfont = New AFPfont(0) {}
+        AFP2DC_GDIplus_DrawFields(resFileName, resFileNumber, FileNum_GetFileSize(resFileNumber), pgImage, resOffset, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, imageOffsetX, imageOffsetY, ExternalResourcePaths, resFontMap)
+        If resFileNumber <> afpFileNumber Then FileNum_Close(resFileNumber)
+    End Sub
+
+    '==================================================================================================================
+    ' Draws the bitmap of an object DC onto the page image at the object's position (page L-units), scaled from the
+    ' DC's resolution to the image's, then destroys the DC. Pixels of transColor (-1: none) are left out.
+    '==================================================================================================================
+    Private Sub AFP2DC_GDIplus_DrawDC(ByVal pgImage As Drawing.Image, ByRef objDC As IntPtr, ByVal dcWidth As Integer, ByVal dcHeight As Integer, ByVal dcDPIx As Integer, ByVal dcDPIy As Integer,
+                                      ByVal objXpos As Integer, ByVal objYpos As Integer, ByVal PageDPIx As Integer, ByVal PageDPIy As Integer, ByVal imageDPIx As Integer, ByVal imageDPIy As Integer,
+                                      ByVal imageOffsetX As Integer, ByVal imageOffsetY As Integer, ByVal transColor As Integer)
+        If objDC = IntPtr.Zero Then Exit Sub
+        If dcDPIx < 1 Then dcDPIx = PageDPIx
+        If dcDPIy < 1 Then dcDPIy = PageDPIy
+        Dim objBitmap As Bitmap = Image.FromHbitmap(modDC.hDC_GetHBitMap(objDC))
+        If dcWidth < 1 Then dcWidth = objBitmap.Width
+        If dcHeight < 1 Then dcHeight = objBitmap.Height
+        Dim destRect As New Rectangle(imageOffsetX + CInt(objXpos * imageDPIx / PageDPIx), imageOffsetY + CInt(objYpos * imageDPIy / PageDPIy),
+                                      CInt(dcWidth * imageDPIx / dcDPIx), CInt(dcHeight * imageDPIy / dcDPIy))
+        Dim objAttribs As New Imaging.ImageAttributes
+        If transColor <> -1 Then
+            Dim keyColor As Color = ColorTranslator.FromOle(transColor)
+            objAttribs.SetColorKey(keyColor, keyColor)
+        End If
+        Dim g As Graphics = Graphics.FromImage(pgImage)
+        g.DrawImage(objBitmap, destRect, 0, 0, Math.Min(dcWidth, objBitmap.Width), Math.Min(dcHeight, objBitmap.Height), GraphicsUnit.Pixel, objAttribs)
+        g.Dispose()
+        objAttribs.Dispose()
+        objBitmap.Dispose()
+        modDC.hDC_Destroy(objDC)
+    End Sub
+
 
 End Class

@@ -68,8 +68,8 @@ Partial Class clsConvert_AFP2DC
         '--------------------------------------------------------
         'required: convert the outline point size to point height for font selection
         Dim attrib_pointHeight As Double = 9 'if something goes wrong
-        If currAFPfont.drarolioOutlinePointSize > 0 Then
-            attrib_pointHeight = currAFPfont.drarolioOutlinePointSize
+        If currAFPfont.mcfOutlinePointSize > 0 Then
+            attrib_pointHeight = currAFPfont.mcfOutlinePointSize
         End If
         '--------------------------------------------------------
 
@@ -370,6 +370,127 @@ Partial Class clsConvert_AFP2DC
         End If
     End Sub
 
+    Private Function AFP2DC_GetFieldsData(csFileNumber As Long, csOffset As Long, dataFieldType As Integer, endFieldType As Integer) As Byte()
+        'the data (after the 9 introducer bytes) of every dataFieldType field from csOffset up to endFieldType, joined
+        Dim allData As New List(Of Byte)
+        Dim csFileSize As Long = FileNum_GetFileSize(csFileNumber)
+        Dim sfType As Integer, sfLen As Integer
+        Do While csOffset <= csFileSize - 8
+            modAFP.AFPfile_ReadField("", csOffset, sfType, sfLen, csFileNumber, False)
+            If sfLen < 9 Or sfType = endFieldType Then Exit Do
+            If sfType = dataFieldType Then
+                Dim sfBytes(sfLen - 1) As Byte
+                FileNum_Binary_GetBytes(csFileNumber, csOffset, -1, sfBytes)
+                For i As Integer = 9 To sfLen - 1
+                    allData.Add(sfBytes(i))
+                Next
+            End If
+            csOffset += sfLen
+        Loop
+        Return allData.ToArray
+    End Function
+
+    Private Function AFP2DC_GetAFPfont_FindInstalled(fontFamilyName As String, ByRef retInstalledInfo As AFP2DC_InstalledFont) As Boolean
+        For fIdx As Integer = 0 To AFPread_RES_OutlineCount - 1
+            If AFPread_RES_OutlinesLoaded(fIdx).FontFamilyNameOriginal = fontFamilyName Then
+                retInstalledInfo = AFPread_RES_OutlinesLoaded(fIdx)
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
+    Private Sub AFP2DC_GetAFPfont_AddInstalled(installedInfo As AFP2DC_InstalledFont)
+        'AFP2DC_UnloadOutlines uninstalls these fonts and deletes their files
+        If AFPread_RES_OutlinesLoaded Is Nothing Then ReDim AFPread_RES_OutlinesLoaded(0)
+        If AFPread_RES_OutlineCount > UBound(AFPread_RES_OutlinesLoaded) Then ReDim Preserve AFPread_RES_OutlinesLoaded(AFPread_RES_OutlineCount)
+        AFPread_RES_OutlinesLoaded(AFPread_RES_OutlineCount) = installedInfo
+        AFPread_RES_OutlineCount += 1
+    End Sub
+
+    Private Sub AFP2DC_GetAFPfont_InstallOutline(csFileName As String, csOffset As Long, csFileNumber As Long, ByRef retInstalledInfo As AFP2DC_InstalledFont)
+        '========================================================================================================
+        ' A Type 1 outline font character set (pattern technology 31) carries its font program (a PFB) in the
+        ' Font Patterns (FNG) fields. Each font object there starts with its total length (4 bytes) and header
+        ' length (2 bytes); the PFB is the object whose data begins with the PFB segment mark 80 01. It is written
+        ' to a temporary .PFB, a .PFM is built for it, and the pair is installed privately under its /FontName.
+        '========================================================================================================
+        retInstalledInfo = Nothing
+        Dim fngData() As Byte = AFP2DC_GetFieldsData(csFileNumber, csOffset, &HD3EE89, &HD3A989)
+        Dim pfbStart As Integer = -1, pfbLen As Integer = 0
+        Dim objPos As Integer = 0
+        Do While objPos + 8 <= fngData.Length
+            Dim objLen As Integer = (CInt(fngData(objPos)) << 24) Or (CInt(fngData(objPos + 1)) << 16) Or (CInt(fngData(objPos + 2)) << 8) Or fngData(objPos + 3)
+            Dim hdrLen As Integer = (CInt(fngData(objPos + 4)) << 8) Or fngData(objPos + 5)
+            If objLen < 6 Or hdrLen < 6 Or hdrLen >= objLen Or objPos + objLen > fngData.Length Then Exit Do
+            If fngData(objPos + hdrLen) = &H80 And fngData(objPos + hdrLen + 1) = 1 Then
+                pfbStart = objPos + hdrLen
+                pfbLen = objLen - hdrLen
+                Exit Do
+            End If
+            objPos += objLen
+        Loop
+        If pfbStart < 0 Then Exit Sub
+
+        Dim pfbBytes(pfbLen - 1) As Byte
+        Array.Copy(fngData, pfbStart, pfbBytes, 0, pfbLen)
+        'the font name stands in the clear-text first segment: /FontName /Name def
+        Dim pfbHeader As String = System.Text.Encoding.ASCII.GetString(pfbBytes, 0, Math.Min(pfbLen, 4000))
+        Dim nameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(pfbHeader, "/FontName\s*/([^\s/]+)")
+        If Not nameMatch.Success Then Exit Sub
+        Dim fontName As String = nameMatch.Groups(1).Value
+        If AFP2DC_GetAFPfont_FindInstalled(fontName, retInstalledInfo) Then Exit Sub
+
+        Dim basePath As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "AFP2DC_" & AFPread_RES_OutlineCount & "_" & fontName)
+        Dim pfbFile As String = basePath & ".PFB"
+        Dim pfmFile As String = basePath & ".PFM"
+        System.IO.File.WriteAllBytes(pfbFile, pfbBytes)
+        'PFBfile_BuildPFMfile closes both streams
+        If Not PFBfile_BuildPFMfile(New System.IO.FileStream(pfbFile, System.IO.FileMode.Open, System.IO.FileAccess.Read), New System.IO.FileStream(pfmFile, System.IO.FileMode.Create)) OrElse Not PFM_InstallFontFilePrivate(pfmFile, pfbFile) Then
+            File_Delete(pfbFile)
+            File_Delete(pfmFile)
+            Exit Sub
+        End If
+        retInstalledInfo.FontFileName1 = pfmFile
+        retInstalledInfo.FontFileName2 = pfbFile
+        retInstalledInfo.FontFamilyNameOriginal = fontName
+        retInstalledInfo.FontFamilyNameInstalled = fontName
+        AFP2DC_GetAFPfont_AddInstalled(retInstalledInfo)
+    End Sub
+
+    Private Sub AFP2DC_GetAFPfont_InstallTTF(csFileName As String, csOffset As Long, ttfResourceName As String, csFileNumber As Long, ByRef retInstalledInfo As AFP2DC_InstalledFont)
+        '========================================================================================================
+        ' A TrueType/OpenType font resource is an object container: the font file is the data of its Object
+        ' Container Data (OCD) fields. It is written to a temporary .TTF and installed privately; the installed
+        ' family name is the one in the font's name table.
+        '========================================================================================================
+        retInstalledInfo = Nothing
+        If AFP2DC_GetAFPfont_FindInstalled(ttfResourceName, retInstalledInfo) Then Exit Sub
+        Dim ttfBytes() As Byte = AFP2DC_GetFieldsData(csFileNumber, csOffset, &HD3EE92, &HD3A992)
+        If ttfBytes.Length < 12 Then Exit Sub
+
+        Dim ttfFile As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "AFP2DC_" & AFPread_RES_OutlineCount & "_" & System.IO.Path.GetRandomFileName() & ".TTF")
+        System.IO.File.WriteAllBytes(ttfFile, ttfBytes)
+        If Not TTFfile_InstallFontFilePrivate(ttfFile) Then
+            File_Delete(ttfFile)
+            Exit Sub
+        End If
+
+        Dim psName As String = "", familyName As String = "", nameFamily As String = "", nameSubFamily As String = "", nameUnique As String = "", nameFull As String = ""
+        Dim bbX As Integer, bbY As Integer, bbW As Integer, bbH As Integer, italicAngle As Integer, ascent As Integer, descent As Integer, capHeight As Integer, stemV As Integer
+        Dim fontFlags As Integer, maxWidth As Integer, avgWidth As Integer, missingWidth As Integer, weightClass As Integer, widthClass As Integer, firstChar As Integer, lastChar As Integer
+        Dim charWidths() As Integer = New Integer(0) {}
+        TTFread_GetInfoForPDF(ttfFile, psName, bbX, bbY, bbW, bbH, italicAngle, ascent, descent, capHeight, stemV, fontFlags, maxWidth, avgWidth, missingWidth,
+                              familyName, weightClass, widthClass, firstChar, lastChar, charWidths, nameFamily, nameSubFamily, nameUnique, nameFull)
+        If nameFamily = "" Then nameFamily = familyName
+
+        retInstalledInfo.FontFileName1 = ttfFile
+        retInstalledInfo.FontFileName2 = ""
+        retInstalledInfo.FontFamilyNameOriginal = ttfResourceName
+        retInstalledInfo.FontFamilyNameInstalled = nameFamily
+        AFP2DC_GetAFPfont_AddInstalled(retInstalledInfo)
+    End Sub
+
     Private Function AFP2DC_GetAFPfont_FromFontName_v4_FromTTFres(ByRef retFont As AFPfont, outlineFontName As String, ttfInstalledInfo As AFP2DC_InstalledFont) As Boolean
         'We try and retrieve /read font metrics from a installed .ttf file. 
 
@@ -498,7 +619,7 @@ Partial Class clsConvert_AFP2DC
                         templateAFPfont = AFPread_RES_AFPfonts(i)
                         ' The point size is not part of the key, so it is set from the caller on
                         ' every cache hit.
-                        templateAFPfont.drarolioOutlinePointSize = afpOutlinePtSize
+                        templateAFPfont.mcfOutlinePointSize = afpOutlinePtSize
                         Return templateAFPfont
                     End If
                 Next
@@ -568,7 +689,7 @@ Partial Class clsConvert_AFP2DC
         Else
             templateAFPfont.fntFontName = Trim(modAFP.AFP_ebcdic2ascii_String(Replace(afpCharSetName, Chr(&HFF), "")))
         End If
-        templateAFPfont.drarolioOutlinePointSize = afpOutlinePtSize
+        templateAFPfont.mcfOutlinePointSize = afpOutlinePtSize
 
         ' Without a character set the font returns with its empty defaults and is not added to the
         ' cache, so the next request tries to load it again.
@@ -751,7 +872,7 @@ Partial Class clsConvert_AFP2DC
         templateAFPfont.CF_FileName = CF_ResourceFile
         templateAFPfont.CP_FileName = CP_ResourceFile
         templateAFPfont.CS_FileName = chars_ResourceFile
-        templateAFPfont.drarolioOutlinePointSize = afpOutlinePtSize
+        templateAFPfont.mcfOutlinePointSize = afpOutlinePtSize
         templateAFPfont.dbcsSection = CF_dbcsSection
         templateAFPfont.dpiX = fndOnDiskDPIx
         templateAFPfont.dpiY = fndOnDiskDPIy
@@ -946,7 +1067,7 @@ Partial Class clsConvert_AFP2DC
         theAFPfont.ULwidth = 0
         theAFPfont.outlineHScale = 0
         theAFPfont.outlineVSize = 0
-        theAFPfont.drarolioOutlinePointSize = 0
+        theAFPfont.mcfOutlinePointSize = 0
         theAFPfont.dbcsSection = 0
     End Sub
 

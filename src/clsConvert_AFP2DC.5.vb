@@ -452,6 +452,96 @@ done:
 
     End Function
 
+    ''' <summary>
+    ''' Draws the IM image (BII) at afpFileOffset onto the page DC: decoded at its own size by
+    ''' AFP2DC_DrawBII and pasted at its position, scaled from the image units to the DC
+    ''' resolution, with its background colour left transparent. afpFileOffset moves past it.
+    ''' </summary>
+    Public Sub AFP2DC_DoBII(afpFileName As String, pageDC As IntPtr, afpFileNumber As Long, ByRef afpFileOffset As Long, afpFieldType As Integer, afpFileSize As Long, pgdDPIx As Integer, pgdDPIy As Integer, dcDPIx As Integer, dcDPIy As Integer, ByRef retBytesRead As Integer, Optional iobOffsetX As Integer = 0, Optional iobOffsetY As Integer = 0)
+        Dim resWidth As Integer, resHeight As Integer
+        Dim resUnitsX As Integer, resUnitsY As Integer
+        Dim resPOSH As Integer, resPOSV As Integer
+        Dim resObjLen As Integer
+        Dim objectDesc As String = ""
+        Dim mainEncoding As Integer
+        Dim slrArgbColor As Integer
+        Dim newBmpDC As System.IntPtr = IntPtr.Zero
+        Dim newFilePosition As Long = afpFileOffset
+
+        Call modAFP.AFPread_GetObjectExtents_BII(afpFileName, afpFileOffset, resWidth, resHeight, resUnitsX, resUnitsY, resPOSH, resPOSV, resObjLen, objectDesc, mainEncoding, afpFileNumber)
+        Call AFP2DC_DrawBII(afpFileNumber, afpFileOffset, afpFileSize, newBmpDC, 0, 0, 0, 0, 0, 0, 0, 0, slrArgbColor)
+        If resUnitsX = 0 Then resUnitsX = pgdDPIx
+        If resUnitsY = 0 Then resUnitsY = pgdDPIy
+
+        If newBmpDC <> IntPtr.Zero And resUnitsX > 0 And resUnitsY > 0 Then
+            Dim targetPosH As Integer = CInt(resPOSH * (dcDPIx / resUnitsX))
+            Dim targetPosV As Integer = CInt(resPOSV * (dcDPIy / resUnitsY))
+            Dim targetWidth As Integer = CInt(resWidth * dcDPIx / resUnitsX)
+            Dim targetHeight As Integer = CInt(resHeight * dcDPIy / resUnitsY)
+            Call modDC.hDC_CopySection_InTiles(newBmpDC, pageDC, 0, 0, resWidth - 1, resHeight - 1, targetPosH + iobOffsetX, targetPosV + iobOffsetY, targetWidth, targetHeight, True, True, SRCAND, slrArgbColor)
+        End If
+        Call modDC.hDC_Destroy(newBmpDC)
+
+        retBytesRead = resObjLen
+        afpFileOffset = newFilePosition + resObjLen
+    End Sub
+
+    ''' <summary>
+    ''' Draws the data object at afpFileOffset onto the page DC: an IOCA image (BIM), an IM image
+    ''' (BII), graphics (BGR), a bar code (BBC) or an object container (BOC). Each is decoded onto
+    ''' its own DC and pasted at its object area position, scaled from the page units to the DC
+    ''' resolution. afpFileOffset moves past the object and retBytesRead gives its length. An
+    ''' object included by an IOB passes the IOB's object name (not used in drawing) and rotation,
+    ''' which turns the decoded object clockwise in steps of 90 degrees.
+    ''' </summary>
+    Public Sub AFP2DC_DoBIMorBIIorBGRorBBC(afpFileName As String, pageDC As IntPtr, afpFileNumber As Long, ByRef afpFileOffset As Long, afpFieldType As Integer, afpFileSize As Long, pgdDPIx As Integer, pgdDPIy As Integer, dcDPIx As Integer, dcDPIy As Integer, ByRef retBytesRead As Integer, Optional iobOffsetX As Integer = 0, Optional iobOffsetY As Integer = 0, Optional objName As String = "", Optional objRotation As Integer = 0)
+        If afpFieldType = &HD3A87B Then
+            AFP2DC_DoBII(afpFileName, pageDC, afpFileNumber, afpFileOffset, afpFieldType, afpFileSize, pgdDPIx, pgdDPIy, dcDPIx, dcDPIy, retBytesRead, iobOffsetX, iobOffsetY)
+            Exit Sub
+        End If
+
+        Dim objDC As IntPtr = IntPtr.Zero
+        Dim objMaskDC As IntPtr = IntPtr.Zero
+        Dim objWidth As Integer, objHeight As Integer, objDPIx As Integer, objDPIy As Integer
+        Dim objXpos As Integer, objYpos As Integer, objXrot As Integer
+        Dim transColor As Integer = -1
+        Dim objStartOffset As Long = afpFileOffset
+        retBytesRead = 0
+
+        Select Case afpFieldType
+            Case &HD3A8FB 'BIM
+                AFP2DC_DrawBIM_v3(afpFileNumber, afpFileOffset, afpFileSize, objDC, objWidth, objHeight, objDPIx, objDPIy, objXpos, objYpos, objXrot, retBytesRead, transColor, objMaskDC)
+                Call modDC.hDC_Destroy(objMaskDC)
+            Case &HD3A8BB 'BGR
+                AFP2DC_DrawBGR_2(afpFileNumber, afpFileOffset, afpFileSize, objDC, objWidth, objHeight, objDPIx, objDPIy, objXpos, objYpos, objXrot, retBytesRead, transColor)
+            Case &HD3A8EB 'BBC
+                AFP2DC_DrawBBC(afpFileNumber, afpFileOffset, afpFileSize, objDC, objWidth, objHeight, objDPIx, objDPIy, objXpos, objYpos, objXrot, retBytesRead, False)
+                transColor = RGB(255, 255, 255)
+            Case &HD3A892 'BOC
+                AFP2DC_DrawBOC(afpFileNumber, afpFileOffset, afpFileSize, 0, objDC, objWidth, objHeight, objDPIx, objDPIy, objXpos, objYpos, objXrot, retBytesRead)
+        End Select
+
+        If objDC <> IntPtr.Zero And objRotation Mod 360 <> 0 Then
+            Dim rotatedDC As IntPtr
+            Call modDC.hDC_RotateOntoNewDC_MOD90(objDC, objWidth, objHeight, objRotation, rotatedDC, objWidth, objHeight, 24)
+            Call modDC.hDC_Destroy(objDC)
+            objDC = rotatedDC
+        End If
+        If objDC <> IntPtr.Zero Then
+            If objDPIx < 1 Then objDPIx = pgdDPIx
+            If objDPIy < 1 Then objDPIy = pgdDPIy
+            Dim targetPosH As Integer = CInt(objXpos * dcDPIx / pgdDPIx) + iobOffsetX
+            Dim targetPosV As Integer = CInt(objYpos * dcDPIy / pgdDPIy) + iobOffsetY
+            Dim targetWidth As Integer = CInt(objWidth * dcDPIx / objDPIx)
+            Dim targetHeight As Integer = CInt(objHeight * dcDPIy / objDPIy)
+            Call modDC.hDC_CopySection_InTiles(objDC, pageDC, 0, 0, objWidth - 1, objHeight - 1, targetPosH, targetPosV, targetWidth, targetHeight, transColor <> -1, True, SRCAND, transColor)
+            Call modDC.hDC_Destroy(objDC)
+        End If
+
+        ' The drawers move afpFileOffset past the object or report the bytes they read.
+        If afpFileOffset <= objStartOffset Then afpFileOffset = objStartOffset + retBytesRead
+    End Sub
+
 #End Region
 
 

@@ -236,7 +236,7 @@ Partial Class clsConvert_AFP2DC
                     nextTileWidth = nextTileWidth * perc
                     nextTileHeight = nextTileHeight * perc
 
-                    Call hDC_Combine4CMYK(nextTileDC1(0), nextTileDC1(1), nextTileDC1(2), nextTileDC1(3), nextTileWidth, nextTileHeight, tileDC)
+                    Call hDC_Combine4CMYK(nextTileDC1(0), nextTileDC1(1), nextTileDC1(2), nextTileDC1(3), nextTileWidth, nextTileHeight, tileDC, False)
 
                     colorToMakeTransparent = -1
                     Call hDC_Clear(nextTileDC, colorToMakeTransparent)

@@ -218,6 +218,30 @@ Partial Class clsConvert_AFP2DC
         End If
         Return True
     End Function
+
+    ''' <summary>
+    ''' Tints a separation image in place: each pixel's grey level goes from the ink colour (black
+    ''' pixels) to white (white pixels), so a cyan plate drawn black on white shows as cyan ink.
+    ''' The alpha of every pixel is scaled by inkAlpha / 255.
+    ''' </summary>
+    Private Sub AFP2DC_DrawBIM_ApplyColorComponent(ByVal imgR As Bitmap, ByVal inkRed As Integer, ByVal inkGreen As Integer, ByVal inkBlue As Integer, ByVal inkAlpha As Integer)
+        ' out = in * (1 - ink) + ink, per channel, with all values in 0..1
+        Dim tintMatrix As New System.Drawing.Imaging.ColorMatrix(New Single()() {
+            New Single() {1.0F - inkRed / 255.0F, 0, 0, 0, 0},
+            New Single() {0, 1.0F - inkGreen / 255.0F, 0, 0, 0},
+            New Single() {0, 0, 1.0F - inkBlue / 255.0F, 0, 0},
+            New Single() {0, 0, 0, inkAlpha / 255.0F, 0},
+            New Single() {inkRed / 255.0F, inkGreen / 255.0F, inkBlue / 255.0F, 0, 1}})
+        Dim tintAttribs As New System.Drawing.Imaging.ImageAttributes
+        tintAttribs.SetColorMatrix(tintMatrix)
+        Dim srcCopy As New Bitmap(imgR)
+        Dim g As Graphics = Graphics.FromImage(imgR)
+        g.CompositingMode = CompositingMode.SourceCopy
+        g.DrawImage(srcCopy, New Rectangle(0, 0, imgR.Width, imgR.Height), 0, 0, srcCopy.Width, srcCopy.Height, GraphicsUnit.Pixel, tintAttribs)
+        g.Dispose()
+        srcCopy.Dispose()
+        tintAttribs.Dispose()
+    End Sub
 #End Region
 
 
