@@ -755,8 +755,8 @@ SKIP_CHARACTERS:
                         ' baseline direction by BOXHoffset, then along the inline direction by
                         ' BOXWoffset, each divided by pc_yScale or pc_xScale to turn font units
                         ' into image pixels.
-                        Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -ptrncharBOXHoffset / pc_yScale, btmImaX, btmImaY)
-                        Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharBOXWoffset / pc_xScale, 0, btmImaX, btmImaY)
+                        Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -ptrncharBOXHoffset / pc_yScale, btmImaX, btmImaY)
+                        Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharBOXWoffset / pc_xScale, 0, btmImaX, btmImaY)
 
                         Call modDC.hDC_DrawImageDataS_Raster(hBMP_CHAR, tRasterData, ch.NumCols, ch.NumRows, 1, 0, 0, AFP2DC_CurrTextState.ILRotation, colorPALLETE, 8, ColorTranslator.ToOle(Color.White), False, True)
                         ' The glyph is first rendered into its own bitmap at its column and row
@@ -769,8 +769,8 @@ SKIP_CHARACTERS:
                         bitMapWidthX100 = ILWidth
                         bitMapHeightX100 = ILHeight
 
-                        Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -ptrncharBOXHoffset / pc_yScale, btmImaX, btmImaY)
-                        Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharBOXWoffset / pc_xScale, 0, btmImaX, btmImaY)
+                        Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -ptrncharBOXHoffset / pc_yScale, btmImaX, btmImaY)
+                        Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharBOXWoffset / pc_xScale, 0, btmImaX, btmImaY)
 
                         Call modDC.hDC_DrawImageDataS_Raster(hBMP_CHAR, tRasterData, ch.NumCols, ch.NumRows, 1, 0, 0, AFP2DC_CurrTextState.ILRotation, colorPALLETE, 8, ColorTranslator.ToOle(Color.White), False, True)
                         'copy BOX section onto (color transparent) page
@@ -788,8 +788,8 @@ SKIP_CHARACTERS:
                     ILWidth = ch.NumRows
                     ILHeight = ch.NumCols
 
-                    Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -(ptrncharIMGH - ptrncharINCR2) / pc_yScale, btmImaX, btmImaY)
-                    Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharBOXWoffset / pc_xScale, 0, btmImaX, btmImaY)
+                    Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -(ptrncharIMGH - ptrncharINCR2) / pc_yScale, btmImaX, btmImaY)
+                    Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharBOXWoffset / pc_xScale, 0, btmImaX, btmImaY)
                     Dim lrcrX As Integer
                     Dim lrcrY As Integer
                     lrcrX = btmImaX + CInt(ptrncharINCR2 / pc_xScale) - 1
@@ -812,8 +812,8 @@ SKIP_CHARACTERS:
                     ILWidth = ch.NumCols
                     ILHeight = ch.NumRows
                     '------------------------------------------------------------------------------------------------
-                    Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, ptrncharBOXH / pc_yScale, btmImaX, btmImaY)
-                    Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, (ptrncharBOXWoffset + ptrncharBOXW) / pc_xScale, 0, btmImaX, btmImaY)
+                    Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, ptrncharBOXH / pc_yScale, btmImaX, btmImaY)
+                    Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, (ptrncharBOXWoffset + ptrncharBOXW) / pc_xScale, 0, btmImaX, btmImaY)
                     Dim lrcrX As Integer
                     Dim lrcrY As Integer
                     lrcrX = btmImaX + CInt(ptrncharBOXW / pc_xScale) - 1
@@ -836,8 +836,8 @@ SKIP_CHARACTERS:
                     ILWidth = ch.NumRows
                     ILHeight = ch.NumCols
                     '------------------------------------------------------------------------------------------------
-                    Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -ptrncharBOXHoffset / pc_yScale, btmImaX, btmImaY)
-                    Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, (ptrncharBOXWoffset + ptrncharBOXW) / pc_xScale, 0, btmImaX, btmImaY)
+                    Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, -ptrncharBOXHoffset / pc_yScale, btmImaX, btmImaY)
+                    Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, (ptrncharBOXWoffset + ptrncharBOXW) / pc_xScale, 0, btmImaX, btmImaY)
                     Dim lrcrX As Integer
                     Dim lrcrY As Integer
                     lrcrX = btmImaX + CInt(ptrncharINCR2 / pc_xScale) - 1
@@ -871,7 +871,7 @@ SKIP_CHARACTERS:
 
                 ' Moves by ptrncharBASE in the baseline direction, then draws a rectangle sized
                 ' from ptrncharINCR and ptrncharIMGA.
-                Call modAFP.AFP_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, ptrncharBASE / pc_yScale, btmImaX, btmImaY)
+                Call AFP2DC_CoordinateMove(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, 0, ptrncharBASE / pc_yScale, btmImaX, btmImaY)
 
                 '-----
                 Call modAFP.AFP_GetDIRrect(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharINCR / pc_xScale, ptrncharIMGA / pc_yScale,

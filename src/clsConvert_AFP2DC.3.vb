@@ -202,12 +202,12 @@ Partial Friend Class clsConvert_AFP2DC
                         'position in the current Inline (ILrotation) and Baseline (BLrotation) direction from the 
                         'current XpresentationDevice and YpresentationDevice.
                         '-determine position of the ED in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         0, -charIncH / imgfontScaleY, posX, posY)
 
                         '-determine position of the BI in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         posY_charOrient / imgfontScaleX, 0, posX, posY)
 
@@ -231,12 +231,12 @@ Partial Friend Class clsConvert_AFP2DC
                         'current XpresentationDevice and YpresentationDevice.
 
                         '-determine position of the ED in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         0, -charIncH / imgfontScaleY, posX, posY)
 
                         '-determine position of the BI in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         posY_charOrient / imgfontScaleX, 0, posX, posY)
 
@@ -265,12 +265,12 @@ Partial Friend Class clsConvert_AFP2DC
                     'current XpresentationDevice and YpresentationDevice.
 
                     '-determine position of the ED in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     0, -(charIncV - charInc_presentationDevice) / imgfontScaleY, posX, posY)
 
                     '-determine position of the BI in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     posY_charOrient / imgfontScaleX, 0, posX, posY)
 
@@ -299,13 +299,13 @@ Partial Friend Class clsConvert_AFP2DC
                     'position in the current Inline (ILrotation) and Baseline (BLrotation) direction from the 
                     'current XpresentationDevice and YpresentationDevice.
                     '-determine position of BI
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     0, dirX / imgfontScaleY,
                     posX, posY)
 
                     '-determine position of the ED
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     (posY_charOrient + charWidth_img) / imgfontScaleX, 0, posX, posY)
 
@@ -338,12 +338,12 @@ Partial Friend Class clsConvert_AFP2DC
                     'current XpresentationDevice and YpresentationDevice.
 
                     '-determine position of the ED in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     0, -charIncH / imgfontScaleY, posX, posY)
 
                     '-determine position of the BI in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     (posY_charOrient + charWidth_img) / imgfontScaleX, 0, posX, posY)
 
@@ -373,7 +373,7 @@ Partial Friend Class clsConvert_AFP2DC
                 posY = currYpos * imageDPIy / PageDPIy   'y-coord to begin writing (pixels)
 
                 '-determine position of the underscoreStart in the Inline and BaseLine direction
-                Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
+                Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                 AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                 0, charIncSP / imgfontScaleY, posX, posY)
 
@@ -621,12 +621,12 @@ Partial Friend Class clsConvert_AFP2DC
                         'position in the current Inline (ILrotation) and Baseline (BLrotation) direction from the 
                         'current XpresentationDevice and YpresentationDevice.
                         '-determine position of the ED in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pwidth_img, pheight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         0, -charIncH / fontScaleY, posX, posY)
 
                         '-determine position of the BI in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pwidth_img, pheight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         posY_charOrient / fontScaleX, 0, posX, posY)
 
@@ -650,12 +650,12 @@ Partial Friend Class clsConvert_AFP2DC
                         'current XpresentationDevice and YpresentationDevice.
 
                         '-determine position of the ED in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pwidth_img, pheight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         0, -charIncH / fontScaleY, posX, posY)
 
                         '-determine position of the BI in the Inline and BaseLine direction
-                        Call modAFP.AFP_CoordinateMove(posX, posY, pwidth_img, pheight_img,
+                        Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                         AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                         posY_charOrient / fontScaleX, 0, posX, posY)
 
@@ -681,12 +681,12 @@ Partial Friend Class clsConvert_AFP2DC
                     'current XpresentationDevice and YpresentationDevice.
 
                     '-determine position of the ED in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pwidth_img, pheight_img,
+                    Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     0, -(charIncV - charInc_presentationDevice) / fontScaleY, posX, posY)
 
                     '-determine position of the BI in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pwidth_img, pheight_img,
+                    Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     posY_charOrient / fontScaleX, 0, posX, posY)
 
@@ -713,13 +713,13 @@ Partial Friend Class clsConvert_AFP2DC
                     'position in the current Inline (ILrotation) and Baseline (BLrotation) direction from the 
                     'current XpresentationDevice and YpresentationDevice.
                     '-determine position of BI
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     0, dirX / fontScaleY,
                     posX, posY)
 
                     '-determine position of the ED
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     (posY_charOrient + charWidth_img) / fontScaleX, 0, posX, posY)
 
@@ -750,12 +750,12 @@ Partial Friend Class clsConvert_AFP2DC
                     'current XpresentationDevice and YpresentationDevice.
 
                     '-determine position of the ED in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     0, -charIncH / fontScaleY, posX, posY)
 
                     '-determine position of the BI in the Inline and BaseLine direction
-                    Call modAFP.AFP_CoordinateMove(posX, posY, pgWidth, pgHeight,
+                    Call AFP2DC_CoordinateMove(posX, posY, pgWidth, pgHeight,
                     AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                     (posY_charOrient + charWidth_img) / fontScaleX, 0, posX, posY)
 
@@ -782,7 +782,7 @@ Partial Friend Class clsConvert_AFP2DC
                 posY = currYpos * imageDPIy / PageDPIy * fontScaleY   '- y-coord to begin writing (pixels)
 
                 '-determine position of the underscoreStart in the Inline and BaseLine direction
-                Call modAFP.AFP_CoordinateMove(posX, posY, pwidth_img, pheight_img,
+                Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                 AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                 0, charIncSP / fontScaleY, posX, posY)
 
