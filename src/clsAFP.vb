@@ -151,8 +151,8 @@ Partial Friend Class clsAFP
 
     ''' <summary>
     ''' Returns in afpComments the text of the No Operation fields at the start of the file, before
-    ''' its first other field (one line each), as the raw bytes: the caller tells EBCDIC from ASCII.
-    ''' False when the file starts with no such comment.
+    ''' its first other field, as the raw bytes (the caller tells EBCDIC from ASCII), one after the
+    ''' other with a NUL, the same in both, between them. False when the file starts with none.
     ''' </summary>
     Public Function AFPfile_GetInitialComments(ByVal afpFileName As String, ByRef afpComments As String) As Boolean
         Dim afpFileNumber As Long
@@ -169,7 +169,7 @@ Partial Friend Class clsAFP
             AFPfile_ReadField("", currOffset, fieldType, 0, afpFileNumber)
             If fieldType <> AFPcore_NOP Then Exit Do
             AFPfile_ReadFieldData_Segmented("", currOffset, fieldData, dataLength, segmentCount, bytesRead, afpFileNumber)
-            If sb.Length > 0 Then sb.Append(vbCrLf)
+            If sb.Length > 0 Then sb.Append(vbNullChar)
             sb.Append(AFPcore_BytesToString(fieldData, 0, dataLength))
             currOffset = AFPcore_SkipLineEnd(afpFileNumber, FileNum_GetFileSize(afpFileNumber), currOffset + bytesRead)
         Loop

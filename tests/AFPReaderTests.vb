@@ -23,14 +23,13 @@ Public Class AFPReaderTests
         Return Text.Encoding.GetEncoding(500).GetBytes(s)
     End Function
 
-    ' Writes the AFP file and opens it the way modFileAPI opens a small file: as a memory file.
+    ' Writes the AFP file and opens it as the explorer does (a small file is read into memory).
     Private Shared Function OpenAFP(bytes As Byte()) As Long
         Dim path = IO.Path.GetTempFileName()
         IO.File.WriteAllBytes(path, bytes)
-        Dim fileBytes = IO.File.ReadAllBytes(path)
+        Dim fn As Long
+        modFileAPI.FileNum_OpenBINARY_ReadOnly(path, fn)
         IO.File.Delete(path)
-        Dim fn As Long = modFileAPI.FileMem_OpenFile("MEM:\" & path, CUInt(fileBytes.Length))
-        modFileAPI.FileAPI_PutBytes(fn, 0, fileBytes.Length, fileBytes)
         Return fn
     End Function
 
@@ -159,12 +158,9 @@ Public Class AFPReaderTests
         IO.File.WriteAllBytes(path, file)
         Dim comments As String = ""
         Try
-            If AFP.AFPfile_GetInitialComments(path, comments) Then
-                Assert.Equal("BY ME" & vbCrLf & "V2", AFP.AFP_ebcdic2ascii_String(comments))
-                Assert.True(AFP.AFP_IsTextEbcdic(comments))
-            Else
-                Assert.Equal("", comments)     ' the file cannot be opened by name without kernel32
-            End If
+            Assert.True(AFP.AFPfile_GetInitialComments(path, comments))
+            Assert.Equal("BY ME" & vbNullChar & "V2", AFP.AFP_ebcdic2ascii_String(comments))
+            Assert.True(AFP.AFP_IsTextEbcdic(comments))
         Finally
             IO.File.Delete(path)
         End Try
@@ -279,6 +275,26 @@ Public Class AFPReaderTests
         Assert.Equal({900.0, 1800.0}, {x, y})
         AFP.AFPcoordinate_GetXYfromIB(100, 200, 270, 0, 1000, 2000, x, y)
         Assert.Equal({200.0, 1900.0}, {x, y})
+    End Sub
+
+    <Fact>
+    Public Sub SegmentedData_OfALargeFileKeptOnDisk()
+        Dim seg = Enumerable.Range(0, 32000).Select(Function(i) CByte(i Mod 251)).ToArray()
+        Dim file = Cat(SF(&HD3EE92, seg, &H20), SF(&HD3EE92, seg, &H20), SF(&HD3EE92, seg, &H20), SF(&HD3EE92, seg), SF(&HD3A992, {}))
+        Dim path = IO.Path.GetTempFileName()
+        IO.File.WriteAllBytes(path, file)
+        Dim fn As Long
+        modFileAPI.FileNum_OpenBINARY_ReadOnly(path, fn)
+        Assert.False(modFileAPI.FileNum_IsMemFile(fn))
+        Dim data() As Byte = Nothing, dataLen As Integer, segs As Integer, bytesRead As Integer
+        Assert.True(AFP.AFPfile_ReadFieldData_Segmented("", 1, data, dataLen, segs, bytesRead, fn))
+        Assert.Equal({128000, 4, 4 * 32009}, {dataLen, segs, bytesRead})
+        Assert.Equal(seg, data.Skip(96000).ToArray())
+        Dim fType As Integer, fLen As Integer
+        Assert.True(AFP.AFPfile_ReadField(path, 1 + bytesRead, fType, fLen))     ' by name
+        Assert.Equal(&HD3A992, fType)
+        modFileAPI.FileNum_Close(fn)
+        IO.File.Delete(path)
     End Sub
 
 End Class
