@@ -701,7 +701,7 @@ Partial Class clsAFP
         Dim ctl As Integer = fieldData(p + 5)
         retIsEBCDIC = (ctl And &H80) <> 0
         retIgnoreEscapes = (ctl And &H40) <> 0
-        retSymbolSize = New Size(CInt(MODCA_U(fieldData, p + 8, 2, e)), CInt(MODCA_U(fieldData, p + 6, 2, e)))
+        retSymbolSize = New Size(CInt(MODCA_U(fieldData, p + 6, 2, e)), CInt(MODCA_U(fieldData, p + 8, 2, e)))
         retSequenceNum = fieldData(p + 10)
         retTotalSymbols = fieldData(p + 11)
         retFileIDhigh = fieldData(p + 12)
