@@ -243,6 +243,7 @@ Partial Class clsAFP
         Dim data As New List(Of Byte)
         Dim ok As Boolean = True
         retBeginSegment = False : retBeginImage = False : retEndImage = False : retHasImageData = False
+        retCompression = 0 : retSizeX = 0 : retSizeY = 0 : retDpiX = 0 : retDpiY = 0 : retBitDepth = 0 : retRecording = 0
         Do While p < e
             Dim code As Integer = fieldData(p), ln As Integer, q As Integer
             If code = &HFE Then
