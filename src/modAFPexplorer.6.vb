@@ -141,7 +141,7 @@ Partial Module modAFPexplorer
                         modPCL.PCL_GetFieldInfo_PAGE_LnPerInch(theFieldParam, v_JOB_NumCopies)
                         pclInfoStr = v_JOB_NumCopies
 
-                    Case "Esc&a#F"
+                    Case "Esc&l#F"
                         modPCL.PCL_GetFieldInfo_PAGE_TxtLength(theFieldParam, v_JOB_NumCopies)
                         pclInfoStr = v_JOB_NumCopies
 
