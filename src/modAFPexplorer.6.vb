@@ -326,7 +326,7 @@ Partial Module modAFPexplorer
 
     ''' <summary>
     ''' Reads strLength bytes from byteArray starting at the zero-based strStartPos and decodes them
-    ''' with the system ANSI code page. A read that runs past the end is shortened to the bytes that
+    ''' with code page 1252. A read that runs past the end is shortened to the bytes that
     ''' remain, and an empty result comes back as "" rather than raising an error.
     ''' </summary>
     Private Function ArrayB_GetString(ByRef byteArray() As Byte, ByVal strStartPos As Integer, ByVal strLength As Integer) As String
@@ -347,9 +347,9 @@ Partial Module modAFPexplorer
         End If
 
 
-        ' Encoding.Default on .NET Framework is the machine's ANSI code page, so the same bytes
-        ' can decode differently on another system. No EBCDIC conversion is done here.
-        resultSTR = Encoding.Default.GetString(byteArray, strStartPos, strLength)
+        ' Code page 1252 gives one character per byte on every system (under Mono Encoding.Default
+        ' is UTF-8), so the PCL decoders get every byte back. No EBCDIC conversion is done here.
+        resultSTR = Encoding.GetEncoding(1252).GetString(byteArray, strStartPos, strLength)
 
         Return resultSTR
     End Function

@@ -9,6 +9,8 @@ Imports System.Text
 Module modPCL
 
     Private Const PCL_ESC As Byte = &H1B
+    ' Code page 1252 turns every byte into one character and back, as modFileAPI reads strings.
+    Private ReadOnly PCL_Encoding As Encoding = Encoding.GetEncoding(1252)
 
     ' One parameter group of an escape sequence: the value, its terminator and, for the commands
     ' that carry data, where the data lies. startPos..endPos-1 are the bytes of the field, data
@@ -209,12 +211,12 @@ Module modPCL
         Return PCLcache_FileSize + 1
     End Function
 
-    ' The bytes at filePos as text, decoded as the explorer decodes field text.
+    ' The bytes at filePos as text, in code page 1252.
     Private Function PCL_GetText(ByVal filePos As Long, ByVal textLen As Integer) As String
         If textLen < 1 Then Return ""
         Dim textBytes(textLen - 1) As Byte
         FileNum_Binary_GetBytes(PCLcache_FileNumber, filePos, textLen, textBytes)
-        Return Encoding.Default.GetString(textBytes, 0, textLen)
+        Return PCL_Encoding.GetString(textBytes, 0, textLen)
     End Function
 
     ' Finds the field at fieldPos: an escape sequence's first group when an escape byte is there;
@@ -711,7 +713,7 @@ Module modPCL
                                               ByRef xOffset As Integer, ByRef yOffset As Integer,
                                               ByRef cellWidth As Integer, ByRef cellHeight As Integer,
                                               ByRef deltaX As Double, ByRef bitmapData() As Byte)
-        Dim charBytes() As Byte = Encoding.Default.GetBytes(theCharData)
+        Dim charBytes() As Byte = PCL_Encoding.GetBytes(theCharData)
         Dim dataStart As Integer = 2
         formatValue = PCL_GetUINT(charBytes, 0, 1)
         continuation = PCL_GetUINT(charBytes, 1, 1)
@@ -751,7 +753,7 @@ Module modPCL
                                               ByRef textHeight As Double, ByRef textWidth As Double,
                                               ByRef firstCode As Integer, ByRef lastCode As Integer, ByRef capHeight As Integer,
                                               ByRef fontName As String, ByRef scaleFactor As Integer)
-        Dim hdr() As Byte = Encoding.Default.GetBytes(theHeaderData)
+        Dim hdr() As Byte = PCL_Encoding.GetBytes(theHeaderData)
         descriptorFormat = PCL_GetUINT(hdr, 2, 1)
         fontType = PCL_GetUINT(hdr, 3, 1)
         style = PCL_GetUINT(hdr, 4, 1) * 256 + PCL_GetUINT(hdr, 23, 1)
@@ -775,7 +777,7 @@ Module modPCL
         lastCode = PCL_GetUINT(hdr, 38, 2)
         capHeight = PCL_GetUINT(hdr, 42, 2)
         fontName = ""
-        If hdr.Length > 48 Then fontName = Trim(Encoding.Default.GetString(hdr, 48, Math.Min(16, hdr.Length - 48)).Replace(Chr(0), " "))
+        If hdr.Length > 48 Then fontName = Trim(PCL_Encoding.GetString(hdr, 48, Math.Min(16, hdr.Length - 48)).Replace(Chr(0), " "))
         scaleFactor = 0
         If descriptorFormat = 10 Or descriptorFormat = 11 Or descriptorFormat = 15 Then scaleFactor = PCL_GetUINT(hdr, 64, 2)
     End Sub
