@@ -257,7 +257,7 @@ Partial Module modAFPexplorer
         Select Case AFPexp_FileTypeString
             Case "AFP" : Return fieldType = &HD3A8AF
             Case "IPDS" : Return fieldType = IPDS_BP
-            Case "PCL" : Return machineCode = "FF"
+            Case "PCL" : Return machineCode = "PAGE_FF"
             Case "DMF" : Return fieldType = -1
         End Select
         Return False
@@ -266,7 +266,7 @@ Partial Module modAFPexplorer
     Private Function AFPexp_IsDocumentStart(ByVal fieldType As Integer, ByVal machineCode As String) As Boolean
         Select Case AFPexp_FileTypeString
             Case "AFP" : Return fieldType = &HD3A8A8
-            Case "PCL" : Return machineCode = "E"
+            Case "PCL" : Return machineCode = "JOB_Reset"
             Case "DMF" : Return fieldType = -1
         End Select
         Return False

@@ -3,12 +3,13 @@ Imports System.Text
 ''' <summary>
 ''' Reads PCL 5 files one field at a time for the explorer and explains each field. A field is
 ''' one parameterized escape sequence (a combined sequence gives one field per parameter group),
-''' a two-character escape sequence, a block of HP-GL/2 commands after Esc%#B, or a run of text
-''' up to the next escape. File offsets are 1-based, as everywhere in modFileAPI.
+''' a two-character escape sequence, a block of HP-GL/2 commands after Esc%#B, a form feed (the
+''' end of a page), or a run of text up to the next escape or form feed. File offsets are 1-based, as everywhere in modFileAPI.
 ''' </summary>
 Module modPCL
 
     Private Const PCL_ESC As Byte = &H1B
+    Private Const PCL_FF As Byte = &H0C
     ' Code page 1252 turns every byte into one character and back, as modFileAPI reads strings.
     Private ReadOnly PCL_Encoding As Encoding = Encoding.GetEncoding(1252)
 
@@ -34,7 +35,7 @@ Module modPCL
     ' The field types that PCLfile_ReadCommand returns, with their short name and meaning.
     ' "Esc" stands for the escape byte and "#" for the value.
     Private ReadOnly PCL_FieldTable() As String = {
-        "PCL_Text|TEXT|Text", "PCL_GL2|GL2_Commands|HP-GL/2 Commands",
+        "PCL_Text|TEXT|Text", "PCL_GL2|GL2_Commands|HP-GL/2 Commands", "PCL_FF|PAGE_FF|Form Feed (End of Page)",
         "EscE|JOB_Reset|Printer Reset", "Esc%#X|JOB_UEL|Universal Exit Language",
         "Esc&l#X|JOB_NumCopies|Number of Copies", "Esc&l#S|JOB_SimDuplex|Simplex/Duplex Print",
         "Esc&a#G|JOB_SelSide|Duplex Page Side Selection", "Esc&l#U|JOB_OffsetLE|Left Offset Registration",
@@ -96,12 +97,12 @@ Module modPCL
 
     ''' <summary>
     ''' Reads the field at theFileOffset: its type (for example "Esc&amp;l#O", "PCL_Text",
-    ''' "PCL_GL2"), its length in bytes, data of data-carrying commands included, so that the next
+    ''' "PCL_GL2", "PCL_FF"), its length in bytes, data of data-carrying commands included, so that the next
     ''' field starts at theFileOffset + theFieldLength, and its parameter: the value as written for
     ''' an escape sequence, the data (operation byte and ID string) for Esc&amp;n#W, the text for a
-    ''' text run or an HP-GL/2 block. Returns False, with the length of what is there, for a
-    ''' sequence that is cut off by the end of the file or malformed; False with length 0 past
-    ''' the end of the file.
+    ''' text run or an HP-GL/2 block. A sequence broken off by a byte that fits nowhere is read up
+    ''' to that byte, without terminator. Returns False, with the length of what is there, for a
+    ''' field that the end of the file cuts off; False with length 0 past the end of the file.
     ''' </summary>
     Public Function PCLfile_ReadCommand(ByVal theFileName As String, ByVal theFileOffset As Long,
                                         ByRef theFieldTypeSTR As String, ByRef theFieldLength As Integer,
@@ -199,13 +200,15 @@ Module modPCL
         Return PCLcache_Bytes(CInt(filePos - PCLcache_Start))
     End Function
 
-    ' The position of the next escape byte at or after filePos, or the file size + 1.
-    Private Function PCL_FindNextEsc(ByVal filePos As Long) As Long
-        Dim foundIdx As Integer
+    ' The position of the next escape byte (or form feed, when stopAtFF) at or after filePos, or
+    ' the file size + 1.
+    Private Function PCL_FindNextEsc(ByVal filePos As Long, ByVal stopAtFF As Boolean) As Long
+        Dim ii As Integer
         Do While filePos <= PCLcache_FileSize
             If filePos < PCLcache_Start Or filePos >= PCLcache_Start + PCLcache_Bytes.Length Then PCL_CacheLoad(filePos)
-            foundIdx = Array.IndexOf(PCLcache_Bytes, PCL_ESC, CInt(filePos - PCLcache_Start))
-            If foundIdx >= 0 Then Return PCLcache_Start + foundIdx
+            For ii = CInt(filePos - PCLcache_Start) To PCLcache_Bytes.Length - 1
+                If PCLcache_Bytes(ii) = PCL_ESC Or (stopAtFF And PCLcache_Bytes(ii) = PCL_FF) Then Return PCLcache_Start + ii
+            Next
             filePos = PCLcache_Start + PCLcache_Bytes.Length
         Loop
         Return PCLcache_FileSize + 1
@@ -236,6 +239,11 @@ Module modPCL
         fieldGroup.terminator = -1
         If fieldPos < 1 Or fieldPos > PCLcache_FileSize Then Return False
 
+        If PCL_ByteAt(fieldPos) = PCL_FF Then
+            fieldType = "PCL_FF"
+            fieldGroup.endPos = fieldPos + 1
+            Return True
+        End If
         If PCL_ByteAt(fieldPos) = PCL_ESC Then
             PCL_ParseSequence(fieldPos, paramChar, groupChar, seqGroups, groupCount)
             fieldGroup = seqGroups(0)
@@ -264,12 +272,14 @@ Module modPCL
                 fieldType = "PCL_GL2"
             End If
         End If
-        fieldGroup.endPos = PCL_FindNextEsc(fieldPos)
+        ' A form feed in HP-GL/2 mode does not end the page.
+        fieldGroup.endPos = PCL_FindNextEsc(fieldPos, fieldType = "PCL_Text")
         Return True
     End Function
 
+    ' False only for a field that the end of the file cuts off.
     Private Function PCL_IsGroupComplete(ByRef fieldGroup As PCLescGroup) As Boolean
-        If fieldGroup.terminator < 0 Then Return False
+        If fieldGroup.terminator < 0 Then Return fieldGroup.endPos <= PCLcache_FileSize
         Return fieldGroup.dataPos + fieldGroup.dataLen - 1 <= PCLcache_FileSize
     End Function
 

@@ -38,13 +38,13 @@ Public Class PCLTests
                          E & "&l2A" & E & "&l1O" & E & "&a10R" & E & "*p300X" &
                          E & "(s4148T" & "Hello" & vbCrLf &
                          E & "%1B" & "IN;SP1;PD20,20;" & E & "%0A" &
-                         E & "*r1A" & E & "*b2W" & Chr(&HAA) & Chr(&H55) & E & "*rB" & Chr(12))
+                         E & "*r1A" & E & "*b2W" & Chr(&HAA) & Chr(&H55) & E & "*rB" & Chr(12) & "p2")
         Assert.Equal(New String() {
             "Esc%#X|9|-12345|True", "PCL_Text|25|@PJL ENTER LANGUAGE=PCL" & vbCrLf & "|True", "EscE|2||True",
             "Esc&l#A|5|2|True", "Esc&l#O|5|1|True", "Esc&a#R|6|10|True", "Esc*p#X|7|300|True",
             "Esc(s#T|8|4148|True", "PCL_Text|7|Hello" & vbCrLf & "|True",
             "Esc%#B|4|1|True", "PCL_GL2|15|IN;SP1;PD20,20;|True", "Esc%#A|4|0|True",
-            "Esc*r#A|5|1|True", "Esc*b#W|7|2|True", "Esc*rB|4||True", "PCL_Text|1|" & Chr(12) & "|True"},
+            "Esc*r#A|5|1|True", "Esc*b#W|7|2|True", "Esc*rB|4||True", "PCL_FF|1||True", "PCL_Text|2|p2|True"},
             WalkFile(fn).ToArray())
 
         Dim code As String = "", explanation As String = "", indent As Integer
@@ -54,6 +54,8 @@ Public Class PCLTests
         Assert.Equal("GL2_Enter 1", code & " " & indent)
         modPCL.PCL_GetFieldExplanation("Esc%#A", code, explanation, indent)
         Assert.Equal("GL2_Exit -1", code & " " & indent)
+        modPCL.PCL_GetFieldExplanation("PCL_FF", code, explanation, indent)
+        Assert.Equal("PAGE_FF", code)
         Assert.Equal("Letter (8.50"" x 11.00"")", Info("Esc&l#A", "2"))
         Assert.Equal("Landscape", Info("Esc&l#O", "1"))
         Assert.Equal("Univers", Info("Esc(s#T", "4148"))
@@ -86,6 +88,10 @@ Public Class PCLTests
     <Fact>
     Public Sub CutOffSequences_AreReadToTheEndOfFile_AsIncomplete()
         Dim code As String = "", explanation As String = "", indent As Integer
+        ' A sequence broken by a control code before the end is read up to it, and the walk goes on.
+        Dim fnBroken = NewFile(E & "&l" & vbCr & "x")
+        Assert.Equal(New String() {"Esc&l|3||True", "PCL_Text|2|" & vbCr & "x|True"}, WalkFile(fnBroken).ToArray())
+        File.Delete(fnBroken)
         For Each tail In {"&l2", "*b10W" & "abcd", ""}
             Dim fn = NewFile(E & "E" & E & tail)
             Dim fields = WalkFile(fn)
