@@ -35,7 +35,7 @@ Partial Module modAFPexplorer
                 fieldType = fieldType
                 retInfo = "Top=" & retVarY & "  Left=" & retVarX & "  Right=" & retVarR & "  Bottom=" & retVarB
             Case 1
-                DMF_ReadCmd_SetXY(fieldData, fieldDataLen, retVarX, retVarY, retLinesW)     '// Set X and Y position.
+                DMF_ReadCmd_SetXY(fieldData, fieldDataLen, retVarX, retVarY, retObjLock)     '// Set X and Y position.
                 fieldType = fieldType
                 retInfo = "X=" & retVarX & "  Y=" & retVarY & "  objLock=" & retObjLock
             Case 2
@@ -126,10 +126,10 @@ Partial Module modAFPexplorer
                 ElseIf retLinesW = 2 Then
                     DMF_ReadCmd_Misc_TableStartY(fieldData, fieldDataLen, retVarX)   '// Table Starting Y and Height.
                     fieldType = fieldType
-                    retInfo = "Type='Height For Graphic'"
+                    retInfo = "Type='Table Start'"
                 ElseIf retLinesW = 3 Then
                     fieldType = fieldType
-                    retInfo = "Type='Table Line Start"
+                    retInfo = "Type='Table Line Start'"
                 ElseIf retLinesW = 4 Then '// Table Cell Start.
                     DMF_ReadCmd_Misc_TableStartCell(fieldData, fieldDataLen, retVarX)
                     fieldType = fieldType
