@@ -46,7 +46,7 @@ Public Class DMFTests
         Return shown
     End Function
 
-    <Fact(Skip:="reads a file: needs the kernel32 stand-in, not landed yet")>
+    <Fact>
     Public Sub DMF_HeaderPagesThenCommandsInOrder()
         Dim page1 = {Rec(1, 1.5, 2.25, CByte(1)), Rec(12, "Helvetica"), Rec(2, "Hello DMF")}
         Dim page2 = {Rec(14, 3.0, 0.5), Rec(11, 2.0, 4.0, 0.25, 7, "table info"), Rec(7, "LOGO01"),
@@ -55,7 +55,7 @@ Public Class DMFTests
         Dim header = Rec(-1, 2, 27, len1, 27 + len1, len2)
         Dim fileName = WriteDMF({header}.Concat(page1).Concat(page2).ToArray())
         Dim fileNumber As Long
-        modFileAPI.FileNum_OpenBINARY_ReadOnly(fileName, fileNumber)
+        modFileAPI.FileNum_OpenBINARY(fileName, fileNumber)   ' as AFPexp_OpenFile opens it
         Try
             Dim hdrLength, totalPages As Integer
             Dim pageOffsets() As Long = Nothing
@@ -79,7 +79,7 @@ Public Class DMFTests
         End Try
     End Sub
 
-    <Fact(Skip:="reads a file: needs the kernel32 stand-in, not landed yet")>
+    <Fact>
     Public Sub DMF_UnknownCommandIsSteppedOver()
         Dim fileName = WriteDMF(Rec(-1, 0), Rec(77, "zz"), Rec(2, "after"))
         Try
@@ -97,7 +97,7 @@ Public Class DMFTests
         End Try
     End Sub
 
-    <Fact(Skip:="reads a file: needs the kernel32 stand-in, not landed yet")>
+    <Fact>
     Public Sub DMF_CutOffRecordsEndTheWalkAtTheFileEnd()
         Dim cmdLength, cmdType, dataLen As Integer
         Dim cmdData() As Byte = Nothing
