@@ -172,11 +172,9 @@ Partial Module modAFPexplorer
 
         AFPexp_CloseFile()
 
+        ' A file that is not AFP, IPDS, PCL or DMF is not opened.
         AFPexp_FileTypeString = AFPexp_GetFileTypeString(theFileName)
-        If AFPexp_FileTypeString = "" Then
-            If Not AFPexp_IsDoingCmdLineExport Then MsgBox("Unable to read '" & theFileName & "' as an AFP, IPDS, PCL or DMF file.", MsgBoxStyle.Exclamation, "AFPexplorer")
-            Exit Sub
-        End If
+        If AFPexp_FileTypeString = "" Then Exit Sub
 
         ' Opened for editing where possible; otherwise read-only, and the edit menus are disabled.
         AFPexp_FileIsReadOnly = False
@@ -240,6 +238,12 @@ Partial Module modAFPexplorer
         Loop
         AFPexp_IsCounting = False
 
+        ' A DMF file lists its pages in its header.
+        If AFPexp_FileTypeString = "DMF" Then
+            Dim dmfFPs() As Integer = {0}
+            modDMF.DMFfile_ReadHeaderInfo(AFPexp_FileName, fieldLen, AFPexp_FilePageOffsets, dmfFPs, AFPexp_FilePageCount, AFPexp_FileNumber)
+        End If
+
         If AFPexp_IsDoingCmdLineExport Then Exit Sub
 
         frmMain.Text = "AFPexplorer - " & AFPexp_FileTitle
@@ -258,7 +262,6 @@ Partial Module modAFPexplorer
             Case "AFP" : Return fieldType = &HD3A8AF
             Case "IPDS" : Return fieldType = IPDS_BP
             Case "PCL" : Return machineCode = "PAGE_FF"
-            Case "DMF" : Return fieldType = -1
         End Select
         Return False
     End Function
