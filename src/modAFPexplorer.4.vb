@@ -291,8 +291,7 @@ Partial Module modAFPexplorer
 
         If AFPexp_FileName = "" Or AFPexp_FileFieldCount < 1 Or AFPexp_IsDoingCmdLineExport Then Exit Sub
 
-        ' An offset inside the field gives that field's number (see AFPexp_FindFieldNumber).
-        If fieldNum = -1 Then fieldNum = AFPexp_FindFieldNumber(startOffset + 1)
+        If fieldNum = -1 Then fieldNum = AFPexp_FindFieldNumber(startOffset)
         If fieldNum > AFPexp_FileFieldCount - 1 Then fieldNum = AFPexp_FileFieldCount - 1
         If fieldNum < 0 Then fieldNum = 0
         If fieldNum = AFPexp_TopFieldNum Then Exit Sub
@@ -794,8 +793,8 @@ Partial Module modAFPexplorer
                 ' Find exact number within the 100-field range
                 For ii = 0 To 99
 
-                    ' Are we at offset yet?
-                    If setOffset >= fieldOffset Then
+                    ' Are we past the offset yet? The field before is the one holding it
+                    If setOffset > fieldOffset Then
 
                         ' Yes, then return the field number
                         AFPexp_FindFieldNumber = (i - 1) * 100 + (ii - 1)
@@ -835,8 +834,8 @@ Partial Module modAFPexplorer
             setOffset = AFPexp_FileFieldOffsets100(UBound(AFPexp_FileFieldOffsets100))
             For ii = 0 To 99
 
-                ' Are we at the start field offset yet?
-                If setOffset >= fieldOffset Then
+                ' Are we past the offset yet?
+                If setOffset > fieldOffset Then
                     ' Yes, set the return number as last
                     AFPexp_FindFieldNumber = (i - 1) * 100 + (ii - 1)
 
