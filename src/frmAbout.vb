@@ -40,10 +40,11 @@ Friend Class frmAbout
 	
 	
 	''' <summary>
-	''' Losing focus closes the box, so clicking another window dismisses it.
+	''' Losing focus closes the box, so clicking another window dismisses it. A box being disposed
+	''' is not closed again: disposing it takes its focus once more.
 	''' </summary>
 	Private Sub frmAbout_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.LostFocus
-		Me.Close()
+		If Not Me.Disposing Then Me.Close()
 	End Sub
 	
 	
