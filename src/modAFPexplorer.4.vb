@@ -247,6 +247,9 @@ Partial Module modAFPexplorer
         If AFPexp_IsDoingCmdLineExport Then Exit Sub
 
         frmMain.Text = "AFPexplorer - " & AFPexp_FileTitle
+        ' Until a list was saved, its size is the 9 names that AFPexp_Initialize sets.
+        If AFPexp_MaxMRU < 1 Then AFPexp_MaxMRU = 9
+        ReDim Preserve AFPexp_MRUfileNames(AFPexp_MaxMRU - 1)
         Form_AddMRUitem(AFPexp_MRUfileNames, theFileName)
         Form_SaveMRUList("AFPexplorer", AFPexp_MRUfileNames, AFPexp_MaxMRU)
         AFPexp_UpdateMRUList()
