@@ -314,8 +314,8 @@ Partial Module modTTF
         maxpMaxTwilightZonePoints = TTF_4BytesToINT(0, 0, maxpBytes(16), maxpBytes(17), 0)
         maxpMaxStorageLocations = TTF_4BytesToINT(0, 0, maxpBytes(18), maxpBytes(19), 0)
 
-        maxpMaxInstructionDefs = TTF_4BytesToINT(0, 0, maxpBytes(20), maxpBytes(21), 0)
-        maxpMaxFunctionDefs = TTF_4BytesToINT(0, 0, maxpBytes(22), maxpBytes(23), 0)
+        maxpMaxFunctionDefs = TTF_4BytesToINT(0, 0, maxpBytes(20), maxpBytes(21), 0)
+        maxpMaxInstructionDefs = TTF_4BytesToINT(0, 0, maxpBytes(22), maxpBytes(23), 0)
 
         maxpMaxStackElements = TTF_4BytesToINT(0, 0, maxpBytes(24), maxpBytes(25), 0)
         maxpMaxGlyphInstructionBytes = TTF_4BytesToINT(0, 0, maxpBytes(26), maxpBytes(27), 0)

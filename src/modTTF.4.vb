@@ -364,6 +364,27 @@ Partial Module modTTF
 
     End Sub
 
+    ''' <summary>
+    ''' A head table date (LONGDATETIME) is a big-endian count of seconds since midnight,
+    ''' 1 January 1904. A count past the range of Date gives that starting date.
+    ''' </summary>
+    Private Function TTFdate_MacDate_2_DateObject(ByRef mac8bytes() As Byte) As DateTime
+        Dim hostBytes(7) As Byte
+        Array.Copy(mac8bytes, hostBytes, 8)
+        Array.Reverse(hostBytes)
+        Dim macSeconds As UInt64 = TTF_8BytesToUINT64(hostBytes, 0)
+        Dim macEpoch As New DateTime(1904, 1, 1, 0, 0, 0)
+        If macSeconds > CULng((DateTime.MaxValue - macEpoch).TotalSeconds) Then Return macEpoch
+        Return macEpoch.AddSeconds(macSeconds)
+    End Function
+
+    Private Sub TTFdate_DateObject_2_8bytes(ByVal dateObj As DateTime, ByRef byte0 As Byte, ByRef byte1 As Byte, ByRef byte2 As Byte, ByRef byte3 As Byte, ByRef byte4 As Byte, ByRef byte5 As Byte, ByRef byte6 As Byte, ByRef byte7 As Byte)
+        Dim macSeconds As Int64 = CLng(Math.Floor((dateObj - New DateTime(1904, 1, 1, 0, 0, 0)).TotalSeconds))
+        Dim hostBytes() As Byte = BitConverter.GetBytes(macSeconds)
+        byte0 = hostBytes(7) : byte1 = hostBytes(6) : byte2 = hostBytes(5) : byte3 = hostBytes(4)
+        byte4 = hostBytes(3) : byte5 = hostBytes(2) : byte6 = hostBytes(1) : byte7 = hostBytes(0)
+    End Sub
+
     Private Sub TTF_BoolArray_ToBytes(ByRef inpArrayBools() As Boolean, ByRef retBytes() As Byte)
         'length should be a multiple of 32
         Dim i As Integer
@@ -650,6 +671,63 @@ Partial Module modTTF
                                    ByVal pcltFileName As String, ByVal pcltStrokeWeight As SByte, ByVal pcltWidthType As SByte, _
                                    ByVal pcltSerifStyleType As PCLT_SerifStyle_SerifType, ByVal pcltSerifStyleCharacteristics As PCLT_SerifStyle_Characteristics)
 
+    End Sub
+
+    ''' <summary>
+    ''' Reads the 54-byte PCLT table. The style word holds posture (bits 0-1), width (bits 2-4) and
+    ''' structure (bits 5-9); the type family word holds the vendor (bits 12-15) and the family
+    ''' (bits 0-11); the symbol set word is number * 32 + (terminator letter - 64); the serif style
+    ''' byte holds the serif type (bits 0-5) and its characteristics (bits 6-7).
+    ''' </summary>
+    Public Sub TTF_GetPCLTinfo(ByRef pcltBytes() As Byte, ByRef pcltTableVersion As Double, ByRef pcltFontNum As UInt32, ByRef pcltPitch_Funits As Integer, ByRef pcltXHeight_Funits As Integer, _
+                               ByRef pcltStyleStructure As PCLT_Style_Structure, ByRef pcltStyleWidth As PCLT_Style_Width, _
+                               ByRef pcltStylePosture As PCLT_Style_Posture, ByRef pcltTypeFamily_VendorCode As PCLT_TypeFamily_VendorCode, _
+                               ByRef pcltTypeFamily_FamilyCode As UInt16, ByRef pcltCapHeight_Funits As Integer, _
+                               ByRef pcltSymbolSetNumber As UInt16, ByRef pcltSymbolSetID As Byte, _
+                               ByRef pcltTypeFaceName As String, ByRef pcltCharComplement() As Boolean, _
+                               ByRef pcltFileName As String, ByRef pcltStrokeWeight As SByte, ByRef pcltWidthType As SByte, _
+                               ByRef pcltSerifStyleType As PCLT_SerifStyle_SerifType, ByRef pcltSerifStyleCharacteristics As PCLT_SerifStyle_Characteristics)
+
+        Dim tmp1 As Integer, tmp2 As Integer
+
+        tmp1 = TTF_4BytesToINT(0, 0, pcltBytes(0), pcltBytes(1), 0)
+        tmp2 = TTF_4BytesToINT(0, 0, pcltBytes(2), pcltBytes(3), 0)
+        pcltTableVersion = TTF_FIXEDtoDOUBLE(tmp1, tmp2)
+
+        pcltFontNum = TTF_4BytesToUINT(pcltBytes(4), pcltBytes(5), pcltBytes(6), pcltBytes(7))
+        pcltPitch_Funits = TTF_4BytesToINT(0, 0, pcltBytes(8), pcltBytes(9), 0)
+        pcltXHeight_Funits = TTF_4BytesToINT(0, 0, pcltBytes(10), pcltBytes(11), 0)
+
+        tmp1 = TTF_4BytesToINT(0, 0, pcltBytes(12), pcltBytes(13), 0)
+        pcltStylePosture = CType(tmp1 And &H3, PCLT_Style_Posture)
+        pcltStyleWidth = CType((tmp1 \ 4) And &H7, PCLT_Style_Width)
+        pcltStyleStructure = CType((tmp1 \ 32) And &H1F, PCLT_Style_Structure)
+
+        tmp1 = TTF_4BytesToINT(0, 0, pcltBytes(14), pcltBytes(15), 0)
+        pcltTypeFamily_VendorCode = CType(tmp1 \ 4096, PCLT_TypeFamily_VendorCode)
+        pcltTypeFamily_FamilyCode = CUShort(tmp1 And &HFFF)
+
+        pcltCapHeight_Funits = TTF_4BytesToINT(0, 0, pcltBytes(16), pcltBytes(17), 0)
+
+        tmp1 = TTF_4BytesToINT(0, 0, pcltBytes(18), pcltBytes(19), 0)
+        pcltSymbolSetNumber = CUShort(tmp1 \ 32)
+        pcltSymbolSetID = CByte((tmp1 And &H1F) + 64)
+
+        pcltTypeFaceName = RTrim(Replace(ArrayB_GetString(pcltBytes, 20, 16), vbNullChar, ""))
+
+        'characterComplement: 64 bits, big-endian
+        Dim hostBytes(7) As Byte
+        Array.Copy(pcltBytes, 36, hostBytes, 0, 8)
+        Array.Reverse(hostBytes)
+        TTF_BoolArray_FromULONG(TTF_8BytesToUINT64(hostBytes, 0), pcltCharComplement)
+
+        pcltFileName = RTrim(Replace(ArrayB_GetString(pcltBytes, 44, 6), vbNullChar, ""))
+
+        pcltStrokeWeight = TTF_ByteToSByte(pcltBytes(50))
+        pcltWidthType = TTF_ByteToSByte(pcltBytes(51))
+
+        pcltSerifStyleType = CType(pcltBytes(52) And &H3F, PCLT_SerifStyle_SerifType)
+        pcltSerifStyleCharacteristics = CType(pcltBytes(52) \ 64, PCLT_SerifStyle_Characteristics)
     End Sub
     Private Function TTF_ByteToSByte(ByVal inpByte As Byte) As SByte
         Dim tmpSByte As SByte : tmpSByte = 0

@@ -138,7 +138,7 @@ Partial Module modTTF
                                          0, _
                                          0, _
                                          0, _
-                                         0, 0, 0)
+                                         0, 0)
 
                 Case TTF_HEAD
                     'define info for HEAD table

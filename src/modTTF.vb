@@ -57,7 +57,7 @@ Partial Module modTTF
     Private Const TTF_NAME As String = "name"
     Private Const TTF_POST As String = "post"
     Private Const TTF_OS2 As String = "OS/2"
-    Private Const TTF_CVT As String = "CVT "
+    Private Const TTF_CVT As String = "cvt "
     Private Const TTF_EBDT As String = "EBDT"
     Private Const TTF_EBLC As String = "EBLC"
     Private Const TTF_EBSC As String = "EBSC"
