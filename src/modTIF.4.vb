@@ -162,7 +162,7 @@ WRITE_ERROR:
     Public Function TIF_BuildFileHeaderStr_LZW_8bitGray(ByVal imgWidth As Integer, ByVal imgHeight As Integer, _
                            ByVal imgDPIx As Integer, ByVal imgDPIy As Integer, _
                            ByVal imgBitDepth As Integer, ByVal imgNumBytes As Integer) As String
-        Dim FieldCnt As Integer = 15
+        Dim FieldCnt As Integer = 14
         Dim curFieldNum As Integer = 0
         Dim writeLayer2 As Boolean = False
         Dim Layer1Pos As Integer = 9
@@ -253,7 +253,6 @@ WRITE_ERROR:
         SBR(1) = 1
         ' Page 0 of 1 total.
         Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, writeLayer2)
-        curFieldNum += 1
 
         'NextIFD   (=no more Image-Directories)
         Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, writeLayer2)
