@@ -288,6 +288,7 @@ Module modPFA
             ReDim CharBuffer(0 To 0)
             Dim CharStr As String = ""
             Dim CharNum As Integer = 0
+            q = 0   'no charstring pending (q held the place of the header's first line feed)
 
             For i = 0 To BodyLen - 1
                 ByteVal = PFA_DecryptByte(InpByteArrayB(i), R_decr)
@@ -795,7 +796,7 @@ Module modPFA
         Dim fontName As String
         Dim lastCharIdx As Integer
         Dim pfaStream As System.IO.Stream = Nothing
-        pfaStream = New System.IO.FileStream("C:\CHZ200.PFA", System.IO.FileMode.Create)
+        pfaStream = New System.IO.MemoryStream()
         ReDim pfbBytes(0 To CInt(pfbStream.Length - 1))
         pfbStream.Position = 0
         pfbStream.Read(pfbBytes, 0, pfbBytes.Length)
@@ -912,7 +913,6 @@ Module modPFA
         ReDim pfmExtentTableBytes(0 To k * 2 - 1)
         ExtPos = 0
         For i = bFirstChar To bFirstChar + k - 1
-            If charNames(i) = "" Then Continue For
             If i < bCprx Then
                 j = charWidths(i)
             Else
