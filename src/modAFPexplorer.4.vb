@@ -247,6 +247,9 @@ Partial Module modAFPexplorer
         If AFPexp_IsDoingCmdLineExport Then Exit Sub
 
         frmMain.Text = "AFPexplorer - " & AFPexp_FileTitle
+        ' Until a list was saved, its size is the 9 names that AFPexp_Initialize sets.
+        If AFPexp_MaxMRU < 1 Then AFPexp_MaxMRU = 9
+        ReDim Preserve AFPexp_MRUfileNames(AFPexp_MaxMRU - 1)
         Form_AddMRUitem(AFPexp_MRUfileNames, theFileName)
         Form_SaveMRUList("AFPexplorer", AFPexp_MRUfileNames, AFPexp_MaxMRU)
         AFPexp_UpdateMRUList()
@@ -291,8 +294,7 @@ Partial Module modAFPexplorer
 
         If AFPexp_FileName = "" Or AFPexp_FileFieldCount < 1 Or AFPexp_IsDoingCmdLineExport Then Exit Sub
 
-        ' An offset inside the field gives that field's number (see AFPexp_FindFieldNumber).
-        If fieldNum = -1 Then fieldNum = AFPexp_FindFieldNumber(startOffset + 1)
+        If fieldNum = -1 Then fieldNum = AFPexp_FindFieldNumber(startOffset)
         If fieldNum > AFPexp_FileFieldCount - 1 Then fieldNum = AFPexp_FileFieldCount - 1
         If fieldNum < 0 Then fieldNum = 0
         If fieldNum = AFPexp_TopFieldNum Then Exit Sub
@@ -794,8 +796,8 @@ Partial Module modAFPexplorer
                 ' Find exact number within the 100-field range
                 For ii = 0 To 99
 
-                    ' Are we at offset yet?
-                    If setOffset >= fieldOffset Then
+                    ' Are we past the offset yet? The field before is the one holding it
+                    If setOffset > fieldOffset Then
 
                         ' Yes, then return the field number
                         AFPexp_FindFieldNumber = (i - 1) * 100 + (ii - 1)
@@ -835,8 +837,8 @@ Partial Module modAFPexplorer
             setOffset = AFPexp_FileFieldOffsets100(UBound(AFPexp_FileFieldOffsets100))
             For ii = 0 To 99
 
-                ' Are we at the start field offset yet?
-                If setOffset >= fieldOffset Then
+                ' Are we past the offset yet?
+                If setOffset > fieldOffset Then
                     ' Yes, set the return number as last
                     AFPexp_FindFieldNumber = (i - 1) * 100 + (ii - 1)
 
