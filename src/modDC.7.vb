@@ -400,12 +400,15 @@ Partial Module modDC
     End Function
 
     Public Function hDC_DrawImageDataS_Raster_BitString(ByVal imageDC As IntPtr, ByRef rasterBits As String, ByVal rasterWidth As Integer, ByVal rasterHeight As Integer, ByVal rasterBitDepth As Integer, ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal rasterRotation As Integer, ByRef ColorTable() As Integer, ByVal PadRowTo_Bits As Integer, ByVal rasterTransparentColor As Integer, ByVal resumeFromPreviousXY As Boolean, Optional ByVal onlyDraw1bits As Boolean = False) As Boolean
-        ' rasterBits holds one "0" or "1" character per bit; they are packed 8 to a byte, first bit
-        ' in bit 7, exactly as they come.
+        ' rasterBits holds one "0" or "1" character per pixel, rasterWidth to a row; each row is
+        ' packed from bit 7 of a new byte.
         Dim numBits As Integer = Len(rasterBits)
-        Dim rasterBytes((numBits + 7) \ 8 - 1) As Byte
+        Dim rowBytes As Integer = (rasterWidth + 7) \ 8
+        Dim rasterBytes(rowBytes * ((numBits + rasterWidth - 1) \ rasterWidth) - 1) As Byte
+        Dim bytePos As Integer
         For i As Integer = 0 To numBits - 1
-            If rasterBits.Chars(i) = "1"c Then rasterBytes(i \ 8) = rasterBytes(i \ 8) Or CByte(128 >> (i Mod 8))
+            bytePos = (i \ rasterWidth) * rowBytes + (i Mod rasterWidth) \ 8
+            If rasterBits.Chars(i) = "1"c Then rasterBytes(bytePos) = rasterBytes(bytePos) Or CByte(128 >> ((i Mod rasterWidth) Mod 8))
         Next
         Return hDC_DrawImageBytes_Raster(imageDC, rasterBytes, rasterBytes.Length, rasterWidth, rasterHeight, rasterBitDepth, dcXoffset, dcYoffset, rasterRotation, ColorTable, PadRowTo_Bits, rasterTransparentColor, resumeFromPreviousXY, onlyDraw1bits)
     End Function
@@ -413,7 +416,7 @@ Partial Module modDC
     ''' <summary>
     ''' Draws uncompressed raster data, rows top-down and pixels left to right, first pixel in the
     ''' high bits. Depths up to 8 index ColorTable (COLORREF values); 24 is three bytes R, G, B.
-    ''' Each row is padded to a multiple of PadRowTo_Bits bits (0: no padding). The raster is
+    ''' Each row is padded to a multiple of PadRowTo_Bits bits (0: to a byte). The raster is
     ''' turned clockwise by rasterRotation (0, 90, 180, 270) onto the DC at the offsets. Pixels of
     ''' rasterTransparentColor, and with onlyDraw1bits the pixels of value 0, are not drawn. With
     ''' resumeFromPreviousXY, data that follows on an unfinished raster on the same DC goes on
@@ -423,6 +426,7 @@ Partial Module modDC
         If rasterWidth < 1 OrElse rasterHeight < 1 Then Return False
         If rasterBitDepth < 1 Then rasterBitDepth = 1
         If rasterNumBytes > rasterBytes.Length Then rasterNumBytes = rasterBytes.Length
+        If PadRowTo_Bits < 1 Then PadRowTo_Bits = 8
 
         Dim currX As Integer = 0
         Dim currY As Integer = 0
@@ -477,7 +481,7 @@ Partial Module modDC
                 runStart = -1
                 currX = 0
                 currY += 1
-                If PadRowTo_Bits > 0 AndAlso (bitPos - rowStartBit) Mod PadRowTo_Bits <> 0 Then bitPos += PadRowTo_Bits - (bitPos - rowStartBit) Mod PadRowTo_Bits
+                If (bitPos - rowStartBit) Mod PadRowTo_Bits <> 0 Then bitPos += PadRowTo_Bits - (bitPos - rowStartBit) Mod PadRowTo_Bits
                 rowStartBit = bitPos
             End If
         Loop
