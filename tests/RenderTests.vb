@@ -202,4 +202,18 @@ Public Class RenderTests
         modDC.hDC_Destroy(dc)
     End Sub
 
+    <Fact>
+    Public Sub RL4_RunsAlternateFromWhite_AndAFullRowMovesOn()
+        ' row 0: white 2 (0001), black 3 (0010), white 3 (0010); row 1: white 1 (0000), black 7 (0110)
+        Dim rl4 = BitsToBytes("0001 0010 0010  0000 0110 0000")
+        Dim dc = modDC.hDC_Create(8, 2, 24, RGB(255, 255, 255), True)
+        Dim rl4Data As String = ""
+        For Each b In rl4
+            rl4Data &= Chr(b)
+        Next
+        modDC.hDC_DrawImageDataS_RL4(dc, rl4Data, 8, 2, 0, 0, 0, False, 0, False)
+        Assert.Equal({"..###...", ".#######"}, DCrows(dc, 8, 2))
+        modDC.hDC_Destroy(dc)
+    End Sub
+
 End Class
