@@ -519,7 +519,7 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
         AFP2DC_CurrFileState.afpFileNumber = afpFileNumber
         AFP2DC_CurrFileState.startFieldType = pvtCurrAFPobjType
         If colorForSpot = -1 Then
-            AFP2DC_CurrFileState.colorForSpot = ColorTranslator.FromOle(modAFP.AFP_ColorCode2ColorRGB(8, 0, 0, 0))
+            AFP2DC_CurrFileState.colorForSpot = ColorTranslator.FromOle(modAFP.AFP_ColorCode2ColorRGB(&H10, 0, 0, 0))
         Else
             AFP2DC_CurrFileState.colorForSpot = ColorTranslator.FromOle(colorForSpot)
         End If
