@@ -603,7 +603,7 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
                 Case &HD3A8EB 'BBC: bar code, drawn straight onto the image
                     AFP2DC_DrawBBC_3(afpFileNumber, afpFileOffset, afpFileSize, pgImage, imageDPIx, imageDPIy, PageDPIx, PageDPIy, bbcBytesRead)
                     objBytesRead = CInt(bbcBytesRead)
-                Case &HD3AF5F, &HD3AFD8 'IPS, IPO: a page segment or an overlay from the resources, at its position
+                Case &HD3AF5F, &HD3AFD8 'IPS, IPO: a page segment or an overlay from the resources, at its origin
                     Dim incData(sfLen - 1) As Byte
                     FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, incData)
                     If sfType = &HD3AF5F Then
@@ -611,7 +611,25 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
                     Else
                         modAFP.AFP_GetIPOinfo_Bytes(incData, sfLen, resName, posX, posY, posRot)
                     End If
-                    If modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, resName, resFile, resOffset, 0, ExternalResourcePaths, False, If(sfType = &HD3AF5F, &H5F, &HDF)) AndAlso resOffset > 0 Then
+                    If modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, resName, resFile, resOffset, 0, ExternalResourcePaths, False, If(sfType = &HD3AF5F, &HFB, &HFC)) AndAlso resOffset > 0 Then
+                        AFP2DC_GDIplus_DrawResource(resFile, resOffset, afpFileName, afpFileNumber, pgImage, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy,
+                                                    imageOffsetX + CInt(posX * imageDPIx / PageDPIx), imageOffsetY + CInt(posY * imageDPIy / PageDPIy), ExternalResourcePaths)
+                    End If
+                Case &HD3AFC3 'IOB: a data object or page segment from the resources, at the object area position
+                    Dim iobData(sfLen - 1) As Byte
+                    Dim iobType As Integer, iobXrot As Integer, iobYrot As Integer, iobW As Integer, iobH As Integer, iobCX As Integer, iobCY As Integer
+                    Dim iobDPIx As Integer, iobDPIy As Integer, iobOffset As Long, iobPaginated As Boolean, iobTypeOID As String = "", iobRGB As Integer
+                    FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, iobData)
+                    modAFP.AFP_GetIOBinfo_Bytes(iobData, sfLen, resName, iobType, posX, posY, iobXrot, iobYrot, iobW, iobH, iobCX, iobCY, iobDPIx, iobDPIy, iobOffset, iobPaginated, iobTypeOID, iobRGB)
+                    ' the IOB object type as a resource type: page segment, graphics, bar code, image, object container
+                    Dim iobResType As Integer = iobType
+                    Select Case iobType
+                        Case &H5F : iobResType = &HFB
+                        Case &HBB : iobResType = &H3
+                        Case &HEB : iobResType = &H5
+                        Case &HFB : iobResType = &H6
+                    End Select
+                    If modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, resName, resFile, resOffset, 0, ExternalResourcePaths, False, iobResType) AndAlso resOffset > 0 Then
                         AFP2DC_GDIplus_DrawResource(resFile, resOffset, afpFileName, afpFileNumber, pgImage, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy,
                                                     imageOffsetX + CInt(posX * imageDPIx / PageDPIx), imageOffsetY + CInt(posY * imageDPIy / PageDPIy), ExternalResourcePaths)
                     End If
