@@ -172,11 +172,9 @@ Partial Module modAFPexplorer
 
         AFPexp_CloseFile()
 
+        ' A file that is not AFP, IPDS, PCL or DMF is not opened.
         AFPexp_FileTypeString = AFPexp_GetFileTypeString(theFileName)
-        If AFPexp_FileTypeString = "" Then
-            If Not AFPexp_IsDoingCmdLineExport Then MsgBox("Unable to read '" & theFileName & "' as an AFP, IPDS, PCL or DMF file.", MsgBoxStyle.Exclamation, "AFPexplorer")
-            Exit Sub
-        End If
+        If AFPexp_FileTypeString = "" Then Exit Sub
 
         ' Opened for editing where possible; otherwise read-only, and the edit menus are disabled.
         AFPexp_FileIsReadOnly = False
@@ -240,9 +238,18 @@ Partial Module modAFPexplorer
         Loop
         AFPexp_IsCounting = False
 
+        ' A DMF file lists its pages in its header.
+        If AFPexp_FileTypeString = "DMF" Then
+            Dim dmfFPs() As Integer = {0}
+            modDMF.DMFfile_ReadHeaderInfo(AFPexp_FileName, fieldLen, AFPexp_FilePageOffsets, dmfFPs, AFPexp_FilePageCount, AFPexp_FileNumber)
+        End If
+
         If AFPexp_IsDoingCmdLineExport Then Exit Sub
 
         frmMain.Text = "AFPexplorer - " & AFPexp_FileTitle
+        ' Until a list was saved, its size is the 9 names that AFPexp_Initialize sets.
+        If AFPexp_MaxMRU < 1 Then AFPexp_MaxMRU = 9
+        ReDim Preserve AFPexp_MRUfileNames(AFPexp_MaxMRU - 1)
         Form_AddMRUitem(AFPexp_MRUfileNames, theFileName)
         Form_SaveMRUList("AFPexplorer", AFPexp_MRUfileNames, AFPexp_MaxMRU)
         AFPexp_UpdateMRUList()
@@ -257,8 +264,7 @@ Partial Module modAFPexplorer
         Select Case AFPexp_FileTypeString
             Case "AFP" : Return fieldType = &HD3A8AF
             Case "IPDS" : Return fieldType = IPDS_BP
-            Case "PCL" : Return machineCode = "FF"
-            Case "DMF" : Return fieldType = -1
+            Case "PCL" : Return machineCode = "PAGE_FF"
         End Select
         Return False
     End Function
@@ -266,7 +272,7 @@ Partial Module modAFPexplorer
     Private Function AFPexp_IsDocumentStart(ByVal fieldType As Integer, ByVal machineCode As String) As Boolean
         Select Case AFPexp_FileTypeString
             Case "AFP" : Return fieldType = &HD3A8A8
-            Case "PCL" : Return machineCode = "E"
+            Case "PCL" : Return machineCode = "JOB_Reset"
             Case "DMF" : Return fieldType = -1
         End Select
         Return False
@@ -288,8 +294,7 @@ Partial Module modAFPexplorer
 
         If AFPexp_FileName = "" Or AFPexp_FileFieldCount < 1 Or AFPexp_IsDoingCmdLineExport Then Exit Sub
 
-        ' An offset inside the field gives that field's number (see AFPexp_FindFieldNumber).
-        If fieldNum = -1 Then fieldNum = AFPexp_FindFieldNumber(startOffset + 1)
+        If fieldNum = -1 Then fieldNum = AFPexp_FindFieldNumber(startOffset)
         If fieldNum > AFPexp_FileFieldCount - 1 Then fieldNum = AFPexp_FileFieldCount - 1
         If fieldNum < 0 Then fieldNum = 0
         If fieldNum = AFPexp_TopFieldNum Then Exit Sub
@@ -791,8 +796,8 @@ Partial Module modAFPexplorer
                 ' Find exact number within the 100-field range
                 For ii = 0 To 99
 
-                    ' Are we at offset yet?
-                    If setOffset >= fieldOffset Then
+                    ' Are we past the offset yet? The field before is the one holding it
+                    If setOffset > fieldOffset Then
 
                         ' Yes, then return the field number
                         AFPexp_FindFieldNumber = (i - 1) * 100 + (ii - 1)
@@ -832,8 +837,8 @@ Partial Module modAFPexplorer
             setOffset = AFPexp_FileFieldOffsets100(UBound(AFPexp_FileFieldOffsets100))
             For ii = 0 To 99
 
-                ' Are we at the start field offset yet?
-                If setOffset >= fieldOffset Then
+                ' Are we past the offset yet?
+                If setOffset > fieldOffset Then
                     ' Yes, set the return number as last
                     AFPexp_FindFieldNumber = (i - 1) * 100 + (ii - 1)
 
