@@ -6,7 +6,7 @@ Partial Class clsAFP
     Private Function AFPobj_FieldData(ByVal fileNumber As Long, ByRef fieldRef As AFPobj_FieldRef) As Byte()
         Dim fieldBytes() As Byte = AFPobj_FieldBytes(fileNumber, fieldRef)
         Dim s As Integer = AFPobj_DataStart(fieldBytes)
-        Dim fieldData(Math.Max(fieldBytes.Length - s, 0) - 1) As Byte
+        Dim fieldData(Math.Max(AFPobj_DataEnd(fieldBytes) - s, 0) - 1) As Byte
         Array.Copy(fieldBytes, s, fieldData, 0, fieldData.Length)
         Return fieldData
     End Function
@@ -167,11 +167,10 @@ Partial Class clsAFP
                 Case &HD38C89 : If theFont.FNI Is Nothing Then theFont.FNI = AFPobj_FieldData(fNum, fr)
                 Case &HD3A289 : theFont.FNM.AddRange(AFPobj_FieldData(fNum, fr))
                 Case &HD3EE89
-                    Dim firstBytes(0) As Byte
-                    FileNum_Binary_GetBytes(fNum, fr.Offset, 1, firstBytes)
-                    Dim s As Integer = If(firstBytes(0) = &H5A, 9, 8)
+                    Dim fngBytes() As Byte = AFPobj_FieldBytes(fNum, fr)
+                    Dim s As Integer = AFPobj_DataStart(fngBytes)
                     theFont.FNGstarts.Add(fr.Offset + s)
-                    theFont.FNGlengths.Add(fr.Length - s)
+                    theFont.FNGlengths.Add(AFPobj_DataEnd(fngBytes) - s)
             End Select
         Next
         If theFont.FNI Is Nothing Then theFont.FNI = New Byte() {}
@@ -190,14 +189,14 @@ Partial Class clsAFP
 
     ''' <summary>What the font character set at afpFileOffset (its BFN or BRS) holds: the typeface
     ''' (FND, EBCDIC), resolution, pattern technology (5 raster, 30 CID-keyed, 31 Type 1), largest
-    ''' character box, unit bases and number of characters (FNC, FNI), file offset of the
-    ''' pattern data, name (BFN), underscore and largest ascender and descender (FNP), nominal
+    ''' character box and unit bases (FNC), file offset of the pattern data (FNG), number of
+    ''' characters (FNI), name (BFN), underscore and largest ascender and descender (FNP), nominal
     ''' vertical size (FND, in its units), space increment and the uniform character increment and
     ''' baseline offset when the font has them (FNO, else 0), index of the space character SP010000
     ''' (-1 when none), number of patterns (FNM), character set and typeface IDs (FND).
     ''' retFontOK tells that the font was read to its EFN.</summary>
     Public Function AFPread_GetObjectInfo_BFN(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByRef retTypeFaceName As String, ByRef retDPIx As Integer, ByRef retDPIy As Integer, ByRef retTechnology As Byte,
-                                              ByRef retMaxBoxW As Integer, ByRef retMaxBoxH As Integer, ByRef retXunitBase As Integer, ByRef retYunitBase As Integer, ByRef retNumChars As Integer, ByRef retPatternDataOffset As Long, ByRef retCharSetName As String,
+                                              ByRef retMaxBoxW As Integer, ByRef retMaxBoxH As Integer, ByRef retXunitBase As Integer, ByRef retYunitBase As Integer, ByRef retPatternDataOffset As Long, ByRef retNumChars As Integer, ByRef retCharSetName As String,
                                               ByRef retULpos As Integer, ByRef retULwidth As Double, ByRef retMaxAscender As Integer, ByRef retMaxDescender As Integer, ByRef retNomVSize As Double,
                                               ByRef retSpaceCharInc As Integer, ByRef retUniformCharInc As Integer, ByRef retSpaceCharIndex As Integer, ByRef retUniformBLoffset As Integer, ByRef retNumPatterns As Integer,
                                               ByRef retGCSGID As Integer, ByRef retFGID As Integer, Optional ByVal openFileNumber As Long = -1, Optional ByRef retFontOK As Boolean = False) As Boolean

@@ -16,8 +16,6 @@ Partial Class clsAFP
         Public IDESize As Integer = -1                      'IDE Size Parameter (X'96')
         Public BandBits As Integer() = Nothing              'Band Image Parameter (X'98')
         Public ColorModel As Integer = -1                   'IDE Structure Parameter (X'9B')
-        Public ColorCode As Integer = -1                    'Set Bilevel Image Color (X'F6')
-        Public ColorRGB As Integer = -1                     'Set Extended Bilevel Image Color (X'F4')
         Public TileX As Integer, TileY As Integer           'Tile Position (X'B5')
         Public TileW As Integer, TileH As Integer           'Tile Size (X'B6')
         Public Data As New List(Of Byte())                  'Image Data (X'FE92') segments
@@ -99,15 +97,6 @@ Partial Class clsAFP
                     End If
                 Case &H9B 'IDE Structure
                     If ln >= 2 Then curr.ColorModel = d(s + 1)
-                Case &HF6 'Set Bilevel Image Color
-                    If ln >= 4 Then curr.ColorCode = CInt(AFPobj_U(d, s + 2, 2))
-                Case &HF4 'Set Extended Bilevel Image Color: area, reserved, colour space, 4 reserved, 4 component sizes, values
-                    If ln >= 14 AndAlso d(s + 2) = 1 AndAlso d(s + 7) = 8 Then
-                        curr.ColorRGB = RGB(d(s + 11), d(s + 12), d(s + 13))
-                    ElseIf ln >= 15 AndAlso d(s + 2) = 4 AndAlso d(s + 7) = 8 Then
-                        Dim k As Double = 1 - d(s + 14) / 255.0
-                        curr.ColorRGB = RGB(CInt((255 - d(s + 11)) * k), CInt((255 - d(s + 12)) * k), CInt((255 - d(s + 13)) * k))
-                    End If
                 Case &H8C 'Begin Tile
                     Dim tile As New AFPobj_IocaPart
                     tile.Parent = curr
@@ -186,7 +175,8 @@ Partial Class clsAFP
         Dim fieldBytes As List(Of Byte()) = Nothing
         Dim nextOffset As Long
         Dim image As AFPobj_IocaPart = AFPobj_ReadIOCA(afpFileName, afpFileOffset, openFileNumber, fields, fieldBytes, nextOffset)
-        Dim descPos As Integer, colorSpace As Integer, funcSet As Integer, mapping As Integer
+        Dim descPos As Integer, colorSpace As Integer, funcSet As Integer, mapping As Byte
+        Dim bilevelSpace As Byte, bilevelColor As List(Of Integer) = Nothing
         If fields.Count = 0 OrElse fields(0).FieldType <> &HD3A8FB Then Return False
         retName = AFPobj_FieldName(fieldBytes(0))
         For i As Integer = 0 To fields.Count - 1
@@ -196,11 +186,9 @@ Partial Class clsAFP
                 Case &HD3AC6B 'OBP
                     AFP_GetOBPinfo_Bytes(fieldBytes(i), retAreaXpos, retAreaYpos, retAreaXrot, retAreaYrot, retContentXpos, retContentYpos, retContentXrot, retContentYrot, 0)
                 Case &HD3ABFB 'MIO
-                    mapping = -1
-                    AFP_GetMIOinfo_Bytes(fieldBytes(i), fields(i).Length, mapping)
-                    If mapping >= 0 And mapping <= 255 Then retMappingOption = CByte(mapping)
-                Case &HD3A6FB 'IDD
-                    AFP_GetIDDinfo_Bytes(fieldBytes(i), fields(i).Length, retImageWidth, retImageHeight, retImageDPIx, retImageDPIy, funcSet, colorSpace)
+                    If AFP_GetMIOinfo_Bytes(fieldBytes(i), fields(i).Length, mapping) Then retMappingOption = mapping
+                Case &HD3A6FB 'IDD, with the colour of a bilevel image
+                    AFP_GetIDDinfo_Bytes(fieldBytes(i), fields(i).Length, retImageWidth, retImageHeight, retImageDPIx, retImageDPIy, funcSet, bilevelSpace, bilevelColor)
             End Select
         Next
         If retImageWidth = 0 And image.HSize > 0 Then
@@ -209,11 +197,15 @@ Partial Class clsAFP
         If retImageDPIx = 0 And image.HRes > 0 Then
             retImageDPIx = image.HRes : retImageDPIy = image.VRes
         End If
+        ' Standard OCA colour (X'40', two bytes), RGB (1) or CMYK (4) of 8-bit components; else black.
         retColorRGB = 0
-        If image.ColorRGB <> -1 Then
-            retColorRGB = image.ColorRGB
-        ElseIf image.ColorCode <> -1 Then
-            retColorRGB = AFP_ColorCode2ColorRGB(image.ColorCode, 0, 0, 0)
+        If bilevelSpace = &H40 Then
+            retColorRGB = AFP_ColorCode2ColorRGB(bilevelColor(0) * 256 + bilevelColor(1), 0, 0, 0)
+        ElseIf bilevelSpace = 1 Then
+            retColorRGB = RGB(bilevelColor(0) And 255, bilevelColor(1) And 255, bilevelColor(2) And 255)
+        ElseIf bilevelSpace = 4 Then
+            Dim k As Double = 1 - (bilevelColor(3) And 255) / 255.0
+            retColorRGB = RGB(CInt((255 - (bilevelColor(0) And 255)) * k), CInt((255 - (bilevelColor(1) And 255)) * k), CInt((255 - (bilevelColor(2) And 255)) * k))
         End If
         retNumTiles = image.Tiles.Count
         retNumBands = If(image.BandBits Is Nothing, 0, image.BandBits.Length)

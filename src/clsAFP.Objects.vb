@@ -61,10 +61,25 @@ Partial Class clsAFP
         Return fieldBytes
     End Function
 
-    ''' <summary>Index of the first data byte of a field read whole: 9 after X'5A', else 8.</summary>
+    ''' <summary>Index of the first data byte of a field read whole: 9 after X'5A', else 8, past
+    ''' the extension when the flag byte announces one (X'80').</summary>
     Private Function AFPobj_DataStart(ByRef fieldBytes() As Byte) As Integer
-        If fieldBytes(0) = &H5A Then Return 9
-        Return 8
+        Dim s As Integer = If(fieldBytes(0) = &H5A, 9, 8)
+        If fieldBytes.Length > s AndAlso (fieldBytes(s - 3) And &H80) <> 0 Then s = s + fieldBytes(s)
+        Return s
+    End Function
+
+    ''' <summary>Index after the last data byte, before the padding when the flag byte announces
+    ''' it (X'08': its length in the last byte, or, when that is 0, in the two bytes before).</summary>
+    Private Function AFPobj_DataEnd(ByRef fieldBytes() As Byte) As Integer
+        Dim e As Integer = fieldBytes.Length
+        Dim s As Integer = AFPobj_DataStart(fieldBytes)
+        If (fieldBytes(If(fieldBytes(0) = &H5A, 6, 5)) And &H8) <> 0 AndAlso e > s Then
+            Dim padLen As Integer = fieldBytes(e - 1)
+            If padLen = 0 AndAlso e - 3 >= s Then padLen = CInt(fieldBytes(e - 3)) * 256 + fieldBytes(e - 2)
+            e = Math.Max(s, e - padLen)
+        End If
+        Return e
     End Function
 
     Private Function AFPobj_IsBegin(ByVal fieldType As Integer) As Boolean
@@ -178,10 +193,11 @@ Partial Class clsAFP
 #Region "Pages"
 
     ''' <summary>Size (in its own units) and resolution (units per inch) of the page or object
-    ''' whose Begin field is at afpFileOffset: a page or overlay from its PGD, a page segment
-    ''' from the objects it holds, an image, graphics, bar code or object container from its OBD
-    ''' (an image without one from its IDD), an IM image from its IID and cells. The name is the
-    ''' Begin field's. Returns False (sizes 0) when there is none.</summary>
+    ''' whose Begin field is at afpFileOffset: a page or overlay from its PGD; a data object, which
+    ''' the renderer draws at its place, from the origin to the far side of its area (OBP and OBD;
+    ''' an image without OBD from its IDD; an IM image from IOC, IID and cells); a page segment
+    ''' as far as its objects reach. The name is the Begin field's. Returns False (sizes 0) when
+    ''' there is none.</summary>
     Public Function AFPread_GetPageDimensions(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retDPIx As Integer, ByRef retDPIy As Integer, Optional ByRef retPageName As String = "", Optional ByVal ExternalResourcePaths As String = "", Optional ByVal openFileNumber As Long = -1) As Boolean
         Dim fNum As Long, opened As Boolean
         Dim found As Boolean = False
@@ -199,7 +215,8 @@ Partial Class clsAFP
         Dim fields As List(Of AFPobj_FieldRef) = Nothing
         Dim nextOffset As Long
         Dim fieldBytes() As Byte
-        Dim colorSpace As Integer, descPos As Integer
+        Dim colorSpace As Integer, descPos As Integer, colorSpaceB As Byte
+        Dim components As List(Of Integer) = Nothing
         AFPobj_ReadObject(fNum, afpFileOffset, fields, nextOffset)
         If fields.Count = 0 Then Return False
         fieldBytes = AFPobj_FieldBytes(fNum, fields(0))
@@ -209,20 +226,20 @@ Partial Class clsAFP
                 For Each fr As AFPobj_FieldRef In fields
                     If fr.FieldType = &HD3A6AF Then 'PGD
                         fieldBytes = AFPobj_FieldBytes(fNum, fr)
-                        AFP_GetPGDinfo_Bytes(fieldBytes, retWidth, retHeight, retDPIx, retDPIy, colorSpace)
+                        AFP_GetPGDinfo_Bytes(fieldBytes, retWidth, retHeight, retDPIx, retDPIy, colorSpaceB, components)
                         Return True
                     End If
                 Next
             Case &HD3A85F 'BPS: the area that its objects cover
                 Dim depth As Integer = 0
-                Dim objX As Integer, objY As Integer, objW As Integer, objH As Integer, objDx As Integer, objDy As Integer
+                Dim objW As Integer, objH As Integer, objDx As Integer, objDy As Integer, objName As String = ""
                 For i As Integer = 1 To fields.Count - 1
                     If AFPobj_IsBegin(fields(i).FieldType) Then
                         depth = depth + 1
-                        If depth = 1 AndAlso AFPobj_ObjectArea(fNum, fields(i).Offset, objX, objY, objW, objH, objDx, objDy) Then
+                        If depth = 1 AndAlso AFPobj_GetDimensions(fNum, fields(i).Offset, objW, objH, objDx, objDy, objName) Then
                             If retDPIx = 0 Then retDPIx = objDx : retDPIy = objDy
-                            retWidth = Math.Max(retWidth, CInt((objX + objW) * CDbl(retDPIx) / objDx))
-                            retHeight = Math.Max(retHeight, CInt((objY + objH) * CDbl(retDPIy) / objDy))
+                            retWidth = Math.Max(retWidth, CInt(objW * CDbl(retDPIx) / objDx))
+                            retHeight = Math.Max(retHeight, CInt(objH * CDbl(retDPIy) / objDy))
                         End If
                     ElseIf AFPobj_IsEnd(fields(i).FieldType) Then
                         depth = depth - 1
@@ -233,49 +250,32 @@ Partial Class clsAFP
                 Dim x As Integer, y As Integer, objLen As Integer, colorCode As Integer
                 Dim desc As String = ""
                 AFPobj_GetExtents_BII(fNum, afpFileOffset, retWidth, retHeight, retDPIx, retDPIy, x, y, objLen, desc, colorCode)
+                retWidth = retWidth + Math.Max(x, 0)
+                retHeight = retHeight + Math.Max(y, 0)
                 Return retDPIx > 0
             Case &HD3A8FB, &HD3A8BB, &HD3A8EB, &HD3A892 'BIM, BGR, BBC, BOC
                 Dim iddW As Integer, iddH As Integer, iddDx As Integer, iddDy As Integer, funcSet As Integer
+                Dim x As Integer, y As Integer, xRot As Integer, yRot As Integer, cx As Integer, cy As Integer, cxRot As Integer, cyRot As Integer, refSys As Integer
                 For Each fr As AFPobj_FieldRef In fields
                     If fr.FieldType = &HD3A66B AndAlso retDPIx = 0 Then 'OBD
                         fieldBytes = AFPobj_FieldBytes(fNum, fr)
                         AFP_GetOBDinfo_Bytes(fieldBytes, fr.Length, retWidth, retHeight, retDPIx, retDPIy, descPos, colorSpace)
+                    ElseIf fr.FieldType = &HD3AC6B Then 'OBP
+                        fieldBytes = AFPobj_FieldBytes(fNum, fr)
+                        AFP_GetOBPinfo_Bytes(fieldBytes, x, y, xRot, yRot, cx, cy, cxRot, cyRot, refSys)
                     ElseIf fr.FieldType = &HD3A6FB Then 'IDD
                         fieldBytes = AFPobj_FieldBytes(fNum, fr)
-                        AFP_GetIDDinfo_Bytes(fieldBytes, fr.Length, iddW, iddH, iddDx, iddDy, funcSet, colorSpace)
+                        AFP_GetIDDinfo_Bytes(fieldBytes, fr.Length, iddW, iddH, iddDx, iddDy, funcSet, colorSpaceB, components)
                     End If
                 Next
                 If (retWidth = 0 Or retWidth = 65535 Or retDPIx = 0) And iddDx > 0 Then
                     retWidth = iddW : retHeight = iddH : retDPIx = iddDx : retDPIy = iddDy
                 End If
+                retWidth = retWidth + Math.Max(x, 0)
+                retHeight = retHeight + Math.Max(y, 0)
                 Return retDPIx > 0
         End Select
         Return False
-    End Function
-
-    ''' <summary>Position and size of an object of a page segment (OBP and OBD, or IOC and the
-    ''' IM image's extents), with the resolution they are given in.</summary>
-    Private Function AFPobj_ObjectArea(ByVal fNum As Long, ByVal afpFileOffset As Long, ByRef retX As Integer, ByRef retY As Integer, ByRef retW As Integer, ByRef retH As Integer, ByRef retDx As Integer, ByRef retDy As Integer) As Boolean
-        Dim name As String = ""
-        Dim fields As List(Of AFPobj_FieldRef) = Nothing
-        Dim nextOffset As Long
-        Dim xRot As Integer, yRot As Integer, cx As Integer, cy As Integer, cxRot As Integer, cyRot As Integer
-        retX = 0 : retY = 0
-        If Not AFPobj_GetDimensions(fNum, afpFileOffset, retW, retH, retDx, retDy, name) Then Return False
-        If retDx < 1 Or retDy < 1 Then Return False
-        AFPobj_ReadObject(fNum, afpFileOffset, fields, nextOffset)
-        For Each fr As AFPobj_FieldRef In fields
-            If fr.FieldType = &HD3AC6B Then 'OBP
-                Dim fieldBytes() As Byte = AFPobj_FieldBytes(fNum, fr)
-                AFP_GetOBPinfo_Bytes(fieldBytes, retX, retY, xRot, yRot, cx, cy, cxRot, cyRot, 0)
-                Exit For
-            ElseIf fr.FieldType = &HD3A77B Then 'IOC
-                Dim fieldBytes() As Byte = AFPobj_FieldBytes(fNum, fr)
-                AFP_GetIOCinfo_Bytes(fieldBytes, retX, retY, xRot, yRot)
-                Exit For
-            End If
-        Next
-        Return True
     End Function
 
     ''' <summary>What AFPread_GetPageDimensions gives, and the medium map of the page: the one its
