@@ -73,6 +73,7 @@ Partial Class clsAFP
                 ln = d(pos + 1)
                 s = pos + 2
             End If
+            If s > d.Length Then Exit Do
             If s + ln > d.Length Then ln = d.Length - s
             Select Case code
                 Case &H94 'Image Size
