@@ -25,8 +25,13 @@ Partial Class clsAFP
         Public Parent As AFPobj_IocaPart = Nothing
     End Class
 
+    ' The image read last: the renderer asks for its tiles and bands one call at a time.
+    Private AFPobj_IocaKey As String = ""
+    Private AFPobj_IocaImage As AFPobj_IocaPart
+    Private AFPobj_IocaFieldBytes As List(Of Byte())
+
     ''' <summary>Reads the image object at afpFileOffset (BIM, or its BRS): its fields and its IOCA
-    ''' image content.</summary>
+    ''' image content. The image read last is kept and used again while its fields are the same.</summary>
     Private Function AFPobj_ReadIOCA(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByVal openFileNumber As Long, ByRef retFields As List(Of AFPobj_FieldRef), ByRef retFieldBytes As List(Of Byte()), ByRef retNext As Long) As AFPobj_IocaPart
         Dim fNum As Long, opened As Boolean
         Dim ioca As New List(Of Byte)
@@ -36,6 +41,14 @@ Partial Class clsAFP
         If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return New AFPobj_IocaPart
         Try
             AFPobj_ReadObject(fNum, afpFileOffset, retFields, retNext)
+            Dim key As New System.Text.StringBuilder(If(opened, AFPobj_FileKey(afpFileName), afpFileName & "|" & openFileNumber))
+            For Each fr As AFPobj_FieldRef In retFields
+                key.Append("|").Append(fr.Offset).Append(":").Append(Hex(fr.FieldType)).Append(":").Append(fr.Length)
+            Next
+            If key.ToString = AFPobj_IocaKey Then
+                retFieldBytes = AFPobj_IocaFieldBytes
+                Return AFPobj_IocaImage
+            End If
             For Each fr As AFPobj_FieldRef In retFields
                 If fr.FieldType = &HD3EEFB Then 'IPD
                     ioca.AddRange(AFPobj_FieldData(fNum, fr))
@@ -44,10 +57,13 @@ Partial Class clsAFP
                     retFieldBytes.Add(AFPobj_FieldBytes(fNum, fr))
                 End If
             Next
+            AFPobj_IocaImage = AFPobj_ParseIOCA(ioca.ToArray)
+            AFPobj_IocaFieldBytes = retFieldBytes
+            AFPobj_IocaKey = key.ToString
         Finally
             AFPobj_Close(fNum, opened)
         End Try
-        Return AFPobj_ParseIOCA(ioca.ToArray)
+        Return AFPobj_IocaImage
     End Function
 
     Private Function AFPobj_IocaPerInch(ByVal unitBase As Integer, ByVal units As Integer) As Integer
