@@ -263,7 +263,7 @@ Partial Module modAFPexplorer
                     sb.Append(vbTab & param1)
                 Case 120
                     modAFP.PTOCA_GetTBMinfo_Bytes(fieldData, pos, param1, flag)
-                    If flag Then
+                    If Not flag Then
                         sb.Append(vbTab & "Reset BL")
                     Else
                         sb.Append(vbTab & param1)
