@@ -71,7 +71,7 @@ Partial Class clsAFP
 
     ''' <summary>
     ''' Image Encoding Parameter (X'95'): COMPRID (the compression), RECID (X'01' RIDIC, X'03'
-    ''' unpadded RIDIC, X'04' bottom-to-top) and BITORDR (optional, X'01' = bits right to left).
+    ''' bottom-to-top, X'04' unpadded RIDIC) and BITORDR (optional, X'01' = bits right to left).
     ''' </summary>
     Public Sub IOCA_GetIMAGEENCODINGPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retCompression As Byte,
                                                         ByRef retBottomToTop As Boolean, ByRef retBitsRightToLeft As Boolean, ByRef retRIDIC As Boolean)
@@ -79,8 +79,8 @@ Partial Class clsAFP
         Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
         retCompression = CByte(PTOCAdec_Value(iocaData, paramPos, paramCount, 0, 1, False))
         Dim recordingId As Integer = PTOCAdec_Value(iocaData, paramPos, paramCount, 1, 1, False)
-        retRIDIC = (recordingId = &H1 OrElse recordingId = &H3)
-        retBottomToTop = (recordingId = &H4)
+        retRIDIC = (recordingId = &H1 OrElse recordingId = &H4)
+        retBottomToTop = (recordingId = &H3)
         retBitsRightToLeft = (PTOCAdec_Value(iocaData, paramPos, paramCount, 2, 1, False) = &H1)
     End Sub
 

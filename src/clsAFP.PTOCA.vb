@@ -65,7 +65,7 @@ Partial Class clsAFP
     End Function
 
     ' Decodes the colour specification shared by PTOCA SEC and GOCA SPCOL: COLSPCE at offset 1,
-    ' COLSIZE1..4 (bits of each component) at offsets 6..9 and the component values from offset
+    ' COLSIZE1..4 (bits of each component; bytes for highlight colours) at offsets 6..9 and the component values from offset
     ' 10. Gives back the colour space, the component values and the colour as red, green, blue.
     Private Sub PTOCAdec_ColorSpec(ByRef dataBytes() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer, ByRef retColorSpace As Byte,
                                    ByRef retValues() As Integer, ByRef retRed As Integer, ByRef retGreen As Integer, ByRef retBlue As Integer)
@@ -77,6 +77,7 @@ Partial Class clsAFP
         For compIdx = 0 To 3
             compSizes(compIdx) = PTOCAdec_Value(dataBytes, paramPos, paramCount, 6 + compIdx, 1, False)
             Dim compBytes As Integer = (compSizes(compIdx) + 7) \ 8
+            If retColorSpace = &H6 Then compBytes = compSizes(compIdx) ' highlight: sizes in bytes
             If compBytes > 4 Then compBytes = 4
             If compBytes > 0 Then
                 retValues(compIdx) = PTOCAdec_Value(dataBytes, paramPos, paramCount, valueOffset, compBytes, False)

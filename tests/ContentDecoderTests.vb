@@ -53,6 +53,11 @@ Public Class ContentDecoderTests
         Assert.Equal({1, 255, 128, 0, 255, 128, 0}, {space, r, g, bl, c1, c2, c3})
         afp.PTOCA_GetSECinfo_Bytes(B(&H10, &H80, 0, 4, 0, 0, 0, 0, 8, 8, 8, 8, 0, 255, 255, 0), 0, r, g, bl, space, c1, c2, c3, c4)
         Assert.Equal({255, 0, 0}, {r, g, bl})
+        ' Highlight colour: COLSIZE counts bytes; a 50% coverage gives a mid grey.
+        afp.PTOCA_GetSECinfo_Bytes(B(&HF, &H80, 0, 6, 0, 0, 0, 0, 2, 1, 0, 0, 0, 1, 50), 0, r, g, bl, space, c1, c2, c3, c4)
+        Assert.Equal({1, 50, 128, 128}, {c1, c2, r, bl})
+        afp.PTOCA_GetSECinfo_Bytes(B(&HF, &H80, 0, 8, 0, 0, 0, 0, 8, 8, 8, 0, 255, 0, 0), 0, r, g, bl, space, c1, c2, c3, c4) ' CIELAB white
+        Assert.Equal({255, 255, 255}, {r, g, bl})
 
         ' USC/OVS: X'00' ends the function; X'0A' bypasses RMI and space characters.
         Dim enabled, byRMI, byAMI, bySpace As Boolean
