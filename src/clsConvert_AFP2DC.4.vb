@@ -411,29 +411,14 @@ Partial Class clsConvert_AFP2DC
     Private Sub AFP2DC_GetAFPfont_InstallOutline(csFileName As String, csOffset As Long, csFileNumber As Long, ByRef retInstalledInfo As AFP2DC_InstalledFont)
         '========================================================================================================
         ' A Type 1 outline font character set (pattern technology 31) carries its font program (a PFB) in the
-        ' Font Patterns (FNG) fields. Each font object there starts with its total length (4 bytes) and header
-        ' length (2 bytes); the PFB is the object whose data begins with the PFB segment mark 80 01. It is written
-        ' to a temporary .PFB, a .PFM is built for it, and the pair is installed privately under its /FontName.
+        ' Font Patterns (FNG) fields (see PFB_GetFromFontObjects). It is written to a temporary .PFB, a .PFM is
+        ' built for it, and the pair is installed privately under its /FontName.
         '========================================================================================================
         retInstalledInfo = Nothing
-        Dim fngData() As Byte = AFP2DC_GetFieldsData(csFileNumber, csOffset, &HD3EE89, &HD3A989)
-        Dim pfbStart As Integer = -1, pfbLen As Integer = 0
-        Dim objPos As Integer = 0
-        Do While objPos + 8 <= fngData.Length
-            Dim objLen As Integer = (CInt(fngData(objPos)) << 24) Or (CInt(fngData(objPos + 1)) << 16) Or (CInt(fngData(objPos + 2)) << 8) Or fngData(objPos + 3)
-            Dim hdrLen As Integer = (CInt(fngData(objPos + 4)) << 8) Or fngData(objPos + 5)
-            If objLen < 6 Or hdrLen < 6 Or hdrLen >= objLen Or objPos + objLen > fngData.Length Then Exit Do
-            If fngData(objPos + hdrLen) = &H80 And fngData(objPos + hdrLen + 1) = 1 Then
-                pfbStart = objPos + hdrLen
-                pfbLen = objLen - hdrLen
-                Exit Do
-            End If
-            objPos += objLen
-        Loop
-        If pfbStart < 0 Then Exit Sub
+        Dim pfbBytes() As Byte = PFB_GetFromFontObjects(AFP2DC_GetFieldsData(csFileNumber, csOffset, &HD3EE89, &HD3A989))
+        Dim pfbLen As Integer = pfbBytes.Length
+        If pfbLen = 0 Then Exit Sub
 
-        Dim pfbBytes(pfbLen - 1) As Byte
-        Array.Copy(fngData, pfbStart, pfbBytes, 0, pfbLen)
         'the font name stands in the clear-text first segment: /FontName /Name def
         Dim pfbHeader As String = System.Text.Encoding.ASCII.GetString(pfbBytes, 0, Math.Min(pfbLen, 4000))
         Dim nameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(pfbHeader, "/FontName\s*/([^\s/]+)")

@@ -535,6 +535,38 @@ Partial Friend Class frmMain
     End Sub
 
 
+    Private Sub mnuExtractFontToPFMPFBToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExtractFontToPFMPFBToolStripMenuItem.Click
+
+        ' The selected Type 1 font character set keeps its PFB in its font pattern (FNG) fields; it is saved
+        ' as a .PFB, with the .PFM and .PFA built from it beside it.
+        Dim bfnOffset As Long = Val(aFStext(AFPexp_SelLine).Tag)
+        Dim bfnBytes(Val(aFStext(AFPexp_SelLine).Text) - 1) As Byte
+        Dim fontName As String = ""
+        FileNum_Binary_GetBytes(AFPexp_FileNumber, bfnOffset, -1, bfnBytes)
+        modAFP.AFP_GetBFNinfo_Bytes(bfnBytes, fontName)
+        fontName = Trim(modAFP.AFP_ebcdic2ascii_String(fontName))
+
+        Dim fngOffset As Long = bfnOffset
+        Dim fngData() As Byte = Nothing, fngLength As Integer, fngBytesRead As Integer
+        If modAFP.AFPfile_FindFieldByType(AFPexp_FileName, &HD3EE89, fngOffset, AFPexp_FileNumber) = -1 Then Exit Sub
+        modAFP.AFP_GetBlockOfFields_Bytes(AFPexp_FileName, fngOffset, fngData, fngLength, 0, fngBytesRead, AFPexp_FileNumber)
+        ReDim Preserve fngData(fngLength - 1)
+        Dim pfbBytes() As Byte = PFB_GetFromFontObjects(fngData)
+        If pfbBytes.Length = 0 Then Exit Sub
+
+        Dim pfbFile As String = CmDlgDLL_ShowSave("Type 1 Font Files  (*.PFB)", "*.PFB", Me, System.IO.Path.GetDirectoryName(AFPexp_FileName), fontName & ".PFB", True, "Save As...")
+        If pfbFile = "" Then Exit Sub
+        Dim baseName As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(pfbFile), System.IO.Path.GetFileNameWithoutExtension(pfbFile))
+        System.IO.File.WriteAllBytes(pfbFile, pfbBytes)
+        ' PFBfile_BuildPFMfile closes both streams.
+        PFBfile_BuildPFMfile(New System.IO.FileStream(pfbFile, System.IO.FileMode.Open, System.IO.FileAccess.Read), New System.IO.FileStream(baseName & ".PFM", System.IO.FileMode.Create))
+        Using pfbStream As New System.IO.FileStream(pfbFile, System.IO.FileMode.Open, System.IO.FileAccess.Read), pfaStream As New System.IO.FileStream(baseName & ".PFA", System.IO.FileMode.Create)
+            PFBfile_ConvertToPFAfile(pfbStream, pfaStream, False)
+        End Using
+
+    End Sub
+
+
     Private Sub mnuRecentFiles_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuRecentFiles.Click
 
     End Sub

@@ -1201,4 +1201,25 @@ Module modPFA
 #End Region
 
 #End Region
+    ''' <summary>
+    ''' The PFB font program among the font objects of a Type 1 font character set's pattern data (its FNG
+    ''' fields joined): each object starts with its total length (4 bytes) and header length (2 bytes), and
+    ''' the PFB is the object whose data begins with the segment mark 80 01. Empty when there is none.
+    ''' </summary>
+    Friend Function PFB_GetFromFontObjects(ByVal fngData() As Byte) As Byte()
+        Dim objPos As Integer = 0
+        Do While objPos + 8 <= fngData.Length
+            Dim objLen As Integer = (CInt(fngData(objPos)) << 24) Or (CInt(fngData(objPos + 1)) << 16) Or (CInt(fngData(objPos + 2)) << 8) Or fngData(objPos + 3)
+            Dim hdrLen As Integer = (CInt(fngData(objPos + 4)) << 8) Or fngData(objPos + 5)
+            If objLen < 6 Or hdrLen < 6 Or hdrLen >= objLen Or objPos + objLen > fngData.Length Then Exit Do
+            If fngData(objPos + hdrLen) = &H80 And fngData(objPos + hdrLen + 1) = 1 Then
+                Dim pfbBytes(objLen - hdrLen - 1) As Byte
+                Array.Copy(fngData, objPos + hdrLen, pfbBytes, 0, objLen - hdrLen)
+                Return pfbBytes
+            End If
+            objPos += objLen
+        Loop
+        Return New Byte() {}
+    End Function
+
 End Module

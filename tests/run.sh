@@ -6,7 +6,7 @@ dotnet build tests/AFPexplorer.Tests.vbproj -c Release -nologo -v q
 export MONO_IOMAP=all
 out=$(mktemp)
 set +e
-xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
+timeout 1200 xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
     tests/bin/Release/net48/AFPexplorer.Tests.dll -parallel none 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}
 set -e
