@@ -5,7 +5,8 @@ Public Class ContentDecoderTests
         Return values.Select(Function(v) CByte(v)).ToArray()
     End Function
 
-    ' A PTX chain: escape, then each sequence is LENGTH, TYPE (odd = chained), parameters.
+    ' A PTX: an escape, a chain of control sequences (LENGTH, TYPE odd while chained, parameters),
+    ' text, then a second escaped chain; walked with clsAFP's reader as the renderer walks it.
     <Fact>
     Public Sub PTOCA_ChainOfControlSequences_DecodedInOrder()
         Dim afp As New clsAFP
@@ -17,15 +18,19 @@ Public Class ContentDecoderTests
                     &H3, &HF1, &H2,                           ' SCFL 2
                     &H6, &HDB, &HC1, &HC2, &HC3, &HC4,        ' TRN 4 bytes
                     &H7, &HE7, &H1, &H2C, &H0, &H3, &H80,     ' DBR 300 x 3.5
-                    &H4, &HE4, &HFF, &H38)                    ' DIR -200, end of chain
+                    &H4, &HE4, &HFF, &H38,                    ' DIR -200, end of chain
+                    &HC8, &HC9,                               ' text
+                    &H2B, &HD3, &H4, &HD4, &H0, &H1E)         ' RMB 30
         Dim seen As New List(Of String)
-        Dim pos As Integer = 2
+        Dim pos, code, length As Integer, isCS As Boolean
         Dim v1, v2 As Integer
         Do While pos < ptx.Length
-            Select Case ptx(pos + 1) And &HFE
+            afp.AFPfield_ReadControlSequence_Bytes(ptx, pos, code, length, isCS)
+            Select Case code
                 Case &HC6 : afp.PTOCA_GetAMIinfo_Bytes(ptx, pos, v1) : seen.Add("AMI " & v1)
                 Case &HD2 : afp.PTOCA_GetAMBinfo_Bytes(ptx, pos, v1) : seen.Add("AMB " & v1)
                 Case &HC8 : afp.PTOCA_GetRMIinfo_Bytes(ptx, pos, v1) : seen.Add("RMI " & v1)
+                Case &HD4 : afp.PTOCA_GetRMBinfo_Bytes(ptx, pos, v1) : seen.Add("RMB " & v1)
                 Case &HF6 : afp.PTOCA_GetSTOinfo_Bytes(ptx, pos, v1, v2) : seen.Add("STO " & v1 & "," & v2)
                 Case &HF0 : afp.PTOCA_GetSCFLinfo_Bytes(ptx, pos, v1) : seen.Add("SCFL " & v1)
                 Case &HDA
@@ -34,13 +39,11 @@ Public Class ContentDecoderTests
                     seen.Add("TRN " & v1 & ":" & BitConverter.ToString(text))
                 Case &HE6 : afp.PTOCA_GetDBRinfo_Bytes(ptx, pos, v1, v2) : seen.Add("DBR " & v1 & "," & v2)
                 Case &HE4 : afp.PTOCA_GetDIRinfo_Bytes(ptx, pos, v1, v2) : seen.Add("DIR " & v1 & "," & v2)
+                Case Else : If Not isCS Then seen.Add("text " & length)
             End Select
-            pos += ptx(pos)
+            pos += length
         Loop
-        Assert.Equal({"AMI 100", "AMB 200", "RMI -100", "STO 90,180", "SCFL 2", "TRN 4:C1-C2-C3-C4", "DBR 300,3", "DIR -200,0"}, seen.ToArray())
-        ' The reader may also hand on the position of the escape sequence itself.
-        afp.PTOCA_GetAMIinfo_Bytes(ptx, 0, v1)
-        Assert.Equal(100, v1)
+        Assert.Equal({"AMI 100", "AMB 200", "RMI -100", "STO 90,180", "SCFL 2", "TRN 4:C1-C2-C3-C4", "DBR 300,3", "DIR -200,0", "text 2", "RMB 30"}, seen.ToArray())
     End Sub
 
     <Fact>
@@ -140,7 +143,10 @@ Public Class ContentDecoderTests
                 Case &H11 : afp.GOCA_GetSFLWinfo_Bytes(goca, pos, 4, m) : out.Add("SFLW " & m)
                 Case &HB2 : afp.GOCA_GetSPCOLinfo_Bytes(goca, pos, 15, x0, y0, x1) : out.Add("SPCOL " & x0 & "," & y0 & "," & x1)
             End Select
-            pos += If((code And &H88) = &H8, 2, 2 + goca(pos + 1))
+            Dim orderCode, orderLen As Integer
+            afp.AFPfield_ReadGOCAorder_Bytes(goca, pos, orderCode, orderLen)
+            Assert.Equal(CInt(code), orderCode)
+            pos += orderLen
         Loop
         Assert.Equal({"BSG TrueTrueFalse", "SCOL 2 RED", "BAR TrueTrue", "LINE 10,20 2:100,20;-100,50", "BOX 1,2,3,4,5,6",
                       "RLINE 5,6 2:16,-16;-2,2", "PARC 1,2,3,4 2.5 90.5 180", "SECOL FF07", "SFLW 1.25", "SPCOL 10,20,30"}, out.ToArray())
@@ -179,24 +185,27 @@ Public Class ContentDecoderTests
                     &H96, &H1, &H1,
                     &H98, &H4, &H3, &H8, &H8, &H8,
                     &HFE, &H92, &H0, &H8, &H11, &H22, &H33)
-        Dim info As String = "", w, h, rx, ry As Integer
-        afp.IOCA_GetBEGINSEGMENTinfo_Bytes(ipd, 9, 6, info)
-        Assert.Equal("Name=X'00000001'", info)
-        afp.IOCA_GetIMAGESIZEPARAMETERinfo_Bytes(ipd, 15, w, h, rx, ry)
-        Assert.Equal({1600, 800, 2400, 2400}, {w, h, rx, ry})
-        Dim comp As Byte, btt, rtl, ridic As Boolean
-        afp.IOCA_GetIMAGEENCODINGPARAMETERinfo_Bytes(ipd, 26, comp, btt, rtl, ridic)
-        Assert.Equal(&H82, comp)
-        Assert.Equal({False, True, True}, {btt, rtl, ridic})
-        afp.IOCA_GetIDESIZEPARAMETERinfo_Bytes(ipd, 31, w)
-        Assert.Equal(1, w)
-        Dim bands() As Integer = Nothing
-        afp.IOCA_GetBANDIMAGEPARAMETERinfo_Bytes(ipd, 34, w, bands)
-        Assert.Equal({8, 8, 8}, bands)
-        Dim data() As Byte = Nothing, declared, inField As Integer
-        afp.IOCA_GetIMAGEDATAinfo_Bytes(ipd, ipd.Length, 40, data, declared, inField)
-        Assert.Equal({8, 3}, {declared, inField})
-        Assert.Equal(B(&H11, &H22, &H33), data)
+        Dim seen As New List(Of String)
+        Dim pos As Integer = 9, code, length As Integer
+        Dim info As String = "", w, h, rx, ry As Integer, comp As Byte, btt, rtl, ridic As Boolean
+        Dim bands() As Integer = Nothing, data() As Byte = Nothing
+        Do While pos < ipd.Length
+            afp.AFPfield_ReadIOCAcommand_Bytes(ipd, pos, code, length)
+            Select Case code
+                Case &H70 : afp.IOCA_GetBEGINSEGMENTinfo_Bytes(ipd, pos, length, info) : seen.Add(info)
+                Case &H94 : afp.IOCA_GetIMAGESIZEPARAMETERinfo_Bytes(ipd, pos, w, h, rx, ry) : seen.Add(w & "x" & h & " @ " & rx & "x" & ry)
+                Case &H95
+                    afp.IOCA_GetIMAGEENCODINGPARAMETERinfo_Bytes(ipd, pos, comp, btt, rtl, ridic)
+                    seen.Add(Hex(comp) & " " & btt & rtl & ridic)
+                Case &H96 : afp.IOCA_GetIDESIZEPARAMETERinfo_Bytes(ipd, pos, w) : seen.Add("IDE " & w)
+                Case &H98 : afp.IOCA_GetBANDIMAGEPARAMETERinfo_Bytes(ipd, pos, w, bands) : seen.Add(w & " bands " & String.Join(",", bands))
+                Case &H92
+                    afp.IOCA_GetIMAGEDATAinfo_Bytes(ipd, ipd.Length, pos, data, w, h)
+                    seen.Add(w & "/" & h & " " & BitConverter.ToString(data))
+            End Select
+            pos += length
+        Loop
+        Assert.Equal({"Name=X'00000001'", "1600x800 @ 2400x2400", "82 FalseTrueTrue", "IDE 1", "3 bands 8,8,8", "8/3 11-22-33"}, seen.ToArray())
     End Sub
 
     <Fact>
