@@ -278,6 +278,7 @@ Partial Module modAFPexplorer
                         If ObjN(s0) <> "" Then str = str + "DestName=" + ObjN(s0)
                         If CP(s0) <> "" Then str = str + " DestID='" + CP(s0) + "'"
                     End If
+                    temp = temp + str + "  "
                 Next s0
                 info = temp
 

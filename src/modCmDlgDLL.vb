@@ -334,10 +334,10 @@ Friend Module modCmDlgDLL
         DgResult = dlgOpen.ShowDialog(ownerForm)
         retValue = False
         If DgResult <> DialogResult.Cancel Then
-            ' The folder is the text before the last "\". For "C:\docs\a.pdf" the "\" is at
+            ' The folder is the text before the last path separator ("\" on Windows). For "C:\docs\a.pdf" the "\" is at
             ' position 8, so Left(…, 7) gives "C:\docs". For "C:\a.pdf" it gives "C:", which
             ' becomes "C:\" on the next line.
-            sPathPos = InStrRev(dlgOpen.FileName, "\")
+            sPathPos = InStrRev(dlgOpen.FileName, IO.Path.DirectorySeparatorChar)
             retSelPath = Microsoft.VisualBasic.Left(dlgOpen.FileName, sPathPos - 1)
             If Microsoft.VisualBasic.Right(retSelPath, 1) = ":" Then retSelPath = retSelPath & "\" 'Handle path's like <C:> by adding the path <\>
             ' SafeFileNames holds names only, without folders, so callers join them with
