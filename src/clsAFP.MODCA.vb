@@ -34,7 +34,7 @@ Partial Class clsAFP
 
     ''' <summary>Unsigned big-endian number of n bytes at pos; 0 when the bytes are not all
     ''' there.</summary>
-    Private Function MODCA_U(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, ByVal dEnd As Integer) As Long
+    Private Function MODCA_U(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, Optional ByVal dEnd As Integer = Integer.MaxValue) As Long
         Dim v As Long = 0
         If pos < 0 OrElse pos + n > dEnd OrElse pos + n > d.Length Then Return 0
         For i As Integer = pos To pos + n - 1
@@ -44,7 +44,7 @@ Partial Class clsAFP
     End Function
 
     ''' <summary>Signed (two's complement) big-endian number of n bytes at pos.</summary>
-    Private Function MODCA_S(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, ByVal dEnd As Integer) As Long
+    Private Function MODCA_S(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, Optional ByVal dEnd As Integer = Integer.MaxValue) As Long
         Dim v As Long = MODCA_U(d, pos, n, dEnd)
         If pos >= 0 AndAlso pos + n <= dEnd AndAlso pos + n <= d.Length AndAlso d(pos) >= &H80 Then v -= (1L << (8 * n))
         Return v
@@ -59,7 +59,7 @@ Partial Class clsAFP
     End Function
 
     ''' <summary>The characters of n bytes at pos, one per byte, cut at dEnd.</summary>
-    Private Function MODCA_Str(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, ByVal dEnd As Integer) As String
+    Private Function MODCA_Str(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, Optional ByVal dEnd As Integer = Integer.MaxValue) As String
         If dEnd > d.Length Then dEnd = d.Length
         If pos + n > dEnd Then n = dEnd - pos
         If pos < 0 OrElse n <= 0 Then Return ""

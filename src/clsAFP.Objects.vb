@@ -123,15 +123,7 @@ Partial Class clsAFP
     Private Function AFPobj_FieldName(ByRef fieldBytes() As Byte) As String
         Dim s As Integer = AFPobj_DataStart(fieldBytes)
         If fieldBytes.Length < s + 8 Then Return ""
-        Return AFPobj_BytesToString(fieldBytes, s, 8)
-    End Function
-
-    Private Function AFPobj_BytesToString(ByRef theBytes() As Byte, ByVal startIdx As Integer, ByVal count As Integer) As String
-        Dim sb As New System.Text.StringBuilder(count)
-        For i As Integer = startIdx To startIdx + count - 1
-            sb.Append(Chr(theBytes(i)))
-        Next
-        Return sb.ToString
+        Return MODCA_Str(fieldBytes, s, 8)
     End Function
 
     Private Function AFPobj_StringToBytes(ByVal theString As String) As Byte()
@@ -145,33 +137,6 @@ Partial Class clsAFP
     ''' <summary>A name without the EBCDIC blanks (X'40'), nulls and X'FF' that pad it.</summary>
     Private Function AFPobj_TrimName(ByVal theName As String) As String
         Return theName.TrimEnd(Chr(&H40), Chr(0), Chr(&HFF))
-    End Function
-
-    Private Function AFPobj_U(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer) As Long
-        Dim v As Long = 0
-        If pos < 0 Or pos + n > d.Length Then Return 0
-        For i As Integer = pos To pos + n - 1
-            v = v * 256 + d(i)
-        Next
-        Return v
-    End Function
-
-    Private Function AFPobj_S(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer) As Integer
-        Dim v As Long = AFPobj_U(d, pos, n)
-        If pos >= 0 And pos + n <= d.Length Then
-            If d(pos) >= &H80 Then v = v - (1L << (8 * n))
-        End If
-        Return CInt(v)
-    End Function
-
-    ''' <summary>Units per unit base as units per inch: base 0 is 10 inches, 1 is 10 cm, other
-    ''' bases (relative units) are kept as given.</summary>
-    Private Function AFPobj_PerInch(ByVal unitBase As Integer, ByVal units As Long) As Integer
-        Select Case unitBase
-            Case 0 : Return CInt(units / 10)
-            Case 1 : Return CInt(units * 0.254)
-            Case Else : Return CInt(units)
-        End Select
     End Function
 
     ''' <summary>A whole field as bytes: X'5A', length, type, flag and reserved bytes, data.</summary>
