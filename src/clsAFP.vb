@@ -170,7 +170,7 @@ Partial Friend Class clsAFP
             If fieldType <> AFPcore_NOP Then Exit Do
             AFPfile_ReadFieldData_Segmented("", currOffset, fieldData, dataLength, segmentCount, bytesRead, afpFileNumber)
             If sb.Length > 0 Then sb.Append(vbNullChar)
-            sb.Append(AFPcore_BytesToString(fieldData, 0, dataLength))
+            sb.Append(MODCA_Str(fieldData, 0, dataLength))
             currOffset = AFPcore_SkipLineEnd(afpFileNumber, FileNum_GetFileSize(afpFileNumber), currOffset + bytesRead)
         Loop
 
@@ -404,15 +404,6 @@ Partial Friend Class clsAFP
         Return CByte(Asc(c) And &HFF)
     End Function
 
-    Private Function AFPcore_BytesToString(ByRef theBytes() As Byte, ByVal startIdx As Integer, ByVal numBytes As Integer) As String
-        Dim chars(numBytes - 1) As Char
-        Dim i As Integer
-        For i = 0 To numBytes - 1
-            chars(i) = AFPcore_ByteChars(theBytes(startIdx + i))
-        Next i
-        Return New String(chars)
-    End Function
-
     ''' <summary>EBCDIC text (code page 500), one byte per character, to its ASCII (ISO 8859-1) text.</summary>
     Public Function AFP_ebcdic2ascii_String(ByVal ebcdicString As String) As String
         If String.IsNullOrEmpty(ebcdicString) Then Return ""
@@ -508,7 +499,7 @@ Partial Friend Class clsAFP
         Dim fieldLength As Integer = AFPcore_IntroducerLength + Len(fieldData)
         Dim hdr() As Byte = {AFPcore_CarriageControl, CByte(fieldLength >> 8), CByte(fieldLength And &HFF),
                              CByte((fieldType >> 16) And &HFF), CByte((fieldType >> 8) And &HFF), CByte(fieldType And &HFF), 0, 0, 0}
-        Return AFPcore_BytesToString(hdr, 0, hdr.Length) & fieldData
+        Return MODCA_Str(hdr, 0, hdr.Length) & fieldData
     End Function
 
 End Class
