@@ -333,12 +333,7 @@ Partial Class clsAFP
                 Next
             Next
             groupBytes.AddRange(AFPobj_StringToBytes(AFP_BuildERGstring("")))
-            If insertOffset > 1 Then FileNum_AppendFileWithFile(outFileName, afpFileName, 1, insertOffset - 1, -1)
-            Dim outNum As Long
-            FileNum_OpenBINARY(outFileName, outNum)
-            FileNum_Binary_PutBytes(outNum, insertOffset, groupBytes.ToArray)
-            FileNum_Close(outNum)
-            FileNum_AppendFileWithFile(outFileName, afpFileName, insertOffset, -1, -1)
+            FileNum_CopyFileWithInsert(afpFileName, insertOffset, groupBytes.ToArray, outFileName)
         Catch ex As Exception
             Return False
         End Try

@@ -442,15 +442,8 @@ Partial Module modAFPexplorer
         newField.AddRange(New Byte(2 + fieldDataLength) {})
         If addCrLf Then newField.AddRange({13, 10})
 
-        ' outFileName is an existing (temporary) file; the front part, the new field and the rest are written in turn.
         Try
-            If insertOffset > 1 Then FileNum_AppendFileWithFile(outFileName, afpFileName, 1, insertOffset - 1, -1)
-            Dim outFileNum As Long
-            Dim fieldBytes() As Byte = newField.ToArray()
-            FileNum_OpenBINARY(outFileName, outFileNum)
-            FileNum_Binary_PutBytes(outFileNum, insertOffset, fieldBytes)
-            FileNum_Close(outFileNum)
-            FileNum_AppendFileWithFile(outFileName, afpFileName, insertOffset, -1, -1)
+            FileNum_CopyFileWithInsert(afpFileName, insertOffset, newField.ToArray(), outFileName)
         Catch ex As Exception
             Return False
         End Try

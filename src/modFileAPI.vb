@@ -46,6 +46,16 @@ Partial Module modFileAPI
         Return retFileNumber
     End Function
 
+    Public Sub FileNum_CopyFileWithInsert(ByVal inFileName As String, ByVal insertOffset As Long, ByRef insertBytes() As Byte, ByVal outFileName As String)
+        'Writes outFileName, an existing (empty) file, as inFileName with insertBytes put before its 1-based insertOffset.
+        Dim outFileNum As Long
+        If insertOffset > 1 Then FileNum_AppendFileWithFile(outFileName, inFileName, 1, insertOffset - 1, -1)
+        FileNum_OpenBINARY(outFileName, outFileNum)
+        FileNum_Binary_PutBytes(outFileNum, insertOffset, insertBytes)
+        FileNum_Close(outFileNum)
+        FileNum_AppendFileWithFile(outFileName, inFileName, insertOffset, -1, -1)
+    End Sub
+
     Public Sub FileNum_Write_X(ByVal theFileNumber As Long, ByVal theText As String)
         FileNum_Binary_PutString(theFileNumber, -1, theText & vbCrLf)
     End Sub
