@@ -7,11 +7,13 @@ export MONO_IOMAP=all
 out=$(mktemp)
 set +e
 timeout 1200 xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
-    tests/bin/Release/net48/AFPexplorer.Tests.dll -parallel none 2>&1 | tee "$out"
+    tests/bin/Release/net48/AFPexplorer.Tests.dll -parallel none -appdomains denied 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}
 set -e
 total=$(grep -oP 'Total: \K[0-9]+' "$out" | tail -1)
-failed=$(( $(grep -oP 'Failed: \K[0-9]+' "$out" | tail -1) + $(grep -oP 'Errors: \K[0-9]+' "$out" | tail -1) ))
+failed=$(grep -oP 'Failed: \K[0-9]+' "$out" | tail -1)
+errors=$(grep -oP 'Errors: \K[0-9]+' "$out" | tail -1)
+failed=$(( ${failed:-0} + ${errors:-0} ))
 echo "$(( ${total:-0} - failed )) passed, $failed failed"
 rm -f "$out"
 exit $rc
