@@ -525,7 +525,8 @@ ErrHandler:
         '
         HEXvwr_RangeLineCount = arrayCols%
         ' The label is kept off screen. Its text is the widest value for the current view, because
-        ' its Width and Height are used as the size of every cell.
+        ' its Font is the cells' font and its Width the width of every cell. Each row is as high as
+        ' the grid needs for a line of that font.
         frmFieldData.invisLabel.Left = -1000
         frmFieldData.invisLabel.Text = "000"
         ' Byte values can be up to 255 and binary shows 8 digits, so these views need wider cells
@@ -536,6 +537,7 @@ ErrHandler:
         frmFieldData.DataGridView1.RowHeadersVisible = False
         frmFieldData.DataGridView1.Columns.Clear()
         frmFieldData.DataGridView1.Font = frmFieldData.invisLabel.Font
+        frmFieldData.DataGridView1.DefaultCellStyle.Font = frmFieldData.invisLabel.Font
         tmpStr$ = ""
         For i% = 0 To HEXvwr_LineLength - 1 'columns
             frmFieldData.DataGridView1.Columns.Add("Col" & i%, "Col" & i%)
@@ -544,7 +546,7 @@ ErrHandler:
         '
         frmFieldData.DataGridView1.Rows.Add(HEXvwr_RangeLineCount)
         For j% = 0 To HEXvwr_RangeLineCount - 1 'rows
-            frmFieldData.DataGridView1.Rows(j%).Height = frmFieldData.invisLabel.Height
+            frmFieldData.DataGridView1.Rows(j%).Height = frmFieldData.DataGridView1.Rows(j%).GetPreferredHeight(j%, DataGridViewAutoSizeRowMode.AllCells, True)
         Next
         Dim hexByte As Byte
         For j% = 0 To HEXvwr_RangeLineCount - 1 ' rows
