@@ -786,8 +786,9 @@ Partial Module modAFPexplorer
                 ' Yes, the field was found! Set beginning offset for searching
                 setOffset = AFPexp_FileFieldOffsets100(i - 1)
 
-                ' Find exact number within the 100-field range
-                For ii = 0 To 99
+                ' Find exact number within the 100-field range. Step 100 checks the next range's
+                ' start, which holds the range's last field to its end.
+                For ii = 0 To 100
 
                     ' Are we past the offset yet? The field before is the one holding it
                     If setOffset > fieldOffset Then
@@ -828,7 +829,7 @@ Partial Module modAFPexplorer
 
             ' Found here...now find exact number
             setOffset = AFPexp_FileFieldOffsets100(UBound(AFPexp_FileFieldOffsets100))
-            For ii = 0 To 99
+            For ii = 0 To 100
 
                 ' Are we past the offset yet?
                 If setOffset > fieldOffset Then
