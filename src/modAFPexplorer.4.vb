@@ -169,6 +169,7 @@ Partial Module modAFPexplorer
         Dim fieldType As Integer, fieldTypeStr As String = "", fieldLen As Integer, bytesRead As Integer
         Dim fieldParam As String = "", isChained As Boolean
         Dim machineCode As String = "", explanation As String = "", indentChange As Integer, indentLevel As Integer
+        Dim pageStart As Long = 1
 
         AFPexp_CloseFile()
 
@@ -221,10 +222,13 @@ Partial Module modAFPexplorer
             AFPexp_FileFieldIndents(AFPexp_FileFieldCount) = Math.Min(indentLevel, 255)
             If indentChange > 0 Then indentLevel = indentLevel + indentChange
 
+            ' A PCL form feed ends its page, which began after the previous form feed (or at the
+            ' file's first command).
             If AFPexp_IsPageStart(fieldType, machineCode) Then
                 ReDim Preserve AFPexp_FilePageOffsets(AFPexp_FilePageCount)
-                AFPexp_FilePageOffsets(AFPexp_FilePageCount) = nextStart
+                AFPexp_FilePageOffsets(AFPexp_FilePageCount) = If(AFPexp_FileTypeString = "PCL", pageStart, nextStart)
                 AFPexp_FilePageCount = AFPexp_FilePageCount + 1
+                pageStart = nextStart + bytesRead
             End If
             If AFPexp_IsDocumentStart(fieldType, machineCode) Then
                 ReDim Preserve AFPexp_FileDocumentOffsets(AFPexp_FileDocumentCount)
