@@ -231,8 +231,9 @@ Partial Module modAFPexplorer
                 endOffset& = AFPexp_FilePageOffsets(endPage%)
             End If
         Else
-            ' A startPage% of 0 saves the whole file from its first byte.
-            nextStart& = 1&
+            ' A startPage% of 0 saves the whole file from its first byte, or on from where the
+            ' fields before page 1 that were saved above end.
+            If Not includeResources Then nextStart& = 1&
             endOffset& = AFPexp_FileSize
         End If
         ' Do...Loop Until reads at least one record even when the start offset is already at
