@@ -29,7 +29,7 @@ Partial Class clsAFP
             paramCount = 1
         ElseIf orderCode = &HFE Then
             paramPos = gocaPos + 4
-            paramCount = PTOCAdec_Value(gocaData, gocaPos + 2, gocaData.Length - gocaPos - 2, 0, 2, False)
+            paramCount = ArrayB_GetBigEndianValue(gocaData, gocaPos + 2, 2, False, gocaData.Length)
         Else
             paramPos = gocaPos + 2
             If gocaPos + 1 < gocaData.Length Then paramCount = gocaData(gocaPos + 1)
@@ -42,7 +42,7 @@ Partial Class clsAFP
     Private Function GOCAdec_Byte(ByRef gocaData() As Byte, ByVal gocaPos As Integer) As Integer
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        Return PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 1, False)
+        Return ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount)
     End Function
 
     ' Reads the 2-byte coordinate pairs from paramOffset on into the point arrays.
@@ -53,8 +53,8 @@ Partial Class clsAFP
         ReDim retPointsX(Math.Max(0, retPointCount - 1))
         ReDim retPointsY(Math.Max(0, retPointCount - 1))
         For pointIdx = 0 To retPointCount - 1
-            retPointsX(pointIdx) = PTOCAdec_Value(gocaData, paramPos, paramCount, paramOffset + pointIdx * 2 * coordBytes, coordBytes, True)
-            retPointsY(pointIdx) = PTOCAdec_Value(gocaData, paramPos, paramCount, paramOffset + pointIdx * 2 * coordBytes + coordBytes, coordBytes, True)
+            retPointsX(pointIdx) = ArrayB_GetBigEndianValue(gocaData, paramPos + paramOffset + pointIdx * 2 * coordBytes, coordBytes, True, paramPos + paramCount)
+            retPointsY(pointIdx) = ArrayB_GetBigEndianValue(gocaData, paramPos + paramOffset + pointIdx * 2 * coordBytes + coordBytes, coordBytes, True, paramPos + paramCount)
         Next pointIdx
     End Sub
 
@@ -62,7 +62,7 @@ Partial Class clsAFP
     Private Function GOCAdec_CharString(ByRef gocaData() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer) As String
         Dim textBytes() As Byte = PTOCAdec_CopyBytes(gocaData, paramPos, paramCount)
         If paramCount > 0 Then AFP_ebcdic2ascii_Bytes(textBytes, paramCount)
-        Return PTOCAdec_BytesToString(textBytes, 0, paramCount)
+        Return modDC.ArrayB_GetString(textBytes, 0, paramCount)
     End Function
 
     ' A multiplier given as an integer byte and a fraction byte (1/256).
@@ -72,7 +72,7 @@ Partial Class clsAFP
 
     ' An angle of 4 bytes: 2-byte integer degrees and a 2-byte fraction.
     Private Function GOCAdec_Angle(ByRef gocaData() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer, ByVal paramOffset As Integer) As Double
-        Return PTOCAdec_Value(gocaData, paramPos, paramCount, paramOffset, 4, True) / 65536.0
+        Return ArrayB_GetBigEndianValue(gocaData, paramPos + paramOffset, 4, True, paramPos + paramCount) / 65536.0
     End Function
 
 #End Region
@@ -87,9 +87,9 @@ Partial Class clsAFP
                                      ByRef retChained As Boolean, ByRef retProlog As Boolean, ByRef retAppend As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retName = PTOCAdec_BytesToString(gocaData, paramPos, Math.Min(4, paramCount))
-        Dim segFlags1 As Integer = PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 1, False)
-        Dim segFlags2 As Integer = PTOCAdec_Value(gocaData, paramPos, paramCount, 5, 1, False)
+        retName = modDC.ArrayB_GetString(gocaData, paramPos, Math.Min(4, paramCount))
+        Dim segFlags1 As Integer = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount)
+        Dim segFlags2 As Integer = ArrayB_GetBigEndianValue(gocaData, paramPos + 5, 1, False, paramPos + paramCount)
         retChained = (segFlags1 And &H40) = 0
         retAppend = (segFlags2 And &H18) = &H18
         retProlog = (segFlags2 And &H4) <> 0
@@ -110,18 +110,18 @@ Partial Class clsAFP
                                       ByRef retWidth As Integer, ByRef retHeight As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retY = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
-        retWidth = PTOCAdec_Value(gocaData, paramPos, paramCount, 6, 2, False)
-        retHeight = PTOCAdec_Value(gocaData, paramPos, paramCount, 8, 2, False)
+        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, False, paramPos + paramCount)
+        retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 8, 2, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Begin Image at Current Position (CBIMG, X'91'): width and height in image points.</summary>
     Public Sub GOCA_GetCBIMGinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retWidth = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, False)
-        retHeight = PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 2, False)
+        retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, False, paramPos + paramCount)
+        retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Image Data (IMD, X'92'): one row of image points, one bit each, and the number of bytes.</summary>
@@ -136,7 +136,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetCOMTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retText As String)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retText = PTOCAdec_BytesToString(gocaData, paramPos, paramCount)
+        retText = modDC.ArrayB_GetString(gocaData, paramPos, paramCount)
     End Sub
 
 #End Region
@@ -151,12 +151,12 @@ Partial Class clsAFP
                                      ByRef retX1 As Integer, ByRef retY1 As Integer, ByRef retRoundingX As Integer, ByRef retRoundingY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
-        retY0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 2, True)
-        retX1 = PTOCAdec_Value(gocaData, paramPos, paramCount, 6, 2, True)
-        retY1 = PTOCAdec_Value(gocaData, paramPos, paramCount, 8, 2, True)
-        retRoundingX = PTOCAdec_Value(gocaData, paramPos, paramCount, 10, 2, True)
-        retRoundingY = PTOCAdec_Value(gocaData, paramPos, paramCount, 12, 2, True)
+        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
+        retX1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
+        retY1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 8, 2, True, paramPos + paramCount)
+        retRoundingX = ArrayB_GetBigEndianValue(gocaData, paramPos + 10, 2, True, paramPos + paramCount)
+        retRoundingY = ArrayB_GetBigEndianValue(gocaData, paramPos + 12, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>
@@ -167,10 +167,10 @@ Partial Class clsAFP
                                       ByRef retRoundingX As Integer, ByRef retRoundingY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX1 = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
-        retY1 = PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 2, True)
-        retRoundingX = PTOCAdec_Value(gocaData, paramPos, paramCount, 6, 2, True)
-        retRoundingY = PTOCAdec_Value(gocaData, paramPos, paramCount, 8, 2, True)
+        retX1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retY1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
+        retRoundingX = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
+        retRoundingY = ArrayB_GetBigEndianValue(gocaData, paramPos + 8, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Line at Given Position (LINE, X'C1'): the start point and the end points.</summary>
@@ -178,8 +178,8 @@ Partial Class clsAFP
                                       ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retY0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
+        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         GOCAdec_Points(gocaData, paramPos, paramCount, 4, 2, retPointsX, retPointsY, retPointCount)
     End Sub
 
@@ -199,8 +199,8 @@ Partial Class clsAFP
                                        ByRef retOffsetsX() As Integer, ByRef retOffsetsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retY0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
+        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         GOCAdec_Points(gocaData, paramPos, paramCount, 4, 1, retOffsetsX, retOffsetsY, retPointCount)
     End Sub
 
@@ -217,8 +217,8 @@ Partial Class clsAFP
                                      ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retY0 = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
+        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         GOCAdec_Points(gocaData, paramPos, paramCount, 4, 2, retPointsX, retPointsY, retPointCount)
     End Sub
 
@@ -250,8 +250,8 @@ Partial Class clsAFP
     Public Sub GOCA_GetCHSTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer, ByRef retText As String)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retY = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
+        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         retText = GOCAdec_CharString(gocaData, paramPos + Math.Min(4, paramCount), Math.Max(0, paramCount - 4))
     End Sub
 
@@ -274,18 +274,18 @@ Partial Class clsAFP
                                       ByRef retMultInteger As Integer, ByRef retMultFraction As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retCenterX = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retCenterY = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
-        retMultInteger = PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 1, False)
-        retMultFraction = PTOCAdec_Value(gocaData, paramPos, paramCount, 5, 1, False)
+        retCenterX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retCenterY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retMultInteger = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount)
+        retMultFraction = ArrayB_GetBigEndianValue(gocaData, paramPos + 5, 1, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Full Arc at Current Position (CFARC, X'87'): MH and MFR.</summary>
     Public Sub GOCA_GetCFARCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retMultInteger As Integer, ByRef retMultFraction As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retMultInteger = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 1, False)
-        retMultFraction = PTOCAdec_Value(gocaData, paramPos, paramCount, 1, 1, False)
+        retMultInteger = ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount)
+        retMultFraction = ArrayB_GetBigEndianValue(gocaData, paramPos + 1, 1, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>
@@ -296,8 +296,8 @@ Partial Class clsAFP
                                       ByRef retCenterX As Integer, ByRef retCenterY As Integer, ByRef retMultiplier As Double, ByRef retStartAngle As Double, ByRef retSweepAngle As Double)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retY = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
+        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         GOCAdec_ArcTail(gocaData, paramPos + Math.Min(4, paramCount), Math.Max(0, paramCount - 4), retCenterX, retCenterY, retMultiplier, retStartAngle, retSweepAngle)
     End Sub
 
@@ -312,9 +312,9 @@ Partial Class clsAFP
     ' XCENT, YCENT, MH, MFR, START, SWEEP: the part shared by PARC and CPARC.
     Private Sub GOCAdec_ArcTail(ByRef gocaData() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer, ByRef retCenterX As Integer, ByRef retCenterY As Integer,
                                 ByRef retMultiplier As Double, ByRef retStartAngle As Double, ByRef retSweepAngle As Double)
-        retCenterX = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retCenterY = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
-        retMultiplier = GOCAdec_Multiplier(PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 1, False), PTOCAdec_Value(gocaData, paramPos, paramCount, 5, 1, False))
+        retCenterX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retCenterY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retMultiplier = GOCAdec_Multiplier(ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount), ArrayB_GetBigEndianValue(gocaData, paramPos + 5, 1, False, paramPos + paramCount))
         retStartAngle = GOCAdec_Angle(gocaData, paramPos, paramCount, 6)
         retSweepAngle = GOCAdec_Angle(gocaData, paramPos, paramCount, 10)
     End Sub
@@ -327,10 +327,10 @@ Partial Class clsAFP
                                      ByRef retR As Integer, ByRef retS As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retP = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retQ = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
-        retR = PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 2, True)
-        retS = PTOCAdec_Value(gocaData, paramPos, paramCount, 6, 2, True)
+        retP = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retQ = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retR = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
+        retS = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
     End Sub
 
 #End Region
@@ -341,8 +341,8 @@ Partial Class clsAFP
     Public Sub GOCA_GetSCPinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True)
-        retY = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True)
+        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
+        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Set Character Angle (SCA, X'34'): the baseline direction vector.</summary>
@@ -362,8 +362,8 @@ Partial Class clsAFP
     Public Sub GOCA_GetSCCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Double, ByRef retHeight As Double)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retWidth = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, True) + PTOCAdec_Value(gocaData, paramPos, paramCount, 4, 2, False) / 65536.0
-        retHeight = PTOCAdec_Value(gocaData, paramPos, paramCount, 2, 2, True) + PTOCAdec_Value(gocaData, paramPos, paramCount, 6, 2, False) / 65536.0
+        retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount) + ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, False, paramPos + paramCount) / 65536.0
+        retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount) + ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, False, paramPos + paramCount) / 65536.0
     End Sub
 
     ''' <summary>Set Marker Cell (SMC, X'37'): marker cell width and height.</summary>
@@ -381,7 +381,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetSECOLinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retColor As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retColor = PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 2, False)
+        retColor = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Set Process Color (SPCOL, X'B2'): the colour as red, green and blue.</summary>
@@ -397,7 +397,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetSFLWinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Double)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retWidth = GOCAdec_Multiplier(PTOCAdec_Value(gocaData, paramPos, paramCount, 0, 1, False), PTOCAdec_Value(gocaData, paramPos, paramCount, 1, 1, False))
+        retWidth = GOCAdec_Multiplier(ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount), ArrayB_GetBigEndianValue(gocaData, paramPos + 1, 1, False, paramPos + paramCount))
     End Sub
 
     ''' <summary>Set Line Width (SLW, X'19'): the line width multiplier.</summary>

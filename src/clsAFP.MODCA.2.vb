@@ -11,10 +11,10 @@ Partial Class clsAFP
         Dim cs As Integer = 0
         retColorSpace = 0
         If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 2, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), MODCA_U(fieldData, p + 4, 2, e))
-        retSizeX = CInt(MODCA_U(fieldData, p + 6, 3, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 9, 3, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
         If MODCA_GetColorSpec(fieldData, MODCA_TripletStart(fieldData, Math.Min(p + 15, e), e), e, cs, retComponents) Then retColorSpace = CByte(cs)
         Return True
     End Function
@@ -38,15 +38,15 @@ Partial Class clsAFP
     Public Function AFP_GetOBPinfo_Bytes(ByRef fieldData() As Byte, ByRef retAreaX As Integer, ByRef retAreaY As Integer, ByRef retAreaXrot As Integer, ByRef retAreaYrot As Integer, ByRef retContentX As Integer, ByRef retContentY As Integer, ByRef retContentXrot As Integer, ByRef retContentYrot As Integer, ByRef retRefCoordSystem As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         If e - p < 12 Then Return False
-        retAreaX = CInt(MODCA_S(fieldData, p + 2, 3, e))
-        retAreaY = CInt(MODCA_S(fieldData, p + 5, 3, e))
-        retAreaXrot = MODCA_Rot(MODCA_U(fieldData, p + 8, 2, e))
-        retAreaYrot = MODCA_Rot(MODCA_U(fieldData, p + 10, 2, e))
+        retAreaX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 3, True, e))
+        retAreaY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 5, 3, True, e))
+        retAreaXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
+        retAreaYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 10, 2, False, e))
         If e - p < 23 Then Return False
-        retContentX = CInt(MODCA_S(fieldData, p + 13, 3, e))
-        retContentY = CInt(MODCA_S(fieldData, p + 16, 3, e))
-        retContentXrot = MODCA_Rot(MODCA_U(fieldData, p + 19, 2, e))
-        retContentYrot = MODCA_Rot(MODCA_U(fieldData, p + 21, 2, e))
+        retContentX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 13, 3, True, e))
+        retContentY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 16, 3, True, e))
+        retContentXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 19, 2, False, e))
+        retContentYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 21, 2, False, e))
         If e - p >= 24 Then retRefCoordSystem = fieldData(p + 23)
         Return True
     End Function
@@ -59,10 +59,10 @@ Partial Class clsAFP
         Dim tp, tl As Integer
         retOrientation = 0
         If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 2, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), MODCA_U(fieldData, p + 4, 2, e))
-        retSizeX = CInt(MODCA_U(fieldData, p + 6, 3, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 9, 3, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
         Dim t As Integer = MODCA_TripletStart(fieldData, Math.Min(p + 13, e), e)
         If MODCA_FindTriplet(fieldData, t, e, &H68, tp, tl) AndAlso tl >= 3 Then retOrientation = fieldData(tp + 2)
         Return True
@@ -73,10 +73,10 @@ Partial Class clsAFP
     Public Function AFP_GetPTDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 2, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), MODCA_U(fieldData, p + 4, 2, e))
-        retSizeX = CInt(MODCA_U(fieldData, p + 6, 3, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 9, 3, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
         Return True
     End Function
 
@@ -84,10 +84,10 @@ Partial Class clsAFP
     Public Function AFP_GetPTD1info_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         If e - p < 10 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 2, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), MODCA_U(fieldData, p + 4, 2, e))
-        retSizeX = CInt(MODCA_U(fieldData, p + 6, 2, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 8, 2, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
         Return True
     End Function
 
@@ -97,10 +97,10 @@ Partial Class clsAFP
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         retOffset = -1
         If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 2, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), MODCA_U(fieldData, p + 4, 2, e))
-        retSizeX = CInt(MODCA_U(fieldData, p + 6, 3, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 9, 3, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
         retOffset = MODCA_GetObjectOffset(fieldData, MODCA_TripletStart(fieldData, p + 12, e), e, False)
         Return True
     End Function
@@ -123,12 +123,12 @@ Partial Class clsAFP
             Dim code As Integer = fieldData(p), ln As Integer = fieldData(p + 1)
             If code = &HF6 AndAlso ln >= 16 AndAlso p + 2 + 16 <= e Then
                 Dim q As Integer = p + 2
-                retDpiX = MODCA_PerInch(fieldData(q + 3), MODCA_U(fieldData, q + 4, 2, e))
-                retDpiY = MODCA_PerInch(fieldData(q + 3), MODCA_U(fieldData, q + 6, 2, e))
-                retLeft = CInt(MODCA_S(fieldData, q + 10, 2, e))
-                retRight = CInt(MODCA_S(fieldData, q + 12, 2, e))
-                retBottom = CInt(MODCA_S(fieldData, q + 14, 2, e))
-                If ln >= 18 Then retTop = CInt(MODCA_S(fieldData, q + 16, 2, e))
+                retDpiX = MODCA_PerInch(fieldData(q + 3), ArrayB_GetBigEndianValue(fieldData, q + 4, 2, False, e))
+                retDpiY = MODCA_PerInch(fieldData(q + 3), ArrayB_GetBigEndianValue(fieldData, q + 6, 2, False, e))
+                retLeft = CInt(ArrayB_GetBigEndianValue(fieldData, q + 10, 2, True, e))
+                retRight = CInt(ArrayB_GetBigEndianValue(fieldData, q + 12, 2, True, e))
+                retBottom = CInt(ArrayB_GetBigEndianValue(fieldData, q + 14, 2, True, e))
+                If ln >= 18 Then retTop = CInt(ArrayB_GetBigEndianValue(fieldData, q + 16, 2, True, e))
                 Return True
             End If
             p += 2 + ln
@@ -146,13 +146,13 @@ Partial Class clsAFP
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         retColor = &HFF07
         If e - p < 26 Then Return False
-        retSizeX = CInt(MODCA_U(fieldData, p + 2, 2, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 4, 2, e))
-        retDpiX = MODCA_PerInch(fieldData(p + 12), MODCA_U(fieldData, p + 14, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 13), MODCA_U(fieldData, p + 16, 2, e))
-        retCellSizeX = CInt(MODCA_U(fieldData, p + 22, 2, e))
-        retCellSizeY = CInt(MODCA_U(fieldData, p + 24, 2, e))
-        If e - p >= 30 Then retColor = CInt(MODCA_U(fieldData, p + 28, 2, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retDpiX = MODCA_PerInch(fieldData(p + 12), ArrayB_GetBigEndianValue(fieldData, p + 14, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 13), ArrayB_GetBigEndianValue(fieldData, p + 16, 2, False, e))
+        retCellSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 22, 2, False, e))
+        retCellSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 24, 2, False, e))
+        If e - p >= 30 Then retColor = CInt(ArrayB_GetBigEndianValue(fieldData, p + 28, 2, False, e))
         Return True
     End Function
 
@@ -160,10 +160,10 @@ Partial Class clsAFP
     Public Function AFP_GetIOCinfo_Bytes(ByRef fieldData() As Byte, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retXrot As Integer, ByRef retYrot As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         If e - p < 10 Then Return False
-        retXpos = CInt(MODCA_S(fieldData, p, 3, e))
-        retYpos = CInt(MODCA_S(fieldData, p + 3, 3, e))
-        retXrot = MODCA_Rot(MODCA_U(fieldData, p + 6, 2, e))
-        retYrot = MODCA_Rot(MODCA_U(fieldData, p + 8, 2, e))
+        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 3, True, e))
+        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 3, True, e))
+        retXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
+        retYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
         Return True
     End Function
 
@@ -171,13 +171,13 @@ Partial Class clsAFP
     Public Function AFP_GetICPinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retFillX As Integer, ByRef retFillY As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
         If e - p < 8 Then Return False
-        retXpos = CInt(MODCA_U(fieldData, p, 2, e))
-        retYpos = CInt(MODCA_U(fieldData, p + 2, 2, e))
-        retSizeX = CInt(MODCA_U(fieldData, p + 4, 2, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 6, 2, e))
+        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 2, False, e))
+        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
         If e - p >= 12 Then
-            retFillX = CInt(MODCA_U(fieldData, p + 8, 2, e))
-            retFillY = CInt(MODCA_U(fieldData, p + 10, 2, e))
+            retFillX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
+            retFillY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 10, 2, False, e))
         End If
         Return True
     End Function
@@ -191,10 +191,10 @@ Partial Class clsAFP
         If retComponents Is Nothing Then retComponents = New List(Of Integer)
         retComponents.Clear()
         If e - p < 9 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 1, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 3, 2, e))
-        retSizeX = CInt(MODCA_U(fieldData, p + 5, 2, e))
-        retSizeY = CInt(MODCA_U(fieldData, p + 7, 2, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 1, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 3, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 5, 2, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 7, 2, False, e))
         Dim q As Integer = p + 9
         Do While q + 1 < e
             Dim code As Integer = fieldData(q), ln As Integer = fieldData(q + 1)
@@ -218,7 +218,7 @@ Partial Class clsAFP
                         Dim n As Integer = If(retColorSpace = 4, 4, If(retColorSpace = &H40, 2, 3))
                         For i As Integer = 0 To n - 1
                             Dim nb As Integer = If(retColorSpace = &H40, 1, Math.Max(1, (fieldData(q + 9 + Math.Min(i, 3)) + 7) \ 8))
-                            retComponents.Add(CInt(MODCA_U(fieldData, v, nb, q + 2 + ln)))
+                            retComponents.Add(CInt(ArrayB_GetBigEndianValue(fieldData, v, nb, False, q + 2 + ln)))
                             v += nb
                         Next
                     End If
@@ -249,7 +249,7 @@ Partial Class clsAFP
             If code = &HFE Then
                 If p + 4 > e Then ok = False : Exit Do
                 code = &HFE00 Or fieldData(p + 1)
-                ln = CInt(MODCA_U(fieldData, p + 2, 2, e))
+                ln = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
                 q = p + 4
             Else
                 If p + 2 > e Then ok = False : Exit Do
@@ -263,10 +263,10 @@ Partial Class clsAFP
                 Case &H93 : retEndImage = True
                 Case &H94
                     If ln >= 9 Then
-                        retDpiX = MODCA_PerInch(fieldData(q), MODCA_U(fieldData, q + 1, 2, qEnd))
-                        retDpiY = MODCA_PerInch(fieldData(q), MODCA_U(fieldData, q + 3, 2, qEnd))
-                        retSizeX = CInt(MODCA_U(fieldData, q + 5, 2, qEnd))
-                        retSizeY = CInt(MODCA_U(fieldData, q + 7, 2, qEnd))
+                        retDpiX = MODCA_PerInch(fieldData(q), ArrayB_GetBigEndianValue(fieldData, q + 1, 2, False, qEnd))
+                        retDpiY = MODCA_PerInch(fieldData(q), ArrayB_GetBigEndianValue(fieldData, q + 3, 2, False, qEnd))
+                        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, q + 5, 2, False, qEnd))
+                        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, q + 7, 2, False, qEnd))
                     End If
                 Case &H95
                     If ln >= 2 Then
@@ -304,8 +304,8 @@ Partial Class clsAFP
     Public Function AFP_GetPGP1info_Bytes(ByRef fieldData() As Byte, ByRef retXpos As Integer, ByRef retYpos As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         If e - p < 6 Then Return False
-        retXpos = CInt(MODCA_S(fieldData, p, 3, e))
-        retYpos = CInt(MODCA_S(fieldData, p + 3, 3, e))
+        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 3, True, e))
+        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 3, True, e))
         Return True
     End Function
 
@@ -322,9 +322,9 @@ Partial Class clsAFP
             Dim rgLen As Integer = fieldData(p)
             If rgLen < 10 OrElse p + rgLen > e Then ok = False : Exit Do
             ReDim Preserve retX(retCount), retY(retCount), retRot(retCount), retPMCid(retCount), retBackSide(retCount)
-            retX(retCount) = CInt(MODCA_S(fieldData, p + 1, 3, e))
-            retY(retCount) = CInt(MODCA_S(fieldData, p + 4, 3, e))
-            retRot(retCount) = MODCA_Rot(MODCA_U(fieldData, p + 7, 2, e))
+            retX(retCount) = CInt(ArrayB_GetBigEndianValue(fieldData, p + 1, 3, True, e))
+            retY(retCount) = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 3, True, e))
+            retRot(retCount) = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 7, 2, False, e))
             retBackSide(retCount) = (fieldData(p + 9) And 1) = 1
             If rgLen >= 12 Then retPMCid(retCount) = fieldData(p + 10)
             retCount += 1
@@ -339,7 +339,7 @@ Partial Class clsAFP
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         retNumCopies = 0
         Do While p + 6 <= e
-            Dim startNum As Long = MODCA_U(fieldData, p, 2, e), stopNum As Long = MODCA_U(fieldData, p + 2, 2, e)
+            Dim startNum As Long = ArrayB_GetBigEndianValue(fieldData, p, 2, False, e), stopNum As Long = ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e)
             If stopNum >= startNum Then retNumCopies += CInt(stopNum - startNum + 1)
             p += 6
         Loop
@@ -385,9 +385,9 @@ Partial Class clsAFP
         retID = fieldData(p)
         Dim t As Integer = MODCA_TripletStart(fieldData, p + 2, e)
         If MODCA_FindTriplet(fieldData, t, e, &H6C, tp, tl) AndAlso tl >= 17 Then
-            retObjName = MODCA_Str(fieldData, tp + 3, 8, e)
-            retXpos = CInt(MODCA_S(fieldData, tp + 11, 3, e))
-            retYpos = CInt(MODCA_S(fieldData, tp + 14, 3, e))
+            retObjName = modDC.ArrayB_GetString(fieldData, tp + 3, Math.Min(8, e - tp - 3))
+            retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 11, 3, True, e))
+            retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 14, 3, True, e))
         End If
         MODCA_GetMeasurementUnits(fieldData, t, e, retDpiX, retDpiY)
         Return True
@@ -398,8 +398,8 @@ Partial Class clsAFP
     Public Function AFP_GetLNDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retInlinePos As Integer, ByRef retBaselinePos As Integer, ByRef retInlineRot As Integer, ByRef retBaselineRot As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
         If e - p < 8 Then Return False
-        retInlinePos = CInt(MODCA_U(fieldData, p + 2, 2, e))
-        retBaselinePos = CInt(MODCA_U(fieldData, p + 4, 2, e))
+        retInlinePos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retBaselinePos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
         retInlineRot = (CInt(fieldData(p + 6)) * 2) Mod 360
         retBaselineRot = (CInt(fieldData(p + 7)) * 2) Mod 360
         Return True
@@ -410,7 +410,7 @@ Partial Class clsAFP
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         retCount = 0
         If e - p < 2 Then Return False
-        retCount = CInt(MODCA_U(fieldData, p, 2, e))
+        retCount = CInt(ArrayB_GetBigEndianValue(fieldData, p, 2, False, e))
         Return True
     End Function
 
@@ -429,13 +429,13 @@ Partial Class clsAFP
         Dim comps As List(Of Integer) = Nothing
         retOffset = -1 : retPaginated = False : retTypeOID = "" : retRGB = -1
         retSizeX = &HFFFFFF : retSizeY = &HFFFFFF
-        retName = MODCA_Str(fieldData, p, 8, e)
+        retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 27 Then Return False
         retObjType = fieldData(p + 9)
         retAreaX = MODCA_Offset3(fieldData, p + 10, e)
         retAreaY = MODCA_Offset3(fieldData, p + 13, e)
-        retAreaXrot = MODCA_Rot(MODCA_U(fieldData, p + 16, 2, e))
-        retAreaYrot = MODCA_Rot(MODCA_U(fieldData, p + 18, 2, e))
+        retAreaXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 16, 2, False, e))
+        retAreaYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e))
         retContentX = MODCA_Offset3(fieldData, p + 20, e)
         retContentY = MODCA_Offset3(fieldData, p + 23, e)
         Dim t As Integer = MODCA_TripletStart(fieldData, p + 27, e)
@@ -464,7 +464,7 @@ Partial Class clsAFP
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
         Dim t As Integer = MODCA_TripletStart(fieldData, Math.Min(p + 8, Math.Max(p, e)), e)
         If Not MODCA_TripletChainOK(fieldData, t, e) Then t = MODCA_TripletStart(fieldData, Math.Min(p + 24, Math.Max(p, e)), e)
-        retName = MODCA_Str(fieldData, p, 8, e)
+        retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         retDocName = ""
         MODCA_GetFQN(fieldData, t, e, &H1, retName)
         MODCA_GetFQN(fieldData, t, e, &H87, retName)
@@ -476,11 +476,11 @@ Partial Class clsAFP
     ''' <summary>Include Page Overlay: overlay name, origin and rotation.</summary>
     Public Function AFP_GetIPOinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retRot As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
-        retName = MODCA_Str(fieldData, p, 8, e)
+        retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 14 Then Return False
-        retXpos = CInt(MODCA_S(fieldData, p + 8, 3, e))
-        retYpos = CInt(MODCA_S(fieldData, p + 11, 3, e))
-        If e - p >= 16 Then retRot = MODCA_Rot(MODCA_U(fieldData, p + 14, 2, e))
+        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 3, True, e))
+        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 11, 3, True, e))
+        If e - p >= 16 Then retRot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 14, 2, False, e))
         MODCA_GetFQN(fieldData, MODCA_TripletStart(fieldData, Math.Min(p + 16, e), e), e, &H1, retName)
         Return True
     End Function
@@ -488,10 +488,10 @@ Partial Class clsAFP
     ''' <summary>Include Page Segment: segment name and origin.</summary>
     Public Function AFP_GetIPSinfo_Bytes(ByRef fieldData() As Byte, ByRef retName As String, ByRef retXpos As Integer, ByRef retYpos As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
-        retName = MODCA_Str(fieldData, p, 8, e)
+        retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 14 Then Return False
-        retXpos = CInt(MODCA_S(fieldData, p + 8, 3, e))
-        retYpos = CInt(MODCA_S(fieldData, p + 11, 3, e))
+        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 3, True, e))
+        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 11, 3, True, e))
         MODCA_GetFQN(fieldData, MODCA_TripletStart(fieldData, p + 14, e), e, &H1, retName)
         Return True
     End Function
@@ -509,11 +509,11 @@ Partial Class clsAFP
         MODCA_GetFQN(fieldData, p, e, &HD, retPageGroupName)
         MODCA_GetFQN(fieldData, p, e, &H8D, retMediumMap)
         If MODCA_FindTriplet(fieldData, p, e, &H2D, tp, tl) AndAlso tl >= 6 Then
-            retByteOffset = MODCA_U(fieldData, tp + 2, 4, e)
-            If tl >= 10 Then retByteOffset += MODCA_U(fieldData, tp + 6, 4, e) << 32
+            retByteOffset = ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e)
+            If tl >= 10 Then retByteOffset += ArrayB_GetBigEndianValue(fieldData, tp + 6, 4, False, e) << 32
         End If
-        If MODCA_FindTriplet(fieldData, p, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(MODCA_U(fieldData, tp + 2, 4, e), Integer.MaxValue))
-        If MODCA_FindTriplet(fieldData, p, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(MODCA_U(fieldData, tp + 2, 4, e))
+        If MODCA_FindTriplet(fieldData, p, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e), Integer.MaxValue))
+        If MODCA_FindTriplet(fieldData, p, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e))
         Return e > p AndAlso MODCA_TripletChainOK(fieldData, p, e)
     End Function
 
@@ -528,7 +528,7 @@ Partial Class clsAFP
         MODCA_GetFQN(fieldData, p, e, &HB, retItemName)
         MODCA_GetFQN(fieldData, p, e, &H87, retPageName)
         MODCA_GetFQN(fieldData, p, e, &HD, retPageGroupName)
-        If MODCA_FindTriplet(fieldData, p, e, &H36, tp, tl) Then retItemValue = MODCA_Str(fieldData, tp + 4, tl - 4, e)
+        If MODCA_FindTriplet(fieldData, p, e, &H36, tp, tl) Then retItemValue = modDC.ArrayB_GetString(fieldData, tp + 4, Math.Min(tl - 4, e - tp - 4))
         Return e > p AndAlso MODCA_TripletChainOK(fieldData, p, e)
     End Function
 
@@ -539,7 +539,7 @@ Partial Class clsAFP
     ''' <summary>No Operation: its data as characters, one a byte.</summary>
     Public Function AFP_GetNOPinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retText As String) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
-        retText = MODCA_Str(fieldData, p, e - p, e)
+        retText = modDC.ArrayB_GetString(fieldData, p, e - p)
         Return e >= p
     End Function
 
@@ -593,7 +593,7 @@ Partial Class clsAFP
     Public Function AFP_GetPTXinfo_Text_String(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retText As String, ByVal dataHasFieldHeader As Boolean) As Boolean
         Dim b() As Byte = Nothing, n As Integer
         AFP_GetPTXinfo_Text_String = AFP_GetPTXinfo_Text_Bytes(fieldData, fieldLength, b, n, dataHasFieldHeader, -1)
-        retText = MODCA_Str(b, 0, n, n)
+        retText = modDC.ArrayB_GetString(b, 0, n)
     End Function
 
     ''' <summary>The rectangle of a rule (underline) drawn from (posX, posY) for ilLength along
@@ -630,21 +630,21 @@ Partial Class clsAFP
     Public Function AFP_GetBDDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retType As Integer, ByRef retModifier As Integer, ByRef retFontID As Integer, ByRef retColor As Integer, ByRef retModuleWidth As Double, ByRef retElementHeight As Double, ByRef retHeightMultiplier As Integer, ByRef retWideToNarrow As Double) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
         If e - p < 17 Then Return False
-        Dim unitsY As Long = MODCA_U(fieldData, p + 4, 2, e)
-        retDpiX = MODCA_PerInch(fieldData(p), MODCA_U(fieldData, p + 2, 2, e))
+        Dim unitsY As Long = ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e)
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
         retDpiY = MODCA_PerInch(fieldData(p), unitsY)
-        retWidth = CInt(MODCA_U(fieldData, p + 6, 2, e))
-        retHeight = CInt(MODCA_U(fieldData, p + 8, 2, e))
+        retWidth = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
+        retHeight = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
         retType = fieldData(p + 12)
         retModifier = fieldData(p + 13)
         retFontID = fieldData(p + 14)
-        retColor = CInt(MODCA_U(fieldData, p + 15, 2, e))
+        retColor = CInt(ArrayB_GetBigEndianValue(fieldData, p + 15, 2, False, e))
         If e - p < 23 Then Return False
         retModuleWidth = If(fieldData(p + 17) = &HFF, 255, fieldData(p + 17) / 1000)
-        Dim eh As Long = MODCA_U(fieldData, p + 18, 2, e)
+        Dim eh As Long = ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e)
         retElementHeight = If(eh = &HFFFF OrElse retDpiY <= 0, 65535, eh / retDpiY)
         retHeightMultiplier = If(fieldData(p + 20) = &HFF, 65535, CInt(fieldData(p + 20)))
-        retWideToNarrow = If(MODCA_U(fieldData, p + 21, 2, e) = &HFFFF, 65535, fieldData(p + 21) + fieldData(p + 22) / 100)
+        retWideToNarrow = If(ArrayB_GetBigEndianValue(fieldData, p + 21, 2, False, e) = &HFFFF, 65535, fieldData(p + 21) + fieldData(p + 22) / 100)
         Return True
     End Function
 
@@ -663,8 +663,8 @@ Partial Class clsAFP
         retHRIabove = (flags And &H60) = &H40
         retHRIbelow = (flags And &H60) = &H20
         retCode39Asterisk = (flags And &H10) <> 0
-        retXoffset = CInt(MODCA_U(fieldData, p + 1, 2, e))
-        retYoffset = CInt(MODCA_U(fieldData, p + 3, 2, e))
+        retXoffset = CInt(ArrayB_GetBigEndianValue(fieldData, p + 1, 2, False, e))
+        retYoffset = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 2, False, e))
         Dim dStart As Integer = MODCA_BDAdataStart(fieldData, p, e, barcodeType)
         If dStart > e Then Return False
         retDataLen = e - dStart
@@ -682,7 +682,7 @@ Partial Class clsAFP
             Case 29 : Return p + 10
             Case 30
                 ' Macro PDF417 control block length (2 bytes) and the block precede the data.
-                Return p + 11 + CInt(MODCA_U(d, p + 9, 2, e))
+                Return p + 11 + CInt(ArrayB_GetBigEndianValue(d, p + 9, 2, False, e))
             Case 32 : Return p + 14
             Case Else : Return p + 5
         End Select
@@ -702,7 +702,7 @@ Partial Class clsAFP
         Dim ctl As Integer = fieldData(p + 5)
         retIsEBCDIC = (ctl And &H80) <> 0
         retIgnoreEscapes = (ctl And &H40) <> 0
-        retSymbolSize = New Size(CInt(MODCA_U(fieldData, p + 6, 2, e)), CInt(MODCA_U(fieldData, p + 8, 2, e)))
+        retSymbolSize = New Size(CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e)), CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e)))
         retSequenceNum = fieldData(p + 10)
         retTotalSymbols = fieldData(p + 11)
         retFileIDhigh = fieldData(p + 12)

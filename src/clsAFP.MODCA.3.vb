@@ -9,7 +9,7 @@ Partial Class clsAFP
     ''' not fit.</summary>
     Private Function MODCA_NextGroup(ByRef d() As Byte, ByRef pos As Integer, ByVal dEnd As Integer, ByRef retStart As Integer, ByRef retEnd As Integer) As Boolean
         If pos + 2 > dEnd Then Return False
-        Dim rgLen As Integer = CInt(MODCA_U(d, pos, 2, dEnd))
+        Dim rgLen As Integer = CInt(ArrayB_GetBigEndianValue(d, pos, 2, False, dEnd))
         If rgLen < 2 OrElse pos + rgLen > dEnd Then Return False
         retStart = pos + 2
         retEnd = pos + rgLen
@@ -22,7 +22,7 @@ Partial Class clsAFP
     Private Function MODCA_GetLocalID(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer) As Integer
         Dim tp, tl As Integer
         If MODCA_FindTriplet(d, pos, dEnd, &H24, tp, tl) AndAlso tl >= 4 Then Return d(tp + 3)
-        If MODCA_FindTriplet(d, pos, dEnd, &H22, tp, tl) AndAlso tl >= 7 Then Return CInt(MODCA_U(d, tp + 3, 4, dEnd))
+        If MODCA_FindTriplet(d, pos, dEnd, &H22, tp, tl) AndAlso tl >= 7 Then Return CInt(ArrayB_GetBigEndianValue(d, tp + 3, 4, False, dEnd))
         Return -1
     End Function
 
@@ -32,7 +32,7 @@ Partial Class clsAFP
         Dim tp, tl As Integer
         Do While MODCA_FindTriplet(d, pos, dEnd, &H2, tp, tl)
             If tl >= 4 Then
-                If d(tp + 3) = &H10 Then retName = MODCA_Hex(d, tp + 4, tl - 4, dEnd) Else retName = MODCA_Str(d, tp + 4, tl - 4, dEnd)
+                If d(tp + 3) = &H10 Then retName = MODCA_Hex(d, tp + 4, tl - 4, dEnd) Else retName = modDC.ArrayB_GetString(d, tp + 4, Math.Min(tl - 4, dEnd - tp - 4))
                 Return True
             End If
             pos = tp + tl
@@ -70,7 +70,7 @@ Partial Class clsAFP
             MODCA_GetFQN(fieldData, gs, ge, &H86, cs)
             retCodedFont(id) = cf : retCodePage(id) = cp : retCharSet(id) = cs
             retPtSize(id) = 0
-            If MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then retPtSize(id) = MODCA_U(fieldData, tp + 4, 2, ge) / 20
+            If MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then retPtSize(id) = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
             If id > retMaxIndex Then retMaxIndex = id
             retCount += 1
         Loop
@@ -129,7 +129,7 @@ Partial Class clsAFP
             Dim q As Integer = gs
             Do While MODCA_FindTriplet(fieldData, q, ge, &H2, tp, tl)
                 If tl >= 4 AndAlso fieldData(tp + 2) <> &H85 Then
-                    nm = If(fieldData(tp + 3) = &H10, MODCA_Hex(fieldData, tp + 4, tl - 4, ge), MODCA_Str(fieldData, tp + 4, tl - 4, ge))
+                    nm = If(fieldData(tp + 3) = &H10, MODCA_Hex(fieldData, tp + 4, tl - 4, ge), modDC.ArrayB_GetString(fieldData, tp + 4, Math.Min(tl - 4, ge - tp - 4)))
                     Exit Do
                 End If
                 q = tp + tl
@@ -140,7 +140,7 @@ Partial Class clsAFP
             retOffsets(retCount) = MODCA_GetObjectOffset(fieldData, gs, ge, False)
             retIDs(retCount) = MODCA_GetLocalID(fieldData, gs, ge)
             retPtSizes(retCount) = -1
-            If MODCA_FindTriplet(fieldData, gs, ge, &H8B, tp, tl) AndAlso tl >= 6 Then retPtSizes(retCount) = MODCA_U(fieldData, tp + 4, 2, ge) / 20
+            If MODCA_FindTriplet(fieldData, gs, ge, &H8B, tp, tl) AndAlso tl >= 6 Then retPtSizes(retCount) = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
             retCount += 1
         Loop
         Return p = e
@@ -162,9 +162,9 @@ Partial Class clsAFP
             Dim pt As Double = 0
             Dim hasFontDesc As Boolean = MODCA_FindTriplet(fieldData, gs, ge, &H8B, tp, tl) AndAlso tl >= 6
             If hasFontDesc Then
-                pt = MODCA_U(fieldData, tp + 4, 2, ge) / 20
+                pt = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
             ElseIf MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then
-                pt = MODCA_U(fieldData, tp + 4, 2, ge) / 20
+                pt = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
             End If
             MODCA_GetFQN(fieldData, gs, ge, &H85, cp)
             If Not MODCA_GetFQN(fieldData, gs, ge, &H86, cs) AndAlso hasFontDesc Then
@@ -249,7 +249,7 @@ Partial Class clsAFP
         Do While q + 12 <= e
             Dim id As Integer = fieldData(q)
             MODCA_Grow(retNames, id)
-            retNames(id) = MODCA_Str(fieldData, q + 4, 8, e)
+            retNames(id) = modDC.ArrayB_GetString(fieldData, q + 4, Math.Min(8, e - q - 4))
             retCount += 1
             q += rgLen
         Loop
@@ -272,7 +272,7 @@ Partial Class clsAFP
         Dim q As Integer = p + 4
         Do While q + 12 <= e
             ReDim Preserve retNames(retCount)
-            retNames(retCount) = MODCA_Str(fieldData, q + 4, 8, e)
+            retNames(retCount) = modDC.ArrayB_GetString(fieldData, q + 4, Math.Min(8, e - q - 4))
             retCount += 1
             q += rgLen
         Loop
@@ -288,7 +288,7 @@ Partial Class clsAFP
         retNames(0) = ""
         Do While p + 10 <= e
             ReDim Preserve retNames(retCount), retIDs(retCount)
-            retNames(retCount) = MODCA_Str(fieldData, p, 8, e)
+            retNames(retCount) = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
             retIDs(retCount) = fieldData(p + 9)
             retCount += 1
             p += 10
@@ -323,7 +323,7 @@ Partial Class clsAFP
                     If d(tp + 3) = &H10 Then
                         retIDs(retCount) = MODCA_Hex(d, tp + 4, tl - 4, ge)
                     ElseIf retNames(retCount) = "" Then
-                        retNames(retCount) = MODCA_Str(d, tp + 4, tl - 4, ge)
+                        retNames(retCount) = modDC.ArrayB_GetString(d, tp + 4, Math.Min(tl - 4, ge - tp - 4))
                     End If
                 End If
                 q = tp + tl
@@ -384,11 +384,11 @@ Partial Class clsAFP
     ''' scale and the double-byte section number.</summary>
     Public Function AFP_GetCFIinfo_Bytes(ByRef fieldData() As Byte, ByRef retCharSet As String, ByRef retCodePage As String, ByRef retPtSize As Integer, ByRef retHScale As Integer, ByRef retSection As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
-        retCharSet = MODCA_Str(fieldData, p, 8, e)
-        retCodePage = MODCA_Str(fieldData, p + 8, 8, e)
+        retCharSet = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
+        retCodePage = modDC.ArrayB_GetString(fieldData, p + 8, Math.Min(8, e - p - 8))
         If e - p < 25 Then Return False
-        retPtSize = CInt(MODCA_U(fieldData, p + 16, 2, e) / 20)
-        retHScale = CInt(MODCA_U(fieldData, p + 18, 2, e))
+        retPtSize = CInt(ArrayB_GetBigEndianValue(fieldData, p + 16, 2, False, e) / 20)
+        retHScale = CInt(ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e))
         retSection = fieldData(p + 24)
         Return True
     End Function
@@ -401,21 +401,21 @@ Partial Class clsAFP
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
         If e - p < 22 Then Return False
         retTechnology = fieldData(p + 1)
-        retDpiX = MODCA_PerInch(fieldData(p + 4), MODCA_U(fieldData, p + 6, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 5), MODCA_U(fieldData, p + 8, 2, e))
-        retMaxW = CInt(MODCA_U(fieldData, p + 10, 2, e))
-        retMaxH = CInt(MODCA_U(fieldData, p + 12, 2, e))
+        retDpiX = MODCA_PerInch(fieldData(p + 4), ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 5), ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
+        retMaxW = CInt(ArrayB_GetBigEndianValue(fieldData, p + 10, 2, False, e))
+        retMaxH = CInt(ArrayB_GetBigEndianValue(fieldData, p + 12, 2, False, e))
         retFNOlen = fieldData(p + 14)
         retFNIlen = fieldData(p + 15)
         retPatAlign = fieldData(p + 16)
-        retPatternsSize = CInt(MODCA_U(fieldData, p + 17, 3, e))
+        retPatternsSize = CInt(ArrayB_GetBigEndianValue(fieldData, p + 17, 3, False, e))
         retFNPlen = fieldData(p + 20)
         retFNMlen = fieldData(p + 21)
         If e - p >= 28 Then
-            retXfrDpi = MODCA_PerInch(fieldData(p + 22), MODCA_U(fieldData, p + 24, 2, e))
-            retYfrDpi = MODCA_PerInch(fieldData(p + 23), MODCA_U(fieldData, p + 26, 2, e))
+            retXfrDpi = MODCA_PerInch(fieldData(p + 22), ArrayB_GetBigEndianValue(fieldData, p + 24, 2, False, e))
+            retYfrDpi = MODCA_PerInch(fieldData(p + 23), ArrayB_GetBigEndianValue(fieldData, p + 26, 2, False, e))
         End If
-        If e - p >= 32 AndAlso retPatternsSize = 0 Then retPatternsSize = CInt(Math.Min(MODCA_U(fieldData, p + 28, 4, e), Integer.MaxValue))
+        If e - p >= 32 AndAlso retPatternsSize = 0 Then retPatternsSize = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, p + 28, 4, False, e), Integer.MaxValue))
         If e - p >= 36 Then retFNNlen = fieldData(p + 35)
         Return True
     End Function
@@ -427,7 +427,7 @@ Partial Class clsAFP
         ReDim retGCGIDs(Math.Max(0, retCount - 1))
         retGCGIDs(0) = ""
         For i As Integer = 0 To retCount - 1
-            retGCGIDs(i) = MODCA_Str(fieldData, p + i * 28, 8, e)
+            retGCGIDs(i) = modDC.ArrayB_GetString(fieldData, p + i * 28, Math.Min(8, e - p - i * 28))
         Next
         Return (e - p) Mod 28 = 0
     End Function
@@ -439,14 +439,14 @@ Partial Class clsAFP
         Dim e As Integer = MODCA_DataEnd(fieldData, -1)
         Dim q As Integer = MODCA_DataStart(fieldData) + charIndex * 28
         If charIndex < 0 OrElse q + 28 > e Then Return False
-        retIncrement = CInt(MODCA_U(fieldData, q + 8, 2, e))
-        retAscender = CInt(MODCA_S(fieldData, q + 10, 2, e))
-        retDescender = CInt(MODCA_S(fieldData, q + 12, 2, e))
-        retFNMindex = CInt(MODCA_U(fieldData, q + 16, 2, e))
-        retAspace = CInt(MODCA_S(fieldData, q + 18, 2, e))
-        retBspace = CInt(MODCA_U(fieldData, q + 20, 2, e))
-        retCspace = CInt(MODCA_S(fieldData, q + 22, 2, e))
-        retBLoffset = CInt(MODCA_S(fieldData, q + 26, 2, e))
+        retIncrement = CInt(ArrayB_GetBigEndianValue(fieldData, q + 8, 2, False, e))
+        retAscender = CInt(ArrayB_GetBigEndianValue(fieldData, q + 10, 2, True, e))
+        retDescender = CInt(ArrayB_GetBigEndianValue(fieldData, q + 12, 2, True, e))
+        retFNMindex = CInt(ArrayB_GetBigEndianValue(fieldData, q + 16, 2, False, e))
+        retAspace = CInt(ArrayB_GetBigEndianValue(fieldData, q + 18, 2, True, e))
+        retBspace = CInt(ArrayB_GetBigEndianValue(fieldData, q + 20, 2, False, e))
+        retCspace = CInt(ArrayB_GetBigEndianValue(fieldData, q + 22, 2, True, e))
+        retBLoffset = CInt(ArrayB_GetBigEndianValue(fieldData, q + 26, 2, True, e))
         Return True
     End Function
 
@@ -455,14 +455,14 @@ Partial Class clsAFP
     ''' underscored, hollow (outline) and overstruck.</summary>
     Public Function AFP_GetFNDinfo_Bytes(ByRef fieldData() As Byte, ByRef retFaceName As String, ByRef retWeightClass As Integer, ByRef retWidthClass As Integer, ByRef retNominalSize As Double, ByRef retItalic As Boolean, ByRef retUnderscored As Boolean, ByRef retHollow As Boolean, ByRef retOverstruck As Boolean, ByRef retMaxSize As Double, ByRef retMinSize As Double) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
-        retFaceName = MODCA_Str(fieldData, p, 32, e)
+        retFaceName = modDC.ArrayB_GetString(fieldData, p, Math.Min(32, e - p))
         If e - p < 66 Then Return False
         retWeightClass = fieldData(p + 32)
         retWidthClass = fieldData(p + 33)
-        retMaxSize = MODCA_U(fieldData, p + 34, 2, e) / 10
-        retNominalSize = MODCA_U(fieldData, p + 36, 2, e) / 10
-        retMinSize = MODCA_U(fieldData, p + 38, 2, e) / 10
-        Dim flags As Long = MODCA_U(fieldData, p + 64, 2, e)
+        retMaxSize = ArrayB_GetBigEndianValue(fieldData, p + 34, 2, False, e) / 10
+        retNominalSize = ArrayB_GetBigEndianValue(fieldData, p + 36, 2, False, e) / 10
+        retMinSize = ArrayB_GetBigEndianValue(fieldData, p + 38, 2, False, e) / 10
+        Dim flags As Long = ArrayB_GetBigEndianValue(fieldData, p + 64, 2, False, e)
         retItalic = (flags And &H8000) <> 0
         retUnderscored = (flags And &H4000) <> 0
         retHollow = (flags And &H1000) <> 0
@@ -478,9 +478,9 @@ Partial Class clsAFP
         Dim q As Integer = MODCA_DataStart(fieldData) + entryIndex * 8
         retWidth = -1 : retHeight = -1 : retOffset = -1
         If entryIndex < 0 OrElse q + 8 > e Then Return False
-        retWidth = CInt(MODCA_U(fieldData, q, 2, e)) + 1
-        retHeight = CInt(MODCA_U(fieldData, q + 2, 2, e)) + 1
-        retOffset = MODCA_U(fieldData, q + 4, 4, e)
+        retWidth = CInt(ArrayB_GetBigEndianValue(fieldData, q, 2, False, e)) + 1
+        retHeight = CInt(ArrayB_GetBigEndianValue(fieldData, q + 2, 2, False, e)) + 1
+        retOffset = ArrayB_GetBigEndianValue(fieldData, q + 4, 4, False, e)
         Return True
     End Function
 
@@ -491,15 +491,15 @@ Partial Class clsAFP
     Public Function AFP_GetFNOinfo_Bytes(ByRef fieldData() As Byte, ByRef retCharRotation As Integer, ByRef retSpaceCharInc As Integer, ByRef retFNIindex As Integer, ByRef retUniformCharInc As Integer, ByRef retNominalCharInc As Integer, ByRef retUniformBLoffset As Integer, ByRef retUniformAspace As Integer, ByRef retEmSpaceInc As Integer, ByRef retFigureSpaceInc As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         If e - p < 26 Then Return False
-        retCharRotation = MODCA_Rot(MODCA_U(fieldData, p + 2, 2, e))
-        retUniformBLoffset = CInt(MODCA_S(fieldData, p + 4, 2, e))
-        retUniformCharInc = CInt(MODCA_U(fieldData, p + 6, 2, e))
-        retSpaceCharInc = CInt(MODCA_U(fieldData, p + 8, 2, e))
+        retCharRotation = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retUniformBLoffset = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, True, e))
+        retUniformCharInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
+        retSpaceCharInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
         retFNIindex = fieldData(p + 12) >> 5
-        retEmSpaceInc = CInt(MODCA_U(fieldData, p + 14, 2, e))
-        retFigureSpaceInc = CInt(MODCA_U(fieldData, p + 18, 2, e))
-        retNominalCharInc = CInt(MODCA_U(fieldData, p + 20, 2, e))
-        retUniformAspace = CInt(MODCA_S(fieldData, p + 24, 2, e))
+        retEmSpaceInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 14, 2, False, e))
+        retFigureSpaceInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e))
+        retNominalCharInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 20, 2, False, e))
+        retUniformAspace = CInt(ArrayB_GetBigEndianValue(fieldData, p + 24, 2, True, e))
         Return True
     End Function
 
@@ -508,10 +508,10 @@ Partial Class clsAFP
     Public Function AFP_GetFNPinfo_Bytes(ByRef fieldData() As Byte, ByRef retMaxAscender As Integer, ByRef retMaxDescender As Integer, ByRef retULposition As Integer, ByRef retULwidth As Double) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
         If e - p < 22 Then Return False
-        retMaxAscender = CInt(MODCA_S(fieldData, p + 6, 2, e))
-        retMaxDescender = CInt(MODCA_S(fieldData, p + 8, 2, e))
-        retULwidth = MODCA_U(fieldData, p + 17, 2, e) + fieldData(p + 19) / 256
-        retULposition = CInt(MODCA_S(fieldData, p + 20, 2, e))
+        retMaxAscender = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, True, e))
+        retMaxDescender = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, True, e))
+        retULwidth = ArrayB_GetBigEndianValue(fieldData, p + 17, 2, False, e) + fieldData(p + 19) / 256
+        retULposition = CInt(ArrayB_GetBigEndianValue(fieldData, p + 20, 2, True, e))
         Return True
     End Function
 
@@ -521,7 +521,7 @@ Partial Class clsAFP
     ''' prints.</summary>
     Public Function AFP_GetCPCinfo_Bytes(ByRef fieldData() As Byte, ByRef retDefaultChar As String, ByRef retPrintFlags As Integer, ByRef retSpaceCharVal As Integer, ByRef retCPIrepeatLen As Integer, ByRef retDefaultCharValid As Boolean) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
-        retDefaultChar = MODCA_Str(fieldData, p, 8, e)
+        retDefaultChar = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 12 Then Return False
         retPrintFlags = fieldData(p + 8)
         retCPIrepeatLen = fieldData(p + 9)
@@ -536,12 +536,12 @@ Partial Class clsAFP
     Public Function AFP_GetCPDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNumCodePoints As Integer, ByRef retCodePointLen As Integer, ByRef retGCGIDlen As Integer, ByRef retCodePageID As UInteger) As Boolean
         Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
         If e - p < 42 Then Return False
-        retGCGIDlen = CInt(MODCA_U(fieldData, p + 32, 2, e))
-        retNumCodePoints = CInt(Math.Min(MODCA_U(fieldData, p + 34, 4, e), Integer.MaxValue))
-        retCodePageID = CUInt(MODCA_U(fieldData, p + 40, 2, e))
+        retGCGIDlen = CInt(ArrayB_GetBigEndianValue(fieldData, p + 32, 2, False, e))
+        retNumCodePoints = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, p + 34, 4, False, e), Integer.MaxValue))
+        retCodePageID = CUInt(ArrayB_GetBigEndianValue(fieldData, p + 40, 2, False, e))
         retCodePointLen = If(retNumCodePoints > 256, 2, 1)
         If e - p >= 44 Then
-            Dim scheme As Long = MODCA_U(fieldData, p + 42, 2, e)
+            Dim scheme As Long = ArrayB_GetBigEndianValue(fieldData, p + 42, 2, False, e)
             If (scheme And &HF00) = &H200 Then retCodePointLen = 2
         End If
         Return True
@@ -562,9 +562,9 @@ Partial Class clsAFP
             If groupLen > 9 + codePointLen AndAlso p + 9 + codePointLen < e Then rg = 10 + codePointLen + fieldData(p + 9 + codePointLen) * 4
             If rg < groupLen Then rg = groupLen
             ReDim Preserve retGCGIDs(retCount), retCodePoints(retCount), retFlags(retCount)
-            retGCGIDs(retCount) = MODCA_Str(fieldData, p, 8, e)
+            retGCGIDs(retCount) = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
             retFlags(retCount) = fieldData(p + 8)
-            retCodePoints(retCount) = CInt(MODCA_U(fieldData, p + 9, codePointLen, e))
+            retCodePoints(retCount) = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, codePointLen, False, e))
             retCount += 1
             p += rg
         Loop

@@ -32,42 +32,12 @@ Partial Class clsAFP
         Return dEnd
     End Function
 
-    ''' <summary>Unsigned big-endian number of n bytes at pos; 0 when the bytes are not all
-    ''' there.</summary>
-    Private Function MODCA_U(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, Optional ByVal dEnd As Integer = Integer.MaxValue) As Long
-        Dim v As Long = 0
-        If pos < 0 OrElse pos + n > dEnd OrElse pos + n > d.Length Then Return 0
-        For i As Integer = pos To pos + n - 1
-            v = v * 256 + d(i)
-        Next
-        Return v
-    End Function
-
-    ''' <summary>Signed (two's complement) big-endian number of n bytes at pos.</summary>
-    Private Function MODCA_S(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, Optional ByVal dEnd As Integer = Integer.MaxValue) As Long
-        Dim v As Long = MODCA_U(d, pos, n, dEnd)
-        If pos >= 0 AndAlso pos + n <= dEnd AndAlso pos + n <= d.Length AndAlso d(pos) >= &H80 Then v -= (1L << (8 * n))
-        Return v
-    End Function
-
     ''' <summary>A 3-byte offset: signed, except X'FFFFFF' (not given) which is kept as
     ''' 16777215.</summary>
     Private Function MODCA_Offset3(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer) As Integer
-        Dim v As Long = MODCA_U(d, pos, 3, dEnd)
+        Dim v As Long = ArrayB_GetBigEndianValue(d, pos, 3, False, dEnd)
         If v = &HFFFFFF Then Return CInt(v)
-        Return CInt(MODCA_S(d, pos, 3, dEnd))
-    End Function
-
-    ''' <summary>The characters of n bytes at pos, one per byte, cut at dEnd.</summary>
-    Private Function MODCA_Str(ByRef d() As Byte, ByVal pos As Integer, ByVal n As Integer, Optional ByVal dEnd As Integer = Integer.MaxValue) As String
-        If dEnd > d.Length Then dEnd = d.Length
-        If pos + n > dEnd Then n = dEnd - pos
-        If pos < 0 OrElse n <= 0 Then Return ""
-        Dim sb As New System.Text.StringBuilder(n)
-        For i As Integer = pos To pos + n - 1
-            sb.Append(Chr(d(i)))
-        Next
-        Return sb.ToString
+        Return CInt(ArrayB_GetBigEndianValue(d, pos, 3, True, dEnd))
     End Function
 
     ''' <summary>A fixed-length name of the field, or "" when it is all blanks (X'40'), nulls or
@@ -78,7 +48,7 @@ Partial Class clsAFP
             If d(i) <> &H40 AndAlso d(i) <> 0 AndAlso d(i) <> &HFF Then used = True
         Next
         If Not used Then Return ""
-        Return MODCA_Str(d, pos, n, dEnd)
+        Return modDC.ArrayB_GetString(d, pos, Math.Min(n, dEnd - pos))
     End Function
 
     ''' <summary>n bytes at pos as upper-case hex, two digits a byte (the form object
@@ -174,7 +144,7 @@ Partial Class clsAFP
         If d(tp + 3) = &H10 Then
             retName = MODCA_Hex(d, tp + 4, tl - 4, dEnd)
         Else
-            retName = MODCA_Str(d, tp + 4, tl - 4, dEnd)
+            retName = modDC.ArrayB_GetString(d, tp + 4, Math.Min(tl - 4, dEnd - tp - 4))
         End If
         Return True
     End Function
@@ -183,7 +153,7 @@ Partial Class clsAFP
     Private Function MODCA_GetComment(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer) As String
         Dim tp, tl As Integer
         If Not MODCA_FindTriplet(d, pos, dEnd, &H65, tp, tl) Then Return ""
-        Return MODCA_Str(d, tp + 2, tl - 2, dEnd)
+        Return modDC.ArrayB_GetString(d, tp + 2, Math.Min(tl - 2, dEnd - tp - 2))
     End Function
 
     ''' <summary>The Local Date and Time Stamp triplet (X'62') as "yyyy-MM-dd" and
@@ -229,19 +199,19 @@ Partial Class clsAFP
                 For i As Integer = 0 To n - 1
                     Dim nb As Integer = Math.Max(1, (d(tp + 8 + i) + 7) \ 8)
                     If retColorSpace = 8 AndAlso i > 0 Then
-                        retComponents.Add(CInt(MODCA_S(d, v, nb, tEnd)))
+                        retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, nb, True, tEnd)))
                     Else
-                        retComponents.Add(CInt(MODCA_U(d, v, nb, tEnd)))
+                        retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, nb, False, tEnd)))
                     End If
                     v += nb
                 Next
             Case 6
-                retComponents.Add(CInt(MODCA_U(d, v, 2, tEnd)))
-                retComponents.Add(CInt(MODCA_U(d, v + 2, 1, tEnd)))
-                retComponents.Add(CInt(MODCA_U(d, v + 3, 1, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, 2, False, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v + 2, 1, False, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v + 3, 1, False, tEnd)))
             Case &H40
-                retComponents.Add(CInt(MODCA_U(d, v, 1, tEnd)))
-                retComponents.Add(CInt(MODCA_U(d, v + 1, 1, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, 1, False, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v + 1, 1, False, tEnd)))
         End Select
         Do While retComponents.Count < 4
             retComponents.Add(0)
@@ -253,8 +223,8 @@ Partial Class clsAFP
     Private Function MODCA_GetMeasurementUnits(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
         Dim tp, tl As Integer
         If Not MODCA_FindTriplet(d, pos, dEnd, &H4B, tp, tl) OrElse tl < 8 Then Return False
-        retDpiX = MODCA_PerInch(d(tp + 2), MODCA_U(d, tp + 4, 2, dEnd))
-        retDpiY = MODCA_PerInch(d(tp + 3), MODCA_U(d, tp + 6, 2, dEnd))
+        retDpiX = MODCA_PerInch(d(tp + 2), ArrayB_GetBigEndianValue(d, tp + 4, 2, False, dEnd))
+        retDpiY = MODCA_PerInch(d(tp + 3), ArrayB_GetBigEndianValue(d, tp + 6, 2, False, dEnd))
         Return True
     End Function
 
@@ -262,8 +232,8 @@ Partial Class clsAFP
     Private Function MODCA_GetAreaSize(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer) As Boolean
         Dim tp, tl As Integer
         If Not MODCA_FindTriplet(d, pos, dEnd, &H4C, tp, tl) OrElse tl < 9 Then Return False
-        retWidth = CInt(MODCA_U(d, tp + 3, 3, dEnd))
-        retHeight = CInt(MODCA_U(d, tp + 6, 3, dEnd))
+        retWidth = CInt(ArrayB_GetBigEndianValue(d, tp + 3, 3, False, dEnd))
+        retHeight = CInt(ArrayB_GetBigEndianValue(d, tp + 6, 3, False, dEnd))
         Return True
     End Function
 
@@ -274,13 +244,13 @@ Partial Class clsAFP
         retPaginated = False
         If MODCA_FindTriplet(d, pos, dEnd, &H5A, tp, tl) AndAlso tl >= 8 Then
             retPaginated = True
-            Dim v As Long = MODCA_U(d, tp + 4, 4, dEnd)
-            If tl >= 12 Then v += MODCA_U(d, tp + 8, 4, dEnd) << 32
+            Dim v As Long = ArrayB_GetBigEndianValue(d, tp + 4, 4, False, dEnd)
+            If tl >= 12 Then v += ArrayB_GetBigEndianValue(d, tp + 8, 4, False, dEnd) << 32
             Return v
         End If
         If MODCA_FindTriplet(d, pos, dEnd, &H2D, tp, tl) AndAlso tl >= 6 Then
-            Dim v As Long = MODCA_U(d, tp + 2, 4, dEnd)
-            If tl >= 10 Then v += MODCA_U(d, tp + 6, 4, dEnd) << 32
+            Dim v As Long = ArrayB_GetBigEndianValue(d, tp + 2, 4, False, dEnd)
+            If tl >= 10 Then v += ArrayB_GetBigEndianValue(d, tp + 6, 4, False, dEnd) << 32
             Return v
         End If
         Return -1
@@ -292,7 +262,7 @@ Partial Class clsAFP
     Private Function MODCA_NamedField(ByRef d() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retTriplets As Integer, ByRef retEnd As Integer) As Boolean
         Dim p As Integer = MODCA_DataStart(d)
         retEnd = MODCA_DataEnd(d, fieldLength)
-        retName = MODCA_Str(d, p, 8, retEnd)
+        retName = modDC.ArrayB_GetString(d, p, Math.Min(8, retEnd - p))
         retTriplets = MODCA_TripletStart(d, Math.Min(p + 8, Math.Max(p, retEnd)), retEnd)
         Dim fqn As String = ""
         If MODCA_GetFQN(d, retTriplets, retEnd, &H1, fqn) Then retName = fqn
@@ -406,7 +376,7 @@ Partial Class clsAFP
         retMMpageNum = 0
         retPGPrepeatGroup = 0
         MODCA_GetFQN(fieldData, t, e, &H8D, retMediumMap)
-        If MODCA_FindTriplet(fieldData, t, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(MODCA_U(fieldData, tp + 2, 4, e))
+        If MODCA_FindTriplet(fieldData, t, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e))
         If MODCA_FindTriplet(fieldData, t, e, &H81, tp, tl) AndAlso tl >= 3 Then retPGPrepeatGroup = fieldData(tp + 2)
     End Function
 
@@ -428,7 +398,7 @@ Partial Class clsAFP
         MODCA_NamedField(fieldData, fieldLength, "", t, e)
         retByteCount = 0
         retTypeOID = ""
-        If MODCA_FindTriplet(fieldData, t, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(MODCA_U(fieldData, tp + 2, 4, e), Integer.MaxValue))
+        If MODCA_FindTriplet(fieldData, t, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e), Integer.MaxValue))
         If MODCA_FindTriplet(fieldData, t, e, &H10, tp, tl) AndAlso tl >= 10 Then
             ' RegObjId: 16 bytes holding the DER-coded OID (X'06', length, value) padded with zeros.
             Dim oidPos As Integer = tp + 8

@@ -61,8 +61,8 @@ Partial Class clsAFP
         ReDim retCodePageNames(entries.Count - 1)
         ReDim retCharSetNames(entries.Count - 1)
         For i As Integer = 0 To entries.Count - 1
-            retCharSetNames(i) = MODCA_Str(entries(i), 0, 8)
-            retCodePageNames(i) = MODCA_Str(entries(i), 8, 8)
+            retCharSetNames(i) = modDC.ArrayB_GetString(entries(i), 0, 8)
+            retCodePageNames(i) = modDC.ArrayB_GetString(entries(i), 8, 8)
         Next
         retCharSetName = retCharSetNames(0)
         retCodePageName = retCodePageNames(0)
@@ -97,7 +97,7 @@ Partial Class clsAFP
         Dim defaultGCGID As String = ""
         retSpaceCharVal = &H40
         If cpc IsNot Nothing AndAlso cpc.Length >= 12 Then
-            defaultGCGID = MODCA_Str(cpc, 0, 8)
+            defaultGCGID = modDC.ArrayB_GetString(cpc, 0, 8)
             If cpc(9) = 11 Then groupLen = 11
             retSpaceCharVal = cpc(11)
             If groupLen = 11 Then retSpaceCharVal = CInt(cpc(10)) * 256 + cpc(11)
@@ -109,9 +109,9 @@ Partial Class clsAFP
         Dim points As New List(Of Integer)
         Dim cpiBytes() As Byte = cpi.ToArray
         For p As Integer = 0 To cpiBytes.Length - groupLen Step groupLen
-            Dim codePoint As Integer = CInt(MODCA_U(cpiBytes, p + 9, retBytesPerCodePoint))
+            Dim codePoint As Integer = CInt(ArrayB_GetBigEndianValue(cpiBytes, p + 9, retBytesPerCodePoint, False))
             If retIsDBCS And dbcsSection <> 0 And (codePoint >> 8) <> dbcsSection Then Continue For
-            names.Add(MODCA_Str(cpiBytes, p, 8))
+            names.Add(modDC.ArrayB_GetString(cpiBytes, p, 8))
             points.Add(codePoint)
         Next
         If names.Count = 0 Then
@@ -210,7 +210,7 @@ Partial Class clsAFP
             AFPobj_Close(fNum, opened)
         End Try
         If theFont.BFN.Length = 0 Then Return False
-        retCharSetName = If(theFont.BFN.Length >= 8, MODCA_Str(theFont.BFN, 0, 8), "")
+        retCharSetName = If(theFont.BFN.Length >= 8, modDC.ArrayB_GetString(theFont.BFN, 0, 8), "")
 
         Dim fnc() As Byte = theFont.FNC
         Dim fniLen As Integer = 28
@@ -218,30 +218,30 @@ Partial Class clsAFP
             retTechnology = fnc(1)
             retXunitBase = fnc(4)
             retYunitBase = fnc(5)
-            retDPIx = MODCA_PerInch(fnc(4), MODCA_U(fnc, 6, 2))
-            retDPIy = MODCA_PerInch(fnc(5), MODCA_U(fnc, 8, 2))
-            retMaxBoxW = CInt(MODCA_U(fnc, 10, 2))
-            retMaxBoxH = CInt(MODCA_U(fnc, 12, 2))
+            retDPIx = MODCA_PerInch(fnc(4), ArrayB_GetBigEndianValue(fnc, 6, 2, False))
+            retDPIy = MODCA_PerInch(fnc(5), ArrayB_GetBigEndianValue(fnc, 8, 2, False))
+            retMaxBoxW = CInt(ArrayB_GetBigEndianValue(fnc, 10, 2, False))
+            retMaxBoxH = CInt(ArrayB_GetBigEndianValue(fnc, 12, 2, False))
             If fnc(15) >= 28 Then fniLen = fnc(15)
             If fnc(21) >= 8 Then retNumPatterns = theFont.FNM.Count \ fnc(21) Else retNumPatterns = theFont.FNM.Count \ 8
         End If
 
         Dim fnd() As Byte = theFont.FND
         If fnd.Length >= 38 Then
-            retTypeFaceName = MODCA_Str(fnd, 0, 32)
-            retNomVSize = MODCA_U(fnd, 36, 2)
+            retTypeFaceName = modDC.ArrayB_GetString(fnd, 0, 32)
+            retNomVSize = ArrayB_GetBigEndianValue(fnd, 36, 2, False)
         End If
         If fnd.Length >= 80 Then
-            retGCSGID = CInt(MODCA_U(fnd, 76, 2))
-            retFGID = CInt(MODCA_U(fnd, 78, 2))
+            retGCSGID = CInt(ArrayB_GetBigEndianValue(fnd, 76, 2, False))
+            retFGID = CInt(ArrayB_GetBigEndianValue(fnd, 78, 2, False))
         End If
 
         Dim fnp() As Byte = theFont.FNP
         If fnp.Length >= 22 Then
-            retMaxAscender = MODCA_S(fnp, 6, 2)
-            retMaxDescender = MODCA_S(fnp, 8, 2)
-            retULwidth = MODCA_U(fnp, 17, 2) + fnp(19) / 256.0
-            retULpos = MODCA_S(fnp, 20, 2)
+            retMaxAscender = ArrayB_GetBigEndianValue(fnp, 6, 2, True)
+            retMaxDescender = ArrayB_GetBigEndianValue(fnp, 8, 2, True)
+            retULwidth = ArrayB_GetBigEndianValue(fnp, 17, 2, False) + fnp(19) / 256.0
+            retULpos = ArrayB_GetBigEndianValue(fnp, 20, 2, True)
         End If
 
         ' The first FNO entry (character rotation 0): flags X'10' uniform baseline offset, X'08'
@@ -250,9 +250,9 @@ Partial Class clsAFP
         retUniformCharInc = 0
         retUniformBLoffset = 0
         If fno.Length >= 26 Then
-            retSpaceCharInc = CInt(MODCA_U(fno, 8, 2))
-            If (fno(12) And &H8) <> 0 Then retUniformCharInc = CInt(MODCA_U(fno, 20, 2))
-            If (fno(12) And &H10) <> 0 Then retUniformBLoffset = MODCA_S(fno, 4, 2)
+            retSpaceCharInc = CInt(ArrayB_GetBigEndianValue(fno, 8, 2, False))
+            If (fno(12) And &H8) <> 0 Then retUniformCharInc = CInt(ArrayB_GetBigEndianValue(fno, 20, 2, False))
+            If (fno(12) And &H10) <> 0 Then retUniformBLoffset = ArrayB_GetBigEndianValue(fno, 4, 2, True)
         End If
 
         Dim fni() As Byte = theFont.FNI
@@ -260,7 +260,7 @@ Partial Class clsAFP
         retSpaceCharIndex = -1
         Dim spaceGCGID As String = AFP_ascii2ebcdic_String("SP010000")
         For i As Integer = 0 To retNumChars - 1
-            If MODCA_Str(fni, i * fniLen, 8) = spaceGCGID Then
+            If modDC.ArrayB_GetString(fni, i * fniLen, 8) = spaceGCGID Then
                 retSpaceCharIndex = i
                 Exit For
             End If
@@ -306,25 +306,25 @@ Partial Class clsAFP
         ReDim retAscenders(Math.Max(numChars, 1) - 1), retDescenders(Math.Max(numChars, 1) - 1)
         For i As Integer = 0 To numChars - 1
             Dim p As Integer = i * fniLen
-            Dim charName As String = MODCA_Str(fni, p, 8)
+            Dim charName As String = modDC.ArrayB_GetString(fni, p, 8)
             If onlyCharName <> "" AndAlso charName <> onlyCharName Then Continue For
             Dim n As Integer = retCount
             retCharNames(n) = charName
-            retIncrements(n) = CInt(MODCA_U(fni, p + 8, 2))
-            retAscenders(n) = MODCA_S(fni, p + 10, 2)
-            retDescenders(n) = MODCA_S(fni, p + 12, 2)
-            retAspaces(n) = MODCA_S(fni, p + 18, 2)
-            retBspaces(n) = CInt(MODCA_U(fni, p + 20, 2))
-            retCspaces(n) = MODCA_S(fni, p + 22, 2)
-            retBLoffsets(n) = MODCA_S(fni, p + 26, 2)
-            Dim fnmIdx As Integer = CInt(MODCA_U(fni, p + 16, 2))
+            retIncrements(n) = CInt(ArrayB_GetBigEndianValue(fni, p + 8, 2, False))
+            retAscenders(n) = ArrayB_GetBigEndianValue(fni, p + 10, 2, True)
+            retDescenders(n) = ArrayB_GetBigEndianValue(fni, p + 12, 2, True)
+            retAspaces(n) = ArrayB_GetBigEndianValue(fni, p + 18, 2, True)
+            retBspaces(n) = CInt(ArrayB_GetBigEndianValue(fni, p + 20, 2, False))
+            retCspaces(n) = ArrayB_GetBigEndianValue(fni, p + 22, 2, True)
+            retBLoffsets(n) = ArrayB_GetBigEndianValue(fni, p + 26, 2, True)
+            Dim fnmIdx As Integer = CInt(ArrayB_GetBigEndianValue(fni, p + 16, 2, False))
             retOffsets(n) = -1
             If numPatterns = 0 Then
                 If theFont.FNGstarts.Count > 0 Then retOffsets(n) = theFont.FNGstarts(0)
             ElseIf fnmIdx < numPatterns Then
-                retNumCols(n) = CInt(MODCA_U(fnm, fnmIdx * fnmLen, 2)) + 1
-                retNumRows(n) = CInt(MODCA_U(fnm, fnmIdx * fnmLen + 2, 2)) + 1
-                retOffsets(n) = AFPobj_FNGfileOffset(theFont, MODCA_U(fnm, fnmIdx * fnmLen + 4, 4))
+                retNumCols(n) = CInt(ArrayB_GetBigEndianValue(fnm, fnmIdx * fnmLen, 2, False)) + 1
+                retNumRows(n) = CInt(ArrayB_GetBigEndianValue(fnm, fnmIdx * fnmLen + 2, 2, False)) + 1
+                retOffsets(n) = AFPobj_FNGfileOffset(theFont, ArrayB_GetBigEndianValue(fnm, fnmIdx * fnmLen + 4, 4, False))
             End If
             retCount = retCount + 1
         Next

@@ -65,7 +65,7 @@ Partial Class clsAFP
                     Dim bdaData(0) As Byte, bdaDataLen As Integer
                     AFP_GetBDAinfo_Bytes(fieldBytes, fr.Length, bcType, hri, hriAbove, hriBelow, asterisk, retRefX, retRefY, bdaData, bdaDataLen)
                     retIsShaded = If(hri, 1, 0)
-                    message = AFP_ebcdic2ascii_String(MODCA_Str(bdaData, 0, Math.Min(bdaDataLen, bdaData.Length)))
+                    message = AFP_ebcdic2ascii_String(modDC.ArrayB_GetString(bdaData, 0, Math.Min(bdaDataLen, bdaData.Length)))
             End Select
         Next
         Dim rgbValue As Integer = AFP_ColorCode2ColorRGB(colorCode, 0, 0, 0)

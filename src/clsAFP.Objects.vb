@@ -123,7 +123,7 @@ Partial Class clsAFP
     Private Function AFPobj_FieldName(ByRef fieldBytes() As Byte) As String
         Dim s As Integer = AFPobj_DataStart(fieldBytes)
         If fieldBytes.Length < s + 8 Then Return ""
-        Return MODCA_Str(fieldBytes, s, 8)
+        Return modDC.ArrayB_GetString(fieldBytes, s, 8)
     End Function
 
     Private Function AFPobj_StringToBytes(ByVal theString As String) As Byte()

@@ -30,38 +30,12 @@ Partial Class clsAFP
         Return paramCount
     End Function
 
-    ' Reads a big-endian number of numBytes bytes at paramOffset from paramPos; gives back
-    ' defaultValue when the number does not lie within the paramCount parameter bytes.
-    Private Function PTOCAdec_Value(ByRef dataBytes() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer, ByVal paramOffset As Integer,
-                                    ByVal numBytes As Integer, ByVal isSigned As Boolean, Optional ByVal defaultValue As Integer = 0) As Integer
-        If numBytes < 1 OrElse paramOffset < 0 OrElse paramOffset + numBytes > paramCount Then Return defaultValue
-        Dim numValue As Long = 0
-        Dim byteIdx As Integer
-        For byteIdx = 0 To numBytes - 1
-            numValue = numValue * 256 + dataBytes(paramPos + paramOffset + byteIdx)
-        Next byteIdx
-        If (isSigned AndAlso (dataBytes(paramPos + paramOffset) And &H80) <> 0) OrElse numValue > Integer.MaxValue Then
-            numValue = numValue - (1L << (8 * numBytes))
-        End If
-        Return CInt(numValue)
-    End Function
-
     ' Copies paramCount bytes from paramPos into a new array.
     Private Function PTOCAdec_CopyBytes(ByRef dataBytes() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer) As Byte()
         If paramCount < 0 Then paramCount = 0
         Dim retBytes(paramCount - 1) As Byte
         If paramCount > 0 Then Array.Copy(dataBytes, paramPos, retBytes, 0, paramCount)
         Return retBytes
-    End Function
-
-    ' A string with one character per byte (the byte values unchanged).
-    Private Function PTOCAdec_BytesToString(ByRef dataBytes() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer) As String
-        Dim sb As New System.Text.StringBuilder(Math.Max(paramCount, 0))
-        Dim byteIdx As Integer
-        For byteIdx = 0 To paramCount - 1
-            sb.Append(ChrW(dataBytes(paramPos + byteIdx)))
-        Next byteIdx
-        Return sb.ToString()
     End Function
 
     ' Decodes the colour specification shared by PTOCA SEC and GOCA SPCOL: COLSPCE at offset 1,
@@ -73,14 +47,14 @@ Partial Class clsAFP
         Dim compIdx As Integer
         Dim valueOffset As Integer = 10
         ReDim retValues(3)
-        retColorSpace = CByte(PTOCAdec_Value(dataBytes, paramPos, paramCount, 1, 1, False))
+        retColorSpace = CByte(ArrayB_GetBigEndianValue(dataBytes, paramPos + 1, 1, False, paramPos + paramCount))
         For compIdx = 0 To 3
-            compSizes(compIdx) = PTOCAdec_Value(dataBytes, paramPos, paramCount, 6 + compIdx, 1, False)
+            compSizes(compIdx) = ArrayB_GetBigEndianValue(dataBytes, paramPos + 6 + compIdx, 1, False, paramPos + paramCount)
             Dim compBytes As Integer = (compSizes(compIdx) + 7) \ 8
             If retColorSpace = &H6 Then compBytes = compSizes(compIdx) ' highlight: sizes in bytes
             If compBytes > 4 Then compBytes = 4
             If compBytes > 0 Then
-                retValues(compIdx) = PTOCAdec_Value(dataBytes, paramPos, paramCount, valueOffset, compBytes, False)
+                retValues(compIdx) = ArrayB_GetBigEndianValue(dataBytes, paramPos + valueOffset, compBytes, False, paramPos + paramCount)
                 valueOffset = valueOffset + compBytes
             End If
         Next compIdx
@@ -178,49 +152,49 @@ Partial Class clsAFP
     Public Sub PTOCA_GetAMIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDisplacement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retDisplacement = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
+        retDisplacement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Absolute Move Baseline (AMB, X'D2'): the new baseline coordinate.</summary>
     Public Sub PTOCA_GetAMBinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDisplacement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retDisplacement = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
+        retDisplacement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Relative Move Inline (RMI, X'C8'): the signed inline increment.</summary>
     Public Sub PTOCA_GetRMIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
+        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Relative Move Baseline (RMB, X'D4'): the signed baseline increment.</summary>
     Public Sub PTOCA_GetRMBinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
+        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Set Inline Margin (SIM, X'C0'): the inline margin.</summary>
     Public Sub PTOCA_GetSIMinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retMargin As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retMargin = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
+        retMargin = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Set Baseline Increment (SBI, X'D0'): the distance between baselines.</summary>
     Public Sub PTOCA_GetSBIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
+        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Set Variable Space Character Increment (SVI, X'C4'): the space character increment (X'FFFF': the font's own).</summary>
     Public Sub PTOCA_GetSVIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, False, &HFFFF)
+        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount, &HFFFF)
     End Sub
 
     ''' <summary>
@@ -230,8 +204,8 @@ Partial Class clsAFP
     Public Sub PTOCA_GetSIAinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retAdjustment As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retAdjustment = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, False)
-        If PTOCAdec_Value(ptxData, paramPos, paramCount, 2, 1, False) = 1 Then retAdjustment = -retAdjustment
+        retAdjustment = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount)
+        If ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 1, False, paramPos + paramCount) = 1 Then retAdjustment = -retAdjustment
     End Sub
 
     ''' <summary>
@@ -241,8 +215,8 @@ Partial Class clsAFP
     Public Sub PTOCA_GetSTOinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retILorientation As Integer, ByRef retBLorientation As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retILorientation = (PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, False) >> 7) Mod 360
-        retBLorientation = (PTOCAdec_Value(ptxData, paramPos, paramCount, 2, 2, False, &H2D00) >> 7) Mod 360
+        retILorientation = (ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount) >> 7) Mod 360
+        retBLorientation = (ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, False, paramPos + paramCount, &H2D00) >> 7) Mod 360
     End Sub
 
     ''' <summary>
@@ -253,8 +227,8 @@ Partial Class clsAFP
     Public Sub PTOCA_GetTBMinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDelta As Integer, ByRef retIsMove As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        Dim moveDirection As Integer = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 1, False)
-        Dim moveIncrement As Integer = PTOCAdec_Value(ptxData, paramPos, paramCount, 2, 2, False)
+        Dim moveDirection As Integer = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
+        Dim moveIncrement As Integer = ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, False, paramPos + paramCount)
         Select Case moveDirection
             Case 1
                 retDelta = moveIncrement
@@ -279,16 +253,16 @@ Partial Class clsAFP
     Public Sub PTOCA_GetDBRinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retLength As Integer, ByRef retWidth As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retLength = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
-        retWidth = PTOCAdec_Value(ptxData, paramPos, paramCount, 2, 2, True)
+        retLength = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retWidth = ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Draw Inline Rule (DIR, X'E4'): RLENGTH (signed) and the integer part of RWIDTH.</summary>
     Public Sub PTOCA_GetDIRinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retLength As Integer, ByRef retWidth As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retLength = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, True)
-        retWidth = PTOCAdec_Value(ptxData, paramPos, paramCount, 2, 2, True)
+        retLength = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retWidth = ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, True, paramPos + paramCount)
     End Sub
 
     ''' <summary>Transparent Data (TRN, X'DA'): the code points and their number.</summary>
@@ -306,7 +280,7 @@ Partial Class clsAFP
     Public Sub PTOCA_GetRPSinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retTextBytes() As Byte, ByRef retTextLength As Integer, ByRef retRepeatLength As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retRepeatLength = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, False)
+        retRepeatLength = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount)
         retTextLength = Math.Max(0, paramCount - 2)
         retTextBytes = PTOCAdec_CopyBytes(ptxData, paramPos + 2, retTextLength)
     End Sub
@@ -315,28 +289,28 @@ Partial Class clsAFP
     Public Sub PTOCA_GetNOPinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retText As String)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retText = PTOCAdec_BytesToString(ptxData, paramPos, paramCount)
+        retText = modDC.ArrayB_GetString(ptxData, paramPos, paramCount)
     End Sub
 
     ''' <summary>Set Coded Font Local (SCFL, X'F0'): the local font identifier.</summary>
     Public Sub PTOCA_GetSCFLinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retFontLID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retFontLID = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 1, False)
+        retFontLID = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Begin Suppression (BSU, X'F2'): the suppression identifier.</summary>
     Public Sub PTOCA_GetBSUinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retSuppressionLID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retSuppressionLID = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 1, False)
+        retSuppressionLID = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>End Suppression (ESU, X'F4'): the suppression identifier.</summary>
     Public Sub PTOCA_GetESUinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retSuppressionLID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retSuppressionLID = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 1, False)
+        retSuppressionLID = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>
@@ -347,8 +321,8 @@ Partial Class clsAFP
                                       ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        PTOCAdec_Bypass(PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 1, False), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
-        retCharValue = PTOCAdec_Value(ptxData, paramPos, paramCount, 1, 2, False)
+        PTOCAdec_Bypass(ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
+        retCharValue = ArrayB_GetBigEndianValue(ptxData, paramPos + 1, 2, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Underscore (USC, X'76'): BYPSIDEN, as for the overstrike.</summary>
@@ -356,7 +330,7 @@ Partial Class clsAFP
                                       ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        PTOCAdec_Bypass(PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 1, False), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
+        PTOCAdec_Bypass(ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
     End Sub
 
     Private Sub PTOCAdec_Bypass(ByVal bypassFlags As Integer, ByRef retEnabled As Boolean, ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
@@ -376,7 +350,7 @@ Partial Class clsAFP
     Public Sub PTOCA_GetSTCinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retRed As Integer, ByRef retGreen As Integer, ByRef retBlue As Integer, ByRef retColorName As String)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        Dim colorCode As Integer = PTOCAdec_Value(ptxData, paramPos, paramCount, 0, 2, False, &HFFFF)
+        Dim colorCode As Integer = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount, &HFFFF)
         Dim rgbValue As Integer = AFP_ColorCode2ColorRGB(colorCode, 0, 0, 0)
         retRed = rgbValue And &HFF
         retGreen = (rgbValue >> 8) And &HFF

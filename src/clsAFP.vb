@@ -170,7 +170,7 @@ Partial Friend Class clsAFP
             If fieldType <> AFPcore_NOP Then Exit Do
             AFPfile_ReadFieldData_Segmented("", currOffset, fieldData, dataLength, segmentCount, bytesRead, afpFileNumber)
             If sb.Length > 0 Then sb.Append(vbNullChar)
-            sb.Append(MODCA_Str(fieldData, 0, dataLength))
+            sb.Append(modDC.ArrayB_GetString(fieldData, 0, dataLength))
             currOffset = AFPcore_SkipLineEnd(afpFileNumber, FileNum_GetFileSize(afpFileNumber), currOffset + bytesRead)
         Loop
 
@@ -499,7 +499,7 @@ Partial Friend Class clsAFP
         Dim fieldLength As Integer = AFPcore_IntroducerLength + Len(fieldData)
         Dim hdr() As Byte = {AFPcore_CarriageControl, CByte(fieldLength >> 8), CByte(fieldLength And &HFF),
                              CByte((fieldType >> 16) And &HFF), CByte((fieldType >> 8) And &HFF), CByte(fieldType And &HFF), 0, 0, 0}
-        Return MODCA_Str(hdr, 0, hdr.Length) & fieldData
+        Return modDC.ArrayB_GetString(hdr, 0, hdr.Length) & fieldData
     End Function
 
 End Class

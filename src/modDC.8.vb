@@ -233,7 +233,7 @@ Partial Module modDC
          i += copyLen
       Loop
    End Sub
-   Private Function ArrayB_GetString(ByRef byteArray() As Byte, ByVal strStartPos As Integer, ByVal strLength As Integer) As String
+   Friend Function ArrayB_GetString(ByRef byteArray() As Byte, ByVal strStartPos As Integer, ByVal strLength As Integer) As String
       Dim i As Integer
       ' A length below 1 returns an empty string without touching byteArray.
       If strLength < 1 Then Return ""

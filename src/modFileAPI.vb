@@ -56,6 +56,18 @@ Partial Module modFileAPI
         FileNum_AppendFileWithFile(outFileName, inFileName, insertOffset, -1, -1)
     End Sub
 
+    Public Function ArrayB_GetBigEndianValue(ByRef byteArray() As Byte, ByVal startPos As Integer, ByVal numBytes As Integer, ByVal isSigned As Boolean, Optional ByVal endPos As Integer = Integer.MaxValue, Optional ByVal defaultValue As Long = 0) As Long
+        'The big-endian number in numBytes bytes at startPos, two's complement when isSigned.
+        'defaultValue when the bytes do not all lie before endPos and the end of byteArray.
+        Dim theValue As Long = 0
+        If numBytes < 1 OrElse startPos < 0 OrElse startPos + numBytes > endPos OrElse startPos + numBytes > byteArray.Length Then Return defaultValue
+        For i As Integer = startPos To startPos + numBytes - 1
+            theValue = theValue * 256 + byteArray(i)
+        Next
+        If isSigned AndAlso byteArray(startPos) >= &H80 Then theValue -= (1L << (8 * numBytes))
+        Return theValue
+    End Function
+
     Public Sub FileNum_Write_X(ByVal theFileNumber As Long, ByVal theText As String)
         FileNum_Binary_PutString(theFileNumber, -1, theText & vbCrLf)
     End Sub

@@ -725,21 +725,21 @@ Module modPCL
                                               ByRef deltaX As Double, ByRef bitmapData() As Byte)
         Dim charBytes() As Byte = PCL_Encoding.GetBytes(theCharData)
         Dim dataStart As Integer = 2
-        formatValue = PCL_GetUINT(charBytes, 0, 1)
-        continuation = PCL_GetUINT(charBytes, 1, 1)
+        formatValue = ArrayB_GetBigEndianValue(charBytes, 0, 1, False)
+        continuation = ArrayB_GetBigEndianValue(charBytes, 1, 1, False)
         descriptorSize = 0 : classValue = 0 : orientation = 0
         xOffset = 0 : yOffset = 0 : cellWidth = 0 : cellHeight = 0 : deltaX = 0
         If continuation = 0 Then
-            descriptorSize = PCL_GetUINT(charBytes, 2, 1)
-            classValue = PCL_GetUINT(charBytes, 3, 1)
-            orientation = PCL_GetUINT(charBytes, 4, 1)
+            descriptorSize = ArrayB_GetBigEndianValue(charBytes, 2, 1, False)
+            classValue = ArrayB_GetBigEndianValue(charBytes, 3, 1, False)
+            orientation = ArrayB_GetBigEndianValue(charBytes, 4, 1, False)
             If descriptorSize >= 14 Then
-                xOffset = PCL_GetSINT16(charBytes, 6)
-                yOffset = PCL_GetSINT16(charBytes, 8)
-                cellWidth = PCL_GetUINT(charBytes, 10, 2)
-                cellHeight = PCL_GetUINT(charBytes, 12, 2)
+                xOffset = ArrayB_GetBigEndianValue(charBytes, 6, 2, True)
+                yOffset = ArrayB_GetBigEndianValue(charBytes, 8, 2, True)
+                cellWidth = ArrayB_GetBigEndianValue(charBytes, 10, 2, False)
+                cellHeight = ArrayB_GetBigEndianValue(charBytes, 12, 2, False)
                 ' Delta X is in quarter dots.
-                deltaX = PCL_GetSINT16(charBytes, 14) / 4
+                deltaX = ArrayB_GetBigEndianValue(charBytes, 14, 2, True) / 4
             End If
             dataStart = 2 + descriptorSize
         End If
@@ -764,32 +764,32 @@ Module modPCL
                                               ByRef firstCode As Integer, ByRef lastCode As Integer, ByRef capHeight As Integer,
                                               ByRef fontName As String, ByRef scaleFactor As Integer)
         Dim hdr() As Byte = PCL_Encoding.GetBytes(theHeaderData)
-        descriptorFormat = PCL_GetUINT(hdr, 2, 1)
-        fontType = PCL_GetUINT(hdr, 3, 1)
-        style = PCL_GetUINT(hdr, 4, 1) * 256 + PCL_GetUINT(hdr, 23, 1)
-        baseLine = PCL_GetUINT(hdr, 6, 2)
-        cellWidth = PCL_GetUINT(hdr, 8, 2)
-        cellHeight = PCL_GetUINT(hdr, 10, 2)
-        orientation = PCL_GetUINT(hdr, 12, 1)
-        spacing = PCL_GetUINT(hdr, 13, 1)
-        symbolSet = PCL_GetUINT(hdr, 14, 2)
-        pitch = (PCL_GetUINT(hdr, 16, 2) + PCL_GetUINT(hdr, 40, 1) / 256) / 4
-        fontHeight = PCL_GetUINT(hdr, 18, 2)
-        xHeight = PCL_GetUINT(hdr, 20, 2)
-        widthType = PCL_GetSINT8(hdr, 22)
-        strokeWeight = PCL_GetSINT8(hdr, 24)
-        typeface = PCL_GetUINT(hdr, 26, 1) * 256 + PCL_GetUINT(hdr, 25, 1)
-        underlinePosition = PCL_GetSINT8(hdr, 30)
-        underlineThickness = PCL_GetUINT(hdr, 31, 1)
-        textHeight = PCL_GetUINT(hdr, 32, 2) / 4
-        textWidth = PCL_GetUINT(hdr, 34, 2) / 4
-        firstCode = PCL_GetUINT(hdr, 36, 2)
-        lastCode = PCL_GetUINT(hdr, 38, 2)
-        capHeight = PCL_GetUINT(hdr, 42, 2)
+        descriptorFormat = ArrayB_GetBigEndianValue(hdr, 2, 1, False)
+        fontType = ArrayB_GetBigEndianValue(hdr, 3, 1, False)
+        style = ArrayB_GetBigEndianValue(hdr, 4, 1, False) * 256 + ArrayB_GetBigEndianValue(hdr, 23, 1, False)
+        baseLine = ArrayB_GetBigEndianValue(hdr, 6, 2, False)
+        cellWidth = ArrayB_GetBigEndianValue(hdr, 8, 2, False)
+        cellHeight = ArrayB_GetBigEndianValue(hdr, 10, 2, False)
+        orientation = ArrayB_GetBigEndianValue(hdr, 12, 1, False)
+        spacing = ArrayB_GetBigEndianValue(hdr, 13, 1, False)
+        symbolSet = ArrayB_GetBigEndianValue(hdr, 14, 2, False)
+        pitch = (ArrayB_GetBigEndianValue(hdr, 16, 2, False) + ArrayB_GetBigEndianValue(hdr, 40, 1, False) / 256) / 4
+        fontHeight = ArrayB_GetBigEndianValue(hdr, 18, 2, False)
+        xHeight = ArrayB_GetBigEndianValue(hdr, 20, 2, False)
+        widthType = ArrayB_GetBigEndianValue(hdr, 22, 1, True)
+        strokeWeight = ArrayB_GetBigEndianValue(hdr, 24, 1, True)
+        typeface = ArrayB_GetBigEndianValue(hdr, 26, 1, False) * 256 + ArrayB_GetBigEndianValue(hdr, 25, 1, False)
+        underlinePosition = ArrayB_GetBigEndianValue(hdr, 30, 1, True)
+        underlineThickness = ArrayB_GetBigEndianValue(hdr, 31, 1, False)
+        textHeight = ArrayB_GetBigEndianValue(hdr, 32, 2, False) / 4
+        textWidth = ArrayB_GetBigEndianValue(hdr, 34, 2, False) / 4
+        firstCode = ArrayB_GetBigEndianValue(hdr, 36, 2, False)
+        lastCode = ArrayB_GetBigEndianValue(hdr, 38, 2, False)
+        capHeight = ArrayB_GetBigEndianValue(hdr, 42, 2, False)
         fontName = ""
         If hdr.Length > 48 Then fontName = Trim(PCL_Encoding.GetString(hdr, 48, Math.Min(16, hdr.Length - 48)).Replace(Chr(0), " "))
         scaleFactor = 0
-        If descriptorFormat = 10 Or descriptorFormat = 11 Or descriptorFormat = 15 Then scaleFactor = PCL_GetUINT(hdr, 64, 2)
+        If descriptorFormat = 10 Or descriptorFormat = 11 Or descriptorFormat = 15 Then scaleFactor = ArrayB_GetBigEndianValue(hdr, 64, 2, False)
     End Sub
 
     Public Sub PCL_GetDescription_CharacterOrientation(ByVal orientation As Integer, ByRef orientationText As String)
@@ -800,28 +800,6 @@ Module modPCL
         classText = PCL_CodeName(classValue, "1=Bitmap|2=Compressed Bitmap|3=Contour (Intellifont Scalable)|" &
                                  "4=Compound Contour (Intellifont Scalable)|15=TrueType Scalable")
     End Sub
-
-    ' Big-endian unsigned value of byteCount bytes at byteIdx; 0 past the end of the data.
-    Private Function PCL_GetUINT(ByRef dataBytes() As Byte, ByVal byteIdx As Integer, ByVal byteCount As Integer) As Integer
-        Dim result As Integer = 0
-        If byteIdx + byteCount > dataBytes.Length Then Return 0
-        For ii As Integer = 0 To byteCount - 1
-            result = result * 256 + dataBytes(byteIdx + ii)
-        Next
-        Return result
-    End Function
-
-    Private Function PCL_GetSINT8(ByRef dataBytes() As Byte, ByVal byteIdx As Integer) As Integer
-        Dim result As Integer = PCL_GetUINT(dataBytes, byteIdx, 1)
-        If result > 127 Then result -= 256
-        Return result
-    End Function
-
-    Private Function PCL_GetSINT16(ByRef dataBytes() As Byte, ByVal byteIdx As Integer) As Integer
-        Dim result As Integer = PCL_GetUINT(dataBytes, byteIdx, 2)
-        If result > 32767 Then result -= 65536
-        Return result
-    End Function
 
 #End Region
 
