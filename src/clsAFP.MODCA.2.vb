@@ -7,7 +7,7 @@ Partial Class clsAFP
     ''' <summary>Page Descriptor: page size in page units, units per inch, and the background
     ''' colour (Colour Specification X'4E': space code, 0 when none, and components).</summary>
     Public Function AFP_GetPGDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retColorSpace As Byte, ByRef retComponents As List(Of Integer)) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         Dim cs As Integer = 0
         retColorSpace = 0
         If e - p < 12 Then Return False
@@ -22,7 +22,7 @@ Partial Class clsAFP
     ''' <summary>Object Area Descriptor: area size (X'4C'), units per inch (X'4B'), descriptor
     ''' position id (X'43') and background colour (X'4E').</summary>
     Public Function AFP_GetOBDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retDescriptorPos As Integer, Optional ByRef retColorSpace As Integer = -1, Optional ByRef retComponents As List(Of Integer) = Nothing) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim tp, tl, cs As Integer
         retColorSpace = 0
         If e <= p Then Return False
@@ -36,7 +36,7 @@ Partial Class clsAFP
     ''' <summary>Object Area Position: area origin and rotations, content origin and rotations,
     ''' and the reference coordinate system (0 page or overlay, 1 the including page).</summary>
     Public Function AFP_GetOBPinfo_Bytes(ByRef fieldData() As Byte, ByRef retAreaX As Integer, ByRef retAreaY As Integer, ByRef retAreaXrot As Integer, ByRef retAreaYrot As Integer, ByRef retContentX As Integer, ByRef retContentY As Integer, ByRef retContentXrot As Integer, ByRef retContentYrot As Integer, ByRef retRefCoordSystem As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 12 Then Return False
         retAreaX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 3, True, e))
         retAreaY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 5, 3, True, e))
@@ -55,7 +55,7 @@ Partial Class clsAFP
     ''' (X'68': 0 portrait, 1 landscape, 2 reverse portrait, 3 reverse landscape, 4 portrait 90,
     ''' 5 landscape 90; 0 when missing).</summary>
     Public Function AFP_GetMDDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retOrientation As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim tp, tl As Integer
         retOrientation = 0
         If e - p < 12 Then Return False
@@ -71,7 +71,7 @@ Partial Class clsAFP
     ''' <summary>Presentation Text Descriptor (format 2, 3-byte extents): size and units per
     ''' inch.</summary>
     Public Function AFP_GetPTDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 12 Then Return False
         retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
         retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
@@ -82,7 +82,7 @@ Partial Class clsAFP
 
     ''' <summary>Presentation Text Descriptor format 1 (2-byte extents).</summary>
     Public Function AFP_GetPTD1info_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 10 Then Return False
         retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
         retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
@@ -94,7 +94,7 @@ Partial Class clsAFP
     ''' <summary>Container Data Descriptor: object size, units per inch, and the page of a
     ''' multi-page object (Object Offset X'5A') or its byte offset (X'2D'); -1 when none.</summary>
     Public Function AFP_GetCDDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retOffset As Long) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retOffset = -1
         If e - p < 12 Then Return False
         retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
@@ -108,7 +108,7 @@ Partial Class clsAFP
     ''' <summary>Object Container Data: the data bytes of this part of the object and their
     ''' count.</summary>
     Public Function AFP_GetOCDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retData() As Byte, ByRef retDataLen As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retDataLen = Math.Max(0, e - p)
         ReDim retData(Math.Max(0, retDataLen - 1))
         If retDataLen > 0 Then Array.Copy(fieldData, p, retData, 0, retDataLen)
@@ -118,7 +118,7 @@ Partial Class clsAFP
     ''' <summary>Graphics Data Descriptor: the window of the GOCA picture from its Set Window
     ''' instruction (X'F6'): units per inch and the left, right, bottom and top edges.</summary>
     Public Function AFP_GetGDDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retLeft As Integer, ByRef retRight As Integer, ByRef retBottom As Integer, ByRef retTop As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Do While p + 1 < e
             Dim code As Integer = fieldData(p), ln As Integer = fieldData(p + 1)
             If code = &HF6 AndAlso ln >= 16 AndAlso p + 2 + 16 <= e Then
@@ -143,7 +143,7 @@ Partial Class clsAFP
     ''' <summary>IM Image Input Descriptor: the two values of its leading data (bytes 2-5), units
     ''' per inch, default cell size and the image colour (X'FF07' default when missing).</summary>
     Public Function AFP_GetIIDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retCellSizeX As Integer, ByRef retCellSizeY As Integer, ByRef retColor As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retColor = &HFF07
         If e - p < 26 Then Return False
         retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
@@ -158,7 +158,7 @@ Partial Class clsAFP
 
     ''' <summary>IM Image Output Control: image origin and its X and Y rotations.</summary>
     Public Function AFP_GetIOCinfo_Bytes(ByRef fieldData() As Byte, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retXrot As Integer, ByRef retYrot As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 10 Then Return False
         retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 3, True, e))
         retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 3, True, e))
@@ -169,7 +169,7 @@ Partial Class clsAFP
 
     ''' <summary>IM Image Cell Position: cell offset, cell size and fill size.</summary>
     Public Function AFP_GetICPinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retFillX As Integer, ByRef retFillY As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 8 Then Return False
         retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 2, False, e))
         retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
@@ -186,7 +186,7 @@ Partial Class clsAFP
     ''' (X'F7': 10, 11, 40, 42, 45...) and the bilevel image colour (Set Extended Bilevel Image
     ''' Colour X'F4', or Set Bilevel Image Colour X'F6' as a standard OCA colour).</summary>
     Public Function AFP_GetIDDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retFunctionSet As Integer, ByRef retColorSpace As Byte, ByRef retComponents As List(Of Integer)) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retColorSpace = 0
         If retComponents Is Nothing Then retComponents = New List(Of Integer)
         retComponents.Clear()
@@ -238,7 +238,7 @@ Partial Class clsAFP
     ''' sizes), the recording algorithm, the image data (X'FE92', all of it) and its length, and
     ''' whether image data occurs.</summary>
     Public Function AFP_GetIPDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retCompression As Byte, ByRef retBeginSegment As Boolean, ByRef retBeginImage As Boolean, ByRef retEndImage As Boolean, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retBitDepth As Integer, ByRef retRecording As Integer, ByRef retImageData() As Byte, ByRef retImageDataLen As Integer, ByRef retHasImageData As Boolean) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim dataLen As Integer = 0
         Dim data As New List(Of Byte)
         Dim ok As Boolean = True
@@ -302,7 +302,7 @@ Partial Class clsAFP
 
     ''' <summary>Page Position format 1: page origin on the medium.</summary>
     Public Function AFP_GetPGP1info_Bytes(ByRef fieldData() As Byte, ByRef retXpos As Integer, ByRef retYpos As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 6 Then Return False
         retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 3, True, e))
         retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 3, True, e))
@@ -313,7 +313,7 @@ Partial Class clsAFP
     ''' the page modification control id (groups of 12 bytes; 0 otherwise) and whether the page
     ''' goes on the back side of the sheet. retCount is the number of groups.</summary>
     Public Function AFP_GetPGPinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retX() As Integer, ByRef retY() As Integer, ByRef retRot() As Integer, ByRef retPMCid() As Integer, ByRef retBackSide() As Boolean, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim ok As Boolean = e - p >= 1
         retCount = 0
         ReDim retX(0), retY(0), retRot(0), retPMCid(0), retBackSide(0)
@@ -336,14 +336,14 @@ Partial Class clsAFP
     ''' <summary>Medium Copy Count: the number of copies of all its repeating groups (each
     ''' from start number to stop number).</summary>
     Public Function AFP_GetMCCinfo_Bytes(ByRef fieldData() As Byte, ByRef retNumCopies As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retNumCopies = 0
         Do While p + 6 <= e
             Dim startNum As Long = ArrayB_GetBigEndianValue(fieldData, p, 2, False, e), stopNum As Long = ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e)
             If stopNum >= startNum Then retNumCopies += CInt(stopNum - startNum + 1)
             p += 6
         Loop
-        Return p = e AndAlso e > MODCA_DataStart(fieldData)
+        Return p = e AndAlso e > AFPfield_GetDataStart(fieldData)
     End Function
 
     ''' <summary>Medium Modification Control: its keyword pairs. Offset stacking (X'D1': jog),
@@ -351,7 +351,7 @@ Partial Class clsAFP
     ''' print quality (X'F8'), medium overlays (X'F4', listed in retOverlayIDs, counted in
     ''' retOverlayCount) and the suppression local id (X'B0', 0 when none).</summary>
     Public Function AFP_GetMMCinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retJog As Boolean, ByRef retDuplex As Integer, ByRef retNup As Integer, ByRef retTray As Integer, ByRef retQuality As Integer, ByRef retOverlayIDs() As Integer, ByRef retOverlayCount As Integer, ByRef retSuppressionID As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retJog = False : retDuplex = 0 : retNup = 1 : retTray = 0 : retQuality = 0 : retOverlayCount = 0 : retSuppressionID = 0
         ReDim retOverlayIDs(0)
         If e - p < 2 Then Return False
@@ -378,7 +378,7 @@ Partial Class clsAFP
     ''' <summary>Page Modification Control: its id, the overlay it includes (Resource Object
     ''' Include X'6C': name and origin) and the units per inch (X'4B').</summary>
     Public Function AFP_GetPMCinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retID As Integer, ByRef retObjName As String, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim tp, tl As Integer
         retObjName = ""
         If e - p < 2 Then Return False
@@ -396,7 +396,7 @@ Partial Class clsAFP
     ''' <summary>Line Descriptor (page definition): inline and baseline position, inline and
     ''' baseline rotation in degrees (from the text orientation, X'002D' = 0/90).</summary>
     Public Function AFP_GetLNDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retInlinePos As Integer, ByRef retBaselinePos As Integer, ByRef retInlineRot As Integer, ByRef retBaselineRot As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 8 Then Return False
         retInlinePos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
         retBaselinePos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
@@ -407,7 +407,7 @@ Partial Class clsAFP
 
     ''' <summary>Line Descriptor Count: the number of line descriptors.</summary>
     Public Function AFP_GetLNCinfo_Bytes(ByRef fieldData() As Byte, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retCount = 0
         If e - p < 2 Then Return False
         retCount = CInt(ArrayB_GetBigEndianValue(fieldData, p, 2, False, e))
@@ -424,7 +424,7 @@ Partial Class clsAFP
     ''' none, object type identifier (X'10') as hex, and the object colour (X'4E') as &amp;HRRGGBB,
     ''' -1 when none.</summary>
     Public Function AFP_GetIOBinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retObjType As Integer, ByRef retAreaX As Integer, ByRef retAreaY As Integer, ByRef retAreaXrot As Integer, ByRef retAreaYrot As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retContentX As Integer, ByRef retContentY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retOffset As Long, ByRef retPaginated As Boolean, ByRef retTypeOID As String, ByRef retRGB As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim tp, tl, cs As Integer
         Dim comps As List(Of Integer) = Nothing
         retOffset = -1 : retPaginated = False : retTypeOID = "" : retRGB = -1
@@ -461,7 +461,7 @@ Partial Class clsAFP
     ''' <summary>Include Page: page name, the document it is in (FQN X'83') and its page index or
     ''' byte offset in that document (X'5A' / X'2D', -1 when none).</summary>
     Public Function AFP_GetIPGinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retDocName As String, ByRef retOffset As Long) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim t As Integer = MODCA_TripletStart(fieldData, Math.Min(p + 8, Math.Max(p, e)), e)
         If Not MODCA_TripletChainOK(fieldData, t, e) Then t = MODCA_TripletStart(fieldData, Math.Min(p + 24, Math.Max(p, e)), e)
         retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
@@ -475,7 +475,7 @@ Partial Class clsAFP
 
     ''' <summary>Include Page Overlay: overlay name, origin and rotation.</summary>
     Public Function AFP_GetIPOinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retRot As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 14 Then Return False
         retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 3, True, e))
@@ -487,7 +487,7 @@ Partial Class clsAFP
 
     ''' <summary>Include Page Segment: segment name and origin.</summary>
     Public Function AFP_GetIPSinfo_Bytes(ByRef fieldData() As Byte, ByRef retName As String, ByRef retXpos As Integer, ByRef retYpos As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 14 Then Return False
         retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 3, True, e))
@@ -500,7 +500,7 @@ Partial Class clsAFP
     ''' points to, their byte offset (X'2D', -1 when none) and byte count (X'57'), the medium map
     ''' (X'8D') and the page number in it (X'56').</summary>
     Public Function AFP_GetIELinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retPageName As String, ByRef retPageGroupName As String, ByRef retByteOffset As Long, ByRef retByteCount As Integer, ByRef retMediumMap As String, ByRef retMMpageNum As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim tp, tl As Integer
         retName = "" : retPageName = "" : retPageGroupName = "" : retMediumMap = ""
         retByteOffset = -1 : retByteCount = 0 : retMMpageNum = 0
@@ -521,7 +521,7 @@ Partial Class clsAFP
     ''' (X'0B') and value (Attribute Value X'36'), and page (X'87') and page group (X'0D')
     ''' names.</summary>
     Public Function AFP_GetTLEinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retItemName As String, ByRef retItemValue As String, ByRef retPageName As String, ByRef retPageGroupName As String) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim tp, tl As Integer
         retName = "" : retItemName = "" : retItemValue = "" : retPageName = "" : retPageGroupName = ""
         MODCA_GetFQN(fieldData, p, e, &HC, retName)
@@ -538,7 +538,7 @@ Partial Class clsAFP
 
     ''' <summary>No Operation: its data as characters, one a byte.</summary>
     Public Function AFP_GetNOPinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retText As String) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retText = modDC.ArrayB_GetString(fieldData, p, e - p)
         Return e >= p
     End Function
@@ -551,8 +551,8 @@ Partial Class clsAFP
     Public Function AFP_GetPTXinfo_Text_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retText() As Byte, ByRef retTextLen As Integer, ByVal dataHasFieldHeader As Boolean, Optional ByVal maxTextBytes As Integer = -1) As Boolean
         Dim p As Integer, e As Integer
         If dataHasFieldHeader Then
-            p = MODCA_DataStart(fieldData)
-            e = MODCA_DataEnd(fieldData, fieldLength)
+            p = AFPfield_GetDataStart(fieldData)
+            e = AFPfield_GetDataEnd(fieldData, fieldLength)
         Else
             p = 0
             e = If(fieldData Is Nothing, 0, fieldData.Length)
@@ -628,7 +628,7 @@ Partial Class clsAFP
     ''' element height in inches (X'FFFF' stays 65535), height multiplier (X'FF' gives 65535) and
     ''' wide-to-narrow ratio (X'FFFF' stays 65535).</summary>
     Public Function AFP_GetBDDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retType As Integer, ByRef retModifier As Integer, ByRef retFontID As Integer, ByRef retColor As Integer, ByRef retModuleWidth As Double, ByRef retElementHeight As Double, ByRef retHeightMultiplier As Integer, ByRef retWideToNarrow As Double) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 17 Then Return False
         Dim unitsY As Long = ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e)
         retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
@@ -654,7 +654,7 @@ Partial Class clsAFP
     ''' 30 PDF417, 32 QR Code) the special-function parameters that come first are
     ''' skipped.</summary>
     Public Function AFP_GetBDAinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByVal barcodeType As Integer, ByRef retHRIpresent As Boolean, ByRef retHRIabove As Boolean, ByRef retHRIbelow As Boolean, ByRef retCode39Asterisk As Boolean, ByRef retXoffset As Integer, ByRef retYoffset As Integer, ByRef retData() As Byte, ByRef retDataLen As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retDataLen = 0
         ReDim retData(0)
         If e - p < 5 Then Return False
@@ -695,7 +695,7 @@ Partial Class clsAFP
     ''' industry, reader programming, the header/trailer macro (5 or 6, 0 none) and where the data
     ''' to encode starts in the field.</summary>
     Public Function AFP_GetBDAinfo_SpecialFunctions_DataMatrix(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retIsEBCDIC As Boolean, ByRef retIgnoreEscapes As Boolean, ByRef retSymbolSize As Size, ByRef retTotalSymbols As Integer, ByRef retSequenceNum As Integer, ByRef retFileIDhigh As Integer, ByRef retFileIDlow As Integer, ByRef retFNC1ucc As Boolean, ByRef retFNC1industry As Boolean, ByRef retReaderProgramming As Boolean, ByRef retMacro As Integer, ByRef retDataStart As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retSymbolSize = New Size(0, 0)
         retDataStart = Math.Min(p + 15, e)
         If e - p < 15 Then Return False

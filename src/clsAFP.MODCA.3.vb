@@ -55,7 +55,7 @@ Partial Class clsAFP
     ''' 1440ths of an inch; 0 when missing). retCount is the number of groups, retMaxIndex the
     ''' highest index.</summary>
     Public Function AFP_GetMCFinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retCodedFont() As String, ByRef retCodePage() As String, ByRef retCharSet() As String, ByRef retPtSize() As Double, ByRef retCount As Integer, ByRef retMaxIndex As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim gs, ge, tp, tl As Integer
         retCount = 0 : retMaxIndex = 0
         ReDim retCodedFont(0), retCodePage(0), retCharSet(0), retPtSize(0)
@@ -87,7 +87,7 @@ Partial Class clsAFP
     ''' names ("" for a slot that is blank or X'FF'). Point sizes are not in this format
     ''' (0).</summary>
     Public Function AFP_GetMCF1info_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retCodedFont() As String, ByRef retCodePage() As String, ByRef retCharSet() As String, ByRef retPtSize() As Double, ByRef retCount As Integer, ByRef retMaxIndex As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retCount = 0 : retMaxIndex = 0
         ReDim retCodedFont(0), retCodePage(0), retCharSet(0), retPtSize(0)
         retCodedFont(0) = "" : retCodePage(0) = "" : retCharSet(0) = ""
@@ -118,7 +118,7 @@ Partial Class clsAFP
     ''' when none), its local id (X'24', -1 when none), the code page (FQN X'85') and the point
     ''' size (Data-Object Font Descriptor X'8B', 1440ths of an inch; -1 when none).</summary>
     Public Function AFP_GetMDRinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retOffsets() As Long, ByRef retIDs() As Integer, ByRef retCodePages() As String, ByRef retPtSizes() As Double, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim gs, ge, tp, tl As Integer
         retCount = 0
         ReDim retNames(0), retOffsets(0), retIDs(0), retCodePages(0), retPtSizes(0)
@@ -152,7 +152,7 @@ Partial Class clsAFP
     ''' (X'8B' or X'1F', 1440ths of an inch). retCount is the number of fonts, retMaxID the
     ''' highest local id.</summary>
     Public Function AFP_GetMDRinfo_Bytes_GetFonts(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retCodePages() As String, ByRef retCharSets() As String, ByRef retPtSizes() As Double, ByRef retCount As Integer, ByRef retMaxID As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim gs, ge, tp, tl As Integer
         retCount = 0 : retMaxID = 0
         ReDim retCodePages(0), retCharSets(0), retPtSizes(0)
@@ -189,7 +189,7 @@ Partial Class clsAFP
     ''' Qualified Name in it); retCount groups, retLastIndex = retCount - 1 (0 when
     ''' none).</summary>
     Private Function MODCA_GroupNames(ByRef d() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retCount As Integer, ByRef retLastIndex As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(d), e As Integer = MODCA_DataEnd(d, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(d), e As Integer = AFPfield_GetDataEnd(d, fieldLength)
         Dim gs, ge As Integer
         retCount = 0
         ReDim retNames(0)
@@ -217,7 +217,7 @@ Partial Class clsAFP
     ''' <summary>Map Page Overlay: overlay names (FQN) at the index of their local id
     ''' (X'24').</summary>
     Public Function AFP_GetMPOinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim gs, ge As Integer
         retCount = 0
         ReDim retNames(0)
@@ -238,7 +238,7 @@ Partial Class clsAFP
     ''' <summary>Map Medium Overlay: overlay names at the index of their local id (fixed groups:
     ''' id, flags, 2 reserved, 8-byte name).</summary>
     Public Function AFP_GetMMOinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retCount = 0
         ReDim retNames(0)
         retNames(0) = ""
@@ -262,7 +262,7 @@ Partial Class clsAFP
     ''' <summary>Map Page Segment: the segment names (fixed groups: 4 reserved, 8-byte
     ''' name).</summary>
     Public Function AFP_GetMPSinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retCount = 0
         ReDim retNames(0)
         retNames(0) = ""
@@ -282,7 +282,7 @@ Partial Class clsAFP
     ''' <summary>Map Suppression: suppression names and their local ids (groups of 8-byte name,
     ''' reserved byte, id).</summary>
     Public Function AFP_GetMSUinfo_Bytes(ByRef fieldData() As Byte, ByRef retNames() As String, ByRef retIDs() As Integer, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retCount = 0
         ReDim retNames(0), retIDs(0)
         retNames(0) = ""
@@ -309,7 +309,7 @@ Partial Class clsAFP
     End Function
 
     Private Function MODCA_NameAndIDgroups(ByRef d() As Byte, ByVal fieldLength As Integer, ByVal fqnType As Integer, ByRef retNames() As String, ByRef retIDs() As String, ByRef retCount As Integer, ByRef retLastIndex As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(d), e As Integer = MODCA_DataEnd(d, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(d), e As Integer = AFPfield_GetDataEnd(d, fieldLength)
         Dim gs, ge, tp, tl As Integer
         retCount = 0
         ReDim retNames(0), retIDs(0)
@@ -339,7 +339,7 @@ Partial Class clsAFP
     ''' <summary>The Mapping Option (X'04') of a map field's first group; retMapping keeps its
     ''' value when there is none.</summary>
     Private Function MODCA_MappingOption(ByRef d() As Byte, ByVal fieldLength As Integer, ByRef retMapping As Byte) As Boolean
-        Dim p As Integer = MODCA_DataStart(d), e As Integer = MODCA_DataEnd(d, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(d), e As Integer = AFPfield_GetDataEnd(d, fieldLength)
         Dim gs, ge, tp, tl As Integer
         Do While MODCA_NextGroup(d, p, e, gs, ge)
             If MODCA_FindTriplet(d, gs, ge, &H4, tp, tl) AndAlso tl >= 3 Then
@@ -373,7 +373,7 @@ Partial Class clsAFP
 
     ''' <summary>Coded Font Control: the length of a Coded Font Index repeating group.</summary>
     Public Function AFP_GetCFCinfo_Bytes(ByRef fieldData() As Byte, ByRef retCFIrepeatLen As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 1 Then Return False
         retCFIrepeatLen = fieldData(p)
         Return True
@@ -383,7 +383,7 @@ Partial Class clsAFP
     ''' the outline font's vertical size in points (given in 1440ths of an inch), horizontal
     ''' scale and the double-byte section number.</summary>
     Public Function AFP_GetCFIinfo_Bytes(ByRef fieldData() As Byte, ByRef retCharSet As String, ByRef retCodePage As String, ByRef retPtSize As Integer, ByRef retHScale As Integer, ByRef retSection As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retCharSet = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         retCodePage = modDC.ArrayB_GetString(fieldData, p + 8, Math.Min(8, e - p - 8))
         If e - p < 25 Then Return False
@@ -398,7 +398,7 @@ Partial Class clsAFP
     ''' repeating group lengths of FNO, FNI, FNP, FNM and FNN, the size of the raster or outline
     ''' pattern data, the font technology and the shape resolution per inch.</summary>
     Public Function AFP_GetFNCinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retMaxW As Integer, ByRef retMaxH As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retPatAlign As Integer, ByRef retFNOlen As Integer, ByRef retFNIlen As Integer, ByRef retFNPlen As Integer, ByRef retFNMlen As Integer, ByRef retFNNlen As Integer, ByRef retPatternsSize As Integer, ByRef retTechnology As Byte, ByRef retXfrDpi As Integer, ByRef retYfrDpi As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 22 Then Return False
         retTechnology = fieldData(p + 1)
         retDpiX = MODCA_PerInch(fieldData(p + 4), ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
@@ -422,7 +422,7 @@ Partial Class clsAFP
 
     ''' <summary>Font Index: the character names (GCGIDs) of its 28-byte repeating groups.</summary>
     Public Function AFP_GetFNIinfo_GCGIDarray_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retGCGIDs() As String, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retCount = Math.Max(0, (e - p) \ 28)
         ReDim retGCGIDs(Math.Max(0, retCount - 1))
         retGCGIDs(0) = ""
@@ -436,8 +436,8 @@ Partial Class clsAFP
     ''' depth, the Font Patterns Map index, A-, B- and C-space and baseline offset. False (values
     ''' untouched) when the field has no such character.</summary>
     Public Function AFP_GetFNIinfo_CharProps_Bytes(ByRef fieldData() As Byte, ByVal charIndex As Integer, ByRef retIncrement As Integer, ByRef retAscender As Integer, ByRef retDescender As Integer, ByRef retFNMindex As Integer, ByRef retAspace As Integer, ByRef retBspace As Integer, ByRef retCspace As Integer, ByRef retBLoffset As Integer) As Boolean
-        Dim e As Integer = MODCA_DataEnd(fieldData, -1)
-        Dim q As Integer = MODCA_DataStart(fieldData) + charIndex * 28
+        Dim e As Integer = AFPfield_GetDataEnd(fieldData, -1)
+        Dim q As Integer = AFPfield_GetDataStart(fieldData) + charIndex * 28
         If charIndex < 0 OrElse q + 28 > e Then Return False
         retIncrement = CInt(ArrayB_GetBigEndianValue(fieldData, q + 8, 2, False, e))
         retAscender = CInt(ArrayB_GetBigEndianValue(fieldData, q + 10, 2, True, e))
@@ -454,7 +454,7 @@ Partial Class clsAFP
     ''' minimum vertical sizes in points (given in tenths), and the design flags italic,
     ''' underscored, hollow (outline) and overstruck.</summary>
     Public Function AFP_GetFNDinfo_Bytes(ByRef fieldData() As Byte, ByRef retFaceName As String, ByRef retWeightClass As Integer, ByRef retWidthClass As Integer, ByRef retNominalSize As Double, ByRef retItalic As Boolean, ByRef retUnderscored As Boolean, ByRef retHollow As Boolean, ByRef retOverstruck As Boolean, ByRef retMaxSize As Double, ByRef retMinSize As Double) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retFaceName = modDC.ArrayB_GetString(fieldData, p, Math.Min(32, e - p))
         If e - p < 66 Then Return False
         retWeightClass = fieldData(p + 32)
@@ -474,8 +474,8 @@ Partial Class clsAFP
     ''' one) and the offset of its pattern data; all three -1 when there is no such
     ''' entry.</summary>
     Public Function AFP_GetFNMinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByVal entryIndex As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retOffset As Long) As Boolean
-        Dim e As Integer = MODCA_DataEnd(fieldData, fieldLength)
-        Dim q As Integer = MODCA_DataStart(fieldData) + entryIndex * 8
+        Dim e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
+        Dim q As Integer = AFPfield_GetDataStart(fieldData) + entryIndex * 8
         retWidth = -1 : retHeight = -1 : retOffset = -1
         If entryIndex < 0 OrElse q + 8 > e Then Return False
         retWidth = CInt(ArrayB_GetBigEndianValue(fieldData, q, 2, False, e)) + 1
@@ -489,7 +489,7 @@ Partial Class clsAFP
     ''' increment, nominal character increment, uniform (maximum) baseline offset, uniform
     ''' (minimum) A-space, em-space and figure-space increments.</summary>
     Public Function AFP_GetFNOinfo_Bytes(ByRef fieldData() As Byte, ByRef retCharRotation As Integer, ByRef retSpaceCharInc As Integer, ByRef retFNIindex As Integer, ByRef retUniformCharInc As Integer, ByRef retNominalCharInc As Integer, ByRef retUniformBLoffset As Integer, ByRef retUniformAspace As Integer, ByRef retEmSpaceInc As Integer, ByRef retFigureSpaceInc As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 26 Then Return False
         retCharRotation = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
         retUniformBLoffset = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, True, e))
@@ -506,7 +506,7 @@ Partial Class clsAFP
     ''' <summary>Font Position, first repeating group: maximum ascender height and descender
     ''' depth, underscore position and underscore width (whole and 1/256 parts).</summary>
     Public Function AFP_GetFNPinfo_Bytes(ByRef fieldData() As Byte, ByRef retMaxAscender As Integer, ByRef retMaxDescender As Integer, ByRef retULposition As Integer, ByRef retULwidth As Double) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 22 Then Return False
         retMaxAscender = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, True, e))
         retMaxDescender = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, True, e))
@@ -520,7 +520,7 @@ Partial Class clsAFP
     ''' the Code Page Index repeating group length, and whether the default character
     ''' prints.</summary>
     Public Function AFP_GetCPCinfo_Bytes(ByRef fieldData() As Byte, ByRef retDefaultChar As String, ByRef retPrintFlags As Integer, ByRef retSpaceCharVal As Integer, ByRef retCPIrepeatLen As Integer, ByRef retDefaultCharValid As Boolean) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, -1)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retDefaultChar = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 12 Then Return False
         retPrintFlags = fieldData(p + 8)
@@ -534,7 +534,7 @@ Partial Class clsAFP
     ''' double-byte encoding scheme or more than 256 code points), GCGID length and code page
     ''' global id.</summary>
     Public Function AFP_GetCPDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNumCodePoints As Integer, ByRef retCodePointLen As Integer, ByRef retGCGIDlen As Integer, ByRef retCodePageID As UInteger) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 42 Then Return False
         retGCGIDlen = CInt(ArrayB_GetBigEndianValue(fieldData, p + 32, 2, False, e))
         retNumCodePoints = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, p + 34, 4, False, e), Integer.MaxValue))
@@ -551,7 +551,7 @@ Partial Class clsAFP
     ''' point of codePointLen bytes, then any Unicode values) the character name, code point and
     ''' print flags.</summary>
     Public Function AFP_GetCPIinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByVal codePointLen As Integer, ByVal groupLen As Integer, ByRef retGCGIDs() As String, ByRef retCodePoints() As Integer, ByRef retFlags() As Byte, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(fieldData), e As Integer = MODCA_DataEnd(fieldData, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retCount = 0
         ReDim retGCGIDs(0), retCodePoints(0), retFlags(0)
         retGCGIDs(0) = ""

@@ -9,29 +9,6 @@ Partial Class clsAFP
 
 #Region "MO:DCA readers shared by the decoders"
 
-    ''' <summary>Index of the first data byte: 9 after the X'5A' introducer, 8 when the buffer
-    ''' starts at the length.</summary>
-    Private Function MODCA_DataStart(ByRef fieldData() As Byte) As Integer
-        If fieldData Is Nothing Then Return 0
-        If fieldData.Length > 0 AndAlso fieldData(0) = &H5A Then Return 9
-        If fieldData.Length > 2 AndAlso fieldData(2) = &HD3 Then Return 8
-        Return 9
-    End Function
-
-    ''' <summary>Index after the last data byte: the smallest of the buffer size, the length the
-    ''' caller gives (when above 0) and the length in the field's introducer.</summary>
-    Private Function MODCA_DataEnd(ByRef fieldData() As Byte, ByVal fieldLength As Integer) As Integer
-        If fieldData Is Nothing Then Return 0
-        Dim dEnd As Integer = fieldData.Length
-        If fieldLength > 0 AndAlso fieldLength < dEnd Then dEnd = fieldLength
-        Dim p As Integer = MODCA_DataStart(fieldData) - 8
-        If fieldData.Length >= p + 2 Then
-            Dim sfLen As Integer = CInt(fieldData(p)) * 256 + fieldData(p + 1) + p
-            If sfLen >= 8 + p AndAlso sfLen < dEnd Then dEnd = sfLen
-        End If
-        Return dEnd
-    End Function
-
     ''' <summary>A 3-byte offset: signed, except X'FFFFFF' (not given) which is kept as
     ''' 16777215.</summary>
     Private Function MODCA_Offset3(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer) As Integer
@@ -260,8 +237,8 @@ Partial Class clsAFP
     ''' (a Fully Qualified Name X'01' in the triplets stands in for it), the start of the triplets
     ''' and the end of the data. False when the field holds no whole name.</summary>
     Private Function MODCA_NamedField(ByRef d() As Byte, ByVal fieldLength As Integer, ByRef retName As String, ByRef retTriplets As Integer, ByRef retEnd As Integer) As Boolean
-        Dim p As Integer = MODCA_DataStart(d)
-        retEnd = MODCA_DataEnd(d, fieldLength)
+        Dim p As Integer = AFPfield_GetDataStart(d)
+        retEnd = AFPfield_GetDataEnd(d, fieldLength)
         retName = modDC.ArrayB_GetString(d, p, Math.Min(8, retEnd - p))
         retTriplets = MODCA_TripletStart(d, Math.Min(p + 8, Math.Max(p, retEnd)), retEnd)
         Dim fqn As String = ""

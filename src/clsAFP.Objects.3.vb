@@ -5,8 +5,8 @@ Partial Class clsAFP
     ''' <summary>The data (after the field's header) of the field.</summary>
     Private Function AFPobj_FieldData(ByVal fileNumber As Long, ByRef fieldRef As AFPobj_FieldRef) As Byte()
         Dim fieldBytes() As Byte = AFPobj_FieldBytes(fileNumber, fieldRef)
-        Dim s As Integer = AFPobj_DataStart(fieldBytes)
-        Dim fieldData(Math.Max(AFPobj_DataEnd(fieldBytes) - s, 0) - 1) As Byte
+        Dim s As Integer = AFPfield_GetDataStart(fieldBytes)
+        Dim fieldData(Math.Max(AFPfield_GetDataEnd(fieldBytes, -1) - s, 0) - 1) As Byte
         Array.Copy(fieldBytes, s, fieldData, 0, fieldData.Length)
         Return fieldData
     End Function
@@ -168,9 +168,9 @@ Partial Class clsAFP
                 Case &HD3A289 : theFont.FNM.AddRange(AFPobj_FieldData(fNum, fr))
                 Case &HD3EE89
                     Dim fngBytes() As Byte = AFPobj_FieldBytes(fNum, fr)
-                    Dim s As Integer = AFPobj_DataStart(fngBytes)
+                    Dim s As Integer = AFPfield_GetDataStart(fngBytes)
                     theFont.FNGstarts.Add(fr.Offset + s)
-                    theFont.FNGlengths.Add(AFPobj_DataEnd(fngBytes) - s)
+                    theFont.FNGlengths.Add(AFPfield_GetDataEnd(fngBytes, -1) - s)
             End Select
         Next
         If theFont.FNI Is Nothing Then theFont.FNI = New Byte() {}

@@ -61,27 +61,6 @@ Partial Class clsAFP
         Return fieldBytes
     End Function
 
-    ''' <summary>Index of the first data byte of a field read whole: 9 after X'5A', else 8, past
-    ''' the extension when the flag byte announces one (X'80').</summary>
-    Private Function AFPobj_DataStart(ByRef fieldBytes() As Byte) As Integer
-        Dim s As Integer = If(fieldBytes(0) = &H5A, 9, 8)
-        If fieldBytes.Length > s AndAlso (fieldBytes(s - 3) And &H80) <> 0 Then s = s + fieldBytes(s)
-        Return s
-    End Function
-
-    ''' <summary>Index after the last data byte, before the padding when the flag byte announces
-    ''' it (X'08': its length in the last byte, or, when that is 0, in the two bytes before).</summary>
-    Private Function AFPobj_DataEnd(ByRef fieldBytes() As Byte) As Integer
-        Dim e As Integer = fieldBytes.Length
-        Dim s As Integer = AFPobj_DataStart(fieldBytes)
-        If (fieldBytes(If(fieldBytes(0) = &H5A, 6, 5)) And &H8) <> 0 AndAlso e > s Then
-            Dim padLen As Integer = fieldBytes(e - 1)
-            If padLen = 0 AndAlso e - 3 >= s Then padLen = CInt(fieldBytes(e - 3)) * 256 + fieldBytes(e - 2)
-            e = Math.Max(s, e - padLen)
-        End If
-        Return e
-    End Function
-
     Private Function AFPobj_IsBegin(ByVal fieldType As Integer) As Boolean
         Return (fieldType >> 8) = &HD3A8
     End Function
@@ -121,7 +100,7 @@ Partial Class clsAFP
     ''' <summary>The 8-character name at the start of a field's data ("" when the field is
     ''' shorter).</summary>
     Private Function AFPobj_FieldName(ByRef fieldBytes() As Byte) As String
-        Dim s As Integer = AFPobj_DataStart(fieldBytes)
+        Dim s As Integer = AFPfield_GetDataStart(fieldBytes)
         If fieldBytes.Length < s + 8 Then Return ""
         Return modDC.ArrayB_GetString(fieldBytes, s, 8)
     End Function

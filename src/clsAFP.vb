@@ -307,7 +307,8 @@ Partial Friend Class clsAFP
             If fieldType <> firstType Then Exit Do
 
             AFPcore_ReadBytes(afpFileNumber, fileSize, currOffset, fieldLength, fieldBytes)
-            AFPcore_GetDataBounds(fieldBytes, fieldLength, introducerSize, fieldFlags, dataStart, dataLength)
+            dataStart = AFPfield_GetDataStart(fieldBytes)
+            dataLength = AFPfield_GetDataEnd(fieldBytes, fieldLength) - dataStart
             If dataLength > 0 Then dataBuffer.Write(fieldBytes, dataStart, dataLength)
             retFieldCount = retFieldCount + 1
             retBytesRead = CInt(currOffset + fieldLength - afpFileOffset)
@@ -326,29 +327,36 @@ Partial Friend Class clsAFP
         End If
     End Sub
 
-    ''' <summary>
-    ''' Where the data of a field read into fieldBytes(0 To fieldLength - 1) starts, past the
-    ''' introducer and its extension, and how long it is without its padding (MO:DCA: the last pad
-    ''' byte holds the pad length, or, when it is 0, the two bytes before it do).
-    ''' </summary>
-    Private Sub AFPcore_GetDataBounds(ByRef fieldBytes() As Byte, ByVal fieldLength As Integer, ByVal introducerSize As Integer,
-                                      ByVal fieldFlags As Byte, ByRef dataStart As Integer, ByRef dataLength As Integer)
-        Dim padLength As Integer
+    ''' <summary>Index of the first data byte of a structured field read whole into fieldBytes: 9
+    ''' after the X'5A', else 8, past the extension when the flag byte announces one (X'80').</summary>
+    Private Function AFPfield_GetDataStart(ByRef fieldBytes() As Byte) As Integer
+        If fieldBytes Is Nothing Then Return 0
+        Dim dataStart As Integer = If(fieldBytes.Length > 0 AndAlso fieldBytes(0) <> AFPcore_CarriageControl, 8, 9)
+        If fieldBytes.Length > dataStart AndAlso (fieldBytes(dataStart - 3) And AFPcore_FlagExtension) <> 0 Then dataStart = dataStart + fieldBytes(dataStart)
+        Return dataStart
+    End Function
 
-        dataStart = introducerSize
-        If (fieldFlags And AFPcore_FlagExtension) <> 0 And dataStart < fieldLength Then
-            dataStart = dataStart + fieldBytes(dataStart)
-        End If
-        dataLength = fieldLength - dataStart
-        If (fieldFlags And AFPcore_FlagPadding) <> 0 And dataLength > 0 Then
-            padLength = fieldBytes(fieldLength - 1)
-            If padLength = 0 And dataLength >= 3 Then
-                padLength = CInt(fieldBytes(fieldLength - 3)) * 256 + fieldBytes(fieldLength - 2)
+    ''' <summary>Index after the last data byte of a structured field read whole into fieldBytes:
+    ''' the smallest of the buffer size, fieldLength (when above 0) and the length in the
+    ''' introducer, less the padding when the flag byte announces it (X'08'; MO:DCA: the last pad
+    ''' byte holds the pad length, or, when it is 0, the two bytes before it do).</summary>
+    Private Function AFPfield_GetDataEnd(ByRef fieldBytes() As Byte, ByVal fieldLength As Integer) As Integer
+        If fieldBytes Is Nothing Then Return 0
+        Dim dataStart As Integer = AFPfield_GetDataStart(fieldBytes)
+        Dim cc As Integer = If(fieldBytes.Length > 0 AndAlso fieldBytes(0) <> AFPcore_CarriageControl, 0, 1)
+        Dim dataEnd As Integer = fieldBytes.Length
+        If fieldLength > 0 AndAlso fieldLength < dataEnd Then dataEnd = fieldLength
+        If fieldBytes.Length >= cc + 6 Then
+            Dim declaredEnd As Integer = CInt(fieldBytes(cc)) * 256 + fieldBytes(cc + 1) + cc
+            If declaredEnd >= AFPcore_IntroducerLength + cc AndAlso declaredEnd < dataEnd Then dataEnd = declaredEnd
+            If (fieldBytes(cc + 5) And AFPcore_FlagPadding) <> 0 AndAlso dataEnd > dataStart Then
+                Dim padLength As Integer = fieldBytes(dataEnd - 1)
+                If padLength = 0 AndAlso dataEnd - 3 >= dataStart Then padLength = CInt(fieldBytes(dataEnd - 3)) * 256 + fieldBytes(dataEnd - 2)
+                dataEnd = dataEnd - padLength
             End If
-            dataLength = dataLength - padLength
         End If
-        If dataLength < 0 Then dataLength = 0
-    End Sub
+        Return Math.Max(dataStart, dataEnd)
+    End Function
 
     '===========================================================================================
     '   EBCDIC AND ASCII (code page 500 and ISO 8859-1)
