@@ -305,7 +305,7 @@ Partial Class clsAFP
             fieldData(11) = &H21
             fieldData(12) = CByte(resType And &HFF)
         End If
-        Return AFPobj_BuildField(fieldType, fieldData)
+        Return AFP_BuildField_Bytes(fieldType, fieldData)
     End Function
 
     ''' <summary>Writes outFileName (an existing, empty file) as the AFP file with the resources of

@@ -118,20 +118,6 @@ Partial Class clsAFP
         Return theName.TrimEnd(Chr(&H40), Chr(0), Chr(&HFF))
     End Function
 
-    ''' <summary>A whole field as bytes: X'5A', length, type, flag and reserved bytes, data.</summary>
-    Private Function AFPobj_BuildField(ByVal fieldType As Integer, ByRef fieldData() As Byte) As Byte()
-        Dim fieldBytes(8 + fieldData.Length) As Byte
-        Dim sfLen As Integer = 8 + fieldData.Length
-        fieldBytes(0) = &H5A
-        fieldBytes(1) = CByte(sfLen >> 8)
-        fieldBytes(2) = CByte(sfLen And &HFF)
-        fieldBytes(3) = CByte((fieldType >> 16) And &HFF)
-        fieldBytes(4) = CByte((fieldType >> 8) And &HFF)
-        fieldBytes(5) = CByte(fieldType And &HFF)
-        Array.Copy(fieldData, 0, fieldBytes, 9, fieldData.Length)
-        Return fieldBytes
-    End Function
-
 #End Region
 
 #Region "Pages"

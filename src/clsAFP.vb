@@ -489,25 +489,35 @@ Partial Friend Class clsAFP
 
     ''' <summary>A Begin Resource Group field named resGroupName (ASCII), as a byte string.</summary>
     Public Function AFP_BuildBRGstring(ByVal resGroupName As String) As String
-        Return AFPcore_BuildField(&HD3A8C6, AFP_ascii2ebcdic_String(Left(resGroupName & Space(8), 8)))
+        Dim fieldBytes() As Byte = AFP_BuildField_Bytes(&HD3A8C6, AFPobj_StringToBytes(AFP_ascii2ebcdic_String(Left(resGroupName & Space(8), 8))))
+        Return modDC.ArrayB_GetString(fieldBytes, 0, fieldBytes.Length)
     End Function
 
     ''' <summary>An End Resource Group field named resGroupName (ASCII), as a byte string.</summary>
     Public Function AFP_BuildERGstring(ByVal resGroupName As String) As String
-        Return AFPcore_BuildField(&HD3A9C6, AFP_ascii2ebcdic_String(Left(resGroupName & Space(8), 8)))
+        Dim fieldBytes() As Byte = AFP_BuildField_Bytes(&HD3A9C6, AFPobj_StringToBytes(AFP_ascii2ebcdic_String(Left(resGroupName & Space(8), 8))))
+        Return modDC.ArrayB_GetString(fieldBytes, 0, fieldBytes.Length)
     End Function
 
     ''' <summary>An Invoke Medium Map field for the medium map named mediumMapName, given in EBCDIC.</summary>
     Public Function AFP_BuildIMMstring(ByVal mediumMapName As String) As String
-        Return AFPcore_BuildField(&HD3ABCC, Left(mediumMapName & New String(AFPcore_ByteChars(&H40), 8), 8))
+        Dim fieldBytes() As Byte = AFP_BuildField_Bytes(&HD3ABCC, AFPobj_StringToBytes(Left(mediumMapName & New String(AFPcore_ByteChars(&H40), 8), 8)))
+        Return modDC.ArrayB_GetString(fieldBytes, 0, fieldBytes.Length)
     End Function
 
-    ''' <summary>A structured field with the 0x5A, of type fieldType, holding fieldData (a byte string).</summary>
-    Private Function AFPcore_BuildField(ByVal fieldType As Integer, ByVal fieldData As String) As String
-        Dim fieldLength As Integer = AFPcore_IntroducerLength + Len(fieldData)
-        Dim hdr() As Byte = {AFPcore_CarriageControl, CByte(fieldLength >> 8), CByte(fieldLength And &HFF),
-                             CByte((fieldType >> 16) And &HFF), CByte((fieldType >> 8) And &HFF), CByte(fieldType And &HFF), 0, 0, 0}
-        Return modDC.ArrayB_GetString(hdr, 0, hdr.Length) & fieldData
+    ''' <summary>A whole structured field as bytes: X'5A', length, type fieldType, flag and reserved
+    ''' bytes (0), then fieldData.</summary>
+    Public Function AFP_BuildField_Bytes(ByVal fieldType As Integer, ByRef fieldData() As Byte) As Byte()
+        Dim fieldLength As Integer = AFPcore_IntroducerLength + fieldData.Length
+        Dim fieldBytes(fieldLength) As Byte
+        fieldBytes(0) = AFPcore_CarriageControl
+        fieldBytes(1) = CByte(fieldLength >> 8)
+        fieldBytes(2) = CByte(fieldLength And &HFF)
+        fieldBytes(3) = CByte((fieldType >> 16) And &HFF)
+        fieldBytes(4) = CByte((fieldType >> 8) And &HFF)
+        fieldBytes(5) = CByte(fieldType And &HFF)
+        Array.Copy(fieldData, 0, fieldBytes, 9, fieldData.Length)
+        Return fieldBytes
     End Function
 
 End Class

@@ -441,9 +441,8 @@ Partial Module modAFPexplorer
         Dim newField As New List(Of Byte)
 
         If insertOffset < 1 Or fieldDataLength < 0 Or fieldLength > 32767 Then Return False
-        If addX5A Then newField.Add(&H5A)
-        newField.AddRange({CByte(fieldLength \ 256), CByte(fieldLength Mod 256), CByte((fieldType >> 16) And &HFF), CByte((fieldType >> 8) And &HFF), CByte(fieldType And &HFF)})
-        newField.AddRange(New Byte(2 + fieldDataLength) {})
+        newField.AddRange(modAFP.AFP_BuildField_Bytes(fieldType, New Byte(fieldDataLength - 1) {}))
+        If Not addX5A Then newField.RemoveAt(0)
         If addCrLf Then newField.AddRange({13, 10})
 
         Try
