@@ -124,13 +124,13 @@ Partial Class clsAFP
     Private Function AFPobj_GetResources(ByVal afpFileName As String, ByVal openFileNumber As Long) As List(Of AFPobj_Resource)
         Dim key As String = AFPobj_FileKey(afpFileName)
         If key = AFPobj_ResFileKey Then Return AFPobj_Resources
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim found As List(Of AFPobj_Resource) = Nothing
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return New List(Of AFPobj_Resource)
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return New List(Of AFPobj_Resource)
         Try
             AFPobj_ScanResources(fNum, found)
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         AFPobj_Resources = found
         AFPobj_ResFileKey = key
@@ -218,14 +218,14 @@ Partial Class clsAFP
 #Region "Extraction and file edits"
 
     Private Function AFPobj_ReadRange(ByVal fileName As String, ByVal firstOffset As Long, ByVal afterOffset As Long) As Byte()
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim rangeBytes(CInt(Math.Max(afterOffset - firstOffset, 0)) - 1) As Byte
         If rangeBytes.Length = 0 Then Return rangeBytes
-        If Not AFPobj_Open(fileName, -1, fNum, opened) Then Return Nothing
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(fileName, -1, fNum) Then Return Nothing
         Try
             FileNum_Binary_GetBytes(fNum, firstOffset, rangeBytes.Length, rangeBytes)
         Finally
-            AFPobj_Close(fNum, opened)
+            FileNum_Close(fNum)
         End Try
         Return rangeBytes
     End Function
@@ -263,11 +263,11 @@ Partial Class clsAFP
     ''' <summary>Writes the data of the object container (BOC) at bocOffset, its Object Container
     ''' Data fields joined, to outFileName. False when no BOC is there or it has no end.</summary>
     Public Function AFPfile_ExtractBOCtoFile(ByVal afpFileName As String, ByVal bocOffset As Long, ByVal outFileName As String) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim fields As List(Of AFPobj_FieldRef) = Nothing
         Dim nextOffset As Long
         Dim objData As New List(Of Byte)
-        If Not AFPobj_Open(afpFileName, -1, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, -1, fNum) Then Return False
         Try
             If Not AFPobj_ReadObject(fNum, bocOffset, fields, nextOffset) OrElse fields(0).FieldType <> &HD3A892 Then Return False
             For Each fr As AFPobj_FieldRef In fields
@@ -281,7 +281,7 @@ Partial Class clsAFP
                 End If
             Next
         Finally
-            AFPobj_Close(fNum, opened)
+            FileNum_Close(fNum)
         End Try
         Try
             Dim outNum As Long
@@ -344,11 +344,11 @@ Partial Class clsAFP
     ''' TrueType/OpenType font or font collection in an object container; retResourceName is then
     ''' its name in ASCII.</summary>
     Public Function AFPread_Field_IsTTFobjectResource(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByRef retResourceName As String, Optional ByVal openFileNumber As Long = -1) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim fields As List(Of AFPobj_FieldRef) = Nothing
         Dim nextOffset As Long
         Dim isTTF As Boolean = False
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             AFPobj_ReadObject(fNum, afpFileOffset, fields, nextOffset)
             If fields.Count > 0 AndAlso fields(0).FieldType = &HD3A892 Then
@@ -363,7 +363,7 @@ Partial Class clsAFP
                 End If
             End If
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         Return isTTF
     End Function

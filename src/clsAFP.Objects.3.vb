@@ -33,11 +33,11 @@ Partial Class clsAFP
     ''' from its first Coded Font Index entry, with its section number (double-byte fonts); the
     ''' arrays get the names of every entry.</summary>
     Public Function AFPread_GetCodedFontInfo(ByVal afpFileName As String, ByVal codedFontName As String, ByRef retCodePageName As String, ByRef retCharSetName As String, ByRef retCodePageNames() As String, ByRef retCharSetNames() As String, ByVal nameIsEBCDIC As Boolean, ByVal afpFileOffset As Long, Optional ByVal openFileNumber As Long = -1, Optional ByRef retSection As Integer = 0) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim fields As List(Of AFPobj_FieldRef) = Nothing
         Dim groupLen As Integer = 25
         Dim entries As New List(Of Byte())
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             If Not AFPobj_ReadResourceObject(afpFileName, fNum, afpFileOffset, codedFontName, nameIsEBCDIC, &H42, fields) Then Return False
             For Each fr As AFPobj_FieldRef In fields
@@ -55,7 +55,7 @@ Partial Class clsAFP
                 End If
             Next
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         If entries.Count = 0 Then Return False
         ReDim retCodePageNames(entries.Count - 1)
@@ -76,11 +76,11 @@ Partial Class clsAFP
     ''' the lowest and highest code point in hex and the highest as a number. A double-byte code
     ''' page gives only the code points of section dbcsSection when that is not 0.</summary>
     Public Function AFPread_GetCodePageInfo_v2(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByRef retGCGIDs() As String, ByRef retCodePoints() As Integer, ByRef retFirstCodePoint As String, ByRef retDefaultCharVal As Integer, ByRef retIsDBCS As Boolean, ByRef retBytesPerCodePoint As Integer, ByRef retSpaceCharVal As Integer, ByRef retLastCodePoint As String, ByRef retMaxCodePoint As Integer, ByVal dbcsSection As UInteger, Optional ByVal openFileNumber As Long = -1) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim fields As List(Of AFPobj_FieldRef) = Nothing
         Dim cpc() As Byte = Nothing
         Dim cpi As New List(Of Byte)
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             If Not AFPobj_ReadResourceObject(afpFileName, fNum, afpFileOffset, "", False, &H41, fields) Then Return False
             For Each fr As AFPobj_FieldRef In fields
@@ -88,7 +88,7 @@ Partial Class clsAFP
                 If fr.FieldType = &HD38C87 Then cpi.AddRange(AFPobj_FieldData(fNum, fr)) 'CPI
             Next
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
 
         ' The CPC gives the default character's ID, the entry length (10 single-byte, 11
@@ -200,14 +200,14 @@ Partial Class clsAFP
                                               ByRef retULpos As Integer, ByRef retULwidth As Double, ByRef retMaxAscender As Integer, ByRef retMaxDescender As Integer, ByRef retNomVSize As Double,
                                               ByRef retSpaceCharInc As Integer, ByRef retUniformCharInc As Integer, ByRef retSpaceCharIndex As Integer, ByRef retUniformBLoffset As Integer, ByRef retNumPatterns As Integer,
                                               ByRef retGCSGID As Integer, ByRef retFGID As Integer, Optional ByVal openFileNumber As Long = -1, Optional ByRef retFontOK As Boolean = False) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim theFont As AFPobj_Font
         retFontOK = False
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             theFont = AFPobj_ReadFont(fNum, afpFileOffset)
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         If theFont.BFN.Length = 0 Then Return False
         retCharSetName = If(theFont.BFN.Length >= 8, modDC.ArrayB_GetString(theFont.BFN, 0, 8), "")
@@ -279,14 +279,14 @@ Partial Class clsAFP
                                                             ByRef retCharNames() As String, ByRef retOffsets() As Long, ByRef retNumCols() As Integer, ByRef retNumRows() As Integer,
                                                             ByRef retAspaces() As Integer, ByRef retBspaces() As Integer, ByRef retCspaces() As Integer, ByRef retBLoffsets() As Integer, ByRef retIncrements() As Integer,
                                                             ByRef retAscenders() As Integer, ByRef retDescenders() As Integer, ByRef retCount As Integer, Optional ByVal openFileNumber As Long = -1) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim theFont As AFPobj_Font
         retCount = 0
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             theFont = AFPobj_ReadFont(fNum, afpFileOffset)
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         If theFont.BFN.Length = 0 Then Return False
 

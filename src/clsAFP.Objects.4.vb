@@ -33,15 +33,15 @@ Partial Class clsAFP
     ''' <summary>Reads the image object at afpFileOffset (BIM, or its BRS): its fields and its IOCA
     ''' image content. The image read last is kept and used again while its fields are the same.</summary>
     Private Function AFPobj_ReadIOCA(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByVal openFileNumber As Long, ByRef retFields As List(Of AFPobj_FieldRef), ByRef retFieldBytes As List(Of Byte()), ByRef retNext As Long) As AFPobj_IocaPart
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim ioca As New List(Of Byte)
         retFields = New List(Of AFPobj_FieldRef)
         retFieldBytes = New List(Of Byte())
         retNext = afpFileOffset
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return New AFPobj_IocaPart
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return New AFPobj_IocaPart
         Try
             AFPobj_ReadObject(fNum, afpFileOffset, retFields, retNext)
-            Dim key As New System.Text.StringBuilder(If(opened, AFPobj_FileKey(afpFileName), afpFileName & "|" & openFileNumber))
+            Dim key As New System.Text.StringBuilder(If(openFileNumber < 1, AFPobj_FileKey(afpFileName), afpFileName & "|" & openFileNumber))
             For Each fr As AFPobj_FieldRef In retFields
                 key.Append("|").Append(fr.Offset).Append(":").Append(Hex(fr.FieldType)).Append(":").Append(fr.Length)
             Next
@@ -61,7 +61,7 @@ Partial Class clsAFP
             AFPobj_IocaFieldBytes = retFieldBytes
             AFPobj_IocaKey = key.ToString
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         Return AFPobj_IocaImage
     End Function
@@ -336,13 +336,13 @@ Partial Class clsAFP
     ''' bytes from the BII to the end of its EII, its name and its colour code (IID).</summary>
     Public Function AFPread_GetObjectExtents_BII(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retDPIx As Integer, ByRef retDPIy As Integer,
                                                  ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retObjLength As Integer, ByRef retObjectName As String, ByRef retColorCode As Integer, Optional ByVal openFileNumber As Long = -1) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim found As Boolean
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             found = AFPobj_GetExtents_BII(fNum, afpFileOffset, retWidth, retHeight, retDPIx, retDPIy, retXpos, retYpos, retObjLength, retObjectName, retColorCode)
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         Return found
     End Function

@@ -15,27 +15,6 @@ Partial Class clsAFP
         Dim Length As Integer
     End Structure
 
-    ''' <summary>Uses the open file number when above 0, else opens afpFileName read-only;
-    ''' retOpened tells whether the caller must close it (AFPobj_Close).</summary>
-    Private Function AFPobj_Open(ByVal afpFileName As String, ByVal openFileNumber As Long, ByRef retFileNumber As Long, ByRef retOpened As Boolean) As Boolean
-        retOpened = False
-        retFileNumber = openFileNumber
-        If openFileNumber > 0 Then Return True
-        retFileNumber = 0
-        If afpFileName = "" OrElse Not System.IO.File.Exists(afpFileName) Then Return False
-        Try
-            If Not FileNum_OpenBINARY_ReadOnly(afpFileName, retFileNumber, 100000) Then Return False
-        Catch ex As Exception
-            Return False
-        End Try
-        retOpened = True
-        Return True
-    End Function
-
-    Private Sub AFPobj_Close(ByVal fileNumber As Long, ByVal opened As Boolean)
-        If opened And fileNumber > 0 Then FileNum_Close(fileNumber)
-    End Sub
-
     ''' <summary>Reads the field at afpFileOffset: its type (X'D3A8A8' for BDT), its length with
     ''' the X'5A' when there is one, and the offset of the next field (past a CR LF that follows
     ''' the record, as AFPexp_ReadFileField skips it).</summary>
@@ -129,14 +108,14 @@ Partial Class clsAFP
     ''' as far as its objects reach. The name is the Begin field's. Returns False (sizes 0) when
     ''' there is none.</summary>
     Public Function AFPread_GetPageDimensions(ByVal afpFileName As String, ByVal afpFileOffset As Long, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retDPIx As Integer, ByRef retDPIy As Integer, Optional ByRef retPageName As String = "", Optional ByVal ExternalResourcePaths As String = "", Optional ByVal openFileNumber As Long = -1) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim found As Boolean = False
         retWidth = 0 : retHeight = 0 : retDPIx = 0 : retDPIy = 0
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             found = AFPobj_GetDimensions(fNum, afpFileOffset, retWidth, retHeight, retDPIx, retDPIy, retPageName)
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         Return found
     End Function
@@ -212,10 +191,10 @@ Partial Class clsAFP
     ''' BPG names, else the last Invoke Medium Map before it; retBPGmmPageNum is the page's
     ''' number in that medium map when the BPG gives it.</summary>
     Public Function AFPread_GetPageInfo(ByVal afpFileName As String, ByVal afpPageOffset As Long, ByRef afpPageW As Integer, ByRef afpPageH As Integer, ByRef afpPageDPIx As Integer, ByRef afpPageDPIy As Integer, ByRef afpPageName As String, ByVal ExternalResourcePaths As String, ByRef retPageMMname As String, Optional ByVal openFileNumber As Long = -1, Optional ByRef retBPGmmPageNum As Integer = 0) As Boolean
-        Dim fNum As Long, opened As Boolean
+        Dim fNum As Long
         Dim found As Boolean
         retPageMMname = ""
-        If Not AFPobj_Open(afpFileName, openFileNumber, fNum, opened) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
         Try
             found = AFPread_GetPageDimensions(afpFileName, afpPageOffset, afpPageW, afpPageH, afpPageDPIx, afpPageDPIy, afpPageName, ExternalResourcePaths, fNum)
             Dim fileSize As Long = FileNum_GetFileSize(fNum)
@@ -240,7 +219,7 @@ Partial Class clsAFP
                 Loop
             End If
         Finally
-            AFPobj_Close(fNum, opened)
+            If openFileNumber < 1 Then FileNum_Close(fNum)
         End Try
         Return found
     End Function

@@ -48,7 +48,7 @@ Partial Friend Class clsAFP
         afpFieldType = 0
         afpFieldLength = 0
         afpFieldChained = False
-        If Not AFPcore_OpenFile(afpFileName, openFileNumber, afpFileNumber) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, afpFileNumber) Then Return False
 
         isField = AFPcore_ReadIntroducer(afpFileNumber, FileNum_GetFileSize(afpFileNumber), afpFileOffset,
                                          afpFieldType, afpFieldLength, fieldFlags, introducerSize)
@@ -76,7 +76,7 @@ Partial Friend Class clsAFP
         afpDataLength = 0
         afpSegmentCount = 0
         afpBytesRead = 0
-        If Not AFPcore_OpenFile(afpFileName, openFileNumber, afpFileNumber) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, afpFileNumber) Then Return False
 
         AFPcore_ReadFieldsData(afpFileNumber, afpFileOffset, True, 0, afpFieldData, afpDataLength, afpSegmentCount, afpBytesRead)
 
@@ -101,7 +101,7 @@ Partial Friend Class clsAFP
         ReDim afpBlockData(0)
         afpDataLength = 0
         afpBytesRead = 0
-        If Not AFPcore_OpenFile(afpFileName, openFileNumber, afpFileNumber) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, afpFileNumber) Then Return False
 
         AFPcore_ReadFieldsData(afpFileNumber, afpFileOffset, False, maxFields, afpBlockData, afpDataLength, fieldCount, afpBytesRead)
 
@@ -126,7 +126,7 @@ Partial Friend Class clsAFP
         Dim isField As Boolean
         Dim foundOffset As Long = -1
 
-        If Not AFPcore_OpenFile(afpFileName, openFileNumber, afpFileNumber) Then Return -1
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, afpFileNumber) Then Return -1
         fileSize = FileNum_GetFileSize(afpFileNumber)
         If afpEndOffset < 1 Or afpEndOffset > fileSize + 1 Then afpEndOffset = fileSize + 1
 
@@ -163,7 +163,7 @@ Partial Friend Class clsAFP
         Dim sb As New System.Text.StringBuilder
 
         afpComments = ""
-        If Not AFPcore_OpenFile(afpFileName, -1, afpFileNumber) Then Return False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, -1, afpFileNumber) Then Return False
 
         Do
             AFPfile_ReadField("", currOffset, fieldType, 0, afpFileNumber)
@@ -177,23 +177,6 @@ Partial Friend Class clsAFP
         FileNum_Close(afpFileNumber)
         afpComments = sb.ToString
         Return (afpComments <> "")
-    End Function
-
-    ''' <summary>
-    ''' Opens afpFileName read-only when openFileNumber is not an open file number (below 1), else
-    ''' uses that number. False when the file cannot be opened.
-    ''' </summary>
-    Private Function AFPcore_OpenFile(ByVal afpFileName As String, ByVal openFileNumber As Long, ByRef afpFileNumber As Long) As Boolean
-        If openFileNumber > 0 Then
-            afpFileNumber = openFileNumber
-            Return True
-        End If
-        Try
-            Return FileNum_OpenBINARY_ReadOnly(afpFileName, afpFileNumber)
-        Catch ex As Exception
-            afpFileNumber = 0
-            Return False
-        End Try
     End Function
 
     ''' <summary>

@@ -61,12 +61,12 @@ Module modDMF
         retTotalPages = 0
         ReDim retPageOffsets(-1)
         ReDim retPageLengths(-1)
-        If Not DMFfile_OpenIfNeeded(dmfFileName, openFileNumber, dmfFileNumber) Then
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(dmfFileName, openFileNumber, dmfFileNumber) Then
             retHeaderLength = 0
             Return False
         End If
         isComplete = DMFfile_ReadRecord(dmfFileNumber, 1, retHeaderLength, hdrType, hdrRecord)
-        If openFileNumber = -1 Then FileNum_Close(dmfFileNumber)
+        If openFileNumber < 1 Then FileNum_Close(dmfFileNumber)
         If hdrType <> DMF_HEADER Or hdrRecord.Length < DMF_PREFIXLEN Then Return False
         If Not DMF_ReadCmd_HEADER(hdrRecord, hdrRecord.Length - DMF_PREFIXLEN, retTotalPages, retPageOffsets, retPageLengths) Then isComplete = False
         Return isComplete
@@ -91,12 +91,12 @@ Module modDMF
         retCommandType = 0
         retCommandLen = 0
         ReDim retCommand(-1)
-        If Not DMFfile_OpenIfNeeded(dmfFileName, openFileNumber, dmfFileNumber) Then
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(dmfFileName, openFileNumber, dmfFileNumber) Then
             retCommandLength = 0
             Return False
         End If
         isComplete = DMFfile_ReadRecord(dmfFileNumber, dmfFileOffset, retCommandLength, retCommandType, dmfRecord)
-        If openFileNumber = -1 Then FileNum_Close(dmfFileNumber)
+        If openFileNumber < 1 Then FileNum_Close(dmfFileNumber)
         If dmfRecord.Length > DMF_PREFIXLEN Then
             retCommandLen = dmfRecord.Length - DMF_PREFIXLEN
             ReDim retCommand(retCommandLen - 1)
@@ -283,19 +283,6 @@ Module modDMF
 
     '--------------------------------------------------------------------------------------------------------------------
     ' Private helpers.
-
-    ' Opens the file when no open file number is given (-1); False when it cannot be opened.
-    Private Function DMFfile_OpenIfNeeded(ByVal dmfFileName As String, ByVal openFileNumber As Long, ByRef retFileNumber As Long) As Boolean
-        If openFileNumber <> -1 Then
-            retFileNumber = openFileNumber
-            Return True
-        End If
-        On Error GoTo L0
-        FileNum_OpenBINARY_ReadOnly(dmfFileName, retFileNumber)
-        Return True
-L0:
-        Return False
-    End Function
 
     ' Reads the record at dmfFileOffset, prefix included, as far as the file holds it. True when the
     ' record is whole; see DMFfile_ReadCommand for the length given back otherwise.

@@ -56,6 +56,19 @@ Partial Module modFileAPI
         FileNum_AppendFileWithFile(outFileName, inFileName, insertOffset, -1, -1)
     End Sub
 
+    Public Function FileNum_OpenBINARY_ReadOnly_IfNeeded(ByVal theFileName As String, ByVal openFileNumber As Long, ByRef retFileNumber As Long) As Boolean
+        'Uses openFileNumber when it is an open file number (above 0), else opens theFileName read-only.
+        'False when the file cannot be opened.
+        retFileNumber = openFileNumber
+        If openFileNumber > 0 Then Return True
+        Try
+            Return FileNum_OpenBINARY_ReadOnly(theFileName, retFileNumber)
+        Catch ex As Exception
+            retFileNumber = 0
+            Return False
+        End Try
+    End Function
+
     Public Function ArrayB_GetBigEndianValue(ByRef byteArray() As Byte, ByVal startPos As Integer, ByVal numBytes As Integer, ByVal isSigned As Boolean, Optional ByVal endPos As Integer = Integer.MaxValue, Optional ByVal defaultValue As Long = 0) As Long
         'The big-endian number in numBytes bytes at startPos, two's complement when isSigned.
         'defaultValue when the bytes do not all lie before endPos and the end of byteArray.

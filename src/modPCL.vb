@@ -128,7 +128,7 @@ Module modPCL
                     theFieldParam = fieldGroup.value
             End Select
         Finally
-            If openFileNumber = -1 Then FileNum_Close(pclFileNumber)
+            If openFileNumber < 1 Then FileNum_Close(pclFileNumber)
         End Try
         Return isComplete
     End Function
@@ -158,22 +158,14 @@ Module modPCL
                 End If
             End If
         Finally
-            If openFileNumber = -1 Then FileNum_Close(pclFileNumber)
+            If openFileNumber < 1 Then FileNum_Close(pclFileNumber)
         End Try
         Return dataBytes
     End Function
 
     ' Opens the file when no open file number is passed, and sets up the byte window.
     Private Function PCL_OpenFile(ByVal theFileName As String, ByVal openFileNumber As Long, ByRef pclFileNumber As Long) As Boolean
-        If openFileNumber = -1 Then
-            Try
-                FileNum_OpenBINARY_ReadOnly(theFileName, pclFileNumber)
-            Catch ex As Exception
-                Return False
-            End Try
-        Else
-            pclFileNumber = openFileNumber
-        End If
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(theFileName, openFileNumber, pclFileNumber) Then Return False
         PCLcache_FileNumber = pclFileNumber
         PCLcache_FileSize = FileNum_GetFileSize(pclFileNumber)
         PCLcache_Start = 0
