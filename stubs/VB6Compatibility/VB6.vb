@@ -1,14 +1,12 @@
 ' Stand-in for the VB6 compatibility library (Microsoft.VisualBasic.Compatibility.VB6), which is
 ' not to be had on these machines. Only the members that AFPexplorer calls: twip/pixel conversion
-' at the screen's DPI (1440 twips to the inch) and the mouse button constants.
+' at the screen's DPI (1440 twips to the inch) and the left mouse button constant.
 Imports System.Drawing
 
 Namespace Microsoft.VisualBasic.Compatibility.VB6
 
     Public Enum MouseButtonConstants
         LeftButton = 1
-        RightButton = 2
-        MiddleButton = 4
     End Enum
 
     Public Module Support
