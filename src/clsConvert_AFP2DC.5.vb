@@ -453,40 +453,6 @@ done:
     End Function
 
     ''' <summary>
-    ''' Draws the IM image (BII) at afpFileOffset onto the page DC: decoded at its own size by
-    ''' AFP2DC_DrawBII and pasted at its position, scaled from the image units to the DC
-    ''' resolution, with its background colour left transparent. afpFileOffset moves past it.
-    ''' </summary>
-    Public Sub AFP2DC_DoBII(afpFileName As String, pageDC As IntPtr, afpFileNumber As Long, ByRef afpFileOffset As Long, afpFieldType As Integer, afpFileSize As Long, pgdDPIx As Integer, pgdDPIy As Integer, dcDPIx As Integer, dcDPIy As Integer, ByRef retBytesRead As Integer, Optional iobOffsetX As Integer = 0, Optional iobOffsetY As Integer = 0)
-        Dim resWidth As Integer, resHeight As Integer
-        Dim resUnitsX As Integer, resUnitsY As Integer
-        Dim resPOSH As Integer, resPOSV As Integer
-        Dim resObjLen As Integer
-        Dim objectDesc As String = ""
-        Dim mainEncoding As Integer
-        Dim slrArgbColor As Integer
-        Dim newBmpDC As System.IntPtr = IntPtr.Zero
-        Dim newFilePosition As Long = afpFileOffset
-
-        Call modAFP.AFPread_GetObjectExtents_BII(afpFileName, afpFileOffset, resWidth, resHeight, resUnitsX, resUnitsY, resPOSH, resPOSV, resObjLen, objectDesc, mainEncoding, afpFileNumber)
-        Call AFP2DC_DrawBII(afpFileNumber, afpFileOffset, afpFileSize, newBmpDC, 0, 0, 0, 0, 0, 0, 0, 0, slrArgbColor)
-        If resUnitsX = 0 Then resUnitsX = pgdDPIx
-        If resUnitsY = 0 Then resUnitsY = pgdDPIy
-
-        If newBmpDC <> IntPtr.Zero And resUnitsX > 0 And resUnitsY > 0 Then
-            Dim targetPosH As Integer = CInt(resPOSH * (dcDPIx / resUnitsX))
-            Dim targetPosV As Integer = CInt(resPOSV * (dcDPIy / resUnitsY))
-            Dim targetWidth As Integer = CInt(resWidth * dcDPIx / resUnitsX)
-            Dim targetHeight As Integer = CInt(resHeight * dcDPIy / resUnitsY)
-            Call modDC.hDC_CopySection_InTiles(newBmpDC, pageDC, 0, 0, resWidth - 1, resHeight - 1, targetPosH + iobOffsetX, targetPosV + iobOffsetY, targetWidth, targetHeight, True, True, SRCAND, slrArgbColor)
-        End If
-        Call modDC.hDC_Destroy(newBmpDC)
-
-        retBytesRead = resObjLen
-        afpFileOffset = newFilePosition + resObjLen
-    End Sub
-
-    ''' <summary>
     ''' Draws the data object at afpFileOffset onto the page DC: an IOCA image (BIM), an IM image
     ''' (BII), graphics (BGR), a bar code (BBC) or an object container (BOC). Each is decoded onto
     ''' its own DC and pasted at its object area position, scaled from the page units to the DC

@@ -334,18 +334,31 @@ Partial Friend Class clsConvert_AFP2DC
     End Function
 
     Public Sub AFP2DC_GDIplus_DoBII(afpFileName As String, pageImage As Image, afpFileNumber As Long, ByRef afpFileOffset As Long, afpFieldType As Integer, afpFileSize As Long, pgdDPIx As Integer, pgdDPIy As Integer, dcDPIx As Integer, dcDPIy As Integer, ByRef retBytesRead As Integer, Optional iobOffsetX As Integer = 0, Optional iobOffsetY As Integer = 0)
+        Dim objDest_GDIplus As System.Drawing.Graphics
+        Dim hDC As System.IntPtr
+
+        objDest_GDIplus = System.Drawing.Graphics.FromImage(pageImage)
+        hDC = objDest_GDIplus.GetHdc
+        Call AFP2DC_DoBII(afpFileName, hDC, afpFileNumber, afpFileOffset, afpFieldType, afpFileSize, pgdDPIx, pgdDPIy, dcDPIx, dcDPIy, retBytesRead, iobOffsetX, iobOffsetY)
+        objDest_GDIplus.ReleaseHdc(hDC)
+        objDest_GDIplus.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Draws the IM image (BII) at afpFileOffset onto the DC hDC: decoded at its own size by
+    ''' AFP2DC_DrawBII and pasted at its position, scaled from the image units (the page units
+    ''' pgdDPIx/Y where the image gives none) to the DC resolution, with its background colour left
+    ''' transparent. afpFileOffset moves past it.
+    ''' </summary>
+    Public Sub AFP2DC_DoBII(afpFileName As String, hDC As IntPtr, afpFileNumber As Long, ByRef afpFileOffset As Long, afpFieldType As Integer, afpFileSize As Long, pgdDPIx As Integer, pgdDPIy As Integer, dcDPIx As Integer, dcDPIy As Integer, ByRef retBytesRead As Integer, Optional iobOffsetX As Integer = 0, Optional iobOffsetY As Integer = 0)
 
         Dim resWidth As Integer, resHeight As Integer
         Dim resUnitsX As Integer, resUnitsY As Integer
-        Dim objDest_GDIplus As System.Drawing.Graphics
-        Dim hDC As System.IntPtr
         Dim dcWidth As Integer, dcHeight As Integer, dcUnitsX As Integer, dcUnitsY As Integer
         Dim resPOSH As Integer, resPOSV As Integer
         Dim slrArgbColor As Integer
         Dim colorBack As Integer
 
-        objDest_GDIplus = System.Drawing.Graphics.FromImage(pageImage)
-        hDC = objDest_GDIplus.GetHdc
         Dim resObjLen As Integer
 
         If True Then
@@ -361,6 +374,8 @@ Partial Friend Class clsConvert_AFP2DC
             Call modAFP.AFPread_GetObjectExtents_BII(afpFileName, afpFileOffset, resWidth, resHeight, resUnitsX, resUnitsY, resPOSH, resPOSV, resObjLen, objectDesc, mainEncoding, afpFileNumber)
             colorBack = modAFP.AFP_ColorCode2ColorRGB(mainEncoding, 0, 0, 0)
             Call AFP2DC_DrawBII(afpFileNumber, afpFileOffset, afpFileSize, newBmpDC, 0, 0, 0, 0, 0, 0, 0, 0, slrArgbColor)
+            If resUnitsX = 0 Then resUnitsX = pgdDPIx
+            If resUnitsY = 0 Then resUnitsY = pgdDPIy
             If dcWidth = 0 Then dcWidth = resWidth
             If dcHeight = 0 Then dcHeight = resHeight
             If dcUnitsX = 0 Then dcUnitsX = resUnitsX
@@ -369,25 +384,25 @@ Partial Friend Class clsConvert_AFP2DC
             If resHeight = 0 Then resHeight = dcHeight
             If resUnitsX = 0 Then resUnitsX = dcUnitsX
             If resUnitsY = 0 Then resUnitsY = dcUnitsY
-            Dim targetPosH As Integer = CInt(resPOSH * (dcDPIx / resUnitsX))
-            Dim targetPosV As Integer = CInt(resPOSV * (dcDPIy / resUnitsY))
-
-            Dim targetWidth As Integer = CInt(dcWidth * dcDPIx / dcUnitsX)
-
-            Dim targetHeight As Integer = CInt(dcHeight * dcDPIy / dcUnitsY)
 
 
             If newBmpDC <> IntPtr.Zero Then
+                If resUnitsX > 0 And resUnitsY > 0 Then
+                    Dim targetPosH As Integer = CInt(resPOSH * (dcDPIx / resUnitsX))
+                    Dim targetPosV As Integer = CInt(resPOSV * (dcDPIy / resUnitsY))
 
-                Call modDC.hDC_CopySection_InTiles(newBmpDC, hDC, 0, 0, dcWidth - 1, dcHeight - 1, targetPosH + iobOffsetX, targetPosV + iobOffsetY, targetWidth, targetHeight, True, True, SRCAND, slrArgbColor)
+                    Dim targetWidth As Integer = CInt(dcWidth * dcDPIx / dcUnitsX)
+
+                    Dim targetHeight As Integer = CInt(dcHeight * dcDPIy / dcUnitsY)
+
+                    Call modDC.hDC_CopySection_InTiles(newBmpDC, hDC, 0, 0, dcWidth - 1, dcHeight - 1, targetPosH + iobOffsetX, targetPosV + iobOffsetY, targetWidth, targetHeight, True, True, SRCAND, slrArgbColor)
+                End If
                 Call modDC.hDC_Destroy(newBmpDC)
             End If
 
 
             retBytesRead = resObjLen
             afpFileOffset = newFilePosition + resObjLen
-            objDest_GDIplus.ReleaseHdc(hDC)
-            objDest_GDIplus.Dispose()
         End If
     End Sub
 

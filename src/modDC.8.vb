@@ -575,13 +575,16 @@ L0:
     ''' Returns a 24-bit DC that the caller owns and must release with hDC_Destroy. valValues needs
     ''' numHorzElements * horzNumValsPerElement entries and valColors needs horzNumValsPerElement
     ''' entries. Colours are RGB values.
+    ''' The ret arguments give the plot area that the bars are drawn in.
     ''' </summary>
     Public Function hDC_BuildGraph_BarGraph(ByVal numHorzElements As Integer, ByRef horzElementLabels() As String, ByVal numVertLines As Integer, ByRef vertLineLabels() As String,
                                                                 ByVal vertValMAX As Integer, ByVal vertValMIN As Integer,
                                                                 ByVal horzNumValsPerElement As Integer, ByRef valColors() As Integer, ByRef valValues() As Double,
                                                                 ByVal imgWidth_Pixels As Integer, ByVal imgHeight_Pixels As Integer, ByVal imgBackColor As Integer,
                                                                 ByRef labelFont As Font, ByVal labelFontColor As Integer,
-                                                                ByVal graphBorderThickness_Pixels As Integer, ByVal graphBorderColor As Integer) As IntPtr
+                                                                ByVal graphBorderThickness_Pixels As Integer, ByVal graphBorderColor As Integer,
+                                                                Optional ByRef retBarGraphStartX As Integer = 0, Optional ByRef retBarGraphStartY As Integer = 0,
+                                                                Optional ByRef retImgBarGraphH As Integer = 0, Optional ByRef retBarWidthGraduation As Double = 0) As IntPtr
         'colors in 24 bit format: &HRRGGBB. Create just like ordinary RGB(r,gr,b)
 
         Dim cancelProcess As Boolean = False
@@ -659,6 +662,11 @@ L0:
         ' 3 elements with 2 values each over 336 px gives 9 slots of about 37.33 px.
         Dim barWidthGraduation As Double = imgBarGraphW / ((numHorzElements) * (horzNumValsPerElement + 1))
         Dim totalHorzItems As Integer = numHorzElements * horzNumValsPerElement
+
+        retBarGraphStartX = barGraphStartX
+        retBarGraphStartY = barGraphStartY
+        retImgBarGraphH = imgBarGraphH
+        retBarWidthGraduation = barWidthGraduation
 
         Dim renderBarX As Double = barGraphStartX - graphBorderThickness_Pixels
         Dim renderBarY As Double = barGraphStartY
@@ -763,38 +771,13 @@ L0:
         ' The bar graph with every value 0 draws no bars: only its frame, grid and labels.
         Dim totalHorzItems As Integer = numHorzElements * horzNumValsPerElement
         Dim noValues(totalHorzItems) As Double
+        Dim barGraphStartX As Integer, barGraphStartY As Integer, imgBarGraphH As Integer
+        Dim barWidthGraduation As Double
         Dim imgDC As IntPtr = hDC_BuildGraph_BarGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, noValues,
-                                                      imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
+                                                      imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor,
+                                                      barGraphStartX, barGraphStartY, imgBarGraphH, barWidthGraduation)
 
-        ' the same plot area as the bar graph
         Dim i As Integer
-        Dim ttfTextWidth As Integer = 0, ttfTextHeight As Integer = 0
-        Dim maxGraphValueWidth As Integer = 0, maxGraphValueHeight As Integer = 0
-        Dim maxLabelHeight As Integer = 0
-        For i = 0 To numHorzElements - 1
-            TTF_GetTextDimensions(horzElementLabels(i), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, ttfTextWidth, ttfTextHeight)
-            If ttfTextHeight > maxLabelHeight Then maxLabelHeight = ttfTextHeight
-        Next
-        For i = 0 To numVertLines - 1
-            TTF_GetTextDimensions(vertLineLabels(i), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, ttfTextWidth, ttfTextHeight)
-            If ttfTextWidth > maxGraphValueWidth Then maxGraphValueWidth = ttfTextWidth
-            If ttfTextHeight > maxGraphValueHeight Then maxGraphValueHeight = ttfTextHeight
-        Next
-        If numVertLines = 0 Then
-            TTF_GetTextDimensions(CStr(vertValMIN), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, maxGraphValueWidth, maxGraphValueHeight)
-            TTF_GetTextDimensions(CStr(vertValMAX), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, ttfTextWidth, ttfTextHeight)
-            If ttfTextWidth > maxGraphValueWidth Then maxGraphValueWidth = ttfTextWidth
-            If ttfTextHeight > maxGraphValueHeight Then maxGraphValueHeight = ttfTextHeight
-        End If
-        If maxLabelHeight = 0 Then maxLabelHeight = maxGraphValueHeight
-        Dim imgGraphValueWidth As Integer = CInt(imgWidth_Pixels - maxGraphValueWidth * 1.2)
-        Dim imgGraphHeight As Integer = CInt(imgHeight_Pixels - maxLabelHeight * 2)
-        Dim barGraphStartX As Integer = imgWidth_Pixels - imgGraphValueWidth + graphBorderThickness_Pixels
-        Dim barGraphStartY As Integer = imgGraphHeight - graphBorderThickness_Pixels - 1 + maxLabelHeight
-        Dim imgBarGraphW As Integer = imgGraphValueWidth - graphBorderThickness_Pixels * 2
-        Dim imgBarGraphH As Integer = imgGraphHeight - graphBorderThickness_Pixels * 2
-        Dim barWidthGraduation As Double = imgBarGraphW / ((numHorzElements) * (horzNumValsPerElement + 1))
-
         ' one dot per value, centred in its bar slot, as wide as the slot allows
         Dim dotRadius As Integer = CInt(barWidthGraduation / 2)
         If dotRadius < 1 Then dotRadius = 1
