@@ -148,33 +148,41 @@ Partial Class clsAFP
         Public Complete As Boolean
     End Class
 
-    Private Function AFPobj_ReadFont(ByVal fNum As Long, ByVal afpFileOffset As Long) As AFPobj_Font
+    ''' <summary>The font character set whose BFN (or BRS) is at afpFileOffset, read from the open
+    ''' file openFileNumber, else from afpFileName; its BFN is empty when there is none.</summary>
+    Private Function AFPobj_ReadFont(ByVal afpFileName As String, ByVal openFileNumber As Long, ByVal afpFileOffset As Long) As AFPobj_Font
         Dim theFont As New AFPobj_Font
+        Dim fNum As Long
         Dim fields As List(Of AFPobj_FieldRef) = Nothing
         Dim nextOffset As Long
-        theFont.Complete = AFPobj_ReadObject(fNum, afpFileOffset, fields, nextOffset)
-        If fields.Count = 0 OrElse fields(0).FieldType <> &HD3A889 Then
-            theFont.Complete = False
+        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return theFont
+        Try
+            theFont.Complete = AFPobj_ReadObject(fNum, afpFileOffset, fields, nextOffset)
+            If fields.Count = 0 OrElse fields(0).FieldType <> &HD3A889 Then
+                theFont.Complete = False
+                Return theFont
+            End If
+            For Each fr As AFPobj_FieldRef In fields
+                Select Case fr.FieldType
+                    Case &HD3A889 : theFont.BFN = AFPobj_FieldData(fNum, fr)
+                    Case &HD3A789 : theFont.FNC = AFPobj_FieldData(fNum, fr)
+                    Case &HD3A689 : theFont.FND = AFPobj_FieldData(fNum, fr)
+                    Case &HD3AE89 : If theFont.FNO.Length = 0 Then theFont.FNO = AFPobj_FieldData(fNum, fr)
+                    Case &HD3AC89 : If theFont.FNP.Length = 0 Then theFont.FNP = AFPobj_FieldData(fNum, fr)
+                    Case &HD38C89 : If theFont.FNI Is Nothing Then theFont.FNI = AFPobj_FieldData(fNum, fr)
+                    Case &HD3A289 : theFont.FNM.AddRange(AFPobj_FieldData(fNum, fr))
+                    Case &HD3EE89
+                        Dim fngBytes() As Byte = AFPobj_FieldBytes(fNum, fr)
+                        Dim s As Integer = AFPfield_GetDataStart(fngBytes)
+                        theFont.FNGstarts.Add(fr.Offset + s)
+                        theFont.FNGlengths.Add(AFPfield_GetDataEnd(fngBytes, -1) - s)
+                End Select
+            Next
+            If theFont.FNI Is Nothing Then theFont.FNI = New Byte() {}
             Return theFont
-        End If
-        For Each fr As AFPobj_FieldRef In fields
-            Select Case fr.FieldType
-                Case &HD3A889 : theFont.BFN = AFPobj_FieldData(fNum, fr)
-                Case &HD3A789 : theFont.FNC = AFPobj_FieldData(fNum, fr)
-                Case &HD3A689 : theFont.FND = AFPobj_FieldData(fNum, fr)
-                Case &HD3AE89 : If theFont.FNO.Length = 0 Then theFont.FNO = AFPobj_FieldData(fNum, fr)
-                Case &HD3AC89 : If theFont.FNP.Length = 0 Then theFont.FNP = AFPobj_FieldData(fNum, fr)
-                Case &HD38C89 : If theFont.FNI Is Nothing Then theFont.FNI = AFPobj_FieldData(fNum, fr)
-                Case &HD3A289 : theFont.FNM.AddRange(AFPobj_FieldData(fNum, fr))
-                Case &HD3EE89
-                    Dim fngBytes() As Byte = AFPobj_FieldBytes(fNum, fr)
-                    Dim s As Integer = AFPfield_GetDataStart(fngBytes)
-                    theFont.FNGstarts.Add(fr.Offset + s)
-                    theFont.FNGlengths.Add(AFPfield_GetDataEnd(fngBytes, -1) - s)
-            End Select
-        Next
-        If theFont.FNI Is Nothing Then theFont.FNI = New Byte() {}
-        Return theFont
+        Finally
+            If openFileNumber < 1 Then FileNum_Close(fNum)
+        End Try
     End Function
 
     ''' <summary>File offset of a byte of the font's pattern data (the FNG fields joined), -1 when
@@ -200,15 +208,8 @@ Partial Class clsAFP
                                               ByRef retULpos As Integer, ByRef retULwidth As Double, ByRef retMaxAscender As Integer, ByRef retMaxDescender As Integer, ByRef retNomVSize As Double,
                                               ByRef retSpaceCharInc As Integer, ByRef retUniformCharInc As Integer, ByRef retSpaceCharIndex As Integer, ByRef retUniformBLoffset As Integer, ByRef retNumPatterns As Integer,
                                               ByRef retGCSGID As Integer, ByRef retFGID As Integer, Optional ByVal openFileNumber As Long = -1, Optional ByRef retFontOK As Boolean = False) As Boolean
-        Dim fNum As Long
-        Dim theFont As AFPobj_Font
+        Dim theFont As AFPobj_Font = AFPobj_ReadFont(afpFileName, openFileNumber, afpFileOffset)
         retFontOK = False
-        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
-        Try
-            theFont = AFPobj_ReadFont(fNum, afpFileOffset)
-        Finally
-            If openFileNumber < 1 Then FileNum_Close(fNum)
-        End Try
         If theFont.BFN.Length = 0 Then Return False
         retCharSetName = If(theFont.BFN.Length >= 8, modDC.ArrayB_GetString(theFont.BFN, 0, 8), "")
 
@@ -279,15 +280,8 @@ Partial Class clsAFP
                                                             ByRef retCharNames() As String, ByRef retOffsets() As Long, ByRef retNumCols() As Integer, ByRef retNumRows() As Integer,
                                                             ByRef retAspaces() As Integer, ByRef retBspaces() As Integer, ByRef retCspaces() As Integer, ByRef retBLoffsets() As Integer, ByRef retIncrements() As Integer,
                                                             ByRef retAscenders() As Integer, ByRef retDescenders() As Integer, ByRef retCount As Integer, Optional ByVal openFileNumber As Long = -1) As Boolean
-        Dim fNum As Long
-        Dim theFont As AFPobj_Font
+        Dim theFont As AFPobj_Font = AFPobj_ReadFont(afpFileName, openFileNumber, afpFileOffset)
         retCount = 0
-        If Not FileNum_OpenBINARY_ReadOnly_IfNeeded(afpFileName, openFileNumber, fNum) Then Return False
-        Try
-            theFont = AFPobj_ReadFont(fNum, afpFileOffset)
-        Finally
-            If openFileNumber < 1 Then FileNum_Close(fNum)
-        End Try
         If theFont.BFN.Length = 0 Then Return False
 
         Dim fniLen As Integer = 28, fnmLen As Integer = 8
