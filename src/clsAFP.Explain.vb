@@ -321,30 +321,15 @@ Partial Friend Class clsAFP
     ''' Reads the drawing order (GOCA) at gocaPos of gocaData: gocaCode is the order code (for an
     ''' extended order, X'FE' then its code: &amp;HFE00 + code) and gocaLength the bytes of the whole
     ''' order, so the next one starts at gocaPos + gocaLength. The No-Operation order is 1 byte; the
-    ''' codes below X'40' with bit X'08' set, and Begin Area, have one parameter byte; every other
-    ''' order has a length byte (extended orders a 2-byte length) before its parameters.
+    ''' codes with bit X'80' clear and bit X'08' set (X'08'-X'0F', X'18'-X'1F' ... X'78'-X'7F', Begin
+    ''' Area X'68' among them) have one parameter byte; every other order has a length byte
+    ''' (extended orders a 2-byte length) before its parameters. The order decoders read the orders
+    ''' with the same routine, GOCA_GetOrderParameters.
     ''' </summary>
     Public Sub AFPfield_ReadGOCAorder_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer,
                                             ByRef gocaCode As Integer, ByRef gocaLength As Integer)
-        Dim dataLen As Integer = gocaData.Length
-        gocaCode = 0
-        gocaLength = 1
-        If gocaPos >= dataLen Then Exit Sub
-
-        gocaCode = gocaData(gocaPos)
-        If gocaCode = &H0 Then
-            gocaLength = 1
-        ElseIf (gocaCode < &H40 And (gocaCode And &H8) <> 0) Or gocaCode = &H68 Then
-            gocaLength = 2
-        ElseIf gocaCode = &HFE Then
-            gocaLength = dataLen - gocaPos
-            If gocaPos + 1 < dataLen Then gocaCode = &HFE00 Or gocaData(gocaPos + 1)
-            If gocaPos + 3 < dataLen Then gocaLength = 4 + CInt(gocaData(gocaPos + 2)) * 256 + gocaData(gocaPos + 3)
-        ElseIf gocaPos + 1 < dataLen Then
-            gocaLength = 2 + gocaData(gocaPos + 1)
-        Else
-            gocaLength = dataLen - gocaPos
-        End If
+        Dim paramPos As Integer
+        GOCA_GetOrderParameters(gocaData, gocaPos, paramPos, gocaCode, gocaLength)
     End Sub
 
     ''' <summary>
@@ -422,23 +407,13 @@ Partial Friend Class clsAFP
     ''' Reads the image (IOCA) self-defining field at iocaPos of iocaData: iocaCode is its code (for
     ''' the extended ones, X'FE' then the code, the code: &amp;H92 for Image Data X'FE92') and
     ''' iocaLength the bytes of the whole field, so the next one starts at iocaPos + iocaLength. The
-    ''' code is followed by a length byte, or, for the extended codes, a 2-byte length.
+    ''' code is followed by a length byte, or, for the extended codes, a 2-byte length. The field
+    ''' decoders read the fields with the same routine, IOCA_GetCommandParameters.
     ''' </summary>
     Public Sub AFPfield_ReadIOCAcommand_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer,
                                               ByRef iocaCode As Integer, ByRef iocaLength As Integer)
-        Dim dataLen As Integer = iocaData.Length
-        iocaCode = 0
-        iocaLength = 1
-        If iocaPos >= dataLen Then Exit Sub
-
-        iocaCode = iocaData(iocaPos)
-        iocaLength = dataLen - iocaPos
-        If iocaCode = &HFE Then
-            If iocaPos + 1 < dataLen Then iocaCode = iocaData(iocaPos + 1)
-            If iocaPos + 3 < dataLen Then iocaLength = 4 + CInt(iocaData(iocaPos + 2)) * 256 + iocaData(iocaPos + 3)
-        ElseIf iocaPos + 1 < dataLen Then
-            iocaLength = 2 + iocaData(iocaPos + 1)
-        End If
+        Dim paramPos As Integer
+        IOCA_GetCommandParameters(iocaData, iocaPos, paramPos, , iocaCode, iocaLength)
     End Sub
 
     ''' <summary>

@@ -5,7 +5,8 @@ Option Explicit On
 ' Each decoder takes the graphics data, the position of one drawing order (its order code) as
 ' found by AFPfield_ReadGOCAorder_Bytes, and that order's length. The order formats:
 '   X'00'                         one byte (no operation)
-'   code And X'88' = X'08'        two bytes: the code and one parameter byte
+'   code And X'88' = X'08'        two bytes: the code and one parameter byte (X'08'-X'0F',
+'                                 X'18'-X'1F' ... X'78'-X'7F')
 '   X'FE'                         extended: X'FE', a second code byte, 2-byte length, parameters
 '   any other code                long: the code, a length byte, then that many parameter bytes
 ' Coordinates are signed 2-byte values in the drawing units of the graphics presentation space.
@@ -14,34 +15,36 @@ Partial Class clsAFP
 
 #Region "GOCA: helpers"
 
-    ' Finds the first parameter byte of the order at gocaPos and gives back the number of
-    ' parameter bytes present.
-    Private Function GOCAdec_Params(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByRef paramPos As Integer) As Integer
-        paramPos = gocaPos
-        If gocaData Is Nothing OrElse gocaPos < 0 OrElse gocaPos >= gocaData.Length Then Return 0
-        Dim orderCode As Integer = gocaData(gocaPos)
+    ' Reads the order at gocaPos by the formats above, for the decoders and for
+    ' AFPfield_ReadGOCAorder_Bytes alike: gives back the number of its parameter bytes present,
+    ' with paramPos the first of them, gocaCode the order code (for X'FE': &HFE00 + the second
+    ' code byte) and gocaLength the bytes of the whole order (to the end of the data where its
+    ' length lies beyond it).
+    Private Function GOCA_GetOrderParameters(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByRef paramPos As Integer,
+                                             Optional ByRef gocaCode As Integer = 0, Optional ByRef gocaLength As Integer = 0) As Integer
         Dim paramCount As Integer
-        If orderCode = &H0 Then
-            paramPos = gocaPos + 1
-            paramCount = 0
-        ElseIf (orderCode And &H88) = &H8 Then
-            paramPos = gocaPos + 1
-            paramCount = 1
-        ElseIf orderCode = &HFE Then
-            paramPos = gocaPos + 4
-            paramCount = ArrayB_GetBigEndianValue(gocaData, gocaPos + 2, 2, False, gocaData.Length)
-        Else
-            paramPos = gocaPos + 2
-            If gocaPos + 1 < gocaData.Length Then paramCount = gocaData(gocaPos + 1)
+        If gocaData IsNot Nothing AndAlso gocaPos >= 0 AndAlso gocaPos < gocaData.Length Then
+            If gocaData(gocaPos) = &H0 Or (gocaData(gocaPos) And &H88) = &H8 Then
+                ' no length: the No-Operation order alone, the others with one parameter byte
+                gocaCode = gocaData(gocaPos)
+                paramPos = gocaPos + 1
+                paramCount = 1
+                If gocaCode = &H0 Then paramCount = 0
+                gocaLength = 1 + paramCount
+                Return PTOCAdec_ClipCount(gocaData, paramPos, paramCount)
+            End If
         End If
-        If paramPos > gocaData.Length Then paramPos = gocaData.Length
-        Return PTOCAdec_ClipCount(gocaData, paramPos, paramCount)
+        ' the long and extended orders are laid out as the IOCA self-defining fields; an extended
+        ' order whose second code byte is there (a length over 1) gets &HFE00 + that byte
+        paramCount = IOCA_GetCommandParameters(gocaData, gocaPos, paramPos, , gocaCode, gocaLength)
+        If gocaLength > 1 AndAlso gocaData(gocaPos) = &HFE Then gocaCode = &HFE00 Or gocaCode
+        Return paramCount
     End Function
 
     ' The single parameter byte of a two-byte order (or the first parameter byte of a long one).
     Private Function GOCAdec_Byte(ByRef gocaData() As Byte, ByVal gocaPos As Integer) As Integer
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         Return ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount)
     End Function
 
@@ -86,7 +89,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetBSGinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retName As String,
                                      ByRef retChained As Boolean, ByRef retProlog As Boolean, ByRef retAppend As Boolean)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retName = modDC.ArrayB_GetString(gocaData, paramPos, Math.Min(4, paramCount))
         Dim segFlags1 As Integer = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount)
         Dim segFlags2 As Integer = ArrayB_GetBigEndianValue(gocaData, paramPos + 5, 1, False, paramPos + paramCount)
@@ -109,7 +112,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetBIMGinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer,
                                       ByRef retWidth As Integer, ByRef retHeight As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, False, paramPos + paramCount)
@@ -119,7 +122,7 @@ Partial Class clsAFP
     ''' <summary>Begin Image at Current Position (CBIMG, X'91'): width and height in image points.</summary>
     Public Sub GOCA_GetCBIMGinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, False, paramPos + paramCount)
         retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, False, paramPos + paramCount)
     End Sub
@@ -127,7 +130,7 @@ Partial Class clsAFP
     ''' <summary>Image Data (IMD, X'92'): one row of image points, one bit each, and the number of bytes.</summary>
     Public Sub GOCA_GetIMDinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retImageBytes() As Byte, ByRef retByteCount As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retImageBytes = PTOCAdec_CopyBytes(gocaData, paramPos, paramCount)
         retByteCount = paramCount
     End Sub
@@ -135,7 +138,7 @@ Partial Class clsAFP
     ''' <summary>Comment (COMT, X'01'): the comment data, one character per byte.</summary>
     Public Sub GOCA_GetCOMTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retText As String)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retText = modDC.ArrayB_GetString(gocaData, paramPos, paramCount)
     End Sub
 
@@ -150,7 +153,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetBOXinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX0 As Integer, ByRef retY0 As Integer,
                                      ByRef retX1 As Integer, ByRef retY1 As Integer, ByRef retRoundingX As Integer, ByRef retRoundingY As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
         retX1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
@@ -166,7 +169,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetCBOXinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX1 As Integer, ByRef retY1 As Integer,
                                       ByRef retRoundingX As Integer, ByRef retRoundingY As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         retY1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
         retRoundingX = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
@@ -177,7 +180,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetLINEinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX0 As Integer, ByRef retY0 As Integer,
                                       ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         GOCAdec_Points(gocaData, paramPos, paramCount, 4, 2, retPointsX, retPointsY, retPointCount)
@@ -187,7 +190,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetCLINEinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer,
                                        ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         GOCAdec_Points(gocaData, paramPos, paramCount, 0, 2, retPointsX, retPointsY, retPointCount)
     End Sub
 
@@ -198,7 +201,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetRLINEinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX0 As Integer, ByRef retY0 As Integer,
                                        ByRef retOffsetsX() As Integer, ByRef retOffsetsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         GOCAdec_Points(gocaData, paramPos, paramCount, 4, 1, retOffsetsX, retOffsetsY, retPointCount)
@@ -208,48 +211,38 @@ Partial Class clsAFP
     Public Sub GOCA_GetCRLINEinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer,
                                         ByRef retOffsetsX() As Integer, ByRef retOffsetsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         GOCAdec_Points(gocaData, paramPos, paramCount, 0, 1, retOffsetsX, retOffsetsY, retPointCount)
     End Sub
 
     ''' <summary>Fillet at Given Position (FLT, X'C5'): the start point and the control/end points.</summary>
     Public Sub GOCA_GetFLTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX0 As Integer, ByRef retY0 As Integer,
                                      ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
-        GOCAdec_Points(gocaData, paramPos, paramCount, 4, 2, retPointsX, retPointsY, retPointCount)
+        GOCA_GetLINEinfo_Bytes(gocaData, gocaPos, gocaOrderLen, retX0, retY0, retPointsX, retPointsY, retPointCount)
     End Sub
 
     ''' <summary>Fillet at Current Position (CFLT, X'85'): the control/end points.</summary>
     Public Sub GOCA_GetCFLTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer,
                                       ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        GOCAdec_Points(gocaData, paramPos, paramCount, 0, 2, retPointsX, retPointsY, retPointCount)
+        GOCA_GetCLINEinfo_Bytes(gocaData, gocaPos, gocaOrderLen, retPointsX, retPointsY, retPointCount)
     End Sub
 
     ''' <summary>Marker at Given Position (MRK, X'C2'): the marker positions.</summary>
     Public Sub GOCA_GetMRKinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer,
                                      ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        GOCAdec_Points(gocaData, paramPos, paramCount, 0, 2, retPointsX, retPointsY, retPointCount)
+        GOCA_GetCLINEinfo_Bytes(gocaData, gocaPos, gocaOrderLen, retPointsX, retPointsY, retPointCount)
     End Sub
 
     ''' <summary>Marker at Current Position (CMRK, X'82'): the marker positions after the current one.</summary>
     Public Sub GOCA_GetCMRKinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer,
                                       ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
-        GOCAdec_Points(gocaData, paramPos, paramCount, 0, 2, retPointsX, retPointsY, retPointCount)
+        GOCA_GetCLINEinfo_Bytes(gocaData, gocaPos, gocaOrderLen, retPointsX, retPointsY, retPointCount)
     End Sub
 
     ''' <summary>Character String at Given Position (CHST, X'C3'): the position and the text.</summary>
     Public Sub GOCA_GetCHSTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer, ByRef retText As String)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         retText = GOCAdec_CharString(gocaData, paramPos + Math.Min(4, paramCount), Math.Max(0, paramCount - 4))
@@ -258,7 +251,7 @@ Partial Class clsAFP
     ''' <summary>Character String at Current Position (CCHST, X'83'): the text.</summary>
     Public Sub GOCA_GetCCHSTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retText As String)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retText = GOCAdec_CharString(gocaData, paramPos, paramCount)
     End Sub
 
@@ -273,7 +266,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetFARCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retCenterX As Integer, ByRef retCenterY As Integer,
                                       ByRef retMultInteger As Integer, ByRef retMultFraction As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retCenterX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retCenterY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         retMultInteger = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount)
@@ -283,7 +276,7 @@ Partial Class clsAFP
     ''' <summary>Full Arc at Current Position (CFARC, X'87'): MH and MFR.</summary>
     Public Sub GOCA_GetCFARCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retMultInteger As Integer, ByRef retMultFraction As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retMultInteger = ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount)
         retMultFraction = ArrayB_GetBigEndianValue(gocaData, paramPos + 1, 1, False, paramPos + paramCount)
     End Sub
@@ -295,7 +288,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetPARCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer,
                                       ByRef retCenterX As Integer, ByRef retCenterY As Integer, ByRef retMultiplier As Double, ByRef retStartAngle As Double, ByRef retSweepAngle As Double)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         GOCAdec_ArcTail(gocaData, paramPos + Math.Min(4, paramCount), Math.Max(0, paramCount - 4), retCenterX, retCenterY, retMultiplier, retStartAngle, retSweepAngle)
@@ -305,7 +298,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetCPARCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retCenterX As Integer, ByRef retCenterY As Integer,
                                        ByRef retMultiplier As Double, ByRef retStartAngle As Double, ByRef retSweepAngle As Double)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         GOCAdec_ArcTail(gocaData, paramPos, paramCount, retCenterX, retCenterY, retMultiplier, retStartAngle, retSweepAngle)
     End Sub
 
@@ -326,7 +319,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetSAPinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retP As Integer, ByRef retQ As Integer,
                                      ByRef retR As Integer, ByRef retS As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retP = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retQ = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
         retR = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
@@ -340,7 +333,7 @@ Partial Class clsAFP
     ''' <summary>Set Current Position (SCP, X'21'): the new current position.</summary>
     Public Sub GOCA_GetSCPinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
         retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
     End Sub
@@ -361,7 +354,7 @@ Partial Class clsAFP
     ''' </summary>
     Public Sub GOCA_GetSCCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Double, ByRef retHeight As Double)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount) + ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, False, paramPos + paramCount) / 65536.0
         retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount) + ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, False, paramPos + paramCount) / 65536.0
     End Sub
@@ -380,14 +373,14 @@ Partial Class clsAFP
     ''' <summary>Set Extended Color (SECOL, X'26'): the 2-byte colour code.</summary>
     Public Sub GOCA_GetSECOLinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retColor As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retColor = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Set Process Color (SPCOL, X'B2'): the colour as red, green and blue.</summary>
     Public Sub GOCA_GetSPCOLinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retRed As Integer, ByRef retGreen As Integer, ByRef retBlue As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         Dim colorSpace As Byte
         Dim compValues() As Integer = Nothing
         PTOCAdec_ColorSpec(gocaData, paramPos, paramCount, colorSpace, compValues, retRed, retGreen, retBlue)
@@ -396,7 +389,7 @@ Partial Class clsAFP
     ''' <summary>Set Fractional Line Width (SFLW, X'11'): the line width multiplier (MH + MFR/256).</summary>
     Public Sub GOCA_GetSFLWinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Double)
         Dim paramPos As Integer
-        Dim paramCount As Integer = GOCAdec_Params(gocaData, gocaPos, paramPos)
+        Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retWidth = GOCAdec_Multiplier(ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount), ArrayB_GetBigEndianValue(gocaData, paramPos + 1, 1, False, paramPos + paramCount))
     End Sub
 

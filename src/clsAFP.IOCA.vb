@@ -10,29 +10,35 @@ Partial Class clsAFP
 
 #Region "IOCA: helpers"
 
-    ' Finds the first parameter byte of the field at iocaPos; gives back the length the field
-    ' declares, and in retPresent the number of its parameter bytes at hand.
-    Private Function IOCAdec_Params(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef paramPos As Integer, ByRef retPresent As Integer) As Integer
-        Dim declaredLen As Integer = 0
+    ' Reads the field at iocaPos, for the decoders and for AFPfield_ReadIOCAcommand_Bytes alike:
+    ' gives back the number of its parameter bytes at hand, with paramPos the first of them,
+    ' declaredCount the number the field declares, iocaCode its code (for X'FE' fields the second
+    ' code byte) and iocaLength the bytes of the whole field (to the end of the data where its
+    ' length lies beyond it).
+    Private Function IOCA_GetCommandParameters(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef paramPos As Integer,
+                                               Optional ByRef declaredCount As Integer = 0, Optional ByRef iocaCode As Integer = 0,
+                                               Optional ByRef iocaLength As Integer = 0) As Integer
         paramPos = iocaPos
-        retPresent = 0
+        declaredCount = 0
+        iocaCode = 0
+        iocaLength = 1
         If iocaData Is Nothing OrElse iocaPos < 0 OrElse iocaPos >= iocaData.Length Then Return 0
-        If iocaData(iocaPos) = &HFE Then
+        iocaCode = iocaData(iocaPos)
+        If iocaCode = &HFE Then
             paramPos = iocaPos + 4
-            declaredLen = ArrayB_GetBigEndianValue(iocaData, iocaPos + 2, 2, False, iocaData.Length)
+            If iocaPos + 1 < iocaData.Length Then iocaCode = iocaData(iocaPos + 1)
+            declaredCount = ArrayB_GetBigEndianValue(iocaData, iocaPos + 2, 2, False, iocaData.Length)
         Else
             paramPos = iocaPos + 2
-            If iocaPos + 1 < iocaData.Length Then declaredLen = iocaData(iocaPos + 1)
+            If iocaPos + 1 < iocaData.Length Then declaredCount = iocaData(iocaPos + 1)
         End If
-        If paramPos > iocaData.Length Then paramPos = iocaData.Length
-        retPresent = PTOCAdec_ClipCount(iocaData, paramPos, declaredLen)
-        Return declaredLen
-    End Function
-
-    Private Function IOCAdec_ParamCount(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef paramPos As Integer) As Integer
-        Dim paramCount As Integer
-        IOCAdec_Params(iocaData, iocaPos, paramPos, paramCount)
-        Return paramCount
+        If paramPos > iocaData.Length Then
+            paramPos = iocaData.Length
+            iocaLength = paramPos - iocaPos
+            Return 0
+        End If
+        iocaLength = paramPos - iocaPos + declaredCount
+        Return PTOCAdec_ClipCount(iocaData, paramPos, declaredCount)
     End Function
 
 #End Region
@@ -42,7 +48,7 @@ Partial Class clsAFP
     ''' <summary>Begin Segment (X'70'): the segment name (4 bytes, shown in hexadecimal).</summary>
     Public Sub IOCA_GetBEGINSEGMENTinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByVal iocaCmdLen As Integer, ByRef retInfo As String)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         Dim nameHex As String = ""
         Dim byteIdx As Integer
         For byteIdx = 0 To paramCount - 1
@@ -62,7 +68,7 @@ Partial Class clsAFP
     Public Sub IOCA_GetIMAGESIZEPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer,
                                                     ByRef retResolutionX As Integer, ByRef retResolutionY As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retResolutionX = ArrayB_GetBigEndianValue(iocaData, paramPos + 1, 2, False, paramPos + paramCount)
         retResolutionY = ArrayB_GetBigEndianValue(iocaData, paramPos + 3, 2, False, paramPos + paramCount)
         retWidth = ArrayB_GetBigEndianValue(iocaData, paramPos + 5, 2, False, paramPos + paramCount)
@@ -76,7 +82,7 @@ Partial Class clsAFP
     Public Sub IOCA_GetIMAGEENCODINGPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retCompression As Byte,
                                                         ByRef retBottomToTop As Boolean, ByRef retBitsRightToLeft As Boolean, ByRef retRIDIC As Boolean)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retCompression = CByte(ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount))
         Dim recordingId As Integer = ArrayB_GetBigEndianValue(iocaData, paramPos + 1, 1, False, paramPos + paramCount)
         retRIDIC = (recordingId = &H1 OrElse recordingId = &H4)
@@ -87,21 +93,21 @@ Partial Class clsAFP
     ''' <summary>IDE Size Parameter (X'96'): bits per image data element.</summary>
     Public Sub IOCA_GetIDESIZEPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retIDEsize As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retIDEsize = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Image LUT-ID Parameter (X'97'): the look-up table identifier.</summary>
     Public Sub IOCA_GetIMAGELUTIDPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retLUTID As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retLUTID = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount)
     End Sub
 
     ''' <summary>Band Image Parameter (X'98'): the number of bands and the bits of each band.</summary>
     Public Sub IOCA_GetBANDIMAGEPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retBandCount As Integer, ByRef retBandBits() As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         Dim bandIdx As Integer
         retBandCount = Math.Min(ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount), Math.Max(0, paramCount - 1))
         ReDim retBandBits(Math.Max(0, retBandCount - 1))
@@ -117,7 +123,7 @@ Partial Class clsAFP
     Public Sub IOCA_GetIDESTRUCTUREinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retAdditive As Boolean, ByRef retGreyCoding As Boolean,
                                               ByRef retColorModel As Byte, ByRef retSize1 As Integer, ByRef retSize2 As Integer, ByRef retSize3 As Integer, ByRef retSize4 As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         Dim ideFlags As Integer = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount)
         retAdditive = (ideFlags And &H80) = 0
         retGreyCoding = (ideFlags And &H40) <> 0
@@ -131,7 +137,7 @@ Partial Class clsAFP
     ''' <summary>Tile Position (X'B5'): the tile's offsets in the image.</summary>
     Public Sub IOCA_GetTILEPOSITIONinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retOffsetX As Integer, ByRef retOffsetY As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retOffsetX = ArrayB_GetBigEndianValue(iocaData, paramPos, 4, True, paramPos + paramCount)
         retOffsetY = ArrayB_GetBigEndianValue(iocaData, paramPos + 4, 4, True, paramPos + paramCount)
     End Sub
@@ -139,7 +145,7 @@ Partial Class clsAFP
     ''' <summary>Tile Size (X'B6'): the tile's width and height and RELRES (1 when absent).</summary>
     Public Sub IOCA_GetTILESIZEinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByVal iocaCmdLen As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retRelativeRes As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retWidth = ArrayB_GetBigEndianValue(iocaData, paramPos, 4, True, paramPos + paramCount)
         retHeight = ArrayB_GetBigEndianValue(iocaData, paramPos + 4, 4, True, paramPos + paramCount)
         retRelativeRes = ArrayB_GetBigEndianValue(iocaData, paramPos + 8, 1, False, paramPos + paramCount, 1)
@@ -148,7 +154,7 @@ Partial Class clsAFP
     ''' <summary>Set Bilevel Image Color (X'F6'): the named colour and its name.</summary>
     Public Sub IOCA_GetSETBILEVELIMAGECOLORinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retColor As Integer, ByRef retInfo As String)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retColor = ArrayB_GetBigEndianValue(iocaData, paramPos + 2, 2, False, paramPos + paramCount)
         retInfo = AFP_ColorCode2ColorName(retColor)
     End Sub
@@ -156,7 +162,7 @@ Partial Class clsAFP
     ''' <summary>Function Set Identification (X'F7'): the function set (e.g. 10 for FS10, 11 for FS11).</summary>
     Public Sub IOCA_GetFUNCTIONSETIDinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retFunctionSet As Integer)
         Dim paramPos As Integer
-        Dim paramCount As Integer = IOCAdec_ParamCount(iocaData, iocaPos, paramPos)
+        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         retFunctionSet = ArrayB_GetBigEndianValue(iocaData, paramPos + 1, 1, False, paramPos + paramCount)
     End Sub
 
@@ -172,8 +178,7 @@ Partial Class clsAFP
     Public Sub IOCA_GetIMAGEDATAinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaFieldLen As Integer, ByVal iocaPos As Integer, ByRef retImageBytes() As Byte,
                                            ByRef retDataLength As Integer, ByRef retDataInField As Integer)
         Dim paramPos As Integer
-        Dim presentCount As Integer
-        retDataLength = IOCAdec_Params(iocaData, iocaPos, paramPos, presentCount)
+        Dim presentCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos, retDataLength)
         If iocaFieldLen > 0 AndAlso presentCount > iocaFieldLen - paramPos Then presentCount = Math.Max(0, iocaFieldLen - paramPos)
         retDataInField = presentCount
         retImageBytes = PTOCAdec_CopyBytes(iocaData, paramPos, presentCount)
@@ -186,8 +191,8 @@ Partial Class clsAFP
     Public Sub IOCA_GetBANDIMAGEDATAinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retBandNumber As Integer, ByRef retImageBytes() As Byte,
                                                ByRef retDataLength As Integer, ByRef retDataInField As Integer)
         Dim paramPos As Integer
-        Dim presentCount As Integer
-        Dim declaredLen As Integer = IOCAdec_Params(iocaData, iocaPos, paramPos, presentCount)
+        Dim declaredLen As Integer
+        Dim presentCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos, declaredLen)
         retBandNumber = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + presentCount)
         retDataLength = Math.Max(0, declaredLen - 3)
         retDataInField = Math.Max(0, presentCount - 3)

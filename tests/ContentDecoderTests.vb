@@ -173,6 +173,20 @@ Public Class ContentDecoderTests
         Assert.Equal(0, x0)
     End Sub
 
+    ' An order code above X'40' with bit X'80' clear and X'08' set (X'78') is a two-byte order to
+    ' the reader of the orders as to the decoders, so the Set Color after it is read.
+    <Fact>
+    Public Sub GOCA_TwoByteOrderAboveX40_ReaderAndDecoderAgree()
+        Dim afp As New clsAFP
+        Dim goca = B(&H78, &H2, &HA, &H2)
+        Dim code, length, count As Integer, data() As Byte = Nothing
+        afp.AFPfield_ReadGOCAorder_Bytes(goca, 0, code, length)
+        afp.GOCA_GetIMDinfo_Bytes(goca, 0, length, data, count)
+        Assert.Equal({&H78, 2, 1}, {code, length, count})
+        afp.AFPfield_ReadGOCAorder_Bytes(goca, 2, code, length)
+        Assert.Equal({&HA, 2}, {code, length})
+    End Sub
+
     ' An IPD field (5A header) holding begin segment, image size, encoding, IDE size, band
     ' parameter and image data whose declared length runs past the field.
     <Fact>
