@@ -5,15 +5,6 @@ Public Class AFPReaderTests
 
     Private ReadOnly AFP As New clsAFP
 
-    ' One structured field: 0x5A, length, identifier, flags, 2 reserved bytes, data.
-    Private Shared Function SF(id As Integer, data As Byte(), Optional flags As Byte = 0) As Byte()
-        Dim len = 8 + data.Length
-        Dim b As New List(Of Byte) From {&H5A, CByte(len >> 8), CByte(len And &HFF),
-                                         CByte(id >> 16), CByte((id >> 8) And &HFF), CByte(id And &HFF), flags, 0, 0}
-        b.AddRange(data)
-        Return b.ToArray()
-    End Function
-
     Private Shared Function Cat(ParamArray parts As Byte()()) As Byte()
         Return parts.SelectMany(Function(p) p).ToArray()
     End Function
@@ -33,9 +24,9 @@ Public Class AFPReaderTests
         Return fn
     End Function
 
-    Private Shared ReadOnly Doc As Byte() = Cat(SF(&HD3A8A8, Ebc("DOC1    ")), SF(&HD3A8AF, Ebc("PAGE1   ")),
-                                                 SF(&HD3EE9B, {&H2B, &HD3, &H4, &HC6, 0, 100}),
-                                                 SF(&HD3A9AF, {}), SF(&HD3A9A8, {}))
+    Private Shared ReadOnly Doc As Byte() = Cat(AFP_StructuredField(&HD3A8A8, Ebc("DOC1    ")), AFP_StructuredField(&HD3A8AF, Ebc("PAGE1   ")),
+                                                 AFP_StructuredField(&HD3EE9B, {&H2B, &HD3, &H4, &HC6, 0, 100}),
+                                                 AFP_StructuredField(&HD3A9AF, {}), AFP_StructuredField(&HD3A9A8, {}))
 
     <Fact>
     Public Sub ReadField_WalksTheFieldsInOrder_WithTheirNames()
@@ -58,7 +49,7 @@ Public Class AFPReaderTests
 
     <Fact>
     Public Sub ReadField_RejectsNonFields_AndCutsATruncatedLastField()
-        Dim file = Cat(SF(&HD3A8A8, {}), {&HD, &HA}, SF(&HD3EEEE, Ebc("COMMENT")).Take(12).ToArray())
+        Dim file = Cat(AFP_StructuredField(&HD3A8A8, {}), {&HD, &HA}, AFP_StructuredField(&HD3EEEE, Ebc("COMMENT")).Take(12).ToArray())
         Dim fn = OpenAFP(file)
         Dim fType As Integer, fLen As Integer
         Assert.False(AFP.AFPfile_ReadField("", 10, fType, fLen, fn))          ' CR LF: one byte on
@@ -79,8 +70,8 @@ Public Class AFPReaderTests
 
     <Fact>
     Public Sub ReadFieldData_Segmented_JoinsTheChainedFields()
-        Dim file = Cat(SF(&HD3EE9B, {&H2B, &HD3, &H6, &HDA, &HC1}, &H20), {&HD, &HA},
-                       SF(&HD3EE9B, {&HC2, &HC3, &HC4}), SF(&HD3A99B, {}))
+        Dim file = Cat(AFP_StructuredField(&HD3EE9B, {&H2B, &HD3, &H6, &HDA, &HC1}, &H20), {&HD, &HA},
+                       AFP_StructuredField(&HD3EE9B, {&HC2, &HC3, &HC4}), AFP_StructuredField(&HD3A99B, {}))
         Dim fn = OpenAFP(file)
         Dim fType As Integer, fLen As Integer, chained As Boolean
         Assert.True(AFP.AFPfile_ReadField("", 1, fType, fLen, fn, chained))
@@ -90,7 +81,7 @@ Public Class AFPReaderTests
         Assert.Equal(New Byte() {&H2B, &HD3, &H6, &HDA, &HC1, &HC2, &HC3, &HC4}, data)
         Assert.Equal(8, dataLen) : Assert.Equal(2, segs) : Assert.Equal(14 + 2 + 12, bytesRead)
         ' padding (flag 08, the last byte its length) and an extension (flag 80) are not data
-        Dim padded = Cat(SF(&HD3EEEE, {3, 9, 9, &HC1, &HC2, 0, 0, 3}, &H88))
+        Dim padded = Cat(AFP_StructuredField(&HD3EEEE, {3, 9, 9, &HC1, &HC2, 0, 0, 3}, &H88))
         Dim fn2 = OpenAFP(padded)
         AFP.AFPfile_ReadFieldData_Segmented("", 1, data, dataLen, segs, bytesRead, fn2)
         Assert.Equal(New Byte() {&HC1, &HC2}, data.Take(dataLen).ToArray())
@@ -127,7 +118,7 @@ Public Class AFPReaderTests
 
     <Fact>
     Public Sub FindFieldByType_StepsOverLineEnds_AndStopsAtTheEnd()
-        Dim file = Cat(SF(&HD3A8A8, {}), {&HD, &HA}, SF(&HD3EEEE, Ebc("X")), {&HD, &HA}, SF(&HD3EE9B, {&H2B, &HD3, 2, &HF8}))
+        Dim file = Cat(AFP_StructuredField(&HD3A8A8, {}), {&HD, &HA}, AFP_StructuredField(&HD3EEEE, Ebc("X")), {&HD, &HA}, AFP_StructuredField(&HD3EE9B, {&H2B, &HD3, 2, &HF8}))
         Dim fn = OpenAFP(file)
         Dim offset As Long = 1
         Assert.Equal(24L, AFP.AFPfile_FindFieldByType("", &HD3EE9B, offset, fn, 0, False))
@@ -144,8 +135,8 @@ Public Class AFPReaderTests
 
     <Fact>
     Public Sub BlockOfFields_JoinsTheRunOfOneType_AndInitialCommentsReadTheLeadingNOPs()
-        Dim file = Cat(SF(&HD3EEEE, Ebc("BY ME")), SF(&HD3EEEE, Ebc("V2")), SF(&HD3EEBB, {&HA, 2, &HC1}),
-                       SF(&HD3EEBB, {6, 0, &H26, 2}), SF(&HD3A9BB, {}))
+        Dim file = Cat(AFP_StructuredField(&HD3EEEE, Ebc("BY ME")), AFP_StructuredField(&HD3EEEE, Ebc("V2")), AFP_StructuredField(&HD3EEBB, {&HA, 2, &HC1}),
+                       AFP_StructuredField(&HD3EEBB, {6, 0, &H26, 2}), AFP_StructuredField(&HD3A9BB, {}))
         Dim fn = OpenAFP(file)
         Dim data() As Byte = Nothing, dataLen As Integer, bytesRead As Integer
         Assert.True(AFP.AFP_GetBlockOfFields_Bytes("", 26, data, dataLen, 0, bytesRead, fn))
@@ -280,7 +271,7 @@ Public Class AFPReaderTests
     <Fact>
     Public Sub SegmentedData_OfALargeFileKeptOnDisk()
         Dim seg = Enumerable.Range(0, 32000).Select(Function(i) CByte(i Mod 251)).ToArray()
-        Dim file = Cat(SF(&HD3EE92, seg, &H20), SF(&HD3EE92, seg, &H20), SF(&HD3EE92, seg, &H20), SF(&HD3EE92, seg), SF(&HD3A992, {}))
+        Dim file = Cat(AFP_StructuredField(&HD3EE92, seg, &H20), AFP_StructuredField(&HD3EE92, seg, &H20), AFP_StructuredField(&HD3EE92, seg, &H20), AFP_StructuredField(&HD3EE92, seg), AFP_StructuredField(&HD3A992, {}))
         Dim path = IO.Path.GetTempFileName()
         IO.File.WriteAllBytes(path, file)
         Dim fn As Long

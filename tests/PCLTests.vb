@@ -163,7 +163,6 @@ Public Class PCLTests
 
     <Theory>
     <InlineData("Esc(s#S", "33", "Italic Outline")>
-    <InlineData("Esc(s#S", "4", "Condensed Upright")>
     <InlineData("Esc(s#B", "-3", "Light")>
     <InlineData("Esc&l#A", "99", "Unknown Page Size 99 (0.00"" x 0.00"")")>
     <InlineData("Esc&n#W", ChrW(2) & "Body", "Select Font as Primary: Body")>

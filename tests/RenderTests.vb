@@ -87,15 +87,6 @@ Public Class RenderTests
         End Using
     End Sub
 
-    Private Shared Function BitsToBytes(bits As String) As Byte()
-        bits = bits.Replace(" ", "")
-        Dim b((bits.Length + 7) \ 8 - 1) As Byte
-        For i = 0 To bits.Length - 1
-            If bits(i) = "1"c Then b(i \ 8) = b(i \ 8) Or CByte(128 >> (i Mod 8))
-        Next
-        Return b
-    End Function
-
     ' The DC's pixels as text rows, "#" for black and "." for white.
     Private Shared Function DCrows(dc As IntPtr, w As Integer, h As Integer) As String()
         Dim rows(h - 1) As String
@@ -111,7 +102,7 @@ Public Class RenderTests
     Public Sub Group4_DecodesHorizontalAndVerticalModes_ToPixels()
         ' row 0: horizontal mode, white run 2 (0111) and black run 3 (10), then V0 to the end;
         ' row 1: V0 three times under the row above; then the end-of-block code
-        Dim g4 = BitsToBytes("001 0111 10 1  1 1 1  000000000001 000000000001")
+        Dim g4 = ArrayB_FromBitString("001 0111 10 1  1 1 1  000000000001 000000000001")
         Dim dc = modDC.hDC_Create(8, 3, 24, RGB(255, 255, 255), True)
         modDC.hDC_DrawImageBytes_Group4_NEW(dc, g4, 8, 3, 0, 0, 0, False, True, 0, False)
         Assert.Equal({"..###...", "..###...", "........"}, DCrows(dc, 8, 3))
@@ -124,7 +115,7 @@ Public Class RenderTests
         ' (0001) over the run above, VL3 (0000010), VL1 (010), V0. Each byte's bits are written
         ' reversed (fill order 2).
         Dim bits = "001 000111 11 1" & " 0001 0000010 010 1" & " 000000000001 000000000001"
-        Dim msbFirst = BitsToBytes(bits)
+        Dim msbFirst = ArrayB_FromBitString(bits)
         Dim lsbFirst(msbFirst.Length - 1) As Byte
         For i = 0 To msbFirst.Length - 1
             For b = 0 To 7
@@ -167,7 +158,7 @@ Public Class RenderTests
     <Fact>
     Public Sub RL4_RunsAlternateFromWhite_AndAFullRowMovesOn()
         ' row 0: white 2 (0001), black 3 (0010), white 3 (0010); row 1: white 1 (0000), black 7 (0110)
-        Dim rl4 = BitsToBytes("0001 0010 0010  0000 0110 0000")
+        Dim rl4 = ArrayB_FromBitString("0001 0010 0010  0000 0110 0000")
         Dim dc = modDC.hDC_Create(8, 2, 24, RGB(255, 255, 255), True)
         Dim rl4Data As String = ""
         For Each b In rl4
