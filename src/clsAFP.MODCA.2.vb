@@ -4,17 +4,25 @@ Partial Class clsAFP
 
 #Region "Descriptors"
 
+    ''' <summary>The fixed start of a descriptor (PGD, MDD, PTD, CDD) at p: the X and Y unit bases,
+    ''' the units per unit base on both axes (given as units per inch), then the X and Y sizes of
+    ''' sizeBytes bytes each. False, nothing read, when the data up to e is shorter.</summary>
+    Private Function AFP_GetDescriptorUnitsAndSize(ByRef fieldData() As Byte, ByVal p As Integer, ByVal e As Integer, ByVal sizeBytes As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer) As Boolean
+        If e - p < 6 + 2 * sizeBytes Then Return False
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, sizeBytes, False, e))
+        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6 + sizeBytes, sizeBytes, False, e))
+        Return True
+    End Function
+
     ''' <summary>Page Descriptor: page size in page units, units per inch, and the background
     ''' colour (Colour Specification X'4E': space code, 0 when none, and components).</summary>
     Public Function AFP_GetPGDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retColorSpace As Byte, ByRef retComponents As List(Of Integer)) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         Dim cs As Integer = 0
         retColorSpace = 0
-        If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
+        If Not AFP_GetDescriptorUnitsAndSize(fieldData, p, e, 3, retDpiX, retDpiY, retSizeX, retSizeY) Then Return False
         If MODCA_GetColorSpec(fieldData, MODCA_TripletStart(fieldData, Math.Min(p + 15, e), e), e, cs, retComponents) Then retColorSpace = CByte(cs)
         Return True
     End Function
@@ -58,11 +66,7 @@ Partial Class clsAFP
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         Dim tp, tl As Integer
         retOrientation = 0
-        If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
+        If Not AFP_GetDescriptorUnitsAndSize(fieldData, p, e, 3, retDpiX, retDpiY, retSizeX, retSizeY) Then Return False
         Dim t As Integer = MODCA_TripletStart(fieldData, Math.Min(p + 13, e), e)
         If MODCA_FindTriplet(fieldData, t, e, &H68, tp, tl) AndAlso tl >= 3 Then retOrientation = fieldData(tp + 2)
         Return True
@@ -72,23 +76,13 @@ Partial Class clsAFP
     ''' inch.</summary>
     Public Function AFP_GetPTDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
-        If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
-        Return True
+        Return AFP_GetDescriptorUnitsAndSize(fieldData, p, e, 3, retDpiX, retDpiY, retSizeX, retSizeY)
     End Function
 
     ''' <summary>Presentation Text Descriptor format 1 (2-byte extents).</summary>
     Public Function AFP_GetPTD1info_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
-        If e - p < 10 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
-        Return True
+        Return AFP_GetDescriptorUnitsAndSize(fieldData, p, e, 2, retDpiX, retDpiY, retSizeX, retSizeY)
     End Function
 
     ''' <summary>Container Data Descriptor: object size, units per inch, and the page of a
@@ -96,11 +90,7 @@ Partial Class clsAFP
     Public Function AFP_GetCDDinfo_Bytes(ByRef fieldData() As Byte, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retOffset As Long) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retOffset = -1
-        If e - p < 12 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 3, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, 3, False, e))
+        If Not AFP_GetDescriptorUnitsAndSize(fieldData, p, e, 3, retDpiX, retDpiY, retSizeX, retSizeY) Then Return False
         retOffset = MODCA_GetObjectOffset(fieldData, MODCA_TripletStart(fieldData, p + 12, e), e, False)
         Return True
     End Function

@@ -63,22 +63,15 @@ Partial Class clsAFP
         Do While MODCA_NextGroup(fieldData, p, e, gs, ge)
             Dim id As Integer = MODCA_GetLocalID(fieldData, gs, ge)
             If id < 0 Then id = retCount
-            MODCA_Grow(retCodedFont, id) : MODCA_Grow(retCodePage, id) : MODCA_Grow(retCharSet, id) : MODCA_Grow(retPtSize, id)
             Dim cf As String = "", cp As String = "", cs As String = ""
+            Dim pt As Double = 0
             MODCA_GetFQN(fieldData, gs, ge, &H8E, cf)
             MODCA_GetFQN(fieldData, gs, ge, &H85, cp)
             MODCA_GetFQN(fieldData, gs, ge, &H86, cs)
-            retCodedFont(id) = cf : retCodePage(id) = cp : retCharSet(id) = cs
-            retPtSize(id) = 0
-            If MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then retPtSize(id) = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
-            If id > retMaxIndex Then retMaxIndex = id
-            retCount += 1
+            If MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then pt = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
+            AFP_SetMCFentry(id, cf, cp, cs, pt, retCodedFont, retCodePage, retCharSet, retPtSize, retCount, retMaxIndex)
         Loop
-        For i As Integer = 0 To retCodedFont.Length - 1
-            If retCodedFont(i) Is Nothing Then retCodedFont(i) = ""
-            If retCodePage(i) Is Nothing Then retCodePage(i) = ""
-            If retCharSet(i) Is Nothing Then retCharSet(i) = ""
-        Next
+        AFP_SetMCFemptyNames(retCodedFont, retCodePage, retCharSet)
         Return p = e
     End Function
 
@@ -97,21 +90,33 @@ Partial Class clsAFP
         Dim q As Integer = p + 4
         Do While q + 28 <= e
             Dim id As Integer = fieldData(q)
-            MODCA_Grow(retCodedFont, id) : MODCA_Grow(retCodePage, id) : MODCA_Grow(retCharSet, id) : MODCA_Grow(retPtSize, id)
-            retCodedFont(id) = MODCA_NameOrEmpty(fieldData, q + 4, 8, e)
-            retCodePage(id) = MODCA_NameOrEmpty(fieldData, q + 12, 8, e)
-            retCharSet(id) = MODCA_NameOrEmpty(fieldData, q + 20, 8, e)
-            If id > retMaxIndex Then retMaxIndex = id
-            retCount += 1
+            AFP_SetMCFentry(id, MODCA_NameOrEmpty(fieldData, q + 4, 8, e), MODCA_NameOrEmpty(fieldData, q + 12, 8, e), MODCA_NameOrEmpty(fieldData, q + 20, 8, e), 0,
+                            retCodedFont, retCodePage, retCharSet, retPtSize, retCount, retMaxIndex)
             q += rgLen
         Loop
+        AFP_SetMCFemptyNames(retCodedFont, retCodePage, retCharSet)
+        Return q = e
+    End Function
+
+    ''' <summary>A Map Coded Font entry (either format) at index id, the arrays grown to hold it;
+    ''' counted in retCount, retMaxIndex the highest index.</summary>
+    Private Sub AFP_SetMCFentry(ByVal id As Integer, ByVal codedFont As String, ByVal codePage As String, ByVal charSet As String, ByVal ptSize As Double,
+                                ByRef retCodedFont() As String, ByRef retCodePage() As String, ByRef retCharSet() As String, ByRef retPtSize() As Double, ByRef retCount As Integer, ByRef retMaxIndex As Integer)
+        MODCA_Grow(retCodedFont, id) : MODCA_Grow(retCodePage, id) : MODCA_Grow(retCharSet, id) : MODCA_Grow(retPtSize, id)
+        retCodedFont(id) = codedFont : retCodePage(id) = codePage : retCharSet(id) = charSet
+        retPtSize(id) = ptSize
+        If id > retMaxIndex Then retMaxIndex = id
+        retCount += 1
+    End Sub
+
+    ''' <summary>The Map Coded Font indexes no entry was put at: "" names.</summary>
+    Private Sub AFP_SetMCFemptyNames(ByRef retCodedFont() As String, ByRef retCodePage() As String, ByRef retCharSet() As String)
         For i As Integer = 0 To retCodedFont.Length - 1
             If retCodedFont(i) Is Nothing Then retCodedFont(i) = ""
             If retCodePage(i) Is Nothing Then retCodePage(i) = ""
             If retCharSet(i) Is Nothing Then retCharSet(i) = ""
         Next
-        Return q = e
-    End Function
+    End Sub
 
     ''' <summary>Map Data Resource: one entry per repeating group: the resource name (first Fully
     ''' Qualified Name other than a code page), its page index or byte offset (X'5A'/X'2D', -1
@@ -238,6 +243,20 @@ Partial Class clsAFP
     ''' <summary>Map Medium Overlay: overlay names at the index of their local id (fixed groups:
     ''' id, flags, 2 reserved, 8-byte name).</summary>
     Public Function AFP_GetMMOinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retCount As Integer) As Boolean
+        Return AFP_GetFixedGroupNames_Bytes(fieldData, fieldLength, True, retNames, retCount)
+    End Function
+
+    ''' <summary>Map Page Segment: the segment names (fixed groups: 4 reserved, 8-byte
+    ''' name).</summary>
+    Public Function AFP_GetMPSinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retCount As Integer) As Boolean
+        Return AFP_GetFixedGroupNames_Bytes(fieldData, fieldLength, False, retNames, retCount)
+    End Function
+
+    ''' <summary>The 8-byte names of fixed repeating groups (Map Medium Overlay, Map Page Segment):
+    ''' the group length in the first of 4 bytes before the groups, the name at byte 4 of each
+    ''' group; at the index of the local id in the group's first byte (byLocalID, unused indexes
+    ''' ""), else one after another.</summary>
+    Private Function AFP_GetFixedGroupNames_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByVal byLocalID As Boolean, ByRef retNames() As String, ByRef retCount As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retCount = 0
         ReDim retNames(0)
@@ -247,7 +266,7 @@ Partial Class clsAFP
         If rgLen < 12 Then Return False
         Dim q As Integer = p + 4
         Do While q + 12 <= e
-            Dim id As Integer = fieldData(q)
+            Dim id As Integer = If(byLocalID, fieldData(q), retCount)
             MODCA_Grow(retNames, id)
             retNames(id) = modDC.ArrayB_GetString(fieldData, q + 4, Math.Min(8, e - q - 4))
             retCount += 1
@@ -256,26 +275,6 @@ Partial Class clsAFP
         For i As Integer = 0 To retNames.Length - 1
             If retNames(i) Is Nothing Then retNames(i) = ""
         Next
-        Return q = e
-    End Function
-
-    ''' <summary>Map Page Segment: the segment names (fixed groups: 4 reserved, 8-byte
-    ''' name).</summary>
-    Public Function AFP_GetMPSinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNames() As String, ByRef retCount As Integer) As Boolean
-        Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
-        retCount = 0
-        ReDim retNames(0)
-        retNames(0) = ""
-        If e - p < 4 Then Return False
-        Dim rgLen As Integer = fieldData(p)
-        If rgLen < 12 Then Return False
-        Dim q As Integer = p + 4
-        Do While q + 12 <= e
-            ReDim Preserve retNames(retCount)
-            retNames(retCount) = modDC.ArrayB_GetString(fieldData, q + 4, Math.Min(8, e - q - 4))
-            retCount += 1
-            q += rgLen
-        Loop
         Return q = e
     End Function
 

@@ -321,26 +321,8 @@ Partial Class clsAFP
         retType = ""
         If MODCA_FindTriplet(fieldData, t, e, &H21, tp, tl) AndAlso tl >= 3 Then
             retTypeCode = fieldData(tp + 2)
-            retType = MODCA_ResourceTypeName(retTypeCode)
+            retType = AFP_GetResourceTypeString(retTypeCode)
         End If
-    End Function
-
-    ''' <summary>Resource object types of the Resource Object Type triplet (X'21').</summary>
-    Private Function MODCA_ResourceTypeName(ByVal code As Integer) As String
-        Select Case code
-            Case &H3 : Return "Graphics (GOCA)"
-            Case &H5 : Return "Bar Code (BCOCA)"
-            Case &H6 : Return "Image (IOCA)"
-            Case &H40 : Return "Font Character Set"
-            Case &H41 : Return "Code Page"
-            Case &H42 : Return "Coded Font"
-            Case &H92 : Return "Object Container"
-            Case &HA8 : Return "Document"
-            Case &HFB : Return "Page Segment"
-            Case &HFC : Return "Overlay"
-            Case &HFE : Return "Form Map"
-            Case Else : Return "x" & Hex(code)
-        End Select
     End Function
 
     ''' <summary>Begin Page: name, the medium map that lays it out (FQN X'8D'), its page number in

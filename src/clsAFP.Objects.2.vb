@@ -245,19 +245,13 @@ Partial Class clsAFP
             resBytes = AFPobj_ReadRange(resFile, res.ObjOffset, res.ObjEndOffset)
         End If
         If resBytes Is Nothing OrElse resBytes.Length = 0 Then Return False
+        If Not appendToOpenFile Then Return AFPfile_WriteBytesToNewFile(outFileName, resBytes)
+        If outFileNumber <= 0 Then Return False
         Try
-            If appendToOpenFile Then
-                If outFileNumber <= 0 Then Return False
-                Return FileNum_Binary_PutBytes(outFileNumber, FileNum_GetFileSize(outFileNumber) + 1, resBytes)
-            End If
-            Dim outNum As Long
-            If Not FileNum_OpenOUTPUT(outFileName, outNum) Then Return False
-            FileNum_Binary_PutBytes(outNum, 1, resBytes)
-            FileNum_Close(outNum)
+            Return FileNum_Binary_PutBytes(outFileNumber, FileNum_GetFileSize(outFileNumber) + 1, resBytes)
         Catch ex As Exception
             Return False
         End Try
-        Return True
     End Function
 
     ''' <summary>Writes the data of the object container (BOC) at bocOffset, its Object Container
@@ -283,10 +277,16 @@ Partial Class clsAFP
         Finally
             FileNum_Close(fNum)
         End Try
+        Return AFPfile_WriteBytesToNewFile(outFileName, objData.ToArray)
+    End Function
+
+    ''' <summary>Writes fileBytes to outFileName, made anew (an empty array leaves it empty).
+    ''' False when the file cannot be made or written.</summary>
+    Private Function AFPfile_WriteBytesToNewFile(ByVal outFileName As String, ByVal fileBytes() As Byte) As Boolean
         Try
             Dim outNum As Long
             If Not FileNum_OpenOUTPUT(outFileName, outNum) Then Return False
-            If objData.Count > 0 Then FileNum_Binary_PutBytes(outNum, 1, objData.ToArray)
+            If fileBytes.Length > 0 Then FileNum_Binary_PutBytes(outNum, 1, fileBytes)
             FileNum_Close(outNum)
         Catch ex As Exception
             Return False

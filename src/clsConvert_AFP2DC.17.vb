@@ -263,46 +263,9 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
         '
         ' @-NOTE:
         '   Change the current text Inline (IL) and Baseline (BL) values into Reference Corner (x,y) coordinates; the
-        '   reverse of AFP2DC_GetIBfromXY.
+        '   reverse of AFP2DC_GetIBfromXY. The reader's AFPcoordinate_GetXYfromIB does it.
         '==================================================================================================================
-        Select Case RotationIL
-            Case 0
-                If RotationBL = 90 Then
-                    coordinateX = coordinateIL
-                    coordinateY = coordinateBL
-                ElseIf RotationBL = 270 Then
-                    coordinateX = coordinateIL
-                    coordinateY = pageHeight - coordinateBL
-                End If
-            Case 90
-                If RotationBL = 180 Then
-                    coordinateX = pageWidth - coordinateBL
-                    coordinateY = coordinateIL
-                ElseIf RotationBL = 0 Then
-                    coordinateX = coordinateBL
-                    coordinateY = coordinateIL
-                End If
-            Case 180
-                If RotationBL = 270 Then
-                    coordinateX = pageWidth - coordinateIL
-                    coordinateY = pageHeight - coordinateBL
-                ElseIf RotationBL = 90 Then
-                    coordinateX = pageWidth - coordinateIL
-                    coordinateY = coordinateBL
-                End If
-            Case 270
-                If RotationBL = 0 Then
-                    coordinateX = coordinateBL
-                    coordinateY = pageHeight - coordinateIL
-                ElseIf RotationBL = 180 Then
-                    coordinateX = pageWidth - coordinateBL
-                    coordinateY = pageHeight - coordinateIL
-                End If
-
-            Case Else
-                coordinateX = coordinateIL
-                coordinateY = coordinateBL
-        End Select
+        modAFP.AFPcoordinate_GetXYfromIB(coordinateIL, coordinateBL, RotationIL, RotationBL, pageWidth, pageHeight, coordinateX, coordinateY)
     End Sub
 
     Public Sub AFP2DC_GetIBfromXY(coordinateX As Double, coordinateY As Double, RotationIL As Integer, RotationBL As Integer, pageWidth As Integer, pageHeight As Integer, ByRef coordinateIL As Double, ByRef coordinateBL As Double)
