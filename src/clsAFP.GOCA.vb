@@ -45,7 +45,7 @@ Partial Class clsAFP
     Private Function GOCAdec_Byte(ByRef gocaData() As Byte, ByVal gocaPos As Integer) As Integer
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        Return ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount)
+        Return ArrayB_GetBigEndian(gocaData, paramPos, 1, paramPos + paramCount)
     End Function
 
     ' Reads the 2-byte coordinate pairs from paramOffset on into the point arrays.
@@ -56,8 +56,8 @@ Partial Class clsAFP
         ReDim retPointsX(Math.Max(0, retPointCount - 1))
         ReDim retPointsY(Math.Max(0, retPointCount - 1))
         For pointIdx = 0 To retPointCount - 1
-            retPointsX(pointIdx) = ArrayB_GetBigEndianValue(gocaData, paramPos + paramOffset + pointIdx * 2 * coordBytes, coordBytes, True, paramPos + paramCount)
-            retPointsY(pointIdx) = ArrayB_GetBigEndianValue(gocaData, paramPos + paramOffset + pointIdx * 2 * coordBytes + coordBytes, coordBytes, True, paramPos + paramCount)
+            retPointsX(pointIdx) = ArrayB_GetBigEndian(gocaData, paramPos + paramOffset + pointIdx * 2 * coordBytes, coordBytes, paramPos + paramCount, True)
+            retPointsY(pointIdx) = ArrayB_GetBigEndian(gocaData, paramPos + paramOffset + pointIdx * 2 * coordBytes + coordBytes, coordBytes, paramPos + paramCount, True)
         Next pointIdx
     End Sub
 
@@ -75,7 +75,7 @@ Partial Class clsAFP
 
     ' An angle of 4 bytes: 2-byte integer degrees and a 2-byte fraction.
     Private Function GOCAdec_Angle(ByRef gocaData() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer, ByVal paramOffset As Integer) As Double
-        Return ArrayB_GetBigEndianValue(gocaData, paramPos + paramOffset, 4, True, paramPos + paramCount) / 65536.0
+        Return ArrayB_GetBigEndian(gocaData, paramPos + paramOffset, 4, paramPos + paramCount, True) / 65536.0
     End Function
 
 #End Region
@@ -91,8 +91,8 @@ Partial Class clsAFP
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
         retName = modDC.ArrayB_GetString(gocaData, paramPos, Math.Min(4, paramCount))
-        Dim segFlags1 As Integer = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount)
-        Dim segFlags2 As Integer = ArrayB_GetBigEndianValue(gocaData, paramPos + 5, 1, False, paramPos + paramCount)
+        Dim segFlags1 As Integer = ArrayB_GetBigEndian(gocaData, paramPos + 4, 1, paramPos + paramCount)
+        Dim segFlags2 As Integer = ArrayB_GetBigEndian(gocaData, paramPos + 5, 1, paramPos + paramCount)
         retChained = (segFlags1 And &H40) = 0
         retAppend = (segFlags2 And &H18) = &H18
         retProlog = (segFlags2 And &H4) <> 0
@@ -113,18 +113,18 @@ Partial Class clsAFP
                                       ByRef retWidth As Integer, ByRef retHeight As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
-        retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, False, paramPos + paramCount)
-        retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 8, 2, False, paramPos + paramCount)
+        retX = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retY = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
+        retWidth = ArrayB_GetBigEndian(gocaData, paramPos + 6, 2, paramPos + paramCount)
+        retHeight = ArrayB_GetBigEndian(gocaData, paramPos + 8, 2, paramPos + paramCount)
     End Sub
 
     ''' <summary>Begin Image at Current Position (CBIMG, X'91'): width and height in image points.</summary>
     Public Sub GOCA_GetCBIMGinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, False, paramPos + paramCount)
-        retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, False, paramPos + paramCount)
+        retWidth = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount)
+        retHeight = ArrayB_GetBigEndian(gocaData, paramPos + 4, 2, paramPos + paramCount)
     End Sub
 
     ''' <summary>Image Data (IMD, X'92'): one row of image points, one bit each, and the number of bytes.</summary>
@@ -154,12 +154,12 @@ Partial Class clsAFP
                                      ByRef retX1 As Integer, ByRef retY1 As Integer, ByRef retRoundingX As Integer, ByRef retRoundingY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
-        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
-        retX1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
-        retY1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 8, 2, True, paramPos + paramCount)
-        retRoundingX = ArrayB_GetBigEndianValue(gocaData, paramPos + 10, 2, True, paramPos + paramCount)
-        retRoundingY = ArrayB_GetBigEndianValue(gocaData, paramPos + 12, 2, True, paramPos + paramCount)
+        retX0 = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
+        retY0 = ArrayB_GetBigEndian(gocaData, paramPos + 4, 2, paramPos + paramCount, True)
+        retX1 = ArrayB_GetBigEndian(gocaData, paramPos + 6, 2, paramPos + paramCount, True)
+        retY1 = ArrayB_GetBigEndian(gocaData, paramPos + 8, 2, paramPos + paramCount, True)
+        retRoundingX = ArrayB_GetBigEndian(gocaData, paramPos + 10, 2, paramPos + paramCount, True)
+        retRoundingY = ArrayB_GetBigEndian(gocaData, paramPos + 12, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>
@@ -170,10 +170,10 @@ Partial Class clsAFP
                                       ByRef retRoundingX As Integer, ByRef retRoundingY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
-        retY1 = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
-        retRoundingX = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
-        retRoundingY = ArrayB_GetBigEndianValue(gocaData, paramPos + 8, 2, True, paramPos + paramCount)
+        retX1 = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
+        retY1 = ArrayB_GetBigEndian(gocaData, paramPos + 4, 2, paramPos + paramCount, True)
+        retRoundingX = ArrayB_GetBigEndian(gocaData, paramPos + 6, 2, paramPos + paramCount, True)
+        retRoundingY = ArrayB_GetBigEndian(gocaData, paramPos + 8, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Line at Given Position (LINE, X'C1'): the start point and the end points.</summary>
@@ -181,8 +181,8 @@ Partial Class clsAFP
                                       ByRef retPointsX() As Integer, ByRef retPointsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retX0 = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retY0 = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
         GOCAdec_Points(gocaData, paramPos, paramCount, 4, 2, retPointsX, retPointsY, retPointCount)
     End Sub
 
@@ -202,8 +202,8 @@ Partial Class clsAFP
                                        ByRef retOffsetsX() As Integer, ByRef retOffsetsY() As Integer, ByRef retPointCount As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX0 = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retY0 = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retX0 = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retY0 = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
         GOCAdec_Points(gocaData, paramPos, paramCount, 4, 1, retOffsetsX, retOffsetsY, retPointCount)
     End Sub
 
@@ -243,8 +243,8 @@ Partial Class clsAFP
     Public Sub GOCA_GetCHSTinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer, ByRef retText As String)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retX = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retY = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
         retText = GOCAdec_CharString(gocaData, paramPos + Math.Min(4, paramCount), Math.Max(0, paramCount - 4))
     End Sub
 
@@ -267,18 +267,18 @@ Partial Class clsAFP
                                       ByRef retMultInteger As Integer, ByRef retMultFraction As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retCenterX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retCenterY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
-        retMultInteger = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount)
-        retMultFraction = ArrayB_GetBigEndianValue(gocaData, paramPos + 5, 1, False, paramPos + paramCount)
+        retCenterX = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retCenterY = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
+        retMultInteger = ArrayB_GetBigEndian(gocaData, paramPos + 4, 1, paramPos + paramCount)
+        retMultFraction = ArrayB_GetBigEndian(gocaData, paramPos + 5, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>Full Arc at Current Position (CFARC, X'87'): MH and MFR.</summary>
     Public Sub GOCA_GetCFARCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retMultInteger As Integer, ByRef retMultFraction As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retMultInteger = ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount)
-        retMultFraction = ArrayB_GetBigEndianValue(gocaData, paramPos + 1, 1, False, paramPos + paramCount)
+        retMultInteger = ArrayB_GetBigEndian(gocaData, paramPos, 1, paramPos + paramCount)
+        retMultFraction = ArrayB_GetBigEndian(gocaData, paramPos + 1, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>
@@ -289,8 +289,8 @@ Partial Class clsAFP
                                       ByRef retCenterX As Integer, ByRef retCenterY As Integer, ByRef retMultiplier As Double, ByRef retStartAngle As Double, ByRef retSweepAngle As Double)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retX = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retY = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
         GOCAdec_ArcTail(gocaData, paramPos + Math.Min(4, paramCount), Math.Max(0, paramCount - 4), retCenterX, retCenterY, retMultiplier, retStartAngle, retSweepAngle)
     End Sub
 
@@ -305,9 +305,9 @@ Partial Class clsAFP
     ' XCENT, YCENT, MH, MFR, START, SWEEP: the part shared by PARC and CPARC.
     Private Sub GOCAdec_ArcTail(ByRef gocaData() As Byte, ByVal paramPos As Integer, ByVal paramCount As Integer, ByRef retCenterX As Integer, ByRef retCenterY As Integer,
                                 ByRef retMultiplier As Double, ByRef retStartAngle As Double, ByRef retSweepAngle As Double)
-        retCenterX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retCenterY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
-        retMultiplier = GOCAdec_Multiplier(ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 1, False, paramPos + paramCount), ArrayB_GetBigEndianValue(gocaData, paramPos + 5, 1, False, paramPos + paramCount))
+        retCenterX = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retCenterY = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
+        retMultiplier = GOCAdec_Multiplier(ArrayB_GetBigEndian(gocaData, paramPos + 4, 1, paramPos + paramCount), ArrayB_GetBigEndian(gocaData, paramPos + 5, 1, paramPos + paramCount))
         retStartAngle = GOCAdec_Angle(gocaData, paramPos, paramCount, 6)
         retSweepAngle = GOCAdec_Angle(gocaData, paramPos, paramCount, 10)
     End Sub
@@ -320,10 +320,10 @@ Partial Class clsAFP
                                      ByRef retR As Integer, ByRef retS As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retP = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retQ = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
-        retR = ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, True, paramPos + paramCount)
-        retS = ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, True, paramPos + paramCount)
+        retP = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retQ = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
+        retR = ArrayB_GetBigEndian(gocaData, paramPos + 4, 2, paramPos + paramCount, True)
+        retS = ArrayB_GetBigEndian(gocaData, paramPos + 6, 2, paramPos + paramCount, True)
     End Sub
 
 #End Region
@@ -334,8 +334,8 @@ Partial Class clsAFP
     Public Sub GOCA_GetSCPinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retX As Integer, ByRef retY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retX = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount)
-        retY = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount)
+        retX = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True)
+        retY = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Set Character Angle (SCA, X'34'): the baseline direction vector.</summary>
@@ -355,8 +355,8 @@ Partial Class clsAFP
     Public Sub GOCA_GetSCCinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Double, ByRef retHeight As Double)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retWidth = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, True, paramPos + paramCount) + ArrayB_GetBigEndianValue(gocaData, paramPos + 4, 2, False, paramPos + paramCount) / 65536.0
-        retHeight = ArrayB_GetBigEndianValue(gocaData, paramPos + 2, 2, True, paramPos + paramCount) + ArrayB_GetBigEndianValue(gocaData, paramPos + 6, 2, False, paramPos + paramCount) / 65536.0
+        retWidth = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount, True) + ArrayB_GetBigEndian(gocaData, paramPos + 4, 2, paramPos + paramCount) / 65536.0
+        retHeight = ArrayB_GetBigEndian(gocaData, paramPos + 2, 2, paramPos + paramCount, True) + ArrayB_GetBigEndian(gocaData, paramPos + 6, 2, paramPos + paramCount) / 65536.0
     End Sub
 
     ''' <summary>Set Marker Cell (SMC, X'37'): marker cell width and height.</summary>
@@ -374,7 +374,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetSECOLinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retColor As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retColor = ArrayB_GetBigEndianValue(gocaData, paramPos, 2, False, paramPos + paramCount)
+        retColor = ArrayB_GetBigEndian(gocaData, paramPos, 2, paramPos + paramCount)
     End Sub
 
     ''' <summary>Set Process Color (SPCOL, X'B2'): the colour as red, green and blue.</summary>
@@ -390,7 +390,7 @@ Partial Class clsAFP
     Public Sub GOCA_GetSFLWinfo_Bytes(ByRef gocaData() As Byte, ByVal gocaPos As Integer, ByVal gocaOrderLen As Integer, ByRef retWidth As Double)
         Dim paramPos As Integer
         Dim paramCount As Integer = GOCA_GetOrderParameters(gocaData, gocaPos, paramPos)
-        retWidth = GOCAdec_Multiplier(ArrayB_GetBigEndianValue(gocaData, paramPos, 1, False, paramPos + paramCount), ArrayB_GetBigEndianValue(gocaData, paramPos + 1, 1, False, paramPos + paramCount))
+        retWidth = GOCAdec_Multiplier(ArrayB_GetBigEndian(gocaData, paramPos, 1, paramPos + paramCount), ArrayB_GetBigEndian(gocaData, paramPos + 1, 1, paramPos + paramCount))
     End Sub
 
     ''' <summary>Set Line Width (SLW, X'19'): the line width multiplier.</summary>

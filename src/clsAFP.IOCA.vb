@@ -27,7 +27,7 @@ Partial Class clsAFP
         If iocaCode = &HFE Then
             paramPos = iocaPos + 4
             If iocaPos + 1 < iocaData.Length Then iocaCode = iocaData(iocaPos + 1)
-            declaredCount = ArrayB_GetBigEndianValue(iocaData, iocaPos + 2, 2, False, iocaData.Length)
+            declaredCount = ArrayB_GetBigEndian(iocaData, iocaPos + 2, 2, iocaData.Length)
         Else
             paramPos = iocaPos + 2
             If iocaPos + 1 < iocaData.Length Then declaredCount = iocaData(iocaPos + 1)
@@ -69,10 +69,10 @@ Partial Class clsAFP
                                                     ByRef retResolutionX As Integer, ByRef retResolutionY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retResolutionX = ArrayB_GetBigEndianValue(iocaData, paramPos + 1, 2, False, paramPos + paramCount)
-        retResolutionY = ArrayB_GetBigEndianValue(iocaData, paramPos + 3, 2, False, paramPos + paramCount)
-        retWidth = ArrayB_GetBigEndianValue(iocaData, paramPos + 5, 2, False, paramPos + paramCount)
-        retHeight = ArrayB_GetBigEndianValue(iocaData, paramPos + 7, 2, False, paramPos + paramCount)
+        retResolutionX = ArrayB_GetBigEndian(iocaData, paramPos + 1, 2, paramPos + paramCount)
+        retResolutionY = ArrayB_GetBigEndian(iocaData, paramPos + 3, 2, paramPos + paramCount)
+        retWidth = ArrayB_GetBigEndian(iocaData, paramPos + 5, 2, paramPos + paramCount)
+        retHeight = ArrayB_GetBigEndian(iocaData, paramPos + 7, 2, paramPos + paramCount)
     End Sub
 
     ''' <summary>
@@ -83,25 +83,25 @@ Partial Class clsAFP
                                                         ByRef retBottomToTop As Boolean, ByRef retBitsRightToLeft As Boolean, ByRef retRIDIC As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retCompression = CByte(ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount))
-        Dim recordingId As Integer = ArrayB_GetBigEndianValue(iocaData, paramPos + 1, 1, False, paramPos + paramCount)
+        retCompression = CByte(ArrayB_GetBigEndian(iocaData, paramPos, 1, paramPos + paramCount))
+        Dim recordingId As Integer = ArrayB_GetBigEndian(iocaData, paramPos + 1, 1, paramPos + paramCount)
         retRIDIC = (recordingId = &H1 OrElse recordingId = &H4)
         retBottomToTop = (recordingId = &H3)
-        retBitsRightToLeft = (ArrayB_GetBigEndianValue(iocaData, paramPos + 2, 1, False, paramPos + paramCount) = &H1)
+        retBitsRightToLeft = (ArrayB_GetBigEndian(iocaData, paramPos + 2, 1, paramPos + paramCount) = &H1)
     End Sub
 
     ''' <summary>IDE Size Parameter (X'96'): bits per image data element.</summary>
     Public Sub IOCA_GetIDESIZEPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retIDEsize As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retIDEsize = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount)
+        retIDEsize = ArrayB_GetBigEndian(iocaData, paramPos, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>Image LUT-ID Parameter (X'97'): the look-up table identifier.</summary>
     Public Sub IOCA_GetIMAGELUTIDPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retLUTID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retLUTID = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount)
+        retLUTID = ArrayB_GetBigEndian(iocaData, paramPos, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>Band Image Parameter (X'98'): the number of bands and the bits of each band.</summary>
@@ -109,7 +109,7 @@ Partial Class clsAFP
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
         Dim bandIdx As Integer
-        retBandCount = Math.Min(ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount), Math.Max(0, paramCount - 1))
+        retBandCount = Math.Min(ArrayB_GetBigEndian(iocaData, paramPos, 1, paramPos + paramCount), Math.Max(0, paramCount - 1))
         ReDim retBandBits(Math.Max(0, retBandCount - 1))
         For bandIdx = 0 To retBandCount - 1
             retBandBits(bandIdx) = iocaData(paramPos + 1 + bandIdx)
@@ -124,38 +124,38 @@ Partial Class clsAFP
                                               ByRef retColorModel As Byte, ByRef retSize1 As Integer, ByRef retSize2 As Integer, ByRef retSize3 As Integer, ByRef retSize4 As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        Dim ideFlags As Integer = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + paramCount)
+        Dim ideFlags As Integer = ArrayB_GetBigEndian(iocaData, paramPos, 1, paramPos + paramCount)
         retAdditive = (ideFlags And &H80) = 0
         retGreyCoding = (ideFlags And &H40) <> 0
-        retColorModel = CByte(ArrayB_GetBigEndianValue(iocaData, paramPos + 1, 1, False, paramPos + paramCount))
-        retSize1 = ArrayB_GetBigEndianValue(iocaData, paramPos + 5, 1, False, paramPos + paramCount)
-        retSize2 = ArrayB_GetBigEndianValue(iocaData, paramPos + 6, 1, False, paramPos + paramCount)
-        retSize3 = ArrayB_GetBigEndianValue(iocaData, paramPos + 7, 1, False, paramPos + paramCount)
-        retSize4 = ArrayB_GetBigEndianValue(iocaData, paramPos + 8, 1, False, paramPos + paramCount)
+        retColorModel = CByte(ArrayB_GetBigEndian(iocaData, paramPos + 1, 1, paramPos + paramCount))
+        retSize1 = ArrayB_GetBigEndian(iocaData, paramPos + 5, 1, paramPos + paramCount)
+        retSize2 = ArrayB_GetBigEndian(iocaData, paramPos + 6, 1, paramPos + paramCount)
+        retSize3 = ArrayB_GetBigEndian(iocaData, paramPos + 7, 1, paramPos + paramCount)
+        retSize4 = ArrayB_GetBigEndian(iocaData, paramPos + 8, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>Tile Position (X'B5'): the tile's offsets in the image.</summary>
     Public Sub IOCA_GetTILEPOSITIONinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retOffsetX As Integer, ByRef retOffsetY As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retOffsetX = ArrayB_GetBigEndianValue(iocaData, paramPos, 4, True, paramPos + paramCount)
-        retOffsetY = ArrayB_GetBigEndianValue(iocaData, paramPos + 4, 4, True, paramPos + paramCount)
+        retOffsetX = ArrayB_GetBigEndian(iocaData, paramPos, 4, paramPos + paramCount, True)
+        retOffsetY = ArrayB_GetBigEndian(iocaData, paramPos + 4, 4, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Tile Size (X'B6'): the tile's width and height and RELRES (1 when absent).</summary>
     Public Sub IOCA_GetTILESIZEinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByVal iocaCmdLen As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retRelativeRes As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retWidth = ArrayB_GetBigEndianValue(iocaData, paramPos, 4, True, paramPos + paramCount)
-        retHeight = ArrayB_GetBigEndianValue(iocaData, paramPos + 4, 4, True, paramPos + paramCount)
-        retRelativeRes = ArrayB_GetBigEndianValue(iocaData, paramPos + 8, 1, False, paramPos + paramCount, 1)
+        retWidth = ArrayB_GetBigEndian(iocaData, paramPos, 4, paramPos + paramCount, True)
+        retHeight = ArrayB_GetBigEndian(iocaData, paramPos + 4, 4, paramPos + paramCount, True)
+        retRelativeRes = ArrayB_GetBigEndian(iocaData, paramPos + 8, 1, paramPos + paramCount, False, 1)
     End Sub
 
     ''' <summary>Set Bilevel Image Color (X'F6'): the named colour and its name.</summary>
     Public Sub IOCA_GetSETBILEVELIMAGECOLORinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retColor As Integer, ByRef retInfo As String)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retColor = ArrayB_GetBigEndianValue(iocaData, paramPos + 2, 2, False, paramPos + paramCount)
+        retColor = ArrayB_GetBigEndian(iocaData, paramPos + 2, 2, paramPos + paramCount)
         retInfo = AFP_ColorCode2ColorName(retColor)
     End Sub
 
@@ -163,7 +163,7 @@ Partial Class clsAFP
     Public Sub IOCA_GetFUNCTIONSETIDinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retFunctionSet As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retFunctionSet = ArrayB_GetBigEndianValue(iocaData, paramPos + 1, 1, False, paramPos + paramCount)
+        retFunctionSet = ArrayB_GetBigEndian(iocaData, paramPos + 1, 1, paramPos + paramCount)
     End Sub
 
 #End Region
@@ -193,7 +193,7 @@ Partial Class clsAFP
         Dim paramPos As Integer
         Dim declaredLen As Integer
         Dim presentCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos, declaredLen)
-        retBandNumber = ArrayB_GetBigEndianValue(iocaData, paramPos, 1, False, paramPos + presentCount)
+        retBandNumber = ArrayB_GetBigEndian(iocaData, paramPos, 1, paramPos + presentCount)
         retDataLength = Math.Max(0, declaredLen - 3)
         retDataInField = Math.Max(0, presentCount - 3)
         retImageBytes = PTOCAdec_CopyBytes(iocaData, paramPos + Math.Min(3, presentCount), retDataInField)
@@ -216,21 +216,21 @@ Partial Class clsAFP
             Dim markerCode As Integer = imageBytes(markerPos + 1)
             If markerCode = &HFF Then markerPos = markerPos + 1 : Continue Do
             If markerCode = &HD9 OrElse markerCode = &HDA Then Exit Do
-            Dim segLen As Integer = ArrayB_GetBigEndianValue(imageBytes, markerPos + 2, 2, False, dataLen)
+            Dim segLen As Integer = ArrayB_GetBigEndian(imageBytes, markerPos + 2, 2, dataLen)
             Dim segPos As Integer = markerPos + 4
             Dim segCount As Integer = PTOCAdec_ClipCount(imageBytes, segPos, segLen - 2)
             If markerCode = &HE0 AndAlso segCount >= 12 AndAlso imageBytes(segPos) = &H4A AndAlso imageBytes(segPos + 1) = &H46 AndAlso imageBytes(segPos + 2) = &H49 AndAlso imageBytes(segPos + 3) = &H46 Then
                 Dim densityUnit As Integer = imageBytes(segPos + 7)
-                Dim densityX As Integer = ArrayB_GetBigEndianValue(imageBytes, segPos + 8, 2, False, segPos + segCount)
-                Dim densityY As Integer = ArrayB_GetBigEndianValue(imageBytes, segPos + 10, 2, False, segPos + segCount)
+                Dim densityX As Integer = ArrayB_GetBigEndian(imageBytes, segPos + 8, 2, segPos + segCount)
+                Dim densityY As Integer = ArrayB_GetBigEndian(imageBytes, segPos + 10, 2, segPos + segCount)
                 If densityUnit = 1 Then
                     retDPIx = densityX : retDPIy = densityY
                 ElseIf densityUnit = 2 Then
                     retDPIx = CInt(densityX * 2.54) : retDPIy = CInt(densityY * 2.54)
                 End If
             ElseIf markerCode >= &HC0 AndAlso markerCode <= &HCF AndAlso markerCode <> &HC4 AndAlso markerCode <> &HC8 AndAlso markerCode <> &HCC Then
-                retHeight = ArrayB_GetBigEndianValue(imageBytes, segPos + 1, 2, False, segPos + segCount)
-                retWidth = ArrayB_GetBigEndianValue(imageBytes, segPos + 3, 2, False, segPos + segCount)
+                retHeight = ArrayB_GetBigEndian(imageBytes, segPos + 1, 2, segPos + segCount)
+                retWidth = ArrayB_GetBigEndian(imageBytes, segPos + 3, 2, segPos + segCount)
                 Exit Do
             End If
             If segLen < 2 Then Exit Do

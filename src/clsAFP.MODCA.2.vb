@@ -9,10 +9,10 @@ Partial Class clsAFP
     ''' sizeBytes bytes each. False, nothing read, when the data up to e is shorter.</summary>
     Private Function AFP_GetDescriptorUnitsAndSize(ByRef fieldData() As Byte, ByVal p As Integer, ByVal e As Integer, ByVal sizeBytes As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer) As Boolean
         If e - p < 6 + 2 * sizeBytes Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, sizeBytes, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6 + sizeBytes, sizeBytes, False, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 1), ArrayB_GetBigEndian(fieldData, p + 4, 2, e))
+        retSizeX = CInt(ArrayB_GetBigEndian(fieldData, p + 6, sizeBytes, e))
+        retSizeY = CInt(ArrayB_GetBigEndian(fieldData, p + 6 + sizeBytes, sizeBytes, e))
         Return True
     End Function
 
@@ -46,15 +46,15 @@ Partial Class clsAFP
     Public Function AFP_GetOBPinfo_Bytes(ByRef fieldData() As Byte, ByRef retAreaX As Integer, ByRef retAreaY As Integer, ByRef retAreaXrot As Integer, ByRef retAreaYrot As Integer, ByRef retContentX As Integer, ByRef retContentY As Integer, ByRef retContentXrot As Integer, ByRef retContentYrot As Integer, ByRef retRefCoordSystem As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 12 Then Return False
-        retAreaX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 3, True, e))
-        retAreaY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 5, 3, True, e))
-        retAreaXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
-        retAreaYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 10, 2, False, e))
+        retAreaX = CInt(ArrayB_GetBigEndian(fieldData, p + 2, 3, e, True))
+        retAreaY = CInt(ArrayB_GetBigEndian(fieldData, p + 5, 3, e, True))
+        retAreaXrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 8, 2, e))
+        retAreaYrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 10, 2, e))
         If e - p < 23 Then Return False
-        retContentX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 13, 3, True, e))
-        retContentY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 16, 3, True, e))
-        retContentXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 19, 2, False, e))
-        retContentYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 21, 2, False, e))
+        retContentX = CInt(ArrayB_GetBigEndian(fieldData, p + 13, 3, e, True))
+        retContentY = CInt(ArrayB_GetBigEndian(fieldData, p + 16, 3, e, True))
+        retContentXrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 19, 2, e))
+        retContentYrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 21, 2, e))
         If e - p >= 24 Then retRefCoordSystem = fieldData(p + 23)
         Return True
     End Function
@@ -113,12 +113,12 @@ Partial Class clsAFP
             Dim code As Integer = fieldData(p), ln As Integer = fieldData(p + 1)
             If code = &HF6 AndAlso ln >= 16 AndAlso p + 2 + 16 <= e Then
                 Dim q As Integer = p + 2
-                retDpiX = MODCA_PerInch(fieldData(q + 3), ArrayB_GetBigEndianValue(fieldData, q + 4, 2, False, e))
-                retDpiY = MODCA_PerInch(fieldData(q + 3), ArrayB_GetBigEndianValue(fieldData, q + 6, 2, False, e))
-                retLeft = CInt(ArrayB_GetBigEndianValue(fieldData, q + 10, 2, True, e))
-                retRight = CInt(ArrayB_GetBigEndianValue(fieldData, q + 12, 2, True, e))
-                retBottom = CInt(ArrayB_GetBigEndianValue(fieldData, q + 14, 2, True, e))
-                If ln >= 18 Then retTop = CInt(ArrayB_GetBigEndianValue(fieldData, q + 16, 2, True, e))
+                retDpiX = MODCA_PerInch(fieldData(q + 3), ArrayB_GetBigEndian(fieldData, q + 4, 2, e))
+                retDpiY = MODCA_PerInch(fieldData(q + 3), ArrayB_GetBigEndian(fieldData, q + 6, 2, e))
+                retLeft = CInt(ArrayB_GetBigEndian(fieldData, q + 10, 2, e, True))
+                retRight = CInt(ArrayB_GetBigEndian(fieldData, q + 12, 2, e, True))
+                retBottom = CInt(ArrayB_GetBigEndian(fieldData, q + 14, 2, e, True))
+                If ln >= 18 Then retTop = CInt(ArrayB_GetBigEndian(fieldData, q + 16, 2, e, True))
                 Return True
             End If
             p += 2 + ln
@@ -136,13 +136,13 @@ Partial Class clsAFP
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retColor = &HFF07
         If e - p < 26 Then Return False
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retDpiX = MODCA_PerInch(fieldData(p + 12), ArrayB_GetBigEndianValue(fieldData, p + 14, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 13), ArrayB_GetBigEndianValue(fieldData, p + 16, 2, False, e))
-        retCellSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 22, 2, False, e))
-        retCellSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 24, 2, False, e))
-        If e - p >= 30 Then retColor = CInt(ArrayB_GetBigEndianValue(fieldData, p + 28, 2, False, e))
+        retSizeX = CInt(ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
+        retSizeY = CInt(ArrayB_GetBigEndian(fieldData, p + 4, 2, e))
+        retDpiX = MODCA_PerInch(fieldData(p + 12), ArrayB_GetBigEndian(fieldData, p + 14, 2, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 13), ArrayB_GetBigEndian(fieldData, p + 16, 2, e))
+        retCellSizeX = CInt(ArrayB_GetBigEndian(fieldData, p + 22, 2, e))
+        retCellSizeY = CInt(ArrayB_GetBigEndian(fieldData, p + 24, 2, e))
+        If e - p >= 30 Then retColor = CInt(ArrayB_GetBigEndian(fieldData, p + 28, 2, e))
         Return True
     End Function
 
@@ -150,10 +150,10 @@ Partial Class clsAFP
     Public Function AFP_GetIOCinfo_Bytes(ByRef fieldData() As Byte, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retXrot As Integer, ByRef retYrot As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 10 Then Return False
-        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 3, True, e))
-        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 3, True, e))
-        retXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
-        retYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
+        retXpos = CInt(ArrayB_GetBigEndian(fieldData, p, 3, e, True))
+        retYpos = CInt(ArrayB_GetBigEndian(fieldData, p + 3, 3, e, True))
+        retXrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 6, 2, e))
+        retYrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 8, 2, e))
         Return True
     End Function
 
@@ -161,13 +161,13 @@ Partial Class clsAFP
     Public Function AFP_GetICPinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retXpos As Integer, ByRef retYpos As Integer, ByRef retSizeX As Integer, ByRef retSizeY As Integer, ByRef retFillX As Integer, ByRef retFillY As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 8 Then Return False
-        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 2, False, e))
-        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
+        retXpos = CInt(ArrayB_GetBigEndian(fieldData, p, 2, e))
+        retYpos = CInt(ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
+        retSizeX = CInt(ArrayB_GetBigEndian(fieldData, p + 4, 2, e))
+        retSizeY = CInt(ArrayB_GetBigEndian(fieldData, p + 6, 2, e))
         If e - p >= 12 Then
-            retFillX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
-            retFillY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 10, 2, False, e))
+            retFillX = CInt(ArrayB_GetBigEndian(fieldData, p + 8, 2, e))
+            retFillY = CInt(ArrayB_GetBigEndian(fieldData, p + 10, 2, e))
         End If
         Return True
     End Function
@@ -181,10 +181,10 @@ Partial Class clsAFP
         If retComponents Is Nothing Then retComponents = New List(Of Integer)
         retComponents.Clear()
         If e - p < 9 Then Return False
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 1, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 3, 2, False, e))
-        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, p + 5, 2, False, e))
-        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, p + 7, 2, False, e))
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndian(fieldData, p + 1, 2, e))
+        retDpiY = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndian(fieldData, p + 3, 2, e))
+        retSizeX = CInt(ArrayB_GetBigEndian(fieldData, p + 5, 2, e))
+        retSizeY = CInt(ArrayB_GetBigEndian(fieldData, p + 7, 2, e))
         Dim q As Integer = p + 9
         Do While q + 1 < e
             Dim code As Integer = fieldData(q), ln As Integer = fieldData(q + 1)
@@ -208,7 +208,7 @@ Partial Class clsAFP
                         Dim n As Integer = If(retColorSpace = 4, 4, If(retColorSpace = &H40, 2, 3))
                         For i As Integer = 0 To n - 1
                             Dim nb As Integer = If(retColorSpace = &H40, 1, Math.Max(1, (fieldData(q + 9 + Math.Min(i, 3)) + 7) \ 8))
-                            retComponents.Add(CInt(ArrayB_GetBigEndianValue(fieldData, v, nb, False, q + 2 + ln)))
+                            retComponents.Add(CInt(ArrayB_GetBigEndian(fieldData, v, nb, q + 2 + ln)))
                             v += nb
                         Next
                     End If
@@ -239,7 +239,7 @@ Partial Class clsAFP
             If code = &HFE Then
                 If p + 4 > e Then ok = False : Exit Do
                 code = &HFE00 Or fieldData(p + 1)
-                ln = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+                ln = CInt(ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
                 q = p + 4
             Else
                 If p + 2 > e Then ok = False : Exit Do
@@ -253,10 +253,10 @@ Partial Class clsAFP
                 Case &H93 : retEndImage = True
                 Case &H94
                     If ln >= 9 Then
-                        retDpiX = MODCA_PerInch(fieldData(q), ArrayB_GetBigEndianValue(fieldData, q + 1, 2, False, qEnd))
-                        retDpiY = MODCA_PerInch(fieldData(q), ArrayB_GetBigEndianValue(fieldData, q + 3, 2, False, qEnd))
-                        retSizeX = CInt(ArrayB_GetBigEndianValue(fieldData, q + 5, 2, False, qEnd))
-                        retSizeY = CInt(ArrayB_GetBigEndianValue(fieldData, q + 7, 2, False, qEnd))
+                        retDpiX = MODCA_PerInch(fieldData(q), ArrayB_GetBigEndian(fieldData, q + 1, 2, qEnd))
+                        retDpiY = MODCA_PerInch(fieldData(q), ArrayB_GetBigEndian(fieldData, q + 3, 2, qEnd))
+                        retSizeX = CInt(ArrayB_GetBigEndian(fieldData, q + 5, 2, qEnd))
+                        retSizeY = CInt(ArrayB_GetBigEndian(fieldData, q + 7, 2, qEnd))
                     End If
                 Case &H95
                     If ln >= 2 Then
@@ -294,8 +294,8 @@ Partial Class clsAFP
     Public Function AFP_GetPGP1info_Bytes(ByRef fieldData() As Byte, ByRef retXpos As Integer, ByRef retYpos As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 6 Then Return False
-        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p, 3, True, e))
-        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 3, True, e))
+        retXpos = CInt(ArrayB_GetBigEndian(fieldData, p, 3, e, True))
+        retYpos = CInt(ArrayB_GetBigEndian(fieldData, p + 3, 3, e, True))
         Return True
     End Function
 
@@ -312,9 +312,9 @@ Partial Class clsAFP
             Dim rgLen As Integer = fieldData(p)
             If rgLen < 10 OrElse p + rgLen > e Then ok = False : Exit Do
             ReDim Preserve retX(retCount), retY(retCount), retRot(retCount), retPMCid(retCount), retBackSide(retCount)
-            retX(retCount) = CInt(ArrayB_GetBigEndianValue(fieldData, p + 1, 3, True, e))
-            retY(retCount) = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 3, True, e))
-            retRot(retCount) = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 7, 2, False, e))
+            retX(retCount) = CInt(ArrayB_GetBigEndian(fieldData, p + 1, 3, e, True))
+            retY(retCount) = CInt(ArrayB_GetBigEndian(fieldData, p + 4, 3, e, True))
+            retRot(retCount) = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 7, 2, e))
             retBackSide(retCount) = (fieldData(p + 9) And 1) = 1
             If rgLen >= 12 Then retPMCid(retCount) = fieldData(p + 10)
             retCount += 1
@@ -329,7 +329,7 @@ Partial Class clsAFP
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retNumCopies = 0
         Do While p + 6 <= e
-            Dim startNum As Long = ArrayB_GetBigEndianValue(fieldData, p, 2, False, e), stopNum As Long = ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e)
+            Dim startNum As Long = ArrayB_GetBigEndian(fieldData, p, 2, e), stopNum As Long = ArrayB_GetBigEndian(fieldData, p + 2, 2, e)
             If stopNum >= startNum Then retNumCopies += CInt(stopNum - startNum + 1)
             p += 6
         Loop
@@ -376,8 +376,8 @@ Partial Class clsAFP
         Dim t As Integer = MODCA_TripletStart(fieldData, p + 2, e)
         If MODCA_FindTriplet(fieldData, t, e, &H6C, tp, tl) AndAlso tl >= 17 Then
             retObjName = modDC.ArrayB_GetString(fieldData, tp + 3, Math.Min(8, e - tp - 3))
-            retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 11, 3, True, e))
-            retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 14, 3, True, e))
+            retXpos = CInt(ArrayB_GetBigEndian(fieldData, tp + 11, 3, e, True))
+            retYpos = CInt(ArrayB_GetBigEndian(fieldData, tp + 14, 3, e, True))
         End If
         MODCA_GetMeasurementUnits(fieldData, t, e, retDpiX, retDpiY)
         Return True
@@ -388,8 +388,8 @@ Partial Class clsAFP
     Public Function AFP_GetLNDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retInlinePos As Integer, ByRef retBaselinePos As Integer, ByRef retInlineRot As Integer, ByRef retBaselineRot As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 8 Then Return False
-        retInlinePos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retBaselinePos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e))
+        retInlinePos = CInt(ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
+        retBaselinePos = CInt(ArrayB_GetBigEndian(fieldData, p + 4, 2, e))
         retInlineRot = (CInt(fieldData(p + 6)) * 2) Mod 360
         retBaselineRot = (CInt(fieldData(p + 7)) * 2) Mod 360
         Return True
@@ -400,7 +400,7 @@ Partial Class clsAFP
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retCount = 0
         If e - p < 2 Then Return False
-        retCount = CInt(ArrayB_GetBigEndianValue(fieldData, p, 2, False, e))
+        retCount = CInt(ArrayB_GetBigEndian(fieldData, p, 2, e))
         Return True
     End Function
 
@@ -424,8 +424,8 @@ Partial Class clsAFP
         retObjType = fieldData(p + 9)
         retAreaX = MODCA_Offset3(fieldData, p + 10, e)
         retAreaY = MODCA_Offset3(fieldData, p + 13, e)
-        retAreaXrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 16, 2, False, e))
-        retAreaYrot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e))
+        retAreaXrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 16, 2, e))
+        retAreaYrot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 18, 2, e))
         retContentX = MODCA_Offset3(fieldData, p + 20, e)
         retContentY = MODCA_Offset3(fieldData, p + 23, e)
         Dim t As Integer = MODCA_TripletStart(fieldData, p + 27, e)
@@ -468,9 +468,9 @@ Partial Class clsAFP
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 14 Then Return False
-        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 3, True, e))
-        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 11, 3, True, e))
-        If e - p >= 16 Then retRot = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 14, 2, False, e))
+        retXpos = CInt(ArrayB_GetBigEndian(fieldData, p + 8, 3, e, True))
+        retYpos = CInt(ArrayB_GetBigEndian(fieldData, p + 11, 3, e, True))
+        If e - p >= 16 Then retRot = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 14, 2, e))
         MODCA_GetFQN(fieldData, MODCA_TripletStart(fieldData, Math.Min(p + 16, e), e), e, &H1, retName)
         Return True
     End Function
@@ -480,8 +480,8 @@ Partial Class clsAFP
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         retName = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         If e - p < 14 Then Return False
-        retXpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 3, True, e))
-        retYpos = CInt(ArrayB_GetBigEndianValue(fieldData, p + 11, 3, True, e))
+        retXpos = CInt(ArrayB_GetBigEndian(fieldData, p + 8, 3, e, True))
+        retYpos = CInt(ArrayB_GetBigEndian(fieldData, p + 11, 3, e, True))
         MODCA_GetFQN(fieldData, MODCA_TripletStart(fieldData, p + 14, e), e, &H1, retName)
         Return True
     End Function
@@ -499,11 +499,11 @@ Partial Class clsAFP
         MODCA_GetFQN(fieldData, p, e, &HD, retPageGroupName)
         MODCA_GetFQN(fieldData, p, e, &H8D, retMediumMap)
         If MODCA_FindTriplet(fieldData, p, e, &H2D, tp, tl) AndAlso tl >= 6 Then
-            retByteOffset = ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e)
-            If tl >= 10 Then retByteOffset += ArrayB_GetBigEndianValue(fieldData, tp + 6, 4, False, e) << 32
+            retByteOffset = ArrayB_GetBigEndian(fieldData, tp + 2, 4, e)
+            If tl >= 10 Then retByteOffset += ArrayB_GetBigEndian(fieldData, tp + 6, 4, e) << 32
         End If
-        If MODCA_FindTriplet(fieldData, p, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e), Integer.MaxValue))
-        If MODCA_FindTriplet(fieldData, p, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e))
+        If MODCA_FindTriplet(fieldData, p, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(ArrayB_GetBigEndian(fieldData, tp + 2, 4, e), Integer.MaxValue))
+        If MODCA_FindTriplet(fieldData, p, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(ArrayB_GetBigEndian(fieldData, tp + 2, 4, e))
         Return e > p AndAlso MODCA_TripletChainOK(fieldData, p, e)
     End Function
 
@@ -620,21 +620,21 @@ Partial Class clsAFP
     Public Function AFP_GetBDDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retType As Integer, ByRef retModifier As Integer, ByRef retFontID As Integer, ByRef retColor As Integer, ByRef retModuleWidth As Double, ByRef retElementHeight As Double, ByRef retHeightMultiplier As Integer, ByRef retWideToNarrow As Double) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 17 Then Return False
-        Dim unitsY As Long = ArrayB_GetBigEndianValue(fieldData, p + 4, 2, False, e)
-        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
+        Dim unitsY As Long = ArrayB_GetBigEndian(fieldData, p + 4, 2, e)
+        retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
         retDpiY = MODCA_PerInch(fieldData(p), unitsY)
-        retWidth = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
-        retHeight = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
+        retWidth = CInt(ArrayB_GetBigEndian(fieldData, p + 6, 2, e))
+        retHeight = CInt(ArrayB_GetBigEndian(fieldData, p + 8, 2, e))
         retType = fieldData(p + 12)
         retModifier = fieldData(p + 13)
         retFontID = fieldData(p + 14)
-        retColor = CInt(ArrayB_GetBigEndianValue(fieldData, p + 15, 2, False, e))
+        retColor = CInt(ArrayB_GetBigEndian(fieldData, p + 15, 2, e))
         If e - p < 23 Then Return False
         retModuleWidth = If(fieldData(p + 17) = &HFF, 255, fieldData(p + 17) / 1000)
-        Dim eh As Long = ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e)
+        Dim eh As Long = ArrayB_GetBigEndian(fieldData, p + 18, 2, e)
         retElementHeight = If(eh = &HFFFF OrElse retDpiY <= 0, 65535, eh / retDpiY)
         retHeightMultiplier = If(fieldData(p + 20) = &HFF, 65535, CInt(fieldData(p + 20)))
-        retWideToNarrow = If(ArrayB_GetBigEndianValue(fieldData, p + 21, 2, False, e) = &HFFFF, 65535, fieldData(p + 21) + fieldData(p + 22) / 100)
+        retWideToNarrow = If(ArrayB_GetBigEndian(fieldData, p + 21, 2, e) = &HFFFF, 65535, fieldData(p + 21) + fieldData(p + 22) / 100)
         Return True
     End Function
 
@@ -653,8 +653,8 @@ Partial Class clsAFP
         retHRIabove = (flags And &H60) = &H40
         retHRIbelow = (flags And &H60) = &H20
         retCode39Asterisk = (flags And &H10) <> 0
-        retXoffset = CInt(ArrayB_GetBigEndianValue(fieldData, p + 1, 2, False, e))
-        retYoffset = CInt(ArrayB_GetBigEndianValue(fieldData, p + 3, 2, False, e))
+        retXoffset = CInt(ArrayB_GetBigEndian(fieldData, p + 1, 2, e))
+        retYoffset = CInt(ArrayB_GetBigEndian(fieldData, p + 3, 2, e))
         Dim dStart As Integer = MODCA_BDAdataStart(fieldData, p, e, barcodeType)
         If dStart > e Then Return False
         retDataLen = e - dStart
@@ -672,7 +672,7 @@ Partial Class clsAFP
             Case 29 : Return p + 10
             Case 30
                 ' Macro PDF417 control block length (2 bytes) and the block precede the data.
-                Return p + 11 + CInt(ArrayB_GetBigEndianValue(d, p + 9, 2, False, e))
+                Return p + 11 + CInt(ArrayB_GetBigEndian(d, p + 9, 2, e))
             Case 32 : Return p + 14
             Case Else : Return p + 5
         End Select
@@ -692,7 +692,7 @@ Partial Class clsAFP
         Dim ctl As Integer = fieldData(p + 5)
         retIsEBCDIC = (ctl And &H80) <> 0
         retIgnoreEscapes = (ctl And &H40) <> 0
-        retSymbolSize = New Size(CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e)), CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e)))
+        retSymbolSize = New Size(CInt(ArrayB_GetBigEndian(fieldData, p + 6, 2, e)), CInt(ArrayB_GetBigEndian(fieldData, p + 8, 2, e)))
         retSequenceNum = fieldData(p + 10)
         retTotalSymbols = fieldData(p + 11)
         retFileIDhigh = fieldData(p + 12)

@@ -9,7 +9,7 @@ Partial Class clsAFP
     ''' not fit.</summary>
     Private Function MODCA_NextGroup(ByRef d() As Byte, ByRef pos As Integer, ByVal dEnd As Integer, ByRef retStart As Integer, ByRef retEnd As Integer) As Boolean
         If pos + 2 > dEnd Then Return False
-        Dim rgLen As Integer = CInt(ArrayB_GetBigEndianValue(d, pos, 2, False, dEnd))
+        Dim rgLen As Integer = CInt(ArrayB_GetBigEndian(d, pos, 2, dEnd))
         If rgLen < 2 OrElse pos + rgLen > dEnd Then Return False
         retStart = pos + 2
         retEnd = pos + rgLen
@@ -22,7 +22,7 @@ Partial Class clsAFP
     Private Function MODCA_GetLocalID(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer) As Integer
         Dim tp, tl As Integer
         If MODCA_FindTriplet(d, pos, dEnd, &H24, tp, tl) AndAlso tl >= 4 Then Return d(tp + 3)
-        If MODCA_FindTriplet(d, pos, dEnd, &H22, tp, tl) AndAlso tl >= 7 Then Return CInt(ArrayB_GetBigEndianValue(d, tp + 3, 4, False, dEnd))
+        If MODCA_FindTriplet(d, pos, dEnd, &H22, tp, tl) AndAlso tl >= 7 Then Return CInt(ArrayB_GetBigEndian(d, tp + 3, 4, dEnd))
         Return -1
     End Function
 
@@ -68,7 +68,7 @@ Partial Class clsAFP
             MODCA_GetFQN(fieldData, gs, ge, &H8E, cf)
             MODCA_GetFQN(fieldData, gs, ge, &H85, cp)
             MODCA_GetFQN(fieldData, gs, ge, &H86, cs)
-            If MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then pt = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
+            If MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then pt = ArrayB_GetBigEndian(fieldData, tp + 4, 2, ge) / 20
             AFP_SetMCFentry(id, cf, cp, cs, pt, retCodedFont, retCodePage, retCharSet, retPtSize, retCount, retMaxIndex)
         Loop
         AFP_SetMCFemptyNames(retCodedFont, retCodePage, retCharSet)
@@ -145,7 +145,7 @@ Partial Class clsAFP
             retOffsets(retCount) = MODCA_GetObjectOffset(fieldData, gs, ge, False)
             retIDs(retCount) = MODCA_GetLocalID(fieldData, gs, ge)
             retPtSizes(retCount) = -1
-            If MODCA_FindTriplet(fieldData, gs, ge, &H8B, tp, tl) AndAlso tl >= 6 Then retPtSizes(retCount) = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
+            If MODCA_FindTriplet(fieldData, gs, ge, &H8B, tp, tl) AndAlso tl >= 6 Then retPtSizes(retCount) = ArrayB_GetBigEndian(fieldData, tp + 4, 2, ge) / 20
             retCount += 1
         Loop
         Return p = e
@@ -167,9 +167,9 @@ Partial Class clsAFP
             Dim pt As Double = 0
             Dim hasFontDesc As Boolean = MODCA_FindTriplet(fieldData, gs, ge, &H8B, tp, tl) AndAlso tl >= 6
             If hasFontDesc Then
-                pt = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
+                pt = ArrayB_GetBigEndian(fieldData, tp + 4, 2, ge) / 20
             ElseIf MODCA_FindTriplet(fieldData, gs, ge, &H1F, tp, tl) AndAlso tl >= 6 Then
-                pt = ArrayB_GetBigEndianValue(fieldData, tp + 4, 2, False, ge) / 20
+                pt = ArrayB_GetBigEndian(fieldData, tp + 4, 2, ge) / 20
             End If
             MODCA_GetFQN(fieldData, gs, ge, &H85, cp)
             If Not MODCA_GetFQN(fieldData, gs, ge, &H86, cs) AndAlso hasFontDesc Then
@@ -386,8 +386,8 @@ Partial Class clsAFP
         retCharSet = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
         retCodePage = modDC.ArrayB_GetString(fieldData, p + 8, Math.Min(8, e - p - 8))
         If e - p < 25 Then Return False
-        retPtSize = CInt(ArrayB_GetBigEndianValue(fieldData, p + 16, 2, False, e) / 20)
-        retHScale = CInt(ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e))
+        retPtSize = CInt(ArrayB_GetBigEndian(fieldData, p + 16, 2, e) / 20)
+        retHScale = CInt(ArrayB_GetBigEndian(fieldData, p + 18, 2, e))
         retSection = fieldData(p + 24)
         Return True
     End Function
@@ -400,21 +400,21 @@ Partial Class clsAFP
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 22 Then Return False
         retTechnology = fieldData(p + 1)
-        retDpiX = MODCA_PerInch(fieldData(p + 4), ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
-        retDpiY = MODCA_PerInch(fieldData(p + 5), ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
-        retMaxW = CInt(ArrayB_GetBigEndianValue(fieldData, p + 10, 2, False, e))
-        retMaxH = CInt(ArrayB_GetBigEndianValue(fieldData, p + 12, 2, False, e))
+        retDpiX = MODCA_PerInch(fieldData(p + 4), ArrayB_GetBigEndian(fieldData, p + 6, 2, e))
+        retDpiY = MODCA_PerInch(fieldData(p + 5), ArrayB_GetBigEndian(fieldData, p + 8, 2, e))
+        retMaxW = CInt(ArrayB_GetBigEndian(fieldData, p + 10, 2, e))
+        retMaxH = CInt(ArrayB_GetBigEndian(fieldData, p + 12, 2, e))
         retFNOlen = fieldData(p + 14)
         retFNIlen = fieldData(p + 15)
         retPatAlign = fieldData(p + 16)
-        retPatternsSize = CInt(ArrayB_GetBigEndianValue(fieldData, p + 17, 3, False, e))
+        retPatternsSize = CInt(ArrayB_GetBigEndian(fieldData, p + 17, 3, e))
         retFNPlen = fieldData(p + 20)
         retFNMlen = fieldData(p + 21)
         If e - p >= 28 Then
-            retXfrDpi = MODCA_PerInch(fieldData(p + 22), ArrayB_GetBigEndianValue(fieldData, p + 24, 2, False, e))
-            retYfrDpi = MODCA_PerInch(fieldData(p + 23), ArrayB_GetBigEndianValue(fieldData, p + 26, 2, False, e))
+            retXfrDpi = MODCA_PerInch(fieldData(p + 22), ArrayB_GetBigEndian(fieldData, p + 24, 2, e))
+            retYfrDpi = MODCA_PerInch(fieldData(p + 23), ArrayB_GetBigEndian(fieldData, p + 26, 2, e))
         End If
-        If e - p >= 32 AndAlso retPatternsSize = 0 Then retPatternsSize = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, p + 28, 4, False, e), Integer.MaxValue))
+        If e - p >= 32 AndAlso retPatternsSize = 0 Then retPatternsSize = CInt(Math.Min(ArrayB_GetBigEndian(fieldData, p + 28, 4, e), Integer.MaxValue))
         If e - p >= 36 Then retFNNlen = fieldData(p + 35)
         Return True
     End Function
@@ -438,14 +438,14 @@ Partial Class clsAFP
         Dim e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         Dim q As Integer = AFPfield_GetDataStart(fieldData) + charIndex * 28
         If charIndex < 0 OrElse q + 28 > e Then Return False
-        retIncrement = CInt(ArrayB_GetBigEndianValue(fieldData, q + 8, 2, False, e))
-        retAscender = CInt(ArrayB_GetBigEndianValue(fieldData, q + 10, 2, True, e))
-        retDescender = CInt(ArrayB_GetBigEndianValue(fieldData, q + 12, 2, True, e))
-        retFNMindex = CInt(ArrayB_GetBigEndianValue(fieldData, q + 16, 2, False, e))
-        retAspace = CInt(ArrayB_GetBigEndianValue(fieldData, q + 18, 2, True, e))
-        retBspace = CInt(ArrayB_GetBigEndianValue(fieldData, q + 20, 2, False, e))
-        retCspace = CInt(ArrayB_GetBigEndianValue(fieldData, q + 22, 2, True, e))
-        retBLoffset = CInt(ArrayB_GetBigEndianValue(fieldData, q + 26, 2, True, e))
+        retIncrement = CInt(ArrayB_GetBigEndian(fieldData, q + 8, 2, e))
+        retAscender = CInt(ArrayB_GetBigEndian(fieldData, q + 10, 2, e, True))
+        retDescender = CInt(ArrayB_GetBigEndian(fieldData, q + 12, 2, e, True))
+        retFNMindex = CInt(ArrayB_GetBigEndian(fieldData, q + 16, 2, e))
+        retAspace = CInt(ArrayB_GetBigEndian(fieldData, q + 18, 2, e, True))
+        retBspace = CInt(ArrayB_GetBigEndian(fieldData, q + 20, 2, e))
+        retCspace = CInt(ArrayB_GetBigEndian(fieldData, q + 22, 2, e, True))
+        retBLoffset = CInt(ArrayB_GetBigEndian(fieldData, q + 26, 2, e, True))
         Return True
     End Function
 
@@ -458,10 +458,10 @@ Partial Class clsAFP
         If e - p < 66 Then Return False
         retWeightClass = fieldData(p + 32)
         retWidthClass = fieldData(p + 33)
-        retMaxSize = ArrayB_GetBigEndianValue(fieldData, p + 34, 2, False, e) / 10
-        retNominalSize = ArrayB_GetBigEndianValue(fieldData, p + 36, 2, False, e) / 10
-        retMinSize = ArrayB_GetBigEndianValue(fieldData, p + 38, 2, False, e) / 10
-        Dim flags As Long = ArrayB_GetBigEndianValue(fieldData, p + 64, 2, False, e)
+        retMaxSize = ArrayB_GetBigEndian(fieldData, p + 34, 2, e) / 10
+        retNominalSize = ArrayB_GetBigEndian(fieldData, p + 36, 2, e) / 10
+        retMinSize = ArrayB_GetBigEndian(fieldData, p + 38, 2, e) / 10
+        Dim flags As Long = ArrayB_GetBigEndian(fieldData, p + 64, 2, e)
         retItalic = (flags And &H8000) <> 0
         retUnderscored = (flags And &H4000) <> 0
         retHollow = (flags And &H1000) <> 0
@@ -477,9 +477,9 @@ Partial Class clsAFP
         Dim q As Integer = AFPfield_GetDataStart(fieldData) + entryIndex * 8
         retWidth = -1 : retHeight = -1 : retOffset = -1
         If entryIndex < 0 OrElse q + 8 > e Then Return False
-        retWidth = CInt(ArrayB_GetBigEndianValue(fieldData, q, 2, False, e)) + 1
-        retHeight = CInt(ArrayB_GetBigEndianValue(fieldData, q + 2, 2, False, e)) + 1
-        retOffset = ArrayB_GetBigEndianValue(fieldData, q + 4, 4, False, e)
+        retWidth = CInt(ArrayB_GetBigEndian(fieldData, q, 2, e)) + 1
+        retHeight = CInt(ArrayB_GetBigEndian(fieldData, q + 2, 2, e)) + 1
+        retOffset = ArrayB_GetBigEndian(fieldData, q + 4, 4, e)
         Return True
     End Function
 
@@ -490,15 +490,15 @@ Partial Class clsAFP
     Public Function AFP_GetFNOinfo_Bytes(ByRef fieldData() As Byte, ByRef retCharRotation As Integer, ByRef retSpaceCharInc As Integer, ByRef retFNIindex As Integer, ByRef retUniformCharInc As Integer, ByRef retNominalCharInc As Integer, ByRef retUniformBLoffset As Integer, ByRef retUniformAspace As Integer, ByRef retEmSpaceInc As Integer, ByRef retFigureSpaceInc As Integer) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 26 Then Return False
-        retCharRotation = MODCA_Rot(ArrayB_GetBigEndianValue(fieldData, p + 2, 2, False, e))
-        retUniformBLoffset = CInt(ArrayB_GetBigEndianValue(fieldData, p + 4, 2, True, e))
-        retUniformCharInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, False, e))
-        retSpaceCharInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, False, e))
+        retCharRotation = MODCA_Rot(ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
+        retUniformBLoffset = CInt(ArrayB_GetBigEndian(fieldData, p + 4, 2, e, True))
+        retUniformCharInc = CInt(ArrayB_GetBigEndian(fieldData, p + 6, 2, e))
+        retSpaceCharInc = CInt(ArrayB_GetBigEndian(fieldData, p + 8, 2, e))
         retFNIindex = fieldData(p + 12) >> 5
-        retEmSpaceInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 14, 2, False, e))
-        retFigureSpaceInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 18, 2, False, e))
-        retNominalCharInc = CInt(ArrayB_GetBigEndianValue(fieldData, p + 20, 2, False, e))
-        retUniformAspace = CInt(ArrayB_GetBigEndianValue(fieldData, p + 24, 2, True, e))
+        retEmSpaceInc = CInt(ArrayB_GetBigEndian(fieldData, p + 14, 2, e))
+        retFigureSpaceInc = CInt(ArrayB_GetBigEndian(fieldData, p + 18, 2, e))
+        retNominalCharInc = CInt(ArrayB_GetBigEndian(fieldData, p + 20, 2, e))
+        retUniformAspace = CInt(ArrayB_GetBigEndian(fieldData, p + 24, 2, e, True))
         Return True
     End Function
 
@@ -507,10 +507,10 @@ Partial Class clsAFP
     Public Function AFP_GetFNPinfo_Bytes(ByRef fieldData() As Byte, ByRef retMaxAscender As Integer, ByRef retMaxDescender As Integer, ByRef retULposition As Integer, ByRef retULwidth As Double) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, -1)
         If e - p < 22 Then Return False
-        retMaxAscender = CInt(ArrayB_GetBigEndianValue(fieldData, p + 6, 2, True, e))
-        retMaxDescender = CInt(ArrayB_GetBigEndianValue(fieldData, p + 8, 2, True, e))
-        retULwidth = ArrayB_GetBigEndianValue(fieldData, p + 17, 2, False, e) + fieldData(p + 19) / 256
-        retULposition = CInt(ArrayB_GetBigEndianValue(fieldData, p + 20, 2, True, e))
+        retMaxAscender = CInt(ArrayB_GetBigEndian(fieldData, p + 6, 2, e, True))
+        retMaxDescender = CInt(ArrayB_GetBigEndian(fieldData, p + 8, 2, e, True))
+        retULwidth = ArrayB_GetBigEndian(fieldData, p + 17, 2, e) + fieldData(p + 19) / 256
+        retULposition = CInt(ArrayB_GetBigEndian(fieldData, p + 20, 2, e, True))
         Return True
     End Function
 
@@ -535,12 +535,12 @@ Partial Class clsAFP
     Public Function AFP_GetCPDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retNumCodePoints As Integer, ByRef retCodePointLen As Integer, ByRef retGCGIDlen As Integer, ByRef retCodePageID As UInteger) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 42 Then Return False
-        retGCGIDlen = CInt(ArrayB_GetBigEndianValue(fieldData, p + 32, 2, False, e))
-        retNumCodePoints = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, p + 34, 4, False, e), Integer.MaxValue))
-        retCodePageID = CUInt(ArrayB_GetBigEndianValue(fieldData, p + 40, 2, False, e))
+        retGCGIDlen = CInt(ArrayB_GetBigEndian(fieldData, p + 32, 2, e))
+        retNumCodePoints = CInt(Math.Min(ArrayB_GetBigEndian(fieldData, p + 34, 4, e), Integer.MaxValue))
+        retCodePageID = CUInt(ArrayB_GetBigEndian(fieldData, p + 40, 2, e))
         retCodePointLen = If(retNumCodePoints > 256, 2, 1)
         If e - p >= 44 Then
-            Dim scheme As Long = ArrayB_GetBigEndianValue(fieldData, p + 42, 2, False, e)
+            Dim scheme As Long = ArrayB_GetBigEndian(fieldData, p + 42, 2, e)
             If (scheme And &HF00) = &H200 Then retCodePointLen = 2
         End If
         Return True
@@ -563,7 +563,7 @@ Partial Class clsAFP
             ReDim Preserve retGCGIDs(retCount), retCodePoints(retCount), retFlags(retCount)
             retGCGIDs(retCount) = modDC.ArrayB_GetString(fieldData, p, Math.Min(8, e - p))
             retFlags(retCount) = fieldData(p + 8)
-            retCodePoints(retCount) = CInt(ArrayB_GetBigEndianValue(fieldData, p + 9, codePointLen, False, e))
+            retCodePoints(retCount) = CInt(ArrayB_GetBigEndian(fieldData, p + 9, codePointLen, e))
             retCount += 1
             p += rg
         Loop

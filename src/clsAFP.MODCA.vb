@@ -12,9 +12,9 @@ Partial Class clsAFP
     ''' <summary>A 3-byte offset: signed, except X'FFFFFF' (not given) which is kept as
     ''' 16777215.</summary>
     Private Function MODCA_Offset3(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer) As Integer
-        Dim v As Long = ArrayB_GetBigEndianValue(d, pos, 3, False, dEnd)
+        Dim v As Long = ArrayB_GetBigEndian(d, pos, 3, dEnd)
         If v = &HFFFFFF Then Return CInt(v)
-        Return CInt(ArrayB_GetBigEndianValue(d, pos, 3, True, dEnd))
+        Return CInt(ArrayB_GetBigEndian(d, pos, 3, dEnd, True))
     End Function
 
     ''' <summary>A fixed-length name of the field, or "" when it is all blanks (X'40'), nulls or
@@ -176,19 +176,19 @@ Partial Class clsAFP
                 For i As Integer = 0 To n - 1
                     Dim nb As Integer = Math.Max(1, (d(tp + 8 + i) + 7) \ 8)
                     If retColorSpace = 8 AndAlso i > 0 Then
-                        retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, nb, True, tEnd)))
+                        retComponents.Add(CInt(ArrayB_GetBigEndian(d, v, nb, tEnd, True)))
                     Else
-                        retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, nb, False, tEnd)))
+                        retComponents.Add(CInt(ArrayB_GetBigEndian(d, v, nb, tEnd)))
                     End If
                     v += nb
                 Next
             Case 6
-                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, 2, False, tEnd)))
-                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v + 2, 1, False, tEnd)))
-                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v + 3, 1, False, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndian(d, v, 2, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndian(d, v + 2, 1, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndian(d, v + 3, 1, tEnd)))
             Case &H40
-                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v, 1, False, tEnd)))
-                retComponents.Add(CInt(ArrayB_GetBigEndianValue(d, v + 1, 1, False, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndian(d, v, 1, tEnd)))
+                retComponents.Add(CInt(ArrayB_GetBigEndian(d, v + 1, 1, tEnd)))
         End Select
         Do While retComponents.Count < 4
             retComponents.Add(0)
@@ -200,8 +200,8 @@ Partial Class clsAFP
     Private Function MODCA_GetMeasurementUnits(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer) As Boolean
         Dim tp, tl As Integer
         If Not MODCA_FindTriplet(d, pos, dEnd, &H4B, tp, tl) OrElse tl < 8 Then Return False
-        retDpiX = MODCA_PerInch(d(tp + 2), ArrayB_GetBigEndianValue(d, tp + 4, 2, False, dEnd))
-        retDpiY = MODCA_PerInch(d(tp + 3), ArrayB_GetBigEndianValue(d, tp + 6, 2, False, dEnd))
+        retDpiX = MODCA_PerInch(d(tp + 2), ArrayB_GetBigEndian(d, tp + 4, 2, dEnd))
+        retDpiY = MODCA_PerInch(d(tp + 3), ArrayB_GetBigEndian(d, tp + 6, 2, dEnd))
         Return True
     End Function
 
@@ -209,8 +209,8 @@ Partial Class clsAFP
     Private Function MODCA_GetAreaSize(ByRef d() As Byte, ByVal pos As Integer, ByVal dEnd As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer) As Boolean
         Dim tp, tl As Integer
         If Not MODCA_FindTriplet(d, pos, dEnd, &H4C, tp, tl) OrElse tl < 9 Then Return False
-        retWidth = CInt(ArrayB_GetBigEndianValue(d, tp + 3, 3, False, dEnd))
-        retHeight = CInt(ArrayB_GetBigEndianValue(d, tp + 6, 3, False, dEnd))
+        retWidth = CInt(ArrayB_GetBigEndian(d, tp + 3, 3, dEnd))
+        retHeight = CInt(ArrayB_GetBigEndian(d, tp + 6, 3, dEnd))
         Return True
     End Function
 
@@ -221,13 +221,13 @@ Partial Class clsAFP
         retPaginated = False
         If MODCA_FindTriplet(d, pos, dEnd, &H5A, tp, tl) AndAlso tl >= 8 Then
             retPaginated = True
-            Dim v As Long = ArrayB_GetBigEndianValue(d, tp + 4, 4, False, dEnd)
-            If tl >= 12 Then v += ArrayB_GetBigEndianValue(d, tp + 8, 4, False, dEnd) << 32
+            Dim v As Long = ArrayB_GetBigEndian(d, tp + 4, 4, dEnd)
+            If tl >= 12 Then v += ArrayB_GetBigEndian(d, tp + 8, 4, dEnd) << 32
             Return v
         End If
         If MODCA_FindTriplet(d, pos, dEnd, &H2D, tp, tl) AndAlso tl >= 6 Then
-            Dim v As Long = ArrayB_GetBigEndianValue(d, tp + 2, 4, False, dEnd)
-            If tl >= 10 Then v += ArrayB_GetBigEndianValue(d, tp + 6, 4, False, dEnd) << 32
+            Dim v As Long = ArrayB_GetBigEndian(d, tp + 2, 4, dEnd)
+            If tl >= 10 Then v += ArrayB_GetBigEndian(d, tp + 6, 4, dEnd) << 32
             Return v
         End If
         Return -1
@@ -335,7 +335,7 @@ Partial Class clsAFP
         retMMpageNum = 0
         retPGPrepeatGroup = 0
         MODCA_GetFQN(fieldData, t, e, &H8D, retMediumMap)
-        If MODCA_FindTriplet(fieldData, t, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e))
+        If MODCA_FindTriplet(fieldData, t, e, &H56, tp, tl) AndAlso tl >= 6 Then retMMpageNum = CInt(ArrayB_GetBigEndian(fieldData, tp + 2, 4, e))
         If MODCA_FindTriplet(fieldData, t, e, &H81, tp, tl) AndAlso tl >= 3 Then retPGPrepeatGroup = fieldData(tp + 2)
     End Function
 
@@ -357,7 +357,7 @@ Partial Class clsAFP
         MODCA_NamedField(fieldData, fieldLength, "", t, e)
         retByteCount = 0
         retTypeOID = ""
-        If MODCA_FindTriplet(fieldData, t, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(ArrayB_GetBigEndianValue(fieldData, tp + 2, 4, False, e), Integer.MaxValue))
+        If MODCA_FindTriplet(fieldData, t, e, &H57, tp, tl) AndAlso tl >= 6 Then retByteCount = CInt(Math.Min(ArrayB_GetBigEndian(fieldData, tp + 2, 4, e), Integer.MaxValue))
         If MODCA_FindTriplet(fieldData, t, e, &H10, tp, tl) AndAlso tl >= 10 Then
             ' RegObjId: 16 bytes holding the DER-coded OID (X'06', length, value) padded with zeros.
             Dim oidPos As Integer = tp + 8

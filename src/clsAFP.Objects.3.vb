@@ -109,7 +109,7 @@ Partial Class clsAFP
         Dim points As New List(Of Integer)
         Dim cpiBytes() As Byte = cpi.ToArray
         For p As Integer = 0 To cpiBytes.Length - groupLen Step groupLen
-            Dim codePoint As Integer = CInt(ArrayB_GetBigEndianValue(cpiBytes, p + 9, retBytesPerCodePoint, False))
+            Dim codePoint As Integer = CInt(ArrayB_GetBigEndian(cpiBytes, p + 9, retBytesPerCodePoint))
             If retIsDBCS And dbcsSection <> 0 And (codePoint >> 8) <> dbcsSection Then Continue For
             names.Add(modDC.ArrayB_GetString(cpiBytes, p, 8))
             points.Add(codePoint)
@@ -219,10 +219,10 @@ Partial Class clsAFP
             retTechnology = fnc(1)
             retXunitBase = fnc(4)
             retYunitBase = fnc(5)
-            retDPIx = MODCA_PerInch(fnc(4), ArrayB_GetBigEndianValue(fnc, 6, 2, False))
-            retDPIy = MODCA_PerInch(fnc(5), ArrayB_GetBigEndianValue(fnc, 8, 2, False))
-            retMaxBoxW = CInt(ArrayB_GetBigEndianValue(fnc, 10, 2, False))
-            retMaxBoxH = CInt(ArrayB_GetBigEndianValue(fnc, 12, 2, False))
+            retDPIx = MODCA_PerInch(fnc(4), ArrayB_GetBigEndian(fnc, 6, 2))
+            retDPIy = MODCA_PerInch(fnc(5), ArrayB_GetBigEndian(fnc, 8, 2))
+            retMaxBoxW = CInt(ArrayB_GetBigEndian(fnc, 10, 2))
+            retMaxBoxH = CInt(ArrayB_GetBigEndian(fnc, 12, 2))
             If fnc(15) >= 28 Then fniLen = fnc(15)
             If fnc(21) >= 8 Then retNumPatterns = theFont.FNM.Count \ fnc(21) Else retNumPatterns = theFont.FNM.Count \ 8
         End If
@@ -230,19 +230,19 @@ Partial Class clsAFP
         Dim fnd() As Byte = theFont.FND
         If fnd.Length >= 38 Then
             retTypeFaceName = modDC.ArrayB_GetString(fnd, 0, 32)
-            retNomVSize = ArrayB_GetBigEndianValue(fnd, 36, 2, False)
+            retNomVSize = ArrayB_GetBigEndian(fnd, 36, 2)
         End If
         If fnd.Length >= 80 Then
-            retGCSGID = CInt(ArrayB_GetBigEndianValue(fnd, 76, 2, False))
-            retFGID = CInt(ArrayB_GetBigEndianValue(fnd, 78, 2, False))
+            retGCSGID = CInt(ArrayB_GetBigEndian(fnd, 76, 2))
+            retFGID = CInt(ArrayB_GetBigEndian(fnd, 78, 2))
         End If
 
         Dim fnp() As Byte = theFont.FNP
         If fnp.Length >= 22 Then
-            retMaxAscender = ArrayB_GetBigEndianValue(fnp, 6, 2, True)
-            retMaxDescender = ArrayB_GetBigEndianValue(fnp, 8, 2, True)
-            retULwidth = ArrayB_GetBigEndianValue(fnp, 17, 2, False) + fnp(19) / 256.0
-            retULpos = ArrayB_GetBigEndianValue(fnp, 20, 2, True)
+            retMaxAscender = ArrayB_GetBigEndian(fnp, 6, 2, , True)
+            retMaxDescender = ArrayB_GetBigEndian(fnp, 8, 2, , True)
+            retULwidth = ArrayB_GetBigEndian(fnp, 17, 2) + fnp(19) / 256.0
+            retULpos = ArrayB_GetBigEndian(fnp, 20, 2, , True)
         End If
 
         ' The first FNO entry (character rotation 0): flags X'10' uniform baseline offset, X'08'
@@ -251,9 +251,9 @@ Partial Class clsAFP
         retUniformCharInc = 0
         retUniformBLoffset = 0
         If fno.Length >= 26 Then
-            retSpaceCharInc = CInt(ArrayB_GetBigEndianValue(fno, 8, 2, False))
-            If (fno(12) And &H8) <> 0 Then retUniformCharInc = CInt(ArrayB_GetBigEndianValue(fno, 20, 2, False))
-            If (fno(12) And &H10) <> 0 Then retUniformBLoffset = ArrayB_GetBigEndianValue(fno, 4, 2, True)
+            retSpaceCharInc = CInt(ArrayB_GetBigEndian(fno, 8, 2))
+            If (fno(12) And &H8) <> 0 Then retUniformCharInc = CInt(ArrayB_GetBigEndian(fno, 20, 2))
+            If (fno(12) And &H10) <> 0 Then retUniformBLoffset = ArrayB_GetBigEndian(fno, 4, 2, , True)
         End If
 
         Dim fni() As Byte = theFont.FNI
@@ -304,21 +304,21 @@ Partial Class clsAFP
             If onlyCharName <> "" AndAlso charName <> onlyCharName Then Continue For
             Dim n As Integer = retCount
             retCharNames(n) = charName
-            retIncrements(n) = CInt(ArrayB_GetBigEndianValue(fni, p + 8, 2, False))
-            retAscenders(n) = ArrayB_GetBigEndianValue(fni, p + 10, 2, True)
-            retDescenders(n) = ArrayB_GetBigEndianValue(fni, p + 12, 2, True)
-            retAspaces(n) = ArrayB_GetBigEndianValue(fni, p + 18, 2, True)
-            retBspaces(n) = CInt(ArrayB_GetBigEndianValue(fni, p + 20, 2, False))
-            retCspaces(n) = ArrayB_GetBigEndianValue(fni, p + 22, 2, True)
-            retBLoffsets(n) = ArrayB_GetBigEndianValue(fni, p + 26, 2, True)
-            Dim fnmIdx As Integer = CInt(ArrayB_GetBigEndianValue(fni, p + 16, 2, False))
+            retIncrements(n) = CInt(ArrayB_GetBigEndian(fni, p + 8, 2))
+            retAscenders(n) = ArrayB_GetBigEndian(fni, p + 10, 2, , True)
+            retDescenders(n) = ArrayB_GetBigEndian(fni, p + 12, 2, , True)
+            retAspaces(n) = ArrayB_GetBigEndian(fni, p + 18, 2, , True)
+            retBspaces(n) = CInt(ArrayB_GetBigEndian(fni, p + 20, 2))
+            retCspaces(n) = ArrayB_GetBigEndian(fni, p + 22, 2, , True)
+            retBLoffsets(n) = ArrayB_GetBigEndian(fni, p + 26, 2, , True)
+            Dim fnmIdx As Integer = CInt(ArrayB_GetBigEndian(fni, p + 16, 2))
             retOffsets(n) = -1
             If numPatterns = 0 Then
                 If theFont.FNGstarts.Count > 0 Then retOffsets(n) = theFont.FNGstarts(0)
             ElseIf fnmIdx < numPatterns Then
-                retNumCols(n) = CInt(ArrayB_GetBigEndianValue(fnm, fnmIdx * fnmLen, 2, False)) + 1
-                retNumRows(n) = CInt(ArrayB_GetBigEndianValue(fnm, fnmIdx * fnmLen + 2, 2, False)) + 1
-                retOffsets(n) = AFPobj_FNGfileOffset(theFont, ArrayB_GetBigEndianValue(fnm, fnmIdx * fnmLen + 4, 4, False))
+                retNumCols(n) = CInt(ArrayB_GetBigEndian(fnm, fnmIdx * fnmLen, 2)) + 1
+                retNumRows(n) = CInt(ArrayB_GetBigEndian(fnm, fnmIdx * fnmLen + 2, 2)) + 1
+                retOffsets(n) = AFPobj_FNGfileOffset(theFont, ArrayB_GetBigEndian(fnm, fnmIdx * fnmLen + 4, 4))
             End If
             retCount = retCount + 1
         Next

@@ -82,7 +82,7 @@ Partial Class clsAFP
             If d(pos) = &HFE Then
                 If pos + 3 >= d.Length Then Exit Do
                 code = &HFE00 Or d(pos + 1)
-                ln = CInt(ArrayB_GetBigEndianValue(d, pos + 2, 2, False))
+                ln = CInt(ArrayB_GetBigEndian(d, pos + 2, 2))
                 s = pos + 4
             Else
                 code = d(pos)
@@ -94,10 +94,10 @@ Partial Class clsAFP
             Select Case code
                 Case &H94 'Image Size
                     If ln >= 9 Then
-                        curr.HRes = AFPobj_IocaPerInch(d(s), CInt(ArrayB_GetBigEndianValue(d, s + 1, 2, False)))
-                        curr.VRes = AFPobj_IocaPerInch(d(s), CInt(ArrayB_GetBigEndianValue(d, s + 3, 2, False)))
-                        curr.HSize = CInt(ArrayB_GetBigEndianValue(d, s + 5, 2, False))
-                        curr.VSize = CInt(ArrayB_GetBigEndianValue(d, s + 7, 2, False))
+                        curr.HRes = AFPobj_IocaPerInch(d(s), CInt(ArrayB_GetBigEndian(d, s + 1, 2)))
+                        curr.VRes = AFPobj_IocaPerInch(d(s), CInt(ArrayB_GetBigEndian(d, s + 3, 2)))
+                        curr.HSize = CInt(ArrayB_GetBigEndian(d, s + 5, 2))
+                        curr.VSize = CInt(ArrayB_GetBigEndian(d, s + 7, 2))
                     End If
                 Case &H95 'Image Encoding
                     If ln >= 1 Then curr.Compression = d(s)
@@ -127,9 +127,9 @@ Partial Class clsAFP
                 Case &H8D, &H8F 'End Tile, End Transparency Mask
                     If curr.Parent IsNot Nothing Then curr = curr.Parent
                 Case &HB5 'Tile Position
-                    If ln >= 8 Then curr.TileX = CInt(ArrayB_GetBigEndianValue(d, s, 4, False)) : curr.TileY = CInt(ArrayB_GetBigEndianValue(d, s + 4, 4, False))
+                    If ln >= 8 Then curr.TileX = CInt(ArrayB_GetBigEndian(d, s, 4)) : curr.TileY = CInt(ArrayB_GetBigEndian(d, s + 4, 4))
                 Case &HB6 'Tile Size
-                    If ln >= 8 Then curr.TileW = CInt(ArrayB_GetBigEndianValue(d, s, 4, False)) : curr.TileH = CInt(ArrayB_GetBigEndianValue(d, s + 4, 4, False))
+                    If ln >= 8 Then curr.TileW = CInt(ArrayB_GetBigEndian(d, s, 4)) : curr.TileH = CInt(ArrayB_GetBigEndian(d, s + 4, 4))
                 Case &HFE92 'Image Data
                     Dim seg(ln - 1) As Byte
                     Array.Copy(d, s, seg, 0, ln)

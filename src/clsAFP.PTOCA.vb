@@ -47,14 +47,14 @@ Partial Class clsAFP
         Dim compIdx As Integer
         Dim valueOffset As Integer = 10
         ReDim retValues(3)
-        retColorSpace = CByte(ArrayB_GetBigEndianValue(dataBytes, paramPos + 1, 1, False, paramPos + paramCount))
+        retColorSpace = CByte(ArrayB_GetBigEndian(dataBytes, paramPos + 1, 1, paramPos + paramCount))
         For compIdx = 0 To 3
-            compSizes(compIdx) = ArrayB_GetBigEndianValue(dataBytes, paramPos + 6 + compIdx, 1, False, paramPos + paramCount)
+            compSizes(compIdx) = ArrayB_GetBigEndian(dataBytes, paramPos + 6 + compIdx, 1, paramPos + paramCount)
             Dim compBytes As Integer = (compSizes(compIdx) + 7) \ 8
             If retColorSpace = &H6 Then compBytes = compSizes(compIdx) ' highlight: sizes in bytes
             If compBytes > 4 Then compBytes = 4
             If compBytes > 0 Then
-                retValues(compIdx) = ArrayB_GetBigEndianValue(dataBytes, paramPos + valueOffset, compBytes, False, paramPos + paramCount)
+                retValues(compIdx) = ArrayB_GetBigEndian(dataBytes, paramPos + valueOffset, compBytes, paramPos + paramCount)
                 valueOffset = valueOffset + compBytes
             End If
         Next compIdx
@@ -152,49 +152,49 @@ Partial Class clsAFP
     Public Sub PTOCA_GetAMIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDisplacement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retDisplacement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retDisplacement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Absolute Move Baseline (AMB, X'D2'): the new baseline coordinate.</summary>
     Public Sub PTOCA_GetAMBinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDisplacement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retDisplacement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retDisplacement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Relative Move Inline (RMI, X'C8'): the signed inline increment.</summary>
     Public Sub PTOCA_GetRMIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retIncrement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Relative Move Baseline (RMB, X'D4'): the signed baseline increment.</summary>
     Public Sub PTOCA_GetRMBinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retIncrement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Set Inline Margin (SIM, X'C0'): the inline margin.</summary>
     Public Sub PTOCA_GetSIMinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retMargin As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retMargin = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retMargin = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Set Baseline Increment (SBI, X'D0'): the distance between baselines.</summary>
     Public Sub PTOCA_GetSBIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
+        retIncrement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Set Variable Space Character Increment (SVI, X'C4'): the space character increment (X'FFFF': the font's own).</summary>
     Public Sub PTOCA_GetSVIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount, &HFFFF)
+        retIncrement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, False, &HFFFF)
     End Sub
 
     ''' <summary>
@@ -204,8 +204,8 @@ Partial Class clsAFP
     Public Sub PTOCA_GetSIAinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retAdjustment As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retAdjustment = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount)
-        If ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 1, False, paramPos + paramCount) = 1 Then retAdjustment = -retAdjustment
+        retAdjustment = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount)
+        If ArrayB_GetBigEndian(ptxData, paramPos + 2, 1, paramPos + paramCount) = 1 Then retAdjustment = -retAdjustment
     End Sub
 
     ''' <summary>
@@ -215,8 +215,8 @@ Partial Class clsAFP
     Public Sub PTOCA_GetSTOinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retILorientation As Integer, ByRef retBLorientation As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retILorientation = (ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount) >> 7) Mod 360
-        retBLorientation = (ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, False, paramPos + paramCount, &H2D00) >> 7) Mod 360
+        retILorientation = (ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount) >> 7) Mod 360
+        retBLorientation = (ArrayB_GetBigEndian(ptxData, paramPos + 2, 2, paramPos + paramCount, False, &H2D00) >> 7) Mod 360
     End Sub
 
     ''' <summary>
@@ -227,8 +227,8 @@ Partial Class clsAFP
     Public Sub PTOCA_GetTBMinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDelta As Integer, ByRef retIsMove As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        Dim moveDirection As Integer = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
-        Dim moveIncrement As Integer = ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, False, paramPos + paramCount)
+        Dim moveDirection As Integer = ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount)
+        Dim moveIncrement As Integer = ArrayB_GetBigEndian(ptxData, paramPos + 2, 2, paramPos + paramCount)
         Select Case moveDirection
             Case 1
                 retDelta = moveIncrement
@@ -253,16 +253,16 @@ Partial Class clsAFP
     Public Sub PTOCA_GetDBRinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retLength As Integer, ByRef retWidth As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retLength = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
-        retWidth = ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, True, paramPos + paramCount)
+        retLength = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
+        retWidth = ArrayB_GetBigEndian(ptxData, paramPos + 2, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Draw Inline Rule (DIR, X'E4'): RLENGTH (signed) and the integer part of RWIDTH.</summary>
     Public Sub PTOCA_GetDIRinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retLength As Integer, ByRef retWidth As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retLength = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, True, paramPos + paramCount)
-        retWidth = ArrayB_GetBigEndianValue(ptxData, paramPos + 2, 2, True, paramPos + paramCount)
+        retLength = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
+        retWidth = ArrayB_GetBigEndian(ptxData, paramPos + 2, 2, paramPos + paramCount, True)
     End Sub
 
     ''' <summary>Transparent Data (TRN, X'DA'): the code points and their number.</summary>
@@ -280,7 +280,7 @@ Partial Class clsAFP
     Public Sub PTOCA_GetRPSinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retTextBytes() As Byte, ByRef retTextLength As Integer, ByRef retRepeatLength As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retRepeatLength = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount)
+        retRepeatLength = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount)
         retTextLength = Math.Max(0, paramCount - 2)
         retTextBytes = PTOCAdec_CopyBytes(ptxData, paramPos + 2, retTextLength)
     End Sub
@@ -296,21 +296,21 @@ Partial Class clsAFP
     Public Sub PTOCA_GetSCFLinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retFontLID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retFontLID = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
+        retFontLID = ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>Begin Suppression (BSU, X'F2'): the suppression identifier.</summary>
     Public Sub PTOCA_GetBSUinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retSuppressionLID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retSuppressionLID = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
+        retSuppressionLID = ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>End Suppression (ESU, X'F4'): the suppression identifier.</summary>
     Public Sub PTOCA_GetESUinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retSuppressionLID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retSuppressionLID = ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount)
+        retSuppressionLID = ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount)
     End Sub
 
     ''' <summary>
@@ -321,8 +321,8 @@ Partial Class clsAFP
                                       ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        PTOCAdec_Bypass(ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
-        retCharValue = ArrayB_GetBigEndianValue(ptxData, paramPos + 1, 2, False, paramPos + paramCount)
+        PTOCAdec_Bypass(ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
+        retCharValue = ArrayB_GetBigEndian(ptxData, paramPos + 1, 2, paramPos + paramCount)
     End Sub
 
     ''' <summary>Underscore (USC, X'76'): BYPSIDEN, as for the overstrike.</summary>
@@ -330,7 +330,7 @@ Partial Class clsAFP
                                       ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        PTOCAdec_Bypass(ArrayB_GetBigEndianValue(ptxData, paramPos, 1, False, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
+        PTOCAdec_Bypass(ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
     End Sub
 
     Private Sub PTOCAdec_Bypass(ByVal bypassFlags As Integer, ByRef retEnabled As Boolean, ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
@@ -350,7 +350,7 @@ Partial Class clsAFP
     Public Sub PTOCA_GetSTCinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retRed As Integer, ByRef retGreen As Integer, ByRef retBlue As Integer, ByRef retColorName As String)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        Dim colorCode As Integer = ArrayB_GetBigEndianValue(ptxData, paramPos, 2, False, paramPos + paramCount, &HFFFF)
+        Dim colorCode As Integer = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, False, &HFFFF)
         Dim rgbValue As Integer = AFP_ColorCode2ColorRGB(colorCode, 0, 0, 0)
         retRed = rgbValue And &HFF
         retGreen = (rgbValue >> 8) And &HFF

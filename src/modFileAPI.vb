@@ -69,7 +69,7 @@ Partial Module modFileAPI
         End Try
     End Function
 
-    Public Function ArrayB_GetBigEndianValue(ByRef byteArray() As Byte, ByVal startPos As Integer, ByVal numBytes As Integer, ByVal isSigned As Boolean, Optional ByVal endPos As Integer = Integer.MaxValue, Optional ByVal defaultValue As Long = 0) As Long
+    Public Function ArrayB_GetBigEndian(ByRef byteArray() As Byte, ByVal startPos As Integer, ByVal numBytes As Integer, Optional ByVal endPos As Integer = Integer.MaxValue, Optional ByVal isSigned As Boolean = False, Optional ByVal defaultValue As Long = 0) As Long
         'The big-endian number in numBytes bytes at startPos, two's complement when isSigned.
         'defaultValue when the bytes do not all lie before endPos and the end of byteArray.
         Dim theValue As Long = 0

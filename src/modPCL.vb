@@ -717,21 +717,21 @@ Module modPCL
                                               ByRef deltaX As Double, ByRef bitmapData() As Byte)
         Dim charBytes() As Byte = PCL_Encoding.GetBytes(theCharData)
         Dim dataStart As Integer = 2
-        formatValue = ArrayB_GetBigEndianValue(charBytes, 0, 1, False)
-        continuation = ArrayB_GetBigEndianValue(charBytes, 1, 1, False)
+        formatValue = ArrayB_GetBigEndian(charBytes, 0, 1)
+        continuation = ArrayB_GetBigEndian(charBytes, 1, 1)
         descriptorSize = 0 : classValue = 0 : orientation = 0
         xOffset = 0 : yOffset = 0 : cellWidth = 0 : cellHeight = 0 : deltaX = 0
         If continuation = 0 Then
-            descriptorSize = ArrayB_GetBigEndianValue(charBytes, 2, 1, False)
-            classValue = ArrayB_GetBigEndianValue(charBytes, 3, 1, False)
-            orientation = ArrayB_GetBigEndianValue(charBytes, 4, 1, False)
+            descriptorSize = ArrayB_GetBigEndian(charBytes, 2, 1)
+            classValue = ArrayB_GetBigEndian(charBytes, 3, 1)
+            orientation = ArrayB_GetBigEndian(charBytes, 4, 1)
             If descriptorSize >= 14 Then
-                xOffset = ArrayB_GetBigEndianValue(charBytes, 6, 2, True)
-                yOffset = ArrayB_GetBigEndianValue(charBytes, 8, 2, True)
-                cellWidth = ArrayB_GetBigEndianValue(charBytes, 10, 2, False)
-                cellHeight = ArrayB_GetBigEndianValue(charBytes, 12, 2, False)
+                xOffset = ArrayB_GetBigEndian(charBytes, 6, 2, , True)
+                yOffset = ArrayB_GetBigEndian(charBytes, 8, 2, , True)
+                cellWidth = ArrayB_GetBigEndian(charBytes, 10, 2)
+                cellHeight = ArrayB_GetBigEndian(charBytes, 12, 2)
                 ' Delta X is in quarter dots.
-                deltaX = ArrayB_GetBigEndianValue(charBytes, 14, 2, True) / 4
+                deltaX = ArrayB_GetBigEndian(charBytes, 14, 2, , True) / 4
             End If
             dataStart = 2 + descriptorSize
         End If
@@ -756,32 +756,32 @@ Module modPCL
                                               ByRef firstCode As Integer, ByRef lastCode As Integer, ByRef capHeight As Integer,
                                               ByRef fontName As String, ByRef scaleFactor As Integer)
         Dim hdr() As Byte = PCL_Encoding.GetBytes(theHeaderData)
-        descriptorFormat = ArrayB_GetBigEndianValue(hdr, 2, 1, False)
-        fontType = ArrayB_GetBigEndianValue(hdr, 3, 1, False)
-        style = ArrayB_GetBigEndianValue(hdr, 4, 1, False) * 256 + ArrayB_GetBigEndianValue(hdr, 23, 1, False)
-        baseLine = ArrayB_GetBigEndianValue(hdr, 6, 2, False)
-        cellWidth = ArrayB_GetBigEndianValue(hdr, 8, 2, False)
-        cellHeight = ArrayB_GetBigEndianValue(hdr, 10, 2, False)
-        orientation = ArrayB_GetBigEndianValue(hdr, 12, 1, False)
-        spacing = ArrayB_GetBigEndianValue(hdr, 13, 1, False)
-        symbolSet = ArrayB_GetBigEndianValue(hdr, 14, 2, False)
-        pitch = (ArrayB_GetBigEndianValue(hdr, 16, 2, False) + ArrayB_GetBigEndianValue(hdr, 40, 1, False) / 256) / 4
-        fontHeight = ArrayB_GetBigEndianValue(hdr, 18, 2, False)
-        xHeight = ArrayB_GetBigEndianValue(hdr, 20, 2, False)
-        widthType = ArrayB_GetBigEndianValue(hdr, 22, 1, True)
-        strokeWeight = ArrayB_GetBigEndianValue(hdr, 24, 1, True)
-        typeface = ArrayB_GetBigEndianValue(hdr, 26, 1, False) * 256 + ArrayB_GetBigEndianValue(hdr, 25, 1, False)
-        underlinePosition = ArrayB_GetBigEndianValue(hdr, 30, 1, True)
-        underlineThickness = ArrayB_GetBigEndianValue(hdr, 31, 1, False)
-        textHeight = ArrayB_GetBigEndianValue(hdr, 32, 2, False) / 4
-        textWidth = ArrayB_GetBigEndianValue(hdr, 34, 2, False) / 4
-        firstCode = ArrayB_GetBigEndianValue(hdr, 36, 2, False)
-        lastCode = ArrayB_GetBigEndianValue(hdr, 38, 2, False)
-        capHeight = ArrayB_GetBigEndianValue(hdr, 42, 2, False)
+        descriptorFormat = ArrayB_GetBigEndian(hdr, 2, 1)
+        fontType = ArrayB_GetBigEndian(hdr, 3, 1)
+        style = ArrayB_GetBigEndian(hdr, 4, 1) * 256 + ArrayB_GetBigEndian(hdr, 23, 1)
+        baseLine = ArrayB_GetBigEndian(hdr, 6, 2)
+        cellWidth = ArrayB_GetBigEndian(hdr, 8, 2)
+        cellHeight = ArrayB_GetBigEndian(hdr, 10, 2)
+        orientation = ArrayB_GetBigEndian(hdr, 12, 1)
+        spacing = ArrayB_GetBigEndian(hdr, 13, 1)
+        symbolSet = ArrayB_GetBigEndian(hdr, 14, 2)
+        pitch = (ArrayB_GetBigEndian(hdr, 16, 2) + ArrayB_GetBigEndian(hdr, 40, 1) / 256) / 4
+        fontHeight = ArrayB_GetBigEndian(hdr, 18, 2)
+        xHeight = ArrayB_GetBigEndian(hdr, 20, 2)
+        widthType = ArrayB_GetBigEndian(hdr, 22, 1, , True)
+        strokeWeight = ArrayB_GetBigEndian(hdr, 24, 1, , True)
+        typeface = ArrayB_GetBigEndian(hdr, 26, 1) * 256 + ArrayB_GetBigEndian(hdr, 25, 1)
+        underlinePosition = ArrayB_GetBigEndian(hdr, 30, 1, , True)
+        underlineThickness = ArrayB_GetBigEndian(hdr, 31, 1)
+        textHeight = ArrayB_GetBigEndian(hdr, 32, 2) / 4
+        textWidth = ArrayB_GetBigEndian(hdr, 34, 2) / 4
+        firstCode = ArrayB_GetBigEndian(hdr, 36, 2)
+        lastCode = ArrayB_GetBigEndian(hdr, 38, 2)
+        capHeight = ArrayB_GetBigEndian(hdr, 42, 2)
         fontName = ""
         If hdr.Length > 48 Then fontName = Trim(PCL_Encoding.GetString(hdr, 48, Math.Min(16, hdr.Length - 48)).Replace(Chr(0), " "))
         scaleFactor = 0
-        If descriptorFormat = 10 Or descriptorFormat = 11 Or descriptorFormat = 15 Then scaleFactor = ArrayB_GetBigEndianValue(hdr, 64, 2, False)
+        If descriptorFormat = 10 Or descriptorFormat = 11 Or descriptorFormat = 15 Then scaleFactor = ArrayB_GetBigEndian(hdr, 64, 2)
     End Sub
 
     Public Sub PCL_GetDescription_CharacterOrientation(ByVal orientation As Integer, ByRef orientationText As String)
