@@ -90,7 +90,8 @@ Partial Class clsAFP
         retBitsRightToLeft = (ArrayB_GetBigEndian(iocaData, paramPos + 2, 1, paramPos + paramCount) = &H1)
     End Sub
 
-    ''' <summary>IDE Size Parameter (X'96'): bits per image data element.</summary>
+    ''' <summary>IDE Size Parameter (X'96'): bits per image data element. The Image LUT-ID
+    ''' Parameter holds the same 1-byte parameter and is read by it.</summary>
     Public Sub IOCA_GetIDESIZEPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retIDEsize As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
@@ -99,9 +100,7 @@ Partial Class clsAFP
 
     ''' <summary>Image LUT-ID Parameter (X'97'): the look-up table identifier.</summary>
     Public Sub IOCA_GetIMAGELUTIDPARAMETERinfo_Bytes(ByRef iocaData() As Byte, ByVal iocaPos As Integer, ByRef retLUTID As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = IOCA_GetCommandParameters(iocaData, iocaPos, paramPos)
-        retLUTID = ArrayB_GetBigEndian(iocaData, paramPos, 1, paramPos + paramCount)
+        IOCA_GetIDESIZEPARAMETERinfo_Bytes(iocaData, iocaPos, retLUTID)
     End Sub
 
     ''' <summary>Band Image Parameter (X'98'): the number of bands and the bits of each band.</summary>

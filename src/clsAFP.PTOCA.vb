@@ -148,7 +148,8 @@ Partial Class clsAFP
 
 #Region "PTOCA: position and spacing"
 
-    ''' <summary>Absolute Move Inline (AMI, X'C6'): the new inline coordinate.</summary>
+    ''' <summary>Absolute Move Inline (AMI, X'C6'): the new inline coordinate. AMB, RMI, RMB, SIM
+    ''' and SBI hold the same signed 2-byte parameter and are read by it.</summary>
     Public Sub PTOCA_GetAMIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDisplacement As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
@@ -157,37 +158,27 @@ Partial Class clsAFP
 
     ''' <summary>Absolute Move Baseline (AMB, X'D2'): the new baseline coordinate.</summary>
     Public Sub PTOCA_GetAMBinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retDisplacement As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retDisplacement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
+        PTOCA_GetAMIinfo_Bytes(ptxData, ptxPos, retDisplacement)
     End Sub
 
     ''' <summary>Relative Move Inline (RMI, X'C8'): the signed inline increment.</summary>
     Public Sub PTOCA_GetRMIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
+        PTOCA_GetAMIinfo_Bytes(ptxData, ptxPos, retIncrement)
     End Sub
 
     ''' <summary>Relative Move Baseline (RMB, X'D4'): the signed baseline increment.</summary>
     Public Sub PTOCA_GetRMBinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
+        PTOCA_GetAMIinfo_Bytes(ptxData, ptxPos, retIncrement)
     End Sub
 
     ''' <summary>Set Inline Margin (SIM, X'C0'): the inline margin.</summary>
     Public Sub PTOCA_GetSIMinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retMargin As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retMargin = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
+        PTOCA_GetAMIinfo_Bytes(ptxData, ptxPos, retMargin)
     End Sub
 
     ''' <summary>Set Baseline Increment (SBI, X'D0'): the distance between baselines.</summary>
     Public Sub PTOCA_GetSBIinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retIncrement As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retIncrement = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
+        PTOCA_GetAMIinfo_Bytes(ptxData, ptxPos, retIncrement)
     End Sub
 
     ''' <summary>Set Variable Space Character Increment (SVI, X'C4'): the space character increment (X'FFFF': the font's own).</summary>
@@ -251,10 +242,7 @@ Partial Class clsAFP
     ''' optional; 0 when absent).
     ''' </summary>
     Public Sub PTOCA_GetDBRinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retLength As Integer, ByRef retWidth As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retLength = ArrayB_GetBigEndian(ptxData, paramPos, 2, paramPos + paramCount, True)
-        retWidth = ArrayB_GetBigEndian(ptxData, paramPos + 2, 2, paramPos + paramCount, True)
+        PTOCA_GetDIRinfo_Bytes(ptxData, ptxPos, retLength, retWidth)
     End Sub
 
     ''' <summary>Draw Inline Rule (DIR, X'E4'): RLENGTH (signed) and the integer part of RWIDTH.</summary>
@@ -292,7 +280,8 @@ Partial Class clsAFP
         retText = modDC.ArrayB_GetString(ptxData, paramPos, paramCount)
     End Sub
 
-    ''' <summary>Set Coded Font Local (SCFL, X'F0'): the local font identifier.</summary>
+    ''' <summary>Set Coded Font Local (SCFL, X'F0'): the local font identifier. BSU and ESU hold
+    ''' the same 1-byte parameter and are read by it.</summary>
     Public Sub PTOCA_GetSCFLinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retFontLID As Integer)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
@@ -301,16 +290,12 @@ Partial Class clsAFP
 
     ''' <summary>Begin Suppression (BSU, X'F2'): the suppression identifier.</summary>
     Public Sub PTOCA_GetBSUinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retSuppressionLID As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retSuppressionLID = ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount)
+        PTOCA_GetSCFLinfo_Bytes(ptxData, ptxPos, retSuppressionLID)
     End Sub
 
     ''' <summary>End Suppression (ESU, X'F4'): the suppression identifier.</summary>
     Public Sub PTOCA_GetESUinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retSuppressionLID As Integer)
-        Dim paramPos As Integer
-        Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        retSuppressionLID = ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount)
+        PTOCA_GetSCFLinfo_Bytes(ptxData, ptxPos, retSuppressionLID)
     End Sub
 
     ''' <summary>
@@ -321,19 +306,16 @@ Partial Class clsAFP
                                       ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        PTOCAdec_Bypass(ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
+        PTOCA_GetUSCinfo_Bytes(ptxData, ptxPos, retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
         retCharValue = ArrayB_GetBigEndian(ptxData, paramPos + 1, 2, paramPos + paramCount)
     End Sub
 
-    ''' <summary>Underscore (USC, X'76'): BYPSIDEN, as for the overstrike.</summary>
+    ''' <summary>Underscore (USC, X'76'): BYPSIDEN, as for the overstrike, which reads it here.</summary>
     Public Sub PTOCA_GetUSCinfo_Bytes(ByRef ptxData() As Byte, ByVal ptxPos As Integer, ByRef retEnabled As Boolean,
                                       ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
         Dim paramPos As Integer
         Dim paramCount As Integer = PTOCAdec_Params(ptxData, ptxPos, paramPos)
-        PTOCAdec_Bypass(ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount), retEnabled, retBypassRMI, retBypassAMI, retBypassSpace)
-    End Sub
-
-    Private Sub PTOCAdec_Bypass(ByVal bypassFlags As Integer, ByRef retEnabled As Boolean, ByRef retBypassRMI As Boolean, ByRef retBypassAMI As Boolean, ByRef retBypassSpace As Boolean)
+        Dim bypassFlags As Integer = ArrayB_GetBigEndian(ptxData, paramPos, 1, paramPos + paramCount)
         retEnabled = (bypassFlags And &HF) <> 0
         retBypassRMI = (bypassFlags And &H8) <> 0
         retBypassAMI = (bypassFlags And &H4) <> 0
