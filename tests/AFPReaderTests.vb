@@ -5,15 +5,6 @@ Public Class AFPReaderTests
 
     Private ReadOnly AFP As New clsAFP
 
-    Private Shared Function Cat(ParamArray parts As Byte()()) As Byte()
-        Return parts.SelectMany(Function(p) p).ToArray()
-    End Function
-
-    Private Shared Function Ebc(s As String) As Byte()
-        ' code page 500 for the letters, digits and blank used here
-        Return Text.Encoding.GetEncoding(500).GetBytes(s)
-    End Function
-
     ' Writes the AFP file and opens it as the explorer does (a small file is read into memory).
     Private Shared Function OpenAFP(bytes As Byte()) As Long
         Dim path = IO.Path.GetTempFileName()

@@ -10,6 +10,16 @@ Friend Module modTestBytes
         Return field.ToArray()
     End Function
 
+    ' EBCDIC (code page 500) of the letters, digits and blanks used in the tests.
+    Friend Function Ebc(s As String) As Byte()
+        Return Text.Encoding.GetEncoding(500).GetBytes(s)
+    End Function
+
+    ' The byte arrays one after the other.
+    Friend Function Cat(ParamArray parts As Byte()()) As Byte()
+        Return parts.SelectMany(Function(part) part).ToArray()
+    End Function
+
     ' A string of 0 and 1 (blanks left out) packed into bytes, the first bit the highest; the last byte is filled with 0.
     Friend Function ArrayB_FromBitString(bits As String) As Byte()
         bits = bits.Replace(" ", "")
