@@ -60,9 +60,9 @@ Module modAFPexplorer
             End If
         Next I
         Dim myDirectory As String
-        ' This keeps the path up to and including the last backslash or slash. A name with neither
-        ' yields an empty directory.
-        myDirectory = Left(AFPexp_FileName, Math.Max(InStrRev(AFPexp_FileName, "\"), InStrRev(AFPexp_FileName, "/")))
+        ' The open file's folder, up to and including its last backslash or slash, as
+        ' AFPexp_OpenFile keeps it. A name with neither yields an empty directory.
+        myDirectory = AFPexp_FilePath
         frmExtractResources.Text1.Text = myDirectory
     End Sub
     '--------------------------------------------------------------------------------------------------------------------
