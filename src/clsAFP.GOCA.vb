@@ -24,14 +24,12 @@ Partial Class clsAFP
                                              Optional ByRef gocaCode As Integer = 0, Optional ByRef gocaLength As Integer = 0) As Integer
         Dim paramCount As Integer
         If gocaData IsNot Nothing AndAlso gocaPos >= 0 AndAlso gocaPos < gocaData.Length Then
-            If gocaData(gocaPos) = &H0 Or (gocaData(gocaPos) And &H88) = &H8 Then
+            gocaCode = gocaData(gocaPos)
+            If gocaCode = &H0 Or (gocaCode And &H88) = &H8 Then
                 ' no length: the No-Operation order alone, the others with one parameter byte
-                gocaCode = gocaData(gocaPos)
                 paramPos = gocaPos + 1
-                paramCount = 1
-                If gocaCode = &H0 Then paramCount = 0
-                gocaLength = 1 + paramCount
-                Return PTOCAdec_ClipCount(gocaData, paramPos, paramCount)
+                gocaLength = If(gocaCode = &H0, 1, 2)
+                Return PTOCAdec_ClipCount(gocaData, paramPos, gocaLength - 1)
             End If
         End If
         ' the long and extended orders are laid out as the IOCA self-defining fields; an extended

@@ -27,7 +27,7 @@ Partial Class clsAFP
         If iocaCode = &HFE Then
             paramPos = iocaPos + 4
             If iocaPos + 1 < iocaData.Length Then iocaCode = iocaData(iocaPos + 1)
-            declaredCount = ArrayB_GetBigEndian(iocaData, iocaPos + 2, 2, iocaData.Length)
+            declaredCount = ArrayB_GetBigEndian(iocaData, iocaPos + 2, 2)
         Else
             paramPos = iocaPos + 2
             If iocaPos + 1 < iocaData.Length Then declaredCount = iocaData(iocaPos + 1)
@@ -215,7 +215,7 @@ Partial Class clsAFP
             Dim markerCode As Integer = imageBytes(markerPos + 1)
             If markerCode = &HFF Then markerPos = markerPos + 1 : Continue Do
             If markerCode = &HD9 OrElse markerCode = &HDA Then Exit Do
-            Dim segLen As Integer = ArrayB_GetBigEndian(imageBytes, markerPos + 2, 2, dataLen)
+            Dim segLen As Integer = ArrayB_GetBigEndian(imageBytes, markerPos + 2, 2)
             Dim segPos As Integer = markerPos + 4
             Dim segCount As Integer = PTOCAdec_ClipCount(imageBytes, segPos, segLen - 2)
             If markerCode = &HE0 AndAlso segCount >= 12 AndAlso imageBytes(segPos) = &H4A AndAlso imageBytes(segPos + 1) = &H46 AndAlso imageBytes(segPos + 2) = &H49 AndAlso imageBytes(segPos + 3) = &H46 Then

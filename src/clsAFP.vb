@@ -310,11 +310,19 @@ Partial Friend Class clsAFP
         End If
     End Sub
 
-    ''' <summary>Index of the first data byte of a structured field read whole into fieldBytes: 9
-    ''' after the X'5A', else 8, past the extension when the flag byte announces one (X'80').</summary>
+    ''' <summary>The bytes before the data of a structured field read whole into fieldBytes, its
+    ''' extension left out: 9 when it starts with the X'5A' (followed by the length and the X'D3'
+    ''' class, as AFPcore_ReadIntroducer tells it), else 8.</summary>
+    Private Function AFPfield_GetIntroducerLength(ByRef fieldBytes() As Byte) As Integer
+        If fieldBytes.Length >= 6 AndAlso fieldBytes(0) = AFPcore_CarriageControl AndAlso fieldBytes(3) = AFPcore_ClassCode Then Return 9
+        Return 8
+    End Function
+
+    ''' <summary>Index of the first data byte of a structured field read whole into fieldBytes:
+    ''' past its introducer and past the extension when the flag byte announces one (X'80').</summary>
     Private Function AFPfield_GetDataStart(ByRef fieldBytes() As Byte) As Integer
         If fieldBytes Is Nothing Then Return 0
-        Dim dataStart As Integer = If(fieldBytes.Length > 0 AndAlso fieldBytes(0) <> AFPcore_CarriageControl, 8, 9)
+        Dim dataStart As Integer = AFPfield_GetIntroducerLength(fieldBytes)
         If fieldBytes.Length > dataStart AndAlso (fieldBytes(dataStart - 3) And AFPcore_FlagExtension) <> 0 Then dataStart = dataStart + fieldBytes(dataStart)
         Return dataStart
     End Function
@@ -326,7 +334,7 @@ Partial Friend Class clsAFP
     Private Function AFPfield_GetDataEnd(ByRef fieldBytes() As Byte, ByVal fieldLength As Integer) As Integer
         If fieldBytes Is Nothing Then Return 0
         Dim dataStart As Integer = AFPfield_GetDataStart(fieldBytes)
-        Dim cc As Integer = If(fieldBytes.Length > 0 AndAlso fieldBytes(0) <> AFPcore_CarriageControl, 0, 1)
+        Dim cc As Integer = AFPfield_GetIntroducerLength(fieldBytes) - AFPcore_IntroducerLength     '1 after the X'5A'
         Dim dataEnd As Integer = fieldBytes.Length
         If fieldLength > 0 AndAlso fieldLength < dataEnd Then dataEnd = fieldLength
         If fieldBytes.Length >= cc + 6 Then
