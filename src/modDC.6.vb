@@ -1188,17 +1188,23 @@ Partial Module modDC
         Return bmp
     End Function
 
+    ''' <summary>The pixels of srcImage as 24-bit bytes (blue, green, red) and the bytes a row takes.</summary>
+    Private Function Image_Get24bitBytes(ByVal srcImage As Image, ByRef retStrideABS As Integer) As Byte()
+        Dim srcBmp As New Bitmap(srcImage)
+        Dim imgBytes(0) As Byte
+        Image_GetBytes(srcBmp, imgBytes, Imaging.PixelFormat.Format24bppRgb, retStrideABS)
+        srcBmp.Dispose()
+        retStrideABS = Math.Abs(retStrideABS)
+        Return imgBytes
+    End Function
+
     ''' <summary>
     ''' Returns a new 24-bit image of the same size and resolution holding only black and white: a
     ''' pixel whose luminance is below bwCutoff becomes black, any other white.
     ''' </summary>
     Public Sub Image_24bit_ToBlackAndWhite24bit(ByVal srcImage As Image, ByRef retImage As Image, Optional ByVal bwCutoff As Integer = 128)
-        Dim srcBmp As New Bitmap(srcImage)
-        Dim imgBytes(0) As Byte
-        Dim imgStride As Integer
-        Image_GetBytes(srcBmp, imgBytes, Imaging.PixelFormat.Format24bppRgb, imgStride)
-        srcBmp.Dispose()
-        Dim imgStrideABS As Integer = Math.Abs(imgStride)
+        Dim imgStrideABS As Integer
+        Dim imgBytes() As Byte = Image_Get24bitBytes(srcImage, imgStrideABS)
         Dim yValue As Double
         Dim p As Integer
         For y As Integer = 0 To srcImage.Height - 1
@@ -1225,12 +1231,8 @@ Partial Module modDC
     ''' </summary>
     Public Sub Image_24bit_ToBlackAndWhite1bit(ByVal srcImage As Image, ByRef retImage As Image)
         Dim ditherMatrix() As Integer = {0, 8, 2, 10, 12, 4, 14, 6, 3, 11, 1, 9, 15, 7, 13, 5}
-        Dim srcBmp As New Bitmap(srcImage)
-        Dim imgBytes(0) As Byte
-        Dim imgStride As Integer
-        Image_GetBytes(srcBmp, imgBytes, Imaging.PixelFormat.Format24bppRgb, imgStride)
-        srcBmp.Dispose()
-        Dim imgStrideABS As Integer = Math.Abs(imgStride)
+        Dim imgStrideABS As Integer
+        Dim imgBytes() As Byte = Image_Get24bitBytes(srcImage, imgStrideABS)
 
         Dim retBmp As New Bitmap(srcImage.Width, srcImage.Height, Imaging.PixelFormat.Format1bppIndexed)
         retBmp.SetResolution(srcImage.HorizontalResolution, srcImage.VerticalResolution)
