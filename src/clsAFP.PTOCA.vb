@@ -54,7 +54,7 @@ Partial Class clsAFP
             If retColorSpace = &H6 Then compBytes = compSizes(compIdx) ' highlight: sizes in bytes
             If compBytes > 4 Then compBytes = 4
             If compBytes > 0 Then
-                retValues(compIdx) = ArrayB_GetBigEndian(dataBytes, paramPos + valueOffset, compBytes, paramPos + paramCount)
+                retValues(compIdx) = ArrayB_GetBigEndian(dataBytes, paramPos + valueOffset, compBytes, paramPos + paramCount, compBytes = 4)
                 valueOffset = valueOffset + compBytes
             End If
         Next compIdx

@@ -37,7 +37,8 @@ Friend Class frmFind
 
         s_match = Text1.Text
         ' When the search ignores case, both the pattern and every decoded text are upper-cased,
-        ' so the binary InStr calls then match without regard to case.
+        ' so the binary InStr calls then match without regard to case. A text is upper-cased as
+        ' ASCII and, read as EBCDIC, as text again in EBCDIC after a NUL.
         If (Check2.CheckState = System.Windows.Forms.CheckState.Unchecked) Then
             s_match = UCase(s_match)
         End If
@@ -70,7 +71,7 @@ Friend Class frmFind
                         '   decode the text
                         AFP.AFP_GetPTXinfo_Text_String(buffer_b, l_length, s_text, False)
                         If (Check2.CheckState = System.Windows.Forms.CheckState.Unchecked) Then
-                            s_text = UCase(s_text)
+                            s_text = UCase(s_text) & vbNullChar & AFPexp_ASCIItoEBCDIC(UCase(AFPexp_EBCDICtoASCII(s_text)))
                         End If
                         If InStr(1, s_text, s_match, CompareMethod.Binary) Then
                             l_foundaddress = l_tempaddr
@@ -104,7 +105,7 @@ Friend Class frmFind
                         '   decode the text
                         AFP.AFP_GetNOPinfo_Bytes(buffer_b, l_length, s_text)
                         If (Check2.CheckState = System.Windows.Forms.CheckState.Unchecked) Then
-                            s_text = UCase(s_text)
+                            s_text = UCase(s_text) & vbNullChar & AFPexp_ASCIItoEBCDIC(UCase(AFPexp_EBCDICtoASCII(s_text)))
                         End If
                         If InStr(1, s_text, s_match, CompareMethod.Binary) Then
                             l_foundaddress = l_tempaddr

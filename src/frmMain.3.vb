@@ -391,6 +391,12 @@ Partial Friend Class frmMain
         ' Val returns 0 for an empty or non-numeric value, so a missing offset or size aborts the
         ' view.
         If HEXvwr_RangeStart <= 0 Or HEXvwr_RangeSize <= 0 Then Exit Sub
+        ShowFieldDataRange()
+
+    End Sub
+
+    ' Shows the bytes from HEXvwr_RangeStart in the Field Data window, then the field list again.
+    Private Sub ShowFieldDataRange()
 
         HEXvwr_DisplayLines(HEXvwr_RangeStart)
         ' TopMost is turned off so the modal dialog is not hidden behind this form. Afterwards it
@@ -407,6 +413,17 @@ Partial Friend Class frmMain
     End Sub
 
     Private Sub ViewFontDataToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ViewFontDataToolStripMenuItem.Click
+
+        ' The selected raster font's patterns: its font pattern (FNG) fields, from the first to the
+        ' end of the last.
+        Dim fngOffset As Long = Val(aFStext(AFPexp_SelLine).Tag)
+        Dim fngData() As Byte = Nothing, fngLength As Integer, fngBytesRead As Integer
+        If modAFP.AFPfile_FindFieldByType(AFPexp_FileName, &HD3EE89, fngOffset, AFPexp_FileNumber) = -1 Then Exit Sub
+        modAFP.AFP_GetBlockOfFields_Bytes(AFPexp_FileName, fngOffset, fngData, fngLength, 0, fngBytesRead, AFPexp_FileNumber)
+        HEXvwr_FileName = AFPexp_FileName
+        HEXvwr_RangeStart = fngOffset
+        HEXvwr_RangeSize = fngBytesRead
+        ShowFieldDataRange()
 
     End Sub
 

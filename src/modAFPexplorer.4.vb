@@ -193,6 +193,8 @@ Partial Module modAFPexplorer
             End Try
         End Try
 
+        ' The full path, so that the name and its folder hold wherever the program was started.
+        theFileName = System.IO.Path.GetFullPath(theFileName)
         AFPexp_FileName = theFileName
         AFPexp_FileTitle = Mid(theFileName, Math.Max(InStrRev(theFileName, "\"), InStrRev(theFileName, "/")) + 1)
         AFPexp_FilePath = Left(theFileName, Len(theFileName) - Len(AFPexp_FileTitle))

@@ -191,9 +191,10 @@ Partial Module modAFPexplorer
         afpFieldChained = False
         If includeResources Then
             nextStart& = 1
-            ' The resource section runs from offset 1 up to the start of page 1. The file-size
-            ' test ends the loop if that page offset is never reached.
-            Do
+            ' The resource section runs from offset 1 up to the start of page 1, and is empty when
+            ' page 1 starts at offset 1. The file-size test ends the loop if that page offset is
+            ' never reached.
+            Do Until nextStart& >= AFPexp_FilePageOffsets(0) Or nextStart& > AFPexp_FileSize
                 In_SaveFieldTypes = False
                 AFPexp_ReadFileField(AFPexp_FileName$, nextStart&, fieldType%, tmpFieldTypeStr$, fLen%, bytesRead%, fieldParam$, AFPexp_FileNumber, afpFieldChained)
                 '
@@ -218,15 +219,15 @@ Partial Module modAFPexplorer
                 ' bytesRead% includes any trailing CR LF, so the next read starts on the following
                 ' record.
                 nextStart& = nextStart& + bytesRead%
-            Loop Until nextStart& >= AFPexp_FilePageOffsets(0) Or nextStart& > AFPexp_FileSize
+            Loop
         End If
         ' startPage% is 1-based, and page p starts at AFPexp_FilePageOffsets(p - 1). Example:
         ' pages 2-3 of 5 read from offset index 1 up to the start of page 4 at index 3. The last
-        ' page runs to the end of the file.
+        ' page runs to the end of the file, whose last byte is at offset AFPexp_FileSize.
         If startPage% > 0 Then
             nextStart& = AFPexp_FilePageOffsets(startPage% - 1)
             If endPage% = AFPexp_FilePageCount Then
-                endOffset& = AFPexp_FileSize
+                endOffset& = AFPexp_FileSize + 1
             Else
                 endOffset& = AFPexp_FilePageOffsets(endPage%)
             End If
@@ -234,7 +235,7 @@ Partial Module modAFPexplorer
             ' A startPage% of 0 saves the whole file from its first byte, or on from where the
             ' fields before page 1 that were saved above end.
             If Not includeResources Then nextStart& = 1&
-            endOffset& = AFPexp_FileSize
+            endOffset& = AFPexp_FileSize + 1
         End If
         ' Do...Loop Until reads at least one record even when the start offset is already at
         ' endOffset&.
@@ -526,8 +527,9 @@ ErrHandler:
         '
         HEXvwr_RangeLineCount = arrayCols%
         ' The label is kept off screen. Its text is the widest value for the current view, because
-        ' its Font is the cells' font and its Width the width of every cell. Each row is as high as
-        ' the grid needs for a line of that font.
+        ' its Font is the cells' font and its Width the width of every cell. Each row is a line of
+        ' that font and 5 pixels more: a cell's text is drawn only where its whole line fits
+        ' inside the cell's border and margins.
         frmFieldData.invisLabel.Left = -1000
         frmFieldData.invisLabel.Text = "000"
         ' Byte values can be up to 255 and binary shows 8 digits, so these views need wider cells
@@ -547,7 +549,7 @@ ErrHandler:
         '
         frmFieldData.DataGridView1.Rows.Add(HEXvwr_RangeLineCount)
         For j% = 0 To HEXvwr_RangeLineCount - 1 'rows
-            frmFieldData.DataGridView1.Rows(j%).Height = frmFieldData.DataGridView1.Rows(j%).GetPreferredHeight(j%, DataGridViewAutoSizeRowMode.AllCells, True)
+            frmFieldData.DataGridView1.Rows(j%).Height = TextRenderer.MeasureText(frmFieldData.invisLabel.Text, frmFieldData.invisLabel.Font).Height + 5
         Next
         Dim hexByte As Byte
         For j% = 0 To HEXvwr_RangeLineCount - 1 ' rows

@@ -61,6 +61,9 @@ Public Class ContentDecoderTests
         Assert.Equal({1, 50, 128, 128}, {c1, c2, r, bl})
         afp.PTOCA_GetSECinfo_Bytes(B(&HF, &H80, 0, 8, 0, 0, 0, 0, 8, 8, 8, 0, 255, 0, 0), 0, r, g, bl, space, c1, c2, c3, c4) ' CIELAB white
         Assert.Equal({255, 255, 255}, {r, g, bl})
+        ' A component of 32 bits (4 bytes) is read signed: X'FFFFFFFF' is -1, red 0.
+        afp.PTOCA_GetSECinfo_Bytes(B(&H12, &H81, 0, 1, 0, 0, 0, 0, 32, 8, 8, 0, 255, 255, 255, 255, 16, 32), 0, r, g, bl, space, c1, c2, c3, c4)
+        Assert.Equal({-1, 0, 16, 32}, {c1, r, g, bl})
 
         ' USC/OVS: X'00' ends the function; X'0A' bypasses RMI and space characters.
         Dim enabled, byRMI, byAMI, bySpace As Boolean
