@@ -208,12 +208,12 @@ Partial Module modAFPexplorer
                 If In_SaveFieldTypes Then
                     ReDim pFieldBuffer(fLen% - 1)
                     Call FileNum_Binary_GetBytes(AFPexp_FileNumber, nextStart&, -1, pFieldBuffer)
-                    ' get header info
-                    modAFP.AFP_GetFieldExplanation(fieldType%, fieldHeader$, "", 0)
-                    ' get field info
-                    fieldText$ = AFPexp_GetAFPfieldInformation(fieldType%, pFieldBuffer, fLen%, dataIsEBCDIC)
-                    '
-                    Call FileNum_Binary_PutString(outFileNum, -1&, fieldHeader$ & Space(10 - Len(fieldHeader$)) & fieldText$ & vbCrLf)
+                    ' get header info, by the file type as the field list does
+                    AFPexp_GetFieldExplanation(fieldType%, tmpFieldTypeStr$, fieldHeader$, "", 0, nextStart&)
+                    ' get field info; AFP keeps its own text in every view, the others take the list's
+                    fieldText$ = If(AFPexp_FileTypeString = "AFP", AFPexp_GetAFPfieldInformation(fieldType%, pFieldBuffer, fLen%, dataIsEBCDIC), AFPexp_GetFieldInformation(fieldType%, tmpFieldTypeStr$, pFieldBuffer, fLen%, fieldParam$, dataIsEBCDIC, afpFieldChained))
+                    ' a name longer than 10 characters is written whole
+                    Call FileNum_Binary_PutString(outFileNum, -1&, fieldHeader$ & Space(Math.Max(0, 10 - Len(fieldHeader$))) & fieldText$ & vbCrLf)
                     '
                 End If
                 ' bytesRead% includes any trailing CR LF, so the next read starts on the following
@@ -254,12 +254,12 @@ Partial Module modAFPexplorer
             If In_SaveFieldTypes Then
                 ReDim pFieldBuffer(fLen% - 1)
                 Call FileNum_Binary_GetBytes(AFPexp_FileNumber, nextStart&, -1, pFieldBuffer)
-                ' get header info
-                modAFP.AFP_GetFieldExplanation(fieldType%, fieldHeader$, "", 0)
-                ' get field info
-                fieldText$ = AFPexp_GetAFPfieldInformation(fieldType%, pFieldBuffer, fLen%, dataIsEBCDIC)
-                '
-                Call FileNum_Binary_PutString(outFileNum, -1&, fieldHeader$ & Space(10 - Len(fieldHeader$)) & fieldText$ & vbCrLf)
+                ' get header info, by the file type as the field list does
+                AFPexp_GetFieldExplanation(fieldType%, tmpFieldTypeStr$, fieldHeader$, "", 0, nextStart&)
+                ' get field info; AFP keeps its own text in every view, the others take the list's
+                fieldText$ = If(AFPexp_FileTypeString = "AFP", AFPexp_GetAFPfieldInformation(fieldType%, pFieldBuffer, fLen%, dataIsEBCDIC), AFPexp_GetFieldInformation(fieldType%, tmpFieldTypeStr$, pFieldBuffer, fLen%, fieldParam$, dataIsEBCDIC, afpFieldChained))
+                ' a name longer than 10 characters is written whole
+                Call FileNum_Binary_PutString(outFileNum, -1&, fieldHeader$ & Space(Math.Max(0, 10 - Len(fieldHeader$))) & fieldText$ & vbCrLf)
                 '
             End If
             nextStart& = nextStart& + bytesRead%
