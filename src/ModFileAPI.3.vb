@@ -58,7 +58,7 @@ Partial Module modFileAPI
 
 		' Increase the file size to the number of clusters.
 
-		If (theFileSize Mod clusterSize) <> 0 Then
+		If clusterSize > 0 AndAlso (theFileSize Mod clusterSize) <> 0 Then
 			' Round up to a whole number of clusters. With 4096-byte clusters a 5000-byte file
 			' gives 5000 + (4096 - 904) = 8192. A size already on a boundary, including 0, is
 			' unchanged.
@@ -320,9 +320,9 @@ Partial Module modFileAPI
 
 		tmpFilePtr = inpFoffset
 		Do While tmpFilePtr <= inpFLen
-			' The last block is shortened to what remains of the stream's Capacity.
-			If blockSize > theStream.Capacity - tmpFilePtr Then
-				blockSize = CInt(theStream.Capacity - tmpFilePtr)
+			' The last block is shortened to what remains of the data.
+			If blockSize > inpFLen - tmpFilePtr Then
+				blockSize = CInt(inpFLen - tmpFilePtr)
 			End If
 
 			ReDim workBuf(blockSize - 1)
@@ -342,6 +342,10 @@ Partial Module modFileAPI
 				' No line end was found in this block, so keep all but the last EOLlen-1 bytes and
 				' restart there. A CR at the end of a block is then read again together with its
 				' LF. With 4000-byte blocks and vbCrLf the pointer moves 3999 bytes.
+				If tmpFilePtr + blockSize >= inpFLen Then
+					retLineStr = retLineStr & tmpStr
+					Exit Do
+				End If
 				retLineStr = retLineStr & Left(tmpStr, blockSize - EOLlen + 1)
 				tmpFilePtr += blockSize - EOLlen + 1
 			End If
@@ -366,7 +370,9 @@ Partial Module modFileAPI
 		Dim retValue As Boolean = True
 		' Open failures are not caught and reach the caller.
 		Dim fsr1 As New FileStream(inpFileName1, FileMode.Open, FileAccess.Read)
-		Dim fsr2 As New FileStream(inpFileName2, FileMode.Open, FileAccess.Read)
+		Dim fsr2 As FileStream = Nothing
+		Try
+		fsr2 = New FileStream(inpFileName2, FileMode.Open, FileAccess.Read)
 
 		Dim bufferSize As Integer = 128000
 		Dim arr1 As Byte() = New Byte(bufferSize - 1) {}
@@ -417,6 +423,11 @@ Partial Module modFileAPI
 		fsr2.Dispose()
 
 		Return retValue
+
+		Finally
+			fsr1.Dispose()
+			If fsr2 IsNot Nothing Then fsr2.Dispose()
+		End Try
 
 	End Function
 
@@ -549,15 +560,16 @@ Partial Module modFileAPI
 			End If
 		End If
 
-		' The per-user FileExts Application value is read even after an earlier hit, and it
-		' replaces actionProgram whenever the key exists.
-		regOb = Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Explorer\FileExts\" & fileExt, "Application", "")
-		If IsNothing(regOb) = False Then
-			actionProgram = regOb.ToString
-			actionProgram = File_GetAssociatedProgram_CleanFileName(actionProgram)
-			If File.Exists(actionProgram) = False Then
-				regOb = Nothing
-				actionProgram = Nothing
+		' The per-user FileExts Application value is read only when no candidate has survived so far.
+		If IsNothing(regOb) = True Then
+			regOb = Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Explorer\FileExts\" & fileExt, "Application", "")
+			If IsNothing(regOb) = False Then
+				actionProgram = regOb.ToString
+				actionProgram = File_GetAssociatedProgram_CleanFileName(actionProgram)
+				If File.Exists(actionProgram) = False Then
+					regOb = Nothing
+					actionProgram = Nothing
+				End If
 			End If
 		End If
 
