@@ -252,7 +252,7 @@ Partial Class clsConvert_AFP2DC
             tempStr = tempStr & barcodes(J) & " "
         Next
         tempStr = Trim(tempStr)
-        tempStr = tempStr & " " & checkDigit
+        If checkDigit <> "" Then tempStr = tempStr & " " & checkDigit
 
         ' This pattern is the "*" start and stop character, the same as barcodes(42). The
         ' blanks around it become inter-character gaps.
