@@ -212,7 +212,7 @@ Partial Friend Class clsConvert_AFP2DC
 
     ''' <summary>
     ''' Each pass appends at most two codes, so the 10001-slot buffer is reused without growing. The
-    ''' loop body runs at least once, so empty data reaches Asc on an empty string, which throws.
+    ''' loop tests first, so empty data adds no codes.
     ''' </summary>
     Private Sub AFP2DC_DrawBBC_Code128_ConvertAsciiToCodes(ByVal bdaBCdata As String, ByRef bcCodes() As Integer, ByRef bcCodesLength As Integer, ByVal allowModeA As Boolean)
         bcCodesLength = 0
@@ -220,9 +220,9 @@ Partial Friend Class clsConvert_AFP2DC
         Dim bcLen As Integer = bdaBCdata.Length
         Dim curMode As String = ""
         Dim bcCodePos As Integer = 1
-        Do
+        Do While bcCodePos <= bcLen
             AFP2DC_DrawBBC_Code128_ConvertAsciiToCodes_DoNextChars(curMode, bdaBCdata, bcCodePos, bcCodes, bcCodesLength, allowModeA)
-        Loop While bcCodePos <= bcLen
+        Loop
     End Sub
 
     ''' <summary>
@@ -523,7 +523,7 @@ Partial Friend Class clsConvert_AFP2DC
             charBars(1 + e) = code39c2 & charBars(65 + e)
         Next
         For e = 0 To (31 - 27)
-            charBars(27 + e) = code39c2 & charBars(65 + e)
+            charBars(27 + e) = code39c1 & charBars(65 + e)
         Next
         For e = 0 To (43 - 32)
             charBars(33 + e) = code39c3 & charBars(65 + e)
@@ -531,20 +531,20 @@ Partial Friend Class clsConvert_AFP2DC
         charBars(47) = code39c3 & charBars(79)
         charBars(58) = code39c3 & charBars(90)
         For e = 0 To (63 - 59)
-            charBars(59 + e) = code39c3 & charBars(65 + e + (90 - 85))
+            charBars(59 + e) = code39c1 & charBars(65 + e + (90 - 85))
         Next
         charBars(64) = code39c1 & charBars(86)
 
         For e = 0 To (69 - 65)
-            charBars(91 + e) = code39c3 & charBars(65 + e + (90 - 85) + (90 - 85))
+            charBars(91 + e) = code39c1 & charBars(65 + e + (90 - 85) + (90 - 85))
         Next
-        charBars(96) = code39c1 & charBars(86)
+        charBars(96) = code39c1 & charBars(87)
         For e = 0 To (90 - 65)
-            charBars(97 + e) = code39c2 & charBars(65 + e)
+            charBars(97 + e) = code39c4 & charBars(65 + e)
         Next
 
         For e = 0 To (69 - 65)
-            charBars(123 + e) = code39c3 & charBars(65 + e + (90 - 85) + (90 - 85) + (90 - 85))
+            charBars(123 + e) = code39c1 & charBars(65 + e + (90 - 85) + (90 - 85) + (90 - 85))
         Next
     End Sub
 
@@ -639,11 +639,11 @@ Partial Friend Class clsConvert_AFP2DC
         bcLetters(78) = "1212112"   'N
         bcLetters(84) = "1122121"   'T
 
-        ' Only modifier 2 appends the check digit.
+        ' Only modifier 2 adds the check character, placed before the stop character.
         Select Case bddModifier
             Case 1
             Case 2
-                bdaBCdata &= CStr(AFP2DC_DrawBBC_Codabar_GetCheckDigit(bdaBCdata))
+                bdaBCdata = bdaBCdata.Insert(Math.Max(bdaBCdata.Length - 1, 0), Mid("0123456789-$:/.+", AFP2DC_DrawBBC_Codabar_GetCheckDigit(bdaBCdata) + 1, 1))
         End Select
         Dim bcString As String = ""
         Dim ascValue As Integer = 0
