@@ -456,7 +456,7 @@ Partial Friend Class clsConvert_AFP2DC
       Dim currentExp As Integer
 
       Result = numVal
-      For currentExp = 1 To expoVal
+      For currentExp = 2 To expoVal
          Result = AFP2DC_DrawBBC_DataMatrix_Galois_Mult2(Result, numVal, moduloVal)
       Next
 
