@@ -657,7 +657,7 @@ Partial Friend Class clsConvert_AFP2DC
             foundChar = False
             For i = 0 To charset.Length - 1
                 If charset(i) = Mid(bdaBCdata, j, 1) Then
-                    sum += CInt(i * weight)
+                    sum += i
                     foundChar = True
                     Exit For
                 End If
