@@ -229,6 +229,7 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
 
                                 ReDim TRN_Byte(idxe - 1)
                                 Array.Copy(objectData, currOffset, TRN_Byte, 0, TRN_Byte.Length)
+                                TRN_Length = TRN_Byte.Length
 
                                 AFP2DC_DoBPT_DrawText(imageDC, TRN_Byte, TRN_Length, tempAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, TRN_Length)
                                 If AFP2DC_CurrTextState.FontNumber >= 0 AndAlso AFP2DC_CurrTextState.FontNumber <= objArrayId Then
@@ -318,7 +319,7 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
     Private Function ArrayB_GetString(ByRef byteArray() As Byte, strStartPos As Integer, strLength As Integer) As String
         If strLength < 1 Then Return ""
 
-        Dim tempString As String = Text.Encoding.Default.GetString(byteArray)
+        Dim tempString As String = Text.Encoding.Default.GetString(byteArray, strStartPos, strLength)
 
         Return tempString
     End Function
@@ -390,6 +391,7 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
 
         Dim res As Boolean = True
 
+        Try
         For i = afpPgStartIdx To afpPgStartIdx + numPagesToConvert - 1
 
             Dim pgWidth As Integer, pgHeight As Integer, pgDPIx As Integer, pgDPIy As Integer
@@ -453,7 +455,15 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
             End If
         Next
 
-        fs.Flush() : fs.Close() : fs.Dispose()
+            If pgImage IsNot Nothing Then
+                Dim flushParams As New Imaging.EncoderParameters(1)
+                flushParams.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.SaveFlag, CLng(Imaging.EncoderValue.Flush))
+                pgImage.SaveAdd(flushParams)
+            End If
+        Finally
+            If pgImage IsNot Nothing Then pgImage.Dispose() : pgImage = Nothing
+            fs.Flush() : fs.Close() : fs.Dispose()
+        End Try
         Return res
     End Function
 
