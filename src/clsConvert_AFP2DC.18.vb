@@ -311,6 +311,7 @@ Partial Friend Class clsConvert_AFP2DC
                                     CurrState.currAreaActive = False
                                     CurrState.currAreaDrawBorder = False
                                     modDC.hBrush_Destroy(hBrush)
+                                    hBrush = modDC.hBrush_CreateSolidBrush(CurrState.currBrushColor)
 
                                 Case &H93 ' End Image
                                     CurrState.currImageActive = False
@@ -383,7 +384,7 @@ Partial Friend Class clsConvert_AFP2DC
                                     x0 = Coordinate_Translate(x0, CurrState.winLeft, CurrState.winRight, 0, winHorDivs, 0)
                                     y0 = Coordinate_Translate(y0, CurrState.winTop, CurrState.winBottom, 0, winVerDivs, 0)
 
-                                    dRadiusX = (CurrState.arcEndMajorX * areaDpiX) / CurrState.winDPIx
+                                    dRadiusX = (CurrState.arcEndMajorX * (x2 + y2 / 256.0) * areaDpiX) / CurrState.winDPIx
 
                                     modDC.hDC_DrawEllipseEX(retImgDC, CInt(x0 - dRadiusX), CInt(y0 - dRadiusX), CInt(x0 + dRadiusX), CInt(y0 + dRadiusX), hPen, hBrush)
 
@@ -397,7 +398,7 @@ Partial Friend Class clsConvert_AFP2DC
                                     y0 = CurrState.winCurrPosY
                                     x0 = Coordinate_Translate(x0, CurrState.winLeft, CurrState.winRight, 0, winHorDivs, 0)
                                     y0 = Coordinate_Translate(y0, CurrState.winTop, CurrState.winBottom, 0, winVerDivs, 0)
-                                    dRadiusX = (CurrState.arcEndMajorX * areaDpiX) / CurrState.winDPIx
+                                    dRadiusX = (CurrState.arcEndMajorX * (x2 + y2 / 256.0) * areaDpiX) / CurrState.winDPIx
 
                                     modDC.hDC_DrawEllipseEX(retImgDC, CInt(x0 - dRadiusX), CInt(y0 - dRadiusX), CInt(x0 + dRadiusX), CInt(y0 + dRadiusX), hPen, hBrush)
 
@@ -570,11 +571,11 @@ Partial Friend Class clsConvert_AFP2DC
                                             xPoints(kk) = Coordinate_Translate(xPoints(kk) + u, CurrState.winLeft, CurrState.winRight, 0, winHorDivs, 0)
                                             yPoints(kk) = Coordinate_Translate(yPoints(kk) + v, CurrState.winTop, CurrState.winBottom, 0, winVerDivs, 0)
 
-                                            u = ll
-                                            v = kkol
+                                            u = u + ll
+                                            v = v + kkol
                                         Next
-                                        CurrState.winCurrPosX = y2  'set current x-position
-                                        CurrState.winCurrPosY = w0  'set current y-position
+                                        CurrState.winCurrPosX = u  'set current x-position
+                                        CurrState.winCurrPosY = v  'set current y-position
 
                                         modDC.hDC_DrawPolygon(retImgDC, x0, y0, xPoints, yPoints, x2, hPen, hBrush, CurrState.currAreaDrawBorder, CurrState.currAreaFillInside, 0, 0)
                                     End If
@@ -591,12 +592,16 @@ Partial Friend Class clsConvert_AFP2DC
                                         x0 = Coordinate_Translate(CurrState.winCurrPosX, CurrState.winLeft, CurrState.winRight, 0, winHorDivs, 0)
                                         y0 = Coordinate_Translate(CurrState.winCurrPosY, CurrState.winTop, CurrState.winBottom, 0, winVerDivs, 0)
                                         For kk = 0 To x2 - 1
-                                            xPoints(kk) = Coordinate_Translate(xPoints(kk) + u, CurrState.winLeft, CurrState.winRight, 0, winHorDivs, 0)
-                                            yPoints(kk) = Coordinate_Translate(yPoints(kk) + v, CurrState.winTop, CurrState.winBottom, 0, winVerDivs, 0)
+                                            ll = xPoints(kk)
+                                            kkol = yPoints(kk)
+                                            xPoints(kk) = Coordinate_Translate(ll + u, CurrState.winLeft, CurrState.winRight, 0, winHorDivs, 0)
+                                            yPoints(kk) = Coordinate_Translate(kkol + v, CurrState.winTop, CurrState.winBottom, 0, winVerDivs, 0)
+                                            u = u + ll
+                                            v = v + kkol
                                         Next
 
-                                        CurrState.winCurrPosX = y2  'set current x-position
-                                        CurrState.winCurrPosY = w0  'set current y-position
+                                        CurrState.winCurrPosX = u  'set current x-position
+                                        CurrState.winCurrPosY = v  'set current y-position
 
                                         modDC.hDC_DrawPolygon(retImgDC, x0, y0, xPoints, yPoints, x2, hPen, hBrush, CurrState.currAreaDrawBorder, CurrState.currAreaFillInside, 0, 0)
                                     End If
