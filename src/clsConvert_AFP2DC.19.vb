@@ -70,6 +70,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim i As Integer = 0
         Dim varData() As Byte  ' Array to hold data
 
+        Try
         Do While True
             If afpFileOffset > afpFileSize Then
                 Exit Do    ' exceeded file size
@@ -261,6 +262,7 @@ Partial Friend Class clsConvert_AFP2DC
                                 GCs.currAreaActive = False
                                 GCs.currAreaDrawBorder = False
                                 Call modDC.hBrush_Destroy(hBrushDefault)
+                                hBrushDefault = modDC.hBrush_CreateSolidBrush(GCs.currBrushColor)
 
                             Case &H93 ' end of image
                                 GCs.currImageActive = False
@@ -328,7 +330,7 @@ Partial Friend Class clsConvert_AFP2DC
                                 valY2 = valY
                                 valX = modDC.Coordinate_Translate(valX, GCs.winLeft, GCs.winRight, 0, gcDraw_width, gocaObj_x)
                                 valY = modDC.Coordinate_Translate(valY, GCs.winTop, GCs.winBottom, 0, gcDraw_height, gocaObj_y)
-                                Dim farcRadius As Double = GCs.arcEndMajorX * gcDraw_DPIx / GCs.winDPIx
+                                Dim farcRadius As Double = GCs.arcEndMajorX * (valW + valH / 256.0) * gcDraw_DPIx / GCs.winDPIx
                                 Call modDC.hDC_DrawEllipseEX(dcHDC, CInt(valX - farcRadius), CInt(valY - farcRadius), CInt(valX + farcRadius), CInt(valY + farcRadius), hPenDefault, hBrushDefault)
                                 GCs.winCurrPosX = valX2
                                 GCs.winCurrPosY = valY2
@@ -339,7 +341,7 @@ Partial Friend Class clsConvert_AFP2DC
                                 valY = GCs.winCurrPosY
                                 valX = modDC.Coordinate_Translate(valX, GCs.winLeft, GCs.winRight, 0, gcDraw_width, gocaObj_x)
                                 valY = modDC.Coordinate_Translate(valY, GCs.winTop, GCs.winBottom, 0, gcDraw_height, gocaObj_y)
-                                Dim cfarcRadius As Double = GCs.arcEndMajorX * gcDraw_DPIx / GCs.winDPIx
+                                Dim cfarcRadius As Double = GCs.arcEndMajorX * (valW + valH / 256.0) * gcDraw_DPIx / GCs.winDPIx
                                 Call modDC.hDC_DrawEllipseEX(dcHDC, CInt(valX - cfarcRadius), CInt(valY - cfarcRadius), CInt(valX + cfarcRadius), CInt(valY + cfarcRadius), hPenDefault, hBrushDefault)
 
                             Case &H92 ' IMD
@@ -459,18 +461,16 @@ Partial Friend Class clsConvert_AFP2DC
                                 valX = modDC.Coordinate_Translate(valX, GCs.winLeft, GCs.winRight, 0, gcDraw_width, gocaObj_x)
                                 valY = modDC.Coordinate_Translate(valY, GCs.winTop, GCs.winBottom, 0, gcDraw_height, gocaObj_y)
                                 If valW > 0 AndAlso valW <= gdiPointArrayX.Length AndAlso valW <= gdiPointArrayY.Length Then
-                                    valH = gdiPointArrayX(valW - 1)
-                                    valX2 = gdiPointArrayY(valW - 1)
                                     For i = 0 To valW - 1
                                         relCurrX = gdiPointArrayX(i)
                                         relCurrY = gdiPointArrayY(i)
                                         gdiPointArrayX(i) = modDC.Coordinate_Translate(gdiPointArrayX(i) + relPrevX, GCs.winLeft, GCs.winRight, 0, gcDraw_width, gocaObj_x)
                                         gdiPointArrayY(i) = modDC.Coordinate_Translate(gdiPointArrayY(i) + relPrevY, GCs.winTop, GCs.winBottom, 0, gcDraw_height, gocaObj_y)
-                                        relPrevX = relCurrX
-                                        relPrevY = relCurrY
+                                        relPrevX += relCurrX
+                                        relPrevY += relCurrY
                                     Next
-                                    GCs.winCurrPosX = valH
-                                    GCs.winCurrPosY = valX2
+                                    GCs.winCurrPosX = relPrevX
+                                    GCs.winCurrPosY = relPrevY
                                     Call modDC.hDC_DrawPolygon(dcHDC, valX, valY, gdiPointArrayX, gdiPointArrayY, valW, hPenDefault, hBrushDefault, GCs.currAreaDrawBorder, GCs.currAreaFillInside, 0, 0)
                                 Else
                                     GCs.winCurrPosX = relPrevX
@@ -482,18 +482,20 @@ Partial Friend Class clsConvert_AFP2DC
                                 valX = GCs.winCurrPosX
                                 valY = GCs.winCurrPosY
                                 If valW > 0 AndAlso valW <= gdiPointArrayX.Length AndAlso valW <= gdiPointArrayY.Length Then
-                                    valH = gdiPointArrayX(valW - 1)
-                                    valX2 = gdiPointArrayY(valW - 1)
                                     relPrevX = valX
                                     relPrevY = valY
                                     valX = modDC.Coordinate_Translate(GCs.winCurrPosX, GCs.winLeft, GCs.winRight, 0, gcDraw_width, gocaObj_x)
                                     valY = modDC.Coordinate_Translate(GCs.winCurrPosY, GCs.winTop, GCs.winBottom, 0, gcDraw_height, gocaObj_y)
                                     For i = 0 To valW - 1
+                                        relCurrX = gdiPointArrayX(i)
+                                        relCurrY = gdiPointArrayY(i)
                                         gdiPointArrayX(i) = modDC.Coordinate_Translate(gdiPointArrayX(i) + relPrevX, GCs.winLeft, GCs.winRight, 0, gcDraw_width, gocaObj_x)
                                         gdiPointArrayY(i) = modDC.Coordinate_Translate(gdiPointArrayY(i) + relPrevY, GCs.winTop, GCs.winBottom, 0, gcDraw_height, gocaObj_y)
+                                        relPrevX += relCurrX
+                                        relPrevY += relCurrY
                                     Next
-                                    GCs.winCurrPosX = valH
-                                    GCs.winCurrPosY = valX2
+                                    GCs.winCurrPosX = relPrevX
+                                    GCs.winCurrPosY = relPrevY
                                     Call modDC.hDC_DrawPolygon(dcHDC, valX, valY, gdiPointArrayX, gdiPointArrayY, valW, hPenDefault, hBrushDefault, GCs.currAreaDrawBorder, GCs.currAreaFillInside, 0, 0)
                                 End If
 
@@ -687,12 +689,15 @@ Partial Friend Class clsConvert_AFP2DC
             retObjNumBytes += objLength
         Loop
 
+        Finally
         '** cleanup and continue
         Call modDC.hDC_Destroy(tmpHPT)
         Call modDC.hBrush_Destroy(hBrushDefault)
         Call modDC.hPen_Destroy(hPenDefault)
 
         Call graphicsHDC.ReleaseHdc(dcHDC)
+        graphicsHDC.Dispose()
+        End Try
 
         '* all records read and displayed
         afpFileOffset += objLength
