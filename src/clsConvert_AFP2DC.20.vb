@@ -115,6 +115,17 @@ Partial Friend Class clsConvert_AFP2DC
 
         g.Dispose()
 
+        ' Everything was drawn on hDCpage; the page bitmap is taken from it.
+        bBMP.Dispose()
+        bBMP = System.Drawing.Image.FromHbitmap(modDC.hDC_GetHBitMap(hDCpage))
+        modDC.hDC_Destroy(hDCpage)
+
+        retImgBMP = bBMP
+        retImgDCwidth = imagePageSizeW
+        retImgDCheight = imagePageSizeH
+        retImgDCdpiX = imagePageDpiX
+        retImgDCdpiY = imagePageDpiY
+
         Return True
 
     End Function
@@ -250,6 +261,7 @@ Partial Friend Class clsConvert_AFP2DC
                 ' SetColorContext_* is therefore skipped.
                 If System.IO.File.Exists(AFP2DC_ColorContextFN_CMYK) Then File_Delete(AFP2DC_ColorContextFN_CMYK)
                 If System.IO.File.Exists(AFP2DC_ColorContextFN_RGB) Then File_Delete(AFP2DC_ColorContextFN_RGB)
+                If Not IsNothing(AFP2DC_ColorConverter) Then AFP2DC_ColorConverter.Dispose()
             End If
         End If
         ' This is set even when disposing is False. After any call, later calls, including
