@@ -384,7 +384,7 @@ Partial Friend Class clsConvert_AFP2DC
                 xorg, yorg, dwidth, dheight)
 
                 '????This should be FP presentation area size (for AVG devices????)
-                Call hDC_DrawRect(imageDC, CInt(Fix(xorg / imgfontScaleX)), CInt(Fix(yorg / imgfontScaleY)), CInt(Fix(dwidth / imgfontScaleX)), CInt(Fix(dheight / imgfontScaleY)), AFP2DC_CurrTextState.ColorRGB, True)
+                Call hDC_DrawRect(imageDC, xorg, yorg, dwidth, dheight, AFP2DC_CurrTextState.ColorRGB, True)
             End If
 
         End If
@@ -793,7 +793,7 @@ Partial Friend Class clsConvert_AFP2DC
                 xorg, yorg, dwidth, dheight)
 
                 '????This should be FP presentation area size (for AVG devices????)
-                Call hDC_DrawRect(imageDC, CInt(Fix(xorg / fontScaleX)), CInt(Fix(yorg / fontScaleY)), CInt(Fix(dwidth / fontScaleX)), CInt(Fix(dheight / fontScaleY)), ColorTranslator.ToOle(Drawing.Color.FromArgb(255, System.Drawing.Color.FromArgb(AFP2DC_CurrTextState.ColorRGB))), True)
+                Call hDC_DrawRect(imageDC, CInt(Fix(xorg / fontScaleX)), CInt(Fix(yorg / fontScaleY)), CInt(Fix(dwidth / fontScaleX)), CInt(Fix(dheight / fontScaleY)), AFP2DC_CurrTextState.ColorRGB, True)
             End If
 
         End If
