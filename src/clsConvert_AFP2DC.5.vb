@@ -112,7 +112,7 @@ Partial Friend Class clsConvert_AFP2DC
         Call modAFP.AFPread_GetObjectExtents_BII("", afpFileOffset, biiWidth, biiHeight, biiXrot, biiYrot, 0, 0, biiNumBytesRead, "", biiDataByte, afpFileNumber)
         foreColor2 = modAFP.AFP_ColorCode2ColorRGB(biiDataByte, 0, 0, 0)
         If modAFP.AFP_ColorCode2ColorName(biiDataByte) = "BROWN" Then
-            foreColor2 = AFP2DC_CurrFileState.colorForSpot.ToArgb()
+            foreColor2 = ColorTranslator.ToOle(AFP2DC_CurrFileState.colorForSpot)
         End If
         colorTable(1) = foreColor2
 
