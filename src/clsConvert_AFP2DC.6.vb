@@ -186,7 +186,7 @@ Partial Class clsConvert_AFP2DC
                     If (perc > 1) Then perc = 1
                     Call ArrayB_to_Image(nextTileYColor, bitmap1, 0)
                     If (perc < 1) Then
-                        bitmapScaled = New Bitmap(bitmap1, ImgWidth, ImgHeight)
+                        bitmapScaled = New Bitmap(bitmap1, CInt(nextTileWidth * perc), CInt(nextTileHeight * perc))
                         bitmap1.Dispose()
                         bitmap1 = bitmapScaled
                     End If
@@ -198,7 +198,7 @@ Partial Class clsConvert_AFP2DC
 
                     Call ArrayB_to_Image(nextTileMColor, bitmap2, 0)
                     If (perc < 1) Then
-                        bitmapScaled = New Bitmap(bitmap2, ImgWidth, ImgHeight)
+                        bitmapScaled = New Bitmap(bitmap2, CInt(nextTileWidth * perc), CInt(nextTileHeight * perc))
                         bitmap2.Dispose()
                         bitmap2 = bitmapScaled
                     End If
@@ -210,7 +210,7 @@ Partial Class clsConvert_AFP2DC
 
                     Call ArrayB_to_Image(nextTileCColor, bitmap3, 0)
                     If (perc < 1) Then
-                        bitmapScaled = New Bitmap(bitmap3, ImgWidth, ImgHeight)
+                        bitmapScaled = New Bitmap(bitmap3, CInt(nextTileWidth * perc), CInt(nextTileHeight * perc))
                         bitmap3.Dispose()
                         bitmap3 = bitmapScaled
                     End If
@@ -222,7 +222,7 @@ Partial Class clsConvert_AFP2DC
 
                     Call ArrayB_to_Image(nextTileKColor, bitmap4, 0)
                     If (perc < 1) Then
-                        bitmapScaled = New Bitmap(bitmap4, ImgWidth, ImgHeight)
+                        bitmapScaled = New Bitmap(bitmap4, CInt(nextTileWidth * perc), CInt(nextTileHeight * perc))
                         bitmap4.Dispose()
                         bitmap4 = bitmapScaled
                     End If
@@ -252,10 +252,10 @@ Partial Class clsConvert_AFP2DC
                     nextTileDC1(2) = hDC_Create(nextTileWidth, nextTileHeight, 24, RGB(255, 255, 255), True)
                     nextTileDC1(3) = hDC_Create(nextTileWidth, nextTileHeight, 24, RGB(255, 255, 255), True)
 
-                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(0), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileYColor.Length, nextTileYColor, RGB(0, 255, 255), displayDpiX, displayDpiX, "C", nextTileColorType, bandInfoInclude)
-                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(1), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileMColor.Length, nextTileMColor, RGB(255, 0, 255), displayDpiX, displayDpiX, "M", nextTileColorType, bandInfoInclude)
-                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(2), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileCColor.Length, nextTileCColor, RGB(255, 255, 0), displayDpiX, displayDpiX, "Y", nextTileColorType, bandInfoInclude)
-                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(3), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileKColor.Length, nextTileKColor, RGB(0, 0, 0), displayDpiX, displayDpiX, "K", nextTileColorType, bandInfoInclude)
+                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(0), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileYColor.Length, nextTileYColor, RGB(0, 255, 255), displayDpiX, displayDpiY, "C", nextTileColorType, bandInfoInclude)
+                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(1), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileMColor.Length, nextTileMColor, RGB(255, 0, 255), displayDpiX, displayDpiY, "M", nextTileColorType, bandInfoInclude)
+                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(2), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileCColor.Length, nextTileCColor, RGB(255, 255, 0), displayDpiX, displayDpiY, "Y", nextTileColorType, bandInfoInclude)
+                    Call AFP2DC_DrawBIM_DrawBytes(nextTileDC1(3), nextTileWidth, nextTileHeight, nextTileBandBitsPerPel, nextTileDataType, nextTileIsCompressed, nextTileIsRepeating, nextTileKColor.Length, nextTileKColor, RGB(0, 0, 0), displayDpiX, displayDpiY, "K", nextTileColorType, bandInfoInclude)
 
                     Call hDC_Clear(tileDC, RGB(255, 255, 255))
 
