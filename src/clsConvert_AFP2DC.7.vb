@@ -167,8 +167,8 @@ Partial Friend Class clsConvert_AFP2DC
       Call modAFP.AFPread_GetObjectInfo_BIM_TileAndBand("", afpFileOffset, 1, 0, True, maskBitsPerPixel, maskBytesLen, maskBytes, maskFormatType, maskFlag1, maskFlag2, maskFlag3, afpFileNumber, maskSizeX, maskSizeY, True)
 
       If maskBytesLen > 0 Then
-         If maskSizeX = 0 Then maskSizeX = layerSizeX
-         If maskSizeY = 0 Then maskSizeY = layerSizeY
+         If maskSizeX = 0 Then maskSizeX = origImgSizeX
+         If maskSizeY = 0 Then maskSizeY = origImgSizeY
          maskDC = hDC_Create(maskSizeX, maskSizeY, 24, RGB(255, 255, 255), True)   'create mask DC
          Call AFP2DC_DrawBIM_DrawBytes(maskDC, maskSizeX, maskSizeY, 1, maskFormatType, maskFlag1, maskFlag2, maskBytesLen, maskBytes, 0, res_HORIZONTAL_new, res_VERTICAL_new, "K", 0, maskFlag3)
       End If
@@ -287,10 +287,10 @@ Partial Friend Class clsConvert_AFP2DC
                imgDCLayer(2) = hDC_Create(layerSizeX, layerSizeY, 24, RGB(255, 255, 255), True)
                imgDCLayer(3) = hDC_Create(layerSizeX, layerSizeY, 24, RGB(255, 255, 255), True)
 
-               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(0), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesC.Length, imgBytesC, RGB(0, 255, 255), res_HORIZONTAL_new, res_HORIZONTAL_new, "C", layerColorSpace, layerFlag3)
-               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(1), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesM.Length, imgBytesM, RGB(255, 0, 255), res_HORIZONTAL_new, res_HORIZONTAL_new, "M", layerColorSpace, layerFlag3)
-               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(2), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesY.Length, imgBytesY, RGB(255, 255, 0), res_HORIZONTAL_new, res_HORIZONTAL_new, "Y", layerColorSpace, layerFlag3)
-               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(3), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesK.Length, imgBytesK, RGB(0, 0, 0), res_HORIZONTAL_new, res_HORIZONTAL_new, "K", layerColorSpace, layerFlag3)
+               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(0), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesC.Length, imgBytesC, RGB(0, 255, 255), res_HORIZONTAL_new, res_VERTICAL_new, "C", layerColorSpace, layerFlag3)
+               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(1), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesM.Length, imgBytesM, RGB(255, 0, 255), res_HORIZONTAL_new, res_VERTICAL_new, "M", layerColorSpace, layerFlag3)
+               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(2), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesY.Length, imgBytesY, RGB(255, 255, 0), res_HORIZONTAL_new, res_VERTICAL_new, "Y", layerColorSpace, layerFlag3)
+               Call AFP2DC_DrawBIM_DrawBytes(imgDCLayer(3), layerSizeX, layerSizeY, bandBitsPerPixel, layerCompression, layerFlag1, layerFlag2, imgBytesK.Length, imgBytesK, RGB(0, 0, 0), res_HORIZONTAL_new, res_VERTICAL_new, "K", layerColorSpace, layerFlag3)
 
                Call hDC_Destroy(imgDCbasicLayer)
 
@@ -488,8 +488,8 @@ Partial Friend Class clsConvert_AFP2DC
             Dim hBitMap As IntPtr = hBmp
             Dim theBitDepth As Int32
             Call hDIB_GetInfo(hBitMap, 0, 0, 0, 0, theBitDepth)
-            Dim newDstDCwidth As Int32 = dstWinStartX + dstDCwidth2
-            Dim newDstDCheight As Int32 = dstWinStartY + dstDCheight2
+            Dim newDstDCwidth As Int32 = Math.Max(dstDCwidth, dstWinStartX + dstDCwidth2)
+            Dim newDstDCheight As Int32 = Math.Max(dstDCheight, dstWinStartY + dstDCheight2)
             Call hDC_Destroy(inpDstDC)
             inpDstDC = hDC_Create(newDstDCwidth, newDstDCheight, theBitDepth, transColor, True)
             Call hDC_CopySection_InTiles(srcDC, inpDstDC, 0, 0, srcDCwidth - 1, srcDCheight - 1, dstWinStartX, dstWinStartY, dstDCwidth2, dstDCheight2, False, True, SRCAND, transColor)
