@@ -430,6 +430,7 @@ Partial Class clsConvert_AFP2DC
             imageBmp.Dispose()
         Else
         End If
+        Return retImgDC <> IntPtr.Zero
     End Function
 
     ''' <summary>
