@@ -458,8 +458,6 @@ Partial Friend Class clsConvert_AFP2DC
                             cw(cwCnt) = Str(Asc(Mid(inputString, j, 1)))
                             cwCnt = cwCnt + 1
                         Next
-                        cw(cwCnt) = "254"
-                        cwCnt = cwCnt + 1
                         encMode = 0
                         i = i + cwRunLength - 1
                     Else
@@ -485,7 +483,7 @@ Partial Friend Class clsConvert_AFP2DC
         DataCodeWordCount = AFP2DC_DrawBBC_DataMatrix_GetDataCodeWordCount(boxSize)
         If cwCnt < DataCodeWordCount Then
             For i = 1 To DataCodeWordCount - cwCnt
-                cw(cwCnt) = "235"
+                cw(cwCnt) = "129"
                 If i = 2 Then GR2stcwNo = cwCnt
                 cwCnt = cwCnt + 1
                 ECCcodeWordCount = ECCcodeWordCount + 1
@@ -496,7 +494,7 @@ Partial Friend Class clsConvert_AFP2DC
         'generate prepad 2 value if needed
         If GR2stcwNo <> 0 And ECCcodeWordCount >= 2 Then
             For i = 1 To ECCcodeWordCount - 1
-                randomValue = 149 * (i - 1 + GR2stcwNo) Mod 253 + 1
+                randomValue = 149 * (i + GR2stcwNo) Mod 253 + 1
                 charValue = Val(cw(i - 1 + GR2stcwNo)) + randomValue
                 If charValue > 254 Then
                     cw(i - 1 + GR2stcwNo) = Str(charValue - 254)
@@ -513,22 +511,22 @@ Partial Friend Class clsConvert_AFP2DC
                 If runLen1 > 249 Then
                     runLen2 = Val(cw(i + 2))
                     runTotal = (runLen1 - 249) * 250 + runLen2
-                    runTotal = runTotal + 1
+                    runTotal = runTotal + 2
                 Else
                     runTotal = runLen1
-                    runTotal = runTotal + 2
+                    runTotal = runTotal + 1
                 End If
 
                 For k = i + 1 To i + runTotal
-                    randomValue = 149 * (k - 1 + i) Mod 255 + k
-                    charValue = Val(cw(k - 1 + i)) + randomValue
-                    If charValue > 256 Then
-                        cw(k - 1 + i) = Trim(Str(randomValue - 256))
+                    randomValue = 149 * (k + 1) Mod 255 + 1
+                    charValue = Val(cw(k)) + randomValue
+                    If charValue > 255 Then
+                        cw(k) = Trim(Str(charValue - 256))
                     Else
-                        cw(k - 1 + i) = Trim(Str(randomValue))
+                        cw(k) = Trim(Str(charValue))
                     End If
                 Next
-                i = i + runTotal - 1
+                i = i + runTotal
             End If
         Next
 
