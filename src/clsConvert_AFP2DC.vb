@@ -304,7 +304,11 @@ Partial Friend Class clsConvert_AFP2DC
                                 ReDim trnText(textLen - 1)
                                 Array.Copy(ptocaBIN, sixPtrBytes_new, trnText, 0, trnText.Length)
 
-                                Call AFP2DC_DoBPT_DrawText(hDC, trnText, txtTRNtextBytes, currFONT, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, txtTRNtextBytes)
+                                If hDC = IntPtr.Zero Then
+                                    gHDC = Graphics.FromImage(imageDC)
+                                    hDC = gHDC.GetHdc
+                                End If
+                                Call AFP2DC_DoBPT_DrawText(hDC, trnText, textLen, currFONT, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, textLen)
                                 rcsLen = textLen
                             Else
 
@@ -497,6 +501,7 @@ Partial Friend Class clsConvert_AFP2DC
                 Else
                     Call AFP2DC_DoBPT_DrawText_MissingFont(imageDC, ptxTRNtextBytes, ptxTRNtextLength, currAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy)
                 End If
+                tmpFont.Dispose()
                 tmpFont = Nothing
         End Select
     End Sub
