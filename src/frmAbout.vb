@@ -65,6 +65,7 @@ Friend Class frmAbout
 		modForms.Control_DrawText(Me, e, myFont, myString, Color.Black, 7, 54)
 		
 		
+		myFont.Dispose()
 		myFont = New Font("Tahoma", 12, FontStyle.Bold)
 		myString = "Written by Sam Sample"
 		modForms.Control_DrawText(Me, e, myFont, myString, Color.Black, 7, 145)
@@ -76,5 +77,6 @@ Friend Class frmAbout
 			myString = "www.sampleapps.example"
 			modForms.Control_DrawText(Me, e, myFont, myString, Color.Black, 7, 165)
 		End If
+		myFont.Dispose()
 	End Sub
 End Class
