@@ -196,8 +196,8 @@ Friend Class frmFieldData
         If CopyString <> "" Then
             ' Removes the single space added after the last value.
             CopyString = Strings.Left(CopyString, Len(CopyString) - 1)
+            Clipboard.SetText(CopyString)
         End If
-        Clipboard.SetText(CopyString)
     End Sub
 
     Private Sub Panel1_Paint(sender As Object, e As PaintEventArgs)
