@@ -341,7 +341,7 @@ Partial Friend Class frmMain
         ' Val returns 0 for a cancelled or non-numeric entry, and 0 is rejected below. Field
         ' numbers are shown 1-based but passed 0-based.
         Dim Response As Integer = CInt(Val(Trim(InputBox("Enter a field number between 1 and " & CStr(AFPexp_FileFieldCount) & ".", , "1"))))
-        If Response = 0 Or Response > AFPexp_FileFieldCount Then Exit Sub
+        If Response < 1 Or Response > AFPexp_FileFieldCount Then Exit Sub
         Response = Response - 1
         AFPexp_DisplayFields(Response, -1)
         AFPexp_SetCurrField(0, AFPexp_SelColumn)
@@ -364,7 +364,7 @@ Partial Friend Class frmMain
     Public Sub mnuContents_GoToPage_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuContents_GoToPage.Click
         If AFPexp_FilePageCount < 1 Then Exit Sub
         Dim Response As Integer = CInt(Val(Trim(InputBox("Enter a page number between 1 and " & CStr(AFPexp_FilePageCount) & ".", , "1"))))
-        If Response = 0 Or Response > AFPexp_FilePageCount Then Exit Sub
+        If Response < 1 Or Response > AFPexp_FilePageCount Then Exit Sub
         Response = Response - 1
         AFPexp_DisplayFields(-1, AFPexp_FilePageOffsets(Response))
         AFPexp_SetCurrField(0, AFPexp_SelColumn)
