@@ -303,14 +303,16 @@ Partial Friend Class frmMain
 
             FontName = Trim(modAFP.AFP_ebcdic2ascii_String(FontName))
 
-            ' For a font of any other FontType, neither font item is changed here, so each keeps
-            ' its previous visibility.
+            ' For a font of any other FontType, both font items are hidden.
             If FontType = 5 Then
                 ViewFontDataToolStripMenuItem.Visible = True
                 mnuExtractFontToPFMPFBToolStripMenuItem.Visible = False
             ElseIf FontType = 31 Then
                 ViewFontDataToolStripMenuItem.Visible = False
                 mnuExtractFontToPFMPFBToolStripMenuItem.Visible = True
+            Else
+                ViewFontDataToolStripMenuItem.Visible = False
+                mnuExtractFontToPFMPFBToolStripMenuItem.Visible = False
             End If
         Else
             ViewFontDataToolStripMenuItem.Visible = False
