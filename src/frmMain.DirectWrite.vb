@@ -295,7 +295,7 @@ Partial Friend Class clsConvert_AFP2DC
         If pre1 <> 0 Then sUPCA = Mid(sUPCE, 2, 2) & Mid(sUPCE, 10, 3) & "2"
         pre1 = InStr(1, sUPCE, "00-000")
         If pre1 <> 0 Then sUPCA = Mid(sUPCE, 2, 3) & Mid(sUPCE, 11, 2) & "3"
-        pre1 = InStr(1, sUPCE, "0-000")
+        pre1 = InStr(1, sUPCE, "0-0000")
         If pre1 <> 0 Then sUPCA = Mid(sUPCE, 2, 4) & Mid(sUPCE, 12, 1) & "4"
         pre1 = InStr(1, sUPCE, "-00005")
         If pre1 <> 0 Then sUPCA = Mid(sUPCE, 2, 5) & "5"
