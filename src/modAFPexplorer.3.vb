@@ -302,7 +302,7 @@ Partial Module modAFPexplorer
                 Case &H3A
                     modAFP.GOCA_GetSCDinfo_Bytes(byte_Orders, offset_Order, fieldOrderLength, xPosition1)
                     textTemp = modAFP.AFP_GetGOCAdirectionCodeString(xPosition1)
-                    sb_fieldText.Append(Space(4) & xPosition1)
+                    sb_fieldText.Append(Space(4) & xPosition1 & "  (" & textTemp & ")")
 
                 Case &H39
                 Case &H38
