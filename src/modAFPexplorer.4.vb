@@ -917,6 +917,7 @@ ExitFindFieldNumber:
         ' The search starts from whichever end of the page table is likely nearer the offset. The
         ' first half of the loaded bytes is searched forward, the rest backward.
         If fieldOffset <= AFPexp_BytesLoaded / 2# Then
+            AFPexp_FindFieldPageNumber = AFPexp_FilePageCount
             For i = 0 To AFPexp_FilePageCount - 1
                 ' The first page starting after the offset gives i, which is the 1-based number of
                 ' the page holding the offset. For example, with page starts 0, 500, 900, offset
