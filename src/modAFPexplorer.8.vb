@@ -352,7 +352,7 @@ Partial Module modAFPexplorer
                 ' some parameters shows just those, and the text can begin with two spaces until
                 ' the final Trim.
                 If s2 > 0 And scratch > 0 Then info = info & "Size=" & s2 & "x" & scratch
-                If scratch > 0 And s1 > 0 Then info = info & "  DPI=" & s1 & "x" & s3
+                If s1 > 0 And s3 > 0 Then info = info & "  DPI=" & s1 & "x" & s3
                 If bitDepth > 0 Then info = info & "  BitDepth=" & bitDepth
                 If bscType > 0 Then info = info + "  Encoding='" + modAFP.AFP_GetIOCAencodingString(bscType) + "'"
                 If primaryCS > 0 Then info = info & "  ImageDataLen=" & primaryCS
