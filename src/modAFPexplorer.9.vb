@@ -163,12 +163,12 @@ Partial Module modAFPexplorer
         Dim In_SaveFieldTypes As Boolean
         '
         On Error GoTo ErrHandler
-        ' Only failures while opening the report reach ErrHandler. After On Error GoTo 0, later
-        ' errors propagate to the caller.
+        ' Only failures while opening the report reach ErrHandler. Later errors close the report
+        ' and propagate to the caller.
         FileNum_OpenOUTPUT(outFileName$, outFileNum&)
         FileNum_Close(outFileNum)
         FileNum_OpenBINARY(outFileName$, outFileNum&)
-        On Error GoTo 0
+        On Error GoTo ErrCloseAndRethrow
 
         fieldParam$ = ""
         tmpFieldTypeStr$ = ""
@@ -271,6 +271,11 @@ Partial Module modAFPexplorer
 ErrHandler:
         Call FileNum_Close(outFileNum)
         Return False
+
+ErrCloseAndRethrow:
+        Dim pendingErr As Exception = Err.GetException()
+        Call FileNum_Close(outFileNum)
+        Throw pendingErr
     End Function
 
     '****************************************************************************************************************************
