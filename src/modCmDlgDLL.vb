@@ -266,6 +266,7 @@ Friend Module modCmDlgDLL
             ' 1 | *.jpg | *.gif | <-- Bug causing the "|" omission problem in VB.Net, causing the pattern to be truncated. 
             ' 1 | *.jpg | *.gif
             sFilePattern = Microsoft.VisualBasic.Left(sFilePattern, Len(sFilePattern) - 1)
+            sPattern = sFileType & "|" & sFilePattern
         End If
 
         dlgOpen.AddExtension = True
@@ -319,6 +320,7 @@ Friend Module modCmDlgDLL
             ' 1 | *.jpg | *.gif | <-- Bug causing the "|" omission problem in VB.Net, causing the pattern to be truncated. 
             ' 1 | *.jpg | *.gif
             sFilePattern = Microsoft.VisualBasic.Left(sFilePattern, Len(sFilePattern) - 1)
+            sPattern = sFileType & "|" & sFilePattern
         End If
 
         dlgOpen.AddExtension = True
@@ -534,6 +536,7 @@ Friend Module modCmDlgDLL
             ' 1 | *.jpg | *.gif | <-- Bug causing the "|" omission problem in VB.Net, causing the pattern to be truncated. 
             ' 1 | *.jpg | *.gif
             sFilePattern = Microsoft.VisualBasic.Left(sFilePattern, Len(sFilePattern) - 1)
+            sPattern = sFileType & "|" & sFilePattern
         End If
         'Concatente the path & fileName.
         If sDefaultPath <> "" And sDefaultFileName <> "" Then
@@ -601,7 +604,14 @@ Friend Module modCmDlgDLL
         ' the caller.
         cmdPro.StartInfo.Verb = "runas" ' Indicate that the process should be elevated
         cmdPro.StartInfo.FileName = batFilePath
-        cmdPro.Start()
+        Try
+            cmdPro.Start()
+        Catch
+            cmdPro.Dispose()
+            System.IO.File.Delete(batFilePath)
+            System.IO.File.Delete(filepath)
+            Throw
+        End Try
         ' Polling with DoEvents keeps the owner form painting while the script runs. If HasExited
         ' cannot be read, the wait ends early.
         While True
@@ -629,6 +639,8 @@ Friend Module modCmDlgDLL
         Catch ex As Exception
 
         End Try
+
+        cmdPro.Dispose()
 
         ' True means the script was started and waited on. The exit code of the script is never
         ' read.
