@@ -805,6 +805,7 @@ Partial Module modDC
                 ' A run of unmatched pixels in the row closes only on an exactly equal pixel or at
                 ' the last column. Pixels that differ but are ignored or within tolerance leave
                 ' the run open.
+                If squareX = -1 AndAlso x = img1DCwidth - 1 AndAlso img1ColorUINT_32 <> img2ColorUINT_32 AndAlso isIgnoreRect = False Then squareX = x
                 If img1ColorUINT_32 = img2ColorUINT_32 OrElse x = img1DCwidth - 1 Then
                     If squareX > -1 Then
                         ' The highlight box covers the run, widened by the radius on each side,
@@ -888,6 +889,7 @@ Partial Module modDC
 
         Image_PutBytes(imgCompared, imgComparedArray)
         hlG.DrawImage(imgCompared, 0, 0, newImgWidth, newImgHeight)
+        hlG.Dispose()
         imgCompared.Dispose()
         retComparedImage = imgComparedDRAW
 
@@ -895,6 +897,7 @@ Partial Module modDC
         Dim totalPxCount As Integer = img1DCwidth * img1DCheight
         Dim totalMatchedPxCount As Integer = totalPxCount - imgUnmatchedCount
         retMatchedPct = totalMatchedPxCount / totalPxCount * 100
+        Return True
 
     End Function
 
@@ -909,7 +912,7 @@ Partial Module modDC
         Dim i As Integer
 
         For i = 0 To compareLength - 1
-            If array1Bytes(i) <> array2Bytes(i) Then
+            If array1Bytes(tempArray1StartPos) <> array2Bytes(tempArray2StartPos) Then
                 Return False
             End If
 
