@@ -227,6 +227,9 @@ Partial Module modDC
             gfxWhiteBkgdCompare.Dispose()
             ' The caller owns the returned bitmap and must dispose it.
             retComparedImage = bmpWhiteBkgdCompare
+        Else
+            gfxWhiteBkgdCompare.Dispose()
+            bmpWhiteBkgdCompare.Dispose()
         End If
 
         bmpForDrawingHighlights.Dispose()
@@ -686,6 +689,7 @@ Partial Module modDC
                     If Not tempIsComparedIdentical Then Exit For ' 20200902 moved out of Next X loop as it was erroneous
 
                 Next
+                hdc_Compare_GetFirstNonMatchingPixel = Not tempIsComparedIdentical
 
             End If
 
@@ -860,7 +864,7 @@ Partial Module modDC
 
             Dim j As Integer = 0
             Dim bottomRowPtr As IntPtr
-            bottomRowPtr = IntPtr_Add(srcScan0, (imgStrideABS * (objBMP.Height - 1)))
+            bottomRowPtr = srcScan0
             For i = 0 To objBMP.Height - 1
                 Marshal.Copy(bottomRowPtr, retINTs, j, imgStrideABS \ 4)
                 bottomRowPtr = IntPtr_Add(bottomRowPtr, imgStride)
