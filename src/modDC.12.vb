@@ -26,7 +26,7 @@ Partial Module modDC
 			Case PixelFormat.Format1bppIndexed : dcIndexed = 1 : dcBPP = 1
 			Case PixelFormat.Format4bppIndexed : dcIndexed = 1 : dcBPP = 4
 			Case PixelFormat.Format8bppIndexed : dcIndexed = 1 : dcBPP = 8
-			Case PixelFormat.Indexed : dcIndexed = 1 : dcBPP = 16
+			Case PixelFormat.Format16bppRgb555 : dcIndexed = 0 : dcBPP = 16
 			Case PixelFormat.Format24bppRgb : dcIndexed = 0 : dcBPP = 24
 			Case PixelFormat.Format32bppRgb, PixelFormat.Format32bppArgb : dcIndexed = 0 : dcBPP = 32
 		End Select
@@ -498,8 +498,8 @@ Partial Module modDC
 		Dim srcByteMul As Double = srcImgBPP / 8
 		' The copy width is clipped so the run fits within both the source row and the destination
 		' row, measured in pixels derived from each stride.
-		If srcX1 + srcWidth - 1 > srcImgStrideABS / srcByteMul Then srcWidth = CInt(srcImgStrideABS / srcByteMul) - srcX1
-		If dstX1 + srcWidth - 1 > dstImgStrideABS / srcByteMul Then srcWidth = CInt(dstImgStrideABS / srcByteMul) - dstX1
+		If srcX1 + srcWidth > srcImgStrideABS / srcByteMul Then srcWidth = CInt(srcImgStrideABS / srcByteMul) - srcX1
+		If dstX1 + srcWidth > dstImgStrideABS / srcByteMul Then srcWidth = CInt(dstImgStrideABS / srcByteMul) - dstX1
 		' The bytes per row are rounded up for partial bytes. CInt rounds to even, so 2.5 bytes
 		' gives 2, and the check below raises it to 3.
 		Dim hDC_BytesPerScaneLine As Integer = CInt(srcByteMul * srcWidth)
