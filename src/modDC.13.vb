@@ -503,7 +503,7 @@ Partial Module modDC
         If stride < 0 Then
             Dim intSRC As Integer = 0
             Dim y As Integer
-            Dim vScan0 As IntPtr = IntPtr_Add(scan0, strideABS * (objBMP.Height - 1))
+            Dim vScan0 As IntPtr = scan0
             For y = 0 To objBMP.Height - 1
                 Marshal.Copy(newBytes, intSRC, vScan0, strideABS)
                 vScan0 = IntPtr_Add(vScan0, stride)
@@ -515,6 +515,9 @@ Partial Module modDC
 
         objBMP.UnlockBits(bmData)
     End Sub
+    <DllImport("user32.dll", EntryPoint:="DestroyIcon")>
+    Private Function IconHandle_Destroy(hIcon As IntPtr) As Boolean
+    End Function
     ''' <summary>
     ''' Returns a new retWidth x retHeight bitmap owned by the caller. The icon and its temporary
     ''' bitmap are disposed here.
@@ -539,6 +542,7 @@ Partial Module modDC
 
         retBMP.Dispose()
         retIcon.Dispose()
+        IconHandle_Destroy(res)
         Return retBMP1
     End Function
     ''' <summary>
@@ -557,7 +561,9 @@ Partial Module modDC
         Catch exc As Exception
             Return Nothing
         End Try
-        retBMP = New Bitmap(retIcon.ToBitmap, retWidth, retHeight)
+        Dim tmpBMP As Bitmap = retIcon.ToBitmap
+        retBMP = New Bitmap(tmpBMP, retWidth, retHeight)
+        tmpBMP.Dispose()
         Icon_GetImageFromFile_OLD = retBMP
         retIcon.Dispose()
         retBMP = Nothing
@@ -617,7 +623,7 @@ Partial Module modDC
     Public Function Image_GetTIFFCodec(colorDepth As Integer, ByRef retEncoderParams As EncoderParameters, ByRef retCodecInfo As ImageCodecInfo,
                                        Optional multiFrame As Boolean = False) As Boolean
         Dim paramCount As Integer = 1
-        If colorDepth = 1 Then paramCount += 1
+        paramCount += 1
         If multiFrame = True Then paramCount += 2
 
         Dim arrCodecInfo As ImageCodecInfo() = ImageCodecInfo.GetImageEncoders()
@@ -643,6 +649,7 @@ Partial Module modDC
             pi += 1
         Else
             retEncoderParams1.Param(pi) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(EncoderValue.CompressionLZW))
+            pi += 1
         End If
 
         If multiFrame = True Then
@@ -808,8 +815,8 @@ Partial Module modDC
             End If
         Next
 
-        ' Keeps bytes up to the last one reached.
-        ReDim Preserve retBytes(pixIndex)
+        ' Keeps bytes up to the last one written to.
+        If bitIndex = 7 Then ReDim Preserve retBytes(pixIndex - 1) Else ReDim Preserve retBytes(pixIndex)
 
         mainArray = retBytes
     End Sub
