@@ -80,8 +80,8 @@ Partial Module modDC
                 destLeft = cropTop : destRight = cropBottom
                 imgRotFlip = Drawing.RotateFlipType.Rotate90FlipNone
             Case 180
-                destTop = imgHeight - cropTop : destBottom = imgHeight - cropBottom
-                destLeft = imgWidth - cropLeft : destRight = imgWidth - cropRight
+                destTop = imgHeight - cropBottom : destBottom = imgHeight - cropTop
+                destLeft = imgWidth - cropRight : destRight = imgWidth - cropLeft
                 imgRotFlip = Drawing.RotateFlipType.Rotate180FlipNone
             Case 270
                 destTop = cropLeft : destBottom = cropRight
@@ -154,7 +154,7 @@ Partial Module modDC
         hDC_CopySection_InTiles(imageDC, hdc,
                                 cropLeft, cropTop, cropRight, cropBottom,
                                 destX, destY, (widthVAR) - destX + 1, (heightVAR) - destY + 1,
-                                False, True, SRCAND, -1)
+                                False, True, SRCCOPY, -1)
 
         ' A value of 0 means no grid. A non-zero value also keeps the step division below from
         ' dividing by zero, and it must be positive, because a negative step never reaches the
@@ -430,6 +430,7 @@ Partial Module modDC
         g.ReleaseHdc(hdc)
         g.Dispose()
 
+        If Not IsNothing(pBox.Image) Then pBox.Image.Dispose()
         pBox.Image = New Bitmap(img)
 
         ' Fixed 12/11/12 Avoid memory leak
@@ -596,6 +597,7 @@ Partial Module modDC
         g.ReleaseHdc(hdc)
         g.Dispose()
         ' update the PictureBox with the image found on the imageDC
+        If Not IsNothing(pBox.Image) Then pBox.Image.Dispose()
         pBox.Image = New Bitmap(img)
         img.Dispose()
     End Sub
