@@ -85,8 +85,9 @@ Partial Module modDC
         '   leading control point = pt1 + the constant*vector{-sin(ang1),cos(ang1}
         '   trailing control point = pt2 - the constant*vector{-sin(ang2),cos(ang2}
         a = 0.551915024494      'see above for derivation of this constant
-        ' a is the constant for a 90° segment and is used for every segment length step 6
-        ' produces. Its sign follows the sweep, so a negative sweep offsets the control points
+        If Math.Abs(Math.Abs(ang2) - Tau / 4.0) > 0.0000001 Then a = 4.0 / 3.0 * Math.Tan(Math.Abs(ang2) / 4.0)
+        ' a is the constant for a 90° segment, and other segment lengths step 6 produces use
+        ' 4/3·tan(sweep/4). Its sign follows the sweep, so a negative sweep offsets the control points
         ' along the opposite tangent.
         If ang2 < 0 Then a *= -1
 
@@ -137,11 +138,12 @@ Partial Module modDC
         ta = Math.Sqrt(ux * ux + uy * uy)
         tb = Math.Sqrt(ux * ux + uy * uy)
         tc = (ux * vx) + (uy * vy)
-        ' Rounding can make this cosine slightly exceed 1, and Acos would then return NaN, so it
-        ' is clamped.
+        ' Rounding can push this cosine slightly outside [-1, 1], and Acos would then return NaN,
+        ' so it is clamped.
         td = tc / (ta * tb)
         'error condition
         If td > 1 Then td = 1
+        If td < -1 Then td = -1
         'returns angle in radians
         Return sign * Math.Acos(td)
 
@@ -701,9 +703,9 @@ Partial Module modDC
             'extract the R-G-B values from a long
             Color_Long_2_RGB(imgColorTable(color), R, G, B)
             'now copy the new color to the RGB_QUAD structure
-            udtBytes((40 + (color * 4)) + 0) = CByte(R)
+            udtBytes((40 + (color * 4)) + 0) = CByte(B)
             udtBytes((40 + (color * 4)) + 1) = CByte(G)
-            udtBytes((40 + (color * 4)) + 2) = CByte(B)
+            udtBytes((40 + (color * 4)) + 2) = CByte(R)
         Next
 
     End Sub
@@ -1012,8 +1014,8 @@ Partial Module modDC
             'calculate the Hue component
             If (rr = Vmax) Then
                 ' If several components tie for the maximum, the red branch wins. When R = G = B
-                ' and they are nonzero, diff is 0 and this division yields NaN, which the later
-                ' checks leave unchanged.
+                ' and they are nonzero, diff is 0 and this division yields NaN, which is replaced
+                ' by the −1 undefined-hue marker below.
                 Hvalue = (gg - Bb) / diff                          'sets Hue range [-1.0 - 1.0]
             ElseIf (gg = Vmax) Then
                 Hvalue = (2.0# + ((Bb - rr) / diff))
@@ -1024,6 +1026,7 @@ Partial Module modDC
             Hvalue = (Hvalue * 60.0#)       'set Hue range [-60 - 360]
             ' Example: RGB(255,0,255) gives −1, then −60, then 300. Pure blue gives 4, then 240.
             If (Hvalue < 0.0#) Then Hvalue = (Hvalue + 360.0#)        'correct range wrap-around
+            If (diff = 0.0#) Then Hvalue = -1.0#
         End If
 
     End Sub
