@@ -667,8 +667,6 @@ DoBackup:
 
         Dim gdiImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms2)
 
-        ms2.Close()
-
         Dim tmpBmp1 As New Bitmap(gdiImage, gdiImage.Width, gdiImage.Height)
         Dim tmpGraphics1 As Graphics = Graphics.FromImage(tmpBmp1)
 
@@ -679,11 +677,13 @@ DoBackup:
         retDPIx = CInt(gdiImage.HorizontalResolution)
         retDPIy = CInt(gdiImage.VerticalResolution)
 
+        tmpGraphics1.Dispose()
         tmpGraphics1 = Graphics.FromHdc(retDC)
         tmpGraphics1.DrawImageUnscaled(tmpBmp1, 0, 0)
 
         tmpBmp1.Dispose()
         gdiImage.Dispose() 'do this or TIFF file will be locked until app closes
+        ms2.Close()
 
         tmpGraphics1.Dispose()
         ms2.Dispose()
@@ -768,10 +768,11 @@ DoBackup:
         ' The unscaled call has no source rectangle, so it is used only when there is no scaling
         ' and the source starts at 0,0. Fractional destination positions are rounded here.
         If width = destWidth And height = destHeight And srcX1 = 0.0 And srcY1 = 0.0 Then
-            graResult.DrawImageUnscaled(srcBmp, CInt(destX), CInt(destY), CInt(width), CInt(height))
+            graResult.DrawImageUnscaledAndClipped(srcBmp, New Rectangle(CInt(destX), CInt(destY), CInt(width), CInt(height)))
         Else
             graResult.DrawImage(srcBmp, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, width, height), GraphicsUnit.Pixel)
         End If
+        Result = True
 
         modDC.ImageDPI_Set(srcBmp, prevDPI.X, prevDPI.Y) : graResult.Dispose() : srcBmp.Dispose()
         Return Result
