@@ -163,6 +163,7 @@ Partial Module modDC
         ' Source and target rectangles are the same size, so pixels are copied one to one with no
         ' scaling.
         newGraphics.DrawImage(inpImage, New Rectangle(0, 0, imgWidth, imgHeight), New Rectangle(imgLeft, imgTop, imgWidth, imgHeight), GraphicsUnit.Pixel)
+        newGraphics.Dispose()
 
         ' Every path returns a new image and never inpImage itself; the caller owns the result and
         ' must dispose it.
@@ -264,10 +265,10 @@ Partial Module modDC
         ' itself and is undone after the draw, so nothing that can leave early belongs in between.
         ImageDPI_Set(srcImg, gr.DpiX, gr.DpiY)
 
-        ' DrawImageUnscaled takes no source offset, so it is used only for a same-size copy that
-        ' starts at the source's top-left corner; everything else goes through DrawImage.
+        ' DrawImageUnscaledAndClipped takes no source offset, so it is used only for a same-size
+        ' copy that starts at the source's top-left corner; everything else goes through DrawImage.
         If intSrcWidth = destWidth And intSrcHeight = destHeight And srcX1 = 0 And srcY1 = 0 Then
-            gr.DrawImageUnscaled(srcImg, CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight))
+            gr.DrawImageUnscaledAndClipped(srcImg, New Rectangle(CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight)))
         Else
             ' With GraphicsUnit.Pixel the source rectangle is in pixels, so the source DPI does
             ' not change which area is read.
@@ -357,13 +358,14 @@ Partial Module modDC
         ImageDPI_Set(srcImg, destGfx.DpiX, destGfx.DpiY)
 
         If intSrcWidth = destWidth And intSrcHeight = destHeight And srcX1 = 0 And srcY1 = 0 Then
-            destGfx.DrawImageUnscaled(srcImg, CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight))
+            destGfx.DrawImageUnscaledAndClipped(srcImg, New Rectangle(CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight)))
         Else
             destGfx.DrawImage(srcImg, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, intSrcWidth, intSrcHeight), GraphicsUnit.Pixel)
         End If
 
         ImageDPI_Set(srcImg, curDPIsrc.X, curDPIsrc.Y)
 
+        Return True
     End Function
 
     Public Function Image_CopyDCsection_GDIplus(ByVal srcDC As IntPtr, ByVal destImg As Image, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = &H8800C6, Optional transparentColor As Integer = -1) As Boolean
@@ -470,8 +472,8 @@ Partial Module modDC
         '      to points before using the PolyBezier, PolyLine, or FillPolygon
         '      functions in a memory-based image.
 
-        If intSrcWidth = destWidth And intSrcHeight = destHeight Then
-            gr.DrawImageUnscaled(newImage, CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight))
+        If intSrcWidth = destWidth And intSrcHeight = destHeight And srcX1 = 0 And srcY1 = 0 Then
+            gr.DrawImageUnscaledAndClipped(newImage, New Rectangle(CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight)))
         Else
             gr.DrawImage(newImage, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, intSrcWidth, intSrcHeight), GraphicsUnit.Pixel)
         End If
@@ -573,8 +575,8 @@ Partial Module modDC
         '      to points before using the PolyBezier, PolyLine, or FillPolygon
         '      functions in a memory-based image.
 
-        If intSrcWidth = destWidth And intSrcHeight = destHeight Then
-            destGfx.DrawImageUnscaled(newImage, CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight))
+        If intSrcWidth = destWidth And intSrcHeight = destHeight And srcX1 = 0 And srcY1 = 0 Then
+            destGfx.DrawImageUnscaledAndClipped(newImage, New Rectangle(CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight)))
         Else
             destGfx.DrawImage(newImage, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, intSrcWidth, intSrcHeight), GraphicsUnit.Pixel)
         End If
@@ -667,8 +669,8 @@ Partial Module modDC
         curDPIsrc = ImageDPI_Get(srcImg)
         ImageDPI_Set(srcImg, gr.DpiX, gr.DpiY)
 
-        If intSrcWidth = destWidth And intSrcHeight = destHeight Then
-            gr.DrawImageUnscaled(srcImg, CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight))
+        If intSrcWidth = destWidth And intSrcHeight = destHeight And srcX1 = 0 And srcY1 = 0 Then
+            gr.DrawImageUnscaledAndClipped(srcImg, New Rectangle(CInt(destX), CInt(destY), CInt(intSrcWidth), CInt(intSrcHeight)))
         Else
             gr.DrawImage(srcImg, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, intSrcWidth, intSrcHeight), GraphicsUnit.Pixel)
         End If
@@ -734,17 +736,17 @@ Partial Module modDC
             Call hDC_CopySection_InTiles(srcImageDC, _
                                            destDC, _
                                            srcX1, srcY1, srcX2, srcY2, destX, destY, destWidth, destHeight, _
-                                           False, pasteAntiAlias, SRCINVERT, -1)
+                                           True, pasteAntiAlias, SRCINVERT, -1)
             'The above line creates all the BLACK area in the mask, and inverts the area you want copied.
             Call hDC_CopySection_InTiles(srcMaskDC, _
                                            destDC, _
                                            srcX1, srcY1, srcX2, srcY2, destX, destY, destWidth, destHeight, _
-                                           False, pasteAntiAlias, SRCAND, -1)
+                                           True, pasteAntiAlias, SRCAND, -1)
             'The above line creates the WHITE area in the mask, and the area you want copied is now BLACK
             Return hDC_CopySection_InTiles(srcImageDC, _
                                            destDC, _
                                            srcX1, srcY1, srcX2, srcY2, destX, destY, destWidth, destHeight, _
-                                           False, pasteAntiAlias, SRCINVERT, -1)
+                                           True, pasteAntiAlias, SRCINVERT, -1)
             'The above line pastes the area your want copied over the black area in destDC
         End If
     End Function
@@ -866,7 +868,7 @@ Partial Module modDC
                     ' Any transparentColor other than -1 sends every tile through TransparentBlt,
                     ' which takes the key color instead of a raster operation, so rasterOperator
                     ' is not applied.
-                    Call TransparentBlt(destDC, curDestX, curDestY, desIntDestWidth, desIntDestHeight, srcDC, desIntSrcX1, desIntSrcY1, intSrcWidth_Partial, intSrcHeight_Partial, transparentColor)
+                    lngStretchResult2 = CInt(TransparentBlt(destDC, curDestX, curDestY, desIntDestWidth, desIntDestHeight, srcDC, desIntSrcX1, desIntSrcY1, intSrcWidth_Partial, intSrcHeight_Partial, transparentColor))
                 End If
 
                 desIntSrcX1 = desIntSrcX1 + intSrcWidth_Partial
@@ -975,8 +977,8 @@ Partial Module modDC
                 desIntDestWidth = CInt(Fix(intSrcWidth_Partial * sngStretchX))
                 'Do the paste
 
-                Call TransparentBlt(destDC, curDestX, curDestY, desIntDestWidth, desIntDestHeight, _
-                                                srcDC, desIntSrcX1, desIntSrcY1, intSrcWidth_Partial, intSrcHeight_Partial, transparentColor)
+                lngStretchResult2 = CInt(TransparentBlt(destDC, curDestX, curDestY, desIntDestWidth, desIntDestHeight, _
+                                                srcDC, desIntSrcX1, desIntSrcY1, intSrcWidth_Partial, intSrcHeight_Partial, transparentColor))
                 desIntSrcX1 = desIntSrcX1 + intSrcWidth_Partial
                 curDestX = curDestX + desIntDestWidth
 
