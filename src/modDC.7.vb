@@ -279,7 +279,7 @@ Partial Module modDC
         'compensate for inverted ranges
         If outMin > outMax Then
             actDiff = remainderPct * (outMax - outMin)
-            tmpMax = actDiff + outMin
+            tmpMax = actDiff
             tmpMax = outMin + tmpMax
         Else
             actDiff = remainderPct * (outMax - outMin)
@@ -326,7 +326,7 @@ Partial Module modDC
         'compensate for inverted ranges
         If outMin > outMax Then
             actDiff = remainderPct * (outMax - outMin)
-            tmpMax = actDiff + outMin
+            tmpMax = actDiff
             tmpMax = outMin + tmpMax
         Else
             actDiff = remainderPct * (outMax - outMin)
@@ -372,7 +372,7 @@ Partial Module modDC
         'compensate for inverted ranges
         If outMin > outMax Then
             actDiff = remainderPct * (outMax - outMin)
-            tmpMax = actDiff + outMin
+            tmpMax = actDiff
             tmpMax = outMin + tmpMax
         Else
             actDiff = remainderPct * (outMax - outMin)
@@ -518,7 +518,7 @@ Partial Module modDC
         Dim tmpWidth As Integer, tmpHeight As Integer
         hDC_GetDimensions(imageDC, tmpWidth, tmpHeight)
         ' A negative destination extent with the origin at the far edge mirrors the image in
-        ' place; the result is True whatever StretchBlt returns.
+        ' place; the result reports whether StretchBlt succeeded.
         If Not FlipVertical Then
             'Flip horizontally
             retVal = StretchBlt(imageDC, tmpWidth, 0, -tmpWidth, tmpHeight, imageDC, 0, 0, tmpWidth, tmpHeight, SRCCOPY)
@@ -526,7 +526,7 @@ Partial Module modDC
             'Flip Vertically
             retVal = StretchBlt(imageDC, 0, tmpHeight, tmpWidth, -tmpHeight, imageDC, 0, 0, tmpWidth, tmpHeight, SRCCOPY)
         End If
-        Return True
+        Return retVal <> 0
     End Function
 
     Public Function hDC_Invert(ByVal imgDC As IntPtr) As Boolean
@@ -757,18 +757,19 @@ Partial Module modDC
         'The point returned is a distance from the origin (default 0,0), defined by the RotateAngle.
 
         Dim tmpRadians As Double = Convert_Deg2Rad(RotateAngle)
+        If PositiveIsClockWise Then tmpRadians = -tmpRadians
         ' Flips Y so the rotation works on upward-positive axes, then flips back. On screen a
-        ' positive angle turns counterclockwise: (10, 0) at 90 degrees becomes (0, -10), and CInt
+        ' positive angle turns counterclockwise by default: (10, 0) at 90 degrees becomes (0, -10), and CInt
         ' removes the tiny cosine residue.
         aPoint_Y = -aPoint_Y
         newPoint_X = CInt(aPoint_X * Math.Cos(tmpRadians) - aPoint_Y * Math.Sin(tmpRadians))
         newPoint_Y = CInt(aPoint_Y * Math.Cos(tmpRadians) + aPoint_X * Math.Sin(tmpRadians))
 
-        ' The origin is added before Y is flipped back, so originPoint_Y ends up negated in the
-        ' result.
+        ' The origin is added after Y is flipped back, so originPoint_Y is in the same screen
+        ' coordinates as the result.
         newPoint_X += originPoint_X
-        newPoint_Y += originPoint_Y
         newPoint_Y = -newPoint_Y
+        newPoint_Y += originPoint_Y
 
     End Sub
 
