@@ -276,10 +276,13 @@ L0:
          Case ".BMP"
             fileFormat = ImageFormat.Bmp
       End Select
+      Try
       retBMP.Save(imgFileName, fileFormat)   '--- save file
+      Finally
     retBMP.Dispose()
     ' The DC is released only after the Bitmap has been made and saved.
     Call ReleaseDC(IntPtr.Zero, retDC)               '--- release screen dc handle
+      End Try
     retBMP = Nothing
    End Sub
 
@@ -404,14 +407,20 @@ L0:
                 ' to match.
                 myEncoderParameters.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.ColorDepth, 1)
                 myEncoderParameters.Param(1) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, EncoderValue.CompressionCCITT4)
-                tifBMP.Save(imgFileName, jpgEncoder, myEncoderParameters)
+                Try
+                    tifBMP.Save(imgFileName, jpgEncoder, myEncoderParameters)
+                Catch
+                    retBMP.Dispose()
+                    Throw
+                Finally
+                    tifBMP.Dispose()
+                    hDC_Destroy(tifHDC)
+                End Try
                 myEncoderParameters.Dispose()
                 CodecInfoList = Nothing
                 jpgEncoder = Nothing
 
-                tifBMP.Dispose()
                 tifBMP = Nothing
-                hDC_Destroy(tifHDC)
 
             Case Else
                 fileFormat = ImageFormat.Png
@@ -456,7 +465,6 @@ L0:
         ' the plain Save below.
         If imgFormat Is ImageFormat.Jpeg Then
 
-            retBMP.Save(imgIOstream, imgFormat)
                 If useWPF Then
                     Dim bi As System.Windows.Media.Imaging.BitmapImage = BitmapImage_FromBitmap(retBMP)
                     Dim bisrc As System.Windows.Media.Imaging.BitmapSource = BitmapImage2BitmapImage_ChangeFormat(bi, System.Windows.Media.PixelFormats.Cmyk32)
@@ -522,14 +530,20 @@ L0:
                 ReDim myEncoderParameters.Param(1)
                 myEncoderParameters.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.ColorDepth, 1)
             myEncoderParameters.Param(1) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, EncoderValue.CompressionCCITT4)
-            tifBMP.Save(imgIOstream, jpgEncoder, myEncoderParameters)
+                Try
+                    tifBMP.Save(imgIOstream, jpgEncoder, myEncoderParameters)
+                Catch
+                    retBMP.Dispose()
+                    Throw
+                Finally
+                    tifBMP.Dispose()
+                    hDC_Destroy(tifHDC)
+                End Try
                 myEncoderParameters.Dispose()
                 CodecInfoList = Nothing
                 jpgEncoder = Nothing
 
-                tifBMP.Dispose()
                 tifBMP = Nothing
-                hDC_Destroy(tifHDC)
         Else
             retBMP.Save(imgIOstream, imgFormat)
 
@@ -726,7 +740,7 @@ L0:
             barH = dblVal / (vertValMAX - vertValMIN) * imgBarGraphH
 
             ' A value of exactly zero never draws a bar, whatever the range.
-            If (dblVal > vertValMIN) And Not (valValues(i) = 0) Then
+            If (dblVal > 0) And Not (valValues(i) = 0) Then
                 Call hDC_DrawRect(imgDC, renderBarX, valueBarVertOffset, renderBarX + barWidthGraduation - 1, barGraphStartY - barH, clrVal, False)
             End If
             renderBarX += barWidthGraduation
@@ -808,10 +822,13 @@ L0:
                                                                 labelFont, labelFontColor,
                                                                 graphBorderThickness_Pixels, graphBorderColor)
         ' Saved with GDI+ defaults for the format, without quality or TIFF settings.
-        Dim retval As Boolean = hDC_SaveToStream(imgHDC, imgIOstream, imgFormat, 0, 0)
-
-        ' The DC is destroyed only after it has been saved.
-        Call hDC_Destroy(imgHDC)
+        Dim retval As Boolean
+        Try
+            retval = hDC_SaveToStream(imgHDC, imgIOstream, imgFormat, 0, 0)
+        Finally
+            ' The DC is destroyed only after it has been saved.
+            Call hDC_Destroy(imgHDC)
+        End Try
 
         Return retval
 
