@@ -301,7 +301,7 @@ Partial Module modDC
             yPosition = CInt(val / (vertValMAX - vertValMIN) * graphSpace_height)
 
             ' Values exactly 0 draw no bar, though their slot is still consumed.
-            If val > vertValMIN And valValues(i) <> 0 Then
+            If val >= 0 And valValues(i) <> 0 Then
 
                 Dim currColor_BG As Integer
                 ' Adds 70 percent of 255 to each channel, so the gradient's far end is near white.
@@ -539,7 +539,7 @@ Partial Module modDC
             yPosition = CInt(val / (vertValMAX - vertValMIN) * graphSpace_height)
 
             ' Values exactly 0 draw nothing, and their slot is still consumed.
-            If val > vertValMIN And valValues(i) <> 0 Then
+            If val >= 0 And valValues(i) <> 0 Then
 
                 'rectangle is made wider and higher after each step, leaving a trail at the top
                 'to give it a cool "reflecty" thing-i-ma-jig-ma-bob...
