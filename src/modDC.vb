@@ -140,7 +140,7 @@ Partial Module modDC
     Private Const PS_JOIN_ROUND As Integer = &H0
     Private Const PS_JOIN_BEVEL As Integer = &H1000
     Private Const PS_JOIN_MITER As Integer = &H2000
-    Private Const PS_JOIN_MASK As Integer = &HFFFFF000
+    Private Const PS_JOIN_MASK As Integer = &HF000
 
     Private Const BS_DIBPATTERN As Integer = 5
     Private Const BS_DIBPATTERN8X8 As Integer = 8
