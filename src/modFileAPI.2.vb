@@ -146,6 +146,10 @@ Partial Module modFileAPI
          ' Without an EOL the next block starts EOLlen-1 bytes early, so an EOL split across two
          ' blocks is found whole in the next one. With CrLf, 3999 characters are kept and the read
          ' moves on by 3999.
+         If idxOfBytes + maxBytesToRead >= theFileStream.Length Then
+            retLineStr &= diskStr
+            Exit Do
+         End If
          retLineStr &= Left(diskStr, maxBytesToRead - EOLlen + 1)
          idxOfBytes += maxBytesToRead - EOLlen + 1
 
@@ -254,8 +258,8 @@ Partial Module modFileAPI
          ' after searching it.
          If maxBytes < bytesToRead Then Exit Do
 
-         If fSize - curPos < bytesToRead Then
-            maxBytes = fSize - curPos
+         If fSize - curPos + 1 < bytesToRead Then
+            maxBytes = fSize - curPos + 1
             ReDim readBytes(maxBytes - 1)
          End If
          FileNum_Binary_GetBytes(theFileNumber, curPos, maxBytes, readBytes)
