@@ -18,7 +18,7 @@ Partial Module modFileAPI
 
   inpStream.Position = inpStreamPos
   outStream.Position = outStreamPos
-  streamLen = inpStreamPos + copyLen - 1
+  streamLen = inpStreamPos + copyLen
 
   ReDim bBuff(0)
   ' Copies in blocks of up to 32000 bytes, so the buffer size does not depend on copyLen.
@@ -146,7 +146,7 @@ NoResults:
   End If
 
   'parse the filePatterns into an array of patterns
-  ReDim theFiles(0)
+  ReDim theFiles(-1)
   numFiles = 0
   ' Patterns are separated by ";" and trimmed. A file matching two patterns appears twice in the
   ' result.
@@ -349,7 +349,7 @@ NoResults:
   Dim outBytes(0) As Byte
   Dim outLen As Integer = 0
   retVal = StreamFilter_Ascii85_DecodeBytes(inpBytes, inpLen, outBytes, outLen)
-  retDecodedStr = ArrayB_GetString(outBytes, 0, outLen)
+  retDecodedStr = Encoding.GetEncoding(1252).GetString(outBytes, 0, outLen)
   Return retVal
  End Function
 
@@ -388,7 +388,7 @@ NoResults:
   Dim outBytes(0) As Byte
   Dim outLen As Integer = 0
   retVal = StreamFilter_AsciiHex_DecodeBytes(inpBytes, inpLen, outBytes, outLen)
-  retDecodedStr = ArrayB_GetString(outBytes, 0, outLen)
+  retDecodedStr = Encoding.GetEncoding(1252).GetString(outBytes, 0, outLen)
   Return retVal
  End Function
 
@@ -401,7 +401,8 @@ NoResults:
   Dim outBytes(0) As Byte
   Dim outLen As Integer = 0
   StreamFilter_DeDifferenceBytes(inpBytes, outBytes, numColumns, bitsPerPixel, pdfPredictorVal)
-  retStr = ArrayB_GetString(outBytes, 0, outLen)
+  outLen = outBytes.Length
+  retStr = Encoding.GetEncoding(1252).GetString(outBytes, 0, outLen)
   Return True
  End Function
 
@@ -726,7 +727,7 @@ NoResults:
  Public Function Stream_WriteStringWithCodePage(ByVal outStream As Stream, ByVal outString As String, _
                      Optional ByVal outCodePage As Integer = 1252) As Boolean
   Dim outBytes(0) As Byte
-  Dim theEncoding As Encoding = Encoding.GetEncoding(1252)
+  Dim theEncoding As Encoding = Encoding.GetEncoding(outCodePage)
 
   outBytes = theEncoding.GetBytes(outString)
   outStream.Write(outBytes, 0, outBytes.Length)
@@ -804,7 +805,7 @@ NoResults:
   ' Whitespace is removed first, so group boundaries count only data characters.
   ArrayB_RemovePDFwhiteSpaceBytes(encodedBytes, cleanBytes)
   'strip the end marker
-  If cleanBytes(cleanBytes.Length - 2) = 126 Then
+  If cleanBytes.Length >= 2 AndAlso cleanBytes(cleanBytes.Length - 2) = 126 Then
     If cleanBytes(cleanBytes.Length - 1) = 62 Then
       ReDim Preserve cleanBytes(cleanBytes.Length - 1 - 2)
     End If
