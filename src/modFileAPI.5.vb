@@ -269,13 +269,10 @@ Partial Module modFileAPI
             inpBytesIdx += 1
 
 
-            ' The last byte leaves here before the table-full and width checks, so the pending
-            ' codes below use the width now in force. With maxBits 12 the table resets at 4094
+            ' The table-full and width checks run before the last byte leaves, so the pending
+            ' codes below use the width the reader expects. With maxBits 12 the table resets at 4094
             ' entries. The ClearTable is written at the current width before nbits_codeword drops
             ' back to 9, so the reader still gets it at the width it is reading.
-            If inpBytesIdx >= inpBytes.Length Then
-                Exit While
-            End If
 
             '<---start codespace for compress dictionary full -->
             If hashtb.Count >= (2 ^ maxBits) - 2 Then '     ' If the dictionary fills up...                
@@ -314,6 +311,10 @@ Partial Module modFileAPI
                 End If
             End If
             '<-- end codespace for compress dictionary full -->
+
+            If inpBytesIdx >= inpBytes.Length Then
+                Exit While
+            End If
         End While
 
         '@@@@@@@@@@ Output pending sequence if any @@@@@@@@@@
@@ -344,6 +345,10 @@ Partial Module modFileAPI
             End If
             '@@@@@@@@@@
         End If
+
+        ' The reader adds a table entry for that last code too, so the StopCode takes the width
+        ' that entry gives.
+        If hashtb.Count + If(flagEarlyChange, 1, 0) >= (2 ^ nbits_codeword) Then nbits_codeword += 1
 
         ' End of the loop... you're done! Output a StopCode...
         StreamFilter_LZW_CompressBytes_OutputSpecialCode(257, nbits_codeword, bitArr, bitArrIdx)
@@ -376,7 +381,7 @@ Partial Module modFileAPI
         If codeVal = 256 Or codeVal = 257 Then Debug.Print("ARGH")
 
         Dim cwBitArray As BitArray = BitArray_GetBitsFromLong(codeVal, numBits)
-        If (outBitArray.Length < (outBitIdx + numBits - 1)) Then outBitArray.Length += 10000
+        If (outBitArray.Length < (outBitIdx + numBits)) Then outBitArray.Length += 10000
         BitArray_SetBits(outBitArray, cwBitArray, outBitIdx, numBits)
         outBitIdx += numBits
         Exit Sub
@@ -398,7 +403,7 @@ Partial Module modFileAPI
         '-------------------------------------------------------------------    
         Dim codeWordValue As Integer = codeVal
         Dim cwBitArray As BitArray = BitArray_GetBitsFromLong(codeWordValue, numBits)
-        If (outBitArray.Length < (outBitIdx + numBits - 1)) Then outBitArray.Length += 1000
+        If (outBitArray.Length < (outBitIdx + numBits)) Then outBitArray.Length += 1000
         BitArray_SetBits(outBitArray, cwBitArray, outBitIdx, numBits)
         outBitIdx += numBits
     End Sub
