@@ -872,7 +872,7 @@ Partial Module modFileAPI
 
         ' calculate the remainder number of bits at the end of each row that will be padded
         Dim remainderNumBits As Integer
-        remainderNumBits = padRowToBits - (rowNumBitsPADDED Mod padRowToBits)
+        remainderNumBits = rowNumBitsPADDED - inpWidth
 
         Dim remainderNumBytesDbl As Double
         remainderNumBytesDbl = remainderNumBits / 8
@@ -926,10 +926,10 @@ Partial Module modFileAPI
                 End If
             Next
 
-            ' add the remainder bits at the end of each row to the Byte array (PADDING)
-            idxSave += remainderNumBytes
-            ' Each row starts on a fresh byte at bit position 7.
-            idxBitTwoPowersBYTE = 7
+            ' skip the remainder bits at the end of each row (PADDING), so each row starts
+            ' rowNumBitsPADDED bits after the one before
+            idxSave += (7 - idxBitTwoPowersBYTE + remainderNumBits) \ 8
+            idxBitTwoPowersBYTE = 7 - ((7 - idxBitTwoPowersBYTE + remainderNumBits) Mod 8)
         Next
     End Sub
 
@@ -953,14 +953,14 @@ Partial Module modFileAPI
 
         ' calculate the remainder number of bits at the end of each row that will be padded
         Dim remainderNumBits As Integer
-        remainderNumBits = padRowToBits - (rowNumBitsPADDED Mod padRowToBits)
+        remainderNumBits = rowNumBitsPADDED - width
 
         Dim remainderNumBytesDbl As Double
         remainderNumBytesDbl = remainderNumBits / 8
 
         Dim remainderNumBytes As Integer
         remainderNumBytes = remainderNumBits \ 8
-        If remainderNumBytesDbl < remainderNumBytes Then remainderNumBytes -= 1
+        If remainderNumBytesDbl > remainderNumBytes Then remainderNumBytes += 1
 
         Dim totalImgBits As Integer
         totalImgBits = rowNumBitsPADDED * height
@@ -998,8 +998,10 @@ Partial Module modFileAPI
                 End If
             Next
 
-            ' add the remainder bits at the end of each row to the Byte array (PADDING)
-            idxSave += remainderNumBytes
+            ' skip the remainder bits at the end of each row (PADDING), so each row starts
+            ' rowNumBitsPADDED bits after the one before
+            idxSave += (7 - idxBitTwoPowersBYTE + remainderNumBits) \ 8
+            idxBitTwoPowersBYTE = 7 - ((7 - idxBitTwoPowersBYTE + remainderNumBits) Mod 8)
         Next
     End Sub
 
