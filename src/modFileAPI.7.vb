@@ -248,9 +248,9 @@ Partial Module modFileAPI
         resultOK = StreamFilter_Deflate_CompressBytes(decompressedBytes, decompressedByteCount,
                                                       compressedBytes, compressedByteCount)
 
-        ' The compressed bytes become text through the system default code page. The input
-        ' bytes came from code page 1252.
-        retCompressedStr = ArrayB_GetString(compressedBytes, 0, compressedByteCount)
+        ' The compressed bytes become text through code page 1252, the same code page the
+        ' input bytes came from, so each byte maps to one char.
+        retCompressedStr = Encoding.GetEncoding(1252).GetString(compressedBytes, 0, compressedByteCount)
 
         Return resultOK
     End Function
@@ -321,8 +321,8 @@ Partial Module modFileAPI
         Dim iDecompressed As Integer
         Dim length As Integer
 
-        ' Decoding stops only at a length byte of 128, so the input must end with that marker.
-        Do
+        ' Decoding stops at a length byte of 128 or at the end of the compressed bytes.
+        Do While iCompressed < compressedByteCount
             length = compressedBytes(iCompressed)
 
             If (length < 128) Then
@@ -356,6 +356,7 @@ Partial Module modFileAPI
             End If
         Loop ' repeat for all groups of encoded data
 
+        decompressedByteCount = iDecompressed
         Return True
     End Function
 
@@ -1112,8 +1113,10 @@ Next32BitArray:
             If findTransition = False Then
                 'Find first matching bit starting with the CURRENT bit
                 For i = llIdx To allBitsCnt - 1
-                    BitArray_Instr_INT_2 = CInt(i)
-                    Exit Function
+                    If bits(CInt(i)) = valToFind Then
+                        BitArray_Instr_INT_2 = CInt(i)
+                        Exit Function
+                    End If
                 Next i
             Else
                 'Start with looking at the FIRST BIT PREV TO STARTIDX!!!!
