@@ -166,7 +166,7 @@ Friend Class BitBoolArray
         If numBools = -1 Then numBools = boolArray.Length
         ReDim prvBools(numBools - 1)
         Array.Copy(boolArray, inpStartIdx, prvBools, 0, numBools)
-        prvLength_Bits = boolArray.Length
+        prvLength_Bits = numBools
     End Sub
     Public Sub New(ByRef inpImageBytes() As Byte, imgWidth As Integer, imgStrideBytesABS As Integer)
         Dim tmpBytes(inpImageBytes.Length - 1) As Byte
@@ -239,12 +239,13 @@ Friend Class BitBoolArray
     End Property
 
     Public Sub Append(ByVal bitsToAdd As BitBoolArray, Optional bitStartIdx As Integer = 0, Optional numBitsToAdd As Integer = -1)
+        If numBitsToAdd = -1 Then numBitsToAdd = bitsToAdd.Length - bitStartIdx
         Me.Append(bitsToAdd.prvBools, bitStartIdx, numBitsToAdd)
     End Sub
     Public Sub Append(ByVal boolsToAdd As Boolean(), Optional bitStartIdx As Integer = 0, Optional numBitsToAdd As Integer = -1)
         ' A value of -1 means everything from bitStartIdx to the end of the source.
         If numBitsToAdd = -1 Then numBitsToAdd = boolsToAdd.Length - bitStartIdx
-        Dim newLength As Integer = prvLength_Bits + boolsToAdd.Length
+        Dim newLength As Integer = prvLength_Bits + numBitsToAdd
         ' ReDim Preserve keeps existing bits and adds False entries. The new upper bound is
         ' newLength * 2, which is newLength * 2 + 1 entries.
         If prvBools.Length < newLength Then ReDim Preserve prvBools((newLength * BitBoolArray.arrayGrowthMultiplier))
@@ -253,9 +254,9 @@ Friend Class BitBoolArray
     End Sub
     Public Sub Append(ByVal strBitsToAdd As String, Optional bitStartIdx As Integer = 0, Optional numBitsToAdd As Integer = -1)
         If numBitsToAdd = -1 Then numBitsToAdd = strBitsToAdd.Length - bitStartIdx
-        Dim newLength As Integer = prvLength_Bits + strBitsToAdd.Length
+        Dim newLength As Integer = prvLength_Bits + numBitsToAdd
         If prvBools.Length < newLength Then ReDim Preserve prvBools((newLength * BitBoolArray.arrayGrowthMultiplier))
-        For i As Integer = 0 To strBitsToAdd.Length - 1
+        For i As Integer = 0 To numBitsToAdd - 1
             prvBools(prvLength_Bits + i) = (strBitsToAdd(bitStartIdx + i) = BitBoolArray.char1)
         Next
         prvLength_Bits = newLength
@@ -528,11 +529,11 @@ Friend Class BitByteArray8
             End If
 
             'Update the cache (after making the requested change)
-            prvBytes(prvCachedNumericIdx) = prvCachedNumericVal 'Write back to memory before updating
+            If prvCachedNumericIdx >= 0 Then prvBytes(prvCachedNumericIdx) = prvCachedNumericVal 'Write back to memory before updating
             prvCachedNumericVal = retByte
             prvCachedNumericIdx = arrayIdx
-            prvCachedFirstBitIdx = bitIdx
-            prvCachedLastBitIdx = bitIdx + 7
+            prvCachedFirstBitIdx = arrayIdx * prvBitsPerArrayEntry
+            prvCachedLastBitIdx = prvCachedFirstBitIdx + prvBitsPerArrayEntry_minus1
         End If
 
     End Sub
@@ -600,11 +601,11 @@ Friend Class BitByteArray8
             retByte = prvBytes(arrayIdx)
 
             'Update the cache
-            prvBytes(prvCachedNumericIdx) = prvCachedNumericVal 'Write back to memory before updating
+            If prvCachedNumericIdx >= 0 Then prvBytes(prvCachedNumericIdx) = prvCachedNumericVal 'Write back to memory before updating
             prvCachedNumericVal = retByte
             prvCachedNumericIdx = arrayIdx
-            prvCachedFirstBitIdx = bitIdx
-            prvCachedLastBitIdx = bitIdx + 7
+            prvCachedFirstBitIdx = arrayIdx * prvBitsPerArrayEntry
+            prvCachedLastBitIdx = prvCachedFirstBitIdx + prvBitsPerArrayEntry_minus1
             Return (retByte And bitMask) = bitMask
 
         End If
@@ -655,7 +656,7 @@ Friend Class BitByteArray8
             Return prvLength_Bits
         End Get
         Set(value As Integer)
-            If Not (value <= prvLength_Bits OrElse value < prvBytes.Length \ 8) Then
+            If Not (value <= prvLength_Bits OrElse (value + 8) \ 8 <= prvBytes.Length) Then
                 'Set value to length AND grow array (if needed)
                 Dim requiredByteArrayLen As Integer = (value + 8) \ 8
                 ReDim Preserve prvBytes(requiredByteArrayLen - 1)
@@ -665,9 +666,12 @@ Friend Class BitByteArray8
     End Property
 
     Public Sub Append(ByVal bitsToAdd As BitByteArray8, Optional bitStartIdx As Integer = 0, Optional numBitsToAdd As Integer = -1)
-        Me.Append(prvBytes, bitStartIdx, numBitsToAdd)
+        If numBitsToAdd = -1 Then numBitsToAdd = bitsToAdd.Length - bitStartIdx
+        If bitsToAdd.prvCachedNumericIdx >= 0 Then bitsToAdd.prvBytes(bitsToAdd.prvCachedNumericIdx) = bitsToAdd.prvCachedNumericVal
+        Me.Append(bitsToAdd.prvBytes, bitStartIdx, numBitsToAdd)
     End Sub
     Public Sub Append(ByVal bytesToAdd As Byte(), Optional bitStartIdx As Integer = 0, Optional numBitsToAdd As Integer = -1)
+        If numBitsToAdd = -1 Then numBitsToAdd = bytesToAdd.Length * 8 - bitStartIdx
         Dim i As Integer
         Dim initMask As Byte = BitByteArray_2powersBkwd(0)
         Dim byteIdx As Integer, idxInByte As Integer
@@ -678,19 +682,23 @@ Friend Class BitByteArray8
         Dim val As Boolean
         Dim srcByte As Byte
 
-        For i = 0 To numBitsToAdd
+        Dim destIdx As Integer = Me.Length
+        Me.Length = Me.Length + numBitsToAdd
+        For i = 0 To numBitsToAdd - 1
             srcByte = bytesToAdd(byteIdx)
             val = (srcByte And bitMask) = bitMask
-            Me.SetBit(bitStartIdx, val)
+            Me.SetBit(destIdx + i, val)
             bitMask >>= 1
             If bitMask = 0 Then 'Overflow
                 bitMask = initMask
+                byteIdx += 1
             End If
             bitStartIdx += 1
         Next
 
     End Sub
     Public Sub Append(ByVal strBitsToAdd As String, Optional bitStartIdx As Integer = 0, Optional numBitsToAdd As Integer = -1)
+        If numBitsToAdd = -1 Then numBitsToAdd = strBitsToAdd.Length
         Dim startIdx As Integer = Me.Length
         'Increasse length (value single bit available for edit)
         Me.Length = Me.Length + numBitsToAdd
@@ -699,6 +707,7 @@ Friend Class BitByteArray8
         Next
     End Sub
     Public Sub Append(ByRef bitsToAdd As Boolean(), Optional bitStartIdx As Integer = 0, Optional numBitsToAdd As Integer = -1)
+        If numBitsToAdd = -1 Then numBitsToAdd = bitsToAdd.Length
         Dim startIdx As Integer = Me.Length
         'Increasse length (value single bit available for edit)
         Me.Length = Me.Length + numBitsToAdd
@@ -712,6 +721,7 @@ Friend Class BitByteArray8
             retBits = {}
         Else
             Dim ToIdx As Integer = startIdx + numBitsToRead - 1
+            ReDim retBits(numBitsToRead - 1)
             For i As Integer = 0 To numBitsToRead - 1
                 retBits(i) = Me.GetBit(startIdx + i)
             Next
@@ -732,7 +742,7 @@ Friend Class BitByteArray8
         retBits = New System.Text.StringBuilder
 
         If IsNothing(prvBytes) OrElse prvLength_Bits < 1 Then Exit Sub
-        Dim ToIdx As Integer = prvLength_Bits
+        Dim ToIdx As Integer = prvLength_Bits - 1
         If numBitsToRead > -1 Then ToIdx = startIdx + numBitsToRead - 1
 
         For i As Integer = startIdx To ToIdx
@@ -741,7 +751,7 @@ Friend Class BitByteArray8
     End Sub
     Public Function ToByteArray() As Byte()
         'Add cache update
-        prvBytes(prvCachedNumericIdx) = prvCachedNumericVal
+        If prvCachedNumericIdx >= 0 Then prvBytes(prvCachedNumericIdx) = prvCachedNumericVal
 
         Dim modulus As Double = prvLength_Bits / 8
         Dim arrLen As Integer = prvLength_Bits \ 8
