@@ -318,6 +318,7 @@ Partial Module modFileAPI
         If (hFile < FileAPI_MemCount) Then
             If (FileAPI_MemFiles(hFile).fileName <> "") Then
                 'IS A MEM FILE.
+                If (fileOffset < 0) Then fileOffset = FileAPI_MemFiles(hFile).filePos
                 If (readNumBytes < 0) Then
                     readNumBytes = byteArray.Length
                 End If
@@ -374,6 +375,7 @@ Partial Module modFileAPI
         If (hFile < FileAPI_MemCount) Then
             If (FileAPI_MemFiles(hFile).fileName <> "") Then
                 'IS A MEM FILE.
+                If (fileOffset < 0) Then fileOffset = FileAPI_MemFiles(hFile).filePos
                 If (fileOffset < FileAPI_MemFiles(hFile).fileLength) Then
                     retByte = FileAPI_MemFiles(hFile).fileBytes(fileOffset)
                     FileAPI_MemFiles(hFile).filePos = fileOffset + 1
@@ -424,6 +426,7 @@ Partial Module modFileAPI
         If (hFile < FileAPI_MemCount) Then
             If (FileAPI_MemFiles(hFile).fileName <> "") Then
                 'IS A MEM FILE.
+                If (fileOffset < 0) Then fileOffset = FileAPI_MemFiles(hFile).filePos
                 If (readNumBytes > 0) Then
                     Try
                         If (readNumBytes > (FileAPI_MemFiles(hFile).fileLength - fileOffset)) Then
@@ -678,12 +681,13 @@ Partial Module modFileAPI
         Dim lRB As Integer
         Dim copyLen As Integer
         Do
-            If (newPos > inpFLen) Then
+            If (newPos >= inpFLen) Then
                 'END OF FILE.  RETURN WHAT WAS READ.
                 retLineStr = ArrayB_GetString(ReadBytes, 0, lRB)
                 Exit Do
             End If
             FileAPI_GetBytes(hFile, newPos, lenToRead, tempBytes)
+            If (tempBytes.Length > inpFLen - newPos) Then ReDim Preserve tempBytes(0 To CInt(inpFLen - newPos) - 1)
             foundOffset = ArrayB_FindStr(tempBytes, 0, tempBytes.Length, EOLstring, CompareMethod.Binary)
             ' A match at window offset 0 means the EOL starts this window, so only bytes from
             ' earlier windows form the line.
@@ -783,11 +787,12 @@ Partial Module modFileAPI
                 'IS A MEM FILE.
                 'Copy the file to disk.
                 fOK = FileNum_OpenOUTPUT(theFileName, hFileNum)
+                If Not fOK Then Return False
                 ' Only fileLength bytes are written, so capacity slack added by earlier writes
                 ' never reaches disk. The memory file stays open afterwards.
                 fWriteVal = WriteFile_NoUDT(hFileNum, FileAPI_MemFiles(hfile).fileBytes, FileAPI_MemFiles(hfile).fileLength, numBytesWritten, 0)
                 FileNum_Close(hFileNum)
-                Return True
+                Return (fWriteVal <> 0) And (numBytesWritten = FileAPI_MemFiles(hfile).fileLength)
             End If
         End If
         Return False
@@ -838,6 +843,7 @@ Partial Module modFileAPI
         ' and write. Disposition 2 is CREATE_ALWAYS, which truncates an existing file, and 3 is
         ' OPEN_EXISTING.
         hFile = CreateFile_NoUDT(theFileName, &HC0000000, 3, IntPtr.Zero, CreationDisposition, 0, IntPtr.Zero)
+        If hFile = New IntPtr(-1) Then hFile = System.IntPtr.Zero
         If hFile <> System.IntPtr.Zero Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         FileAPI_OpenFile = hFile.ToInt64()
         Exit Function
@@ -856,6 +862,7 @@ Partial Module modFileAPI
         theFileName = FileAPI_GetUNCfileName(theFileName)
         ' Same dispositions as FileAPI_OpenFile, but the handle can only read.
         hFile = CreateFile_NoUDT(theFileName, GENERIC_READ, 3, IntPtr.Zero, CreationDisposition, 0, IntPtr.Zero)
+        If hFile = New IntPtr(-1) Then hFile = System.IntPtr.Zero
         If Not (CBool(hFile = System.IntPtr.Zero)) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         FileAPI_OpenFile_READONLY = hFile.ToInt64()
         Exit Function
@@ -874,6 +881,7 @@ Partial Module modFileAPI
         theFileName = FileAPI_GetUNCfileName(theFileName)
         ' Share mode 0 denies every other open of the file until this handle is closed.
         hFile = CreateFile_NoUDT(theFileName, &HC0000000, 0, IntPtr.Zero, CreationDisposition, 0, IntPtr.Zero)
+        If hFile = New IntPtr(-1) Then hFile = System.IntPtr.Zero
         If Not (CBool(hFile = System.IntPtr.Zero)) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         FileAPI_OpenFile_LockAll = hFile.ToInt64()
         Exit Function
