@@ -79,7 +79,11 @@ Module modForms
                 ' follows it, so the oldest lines go whole. Example: length 120, max 100; the
                 ' search starts at 20, and a break at 25 leaves the last 120-25-1 = 94 characters.
                 lngI = InStr(txtLen - TxtBoxMaxLength, tmpText, vbCrLf)
-                tmpText = Right(tmpText, txtLen - lngI - 1)
+                If lngI > 0 Then
+                    tmpText = Right(tmpText, txtLen - lngI - 1)
+                Else
+                    tmpText = Right(tmpText, TxtBoxMaxLength)
+                End If
             End If
         End If
 
@@ -264,8 +268,13 @@ eError:
 
             Return i
         Else
-            i = inpLBox.FindStringExact(FindString, curItemPointer)
-            If i <= curItemPointer Then i = -1
+            Do
+                i = inpLBox.FindStringExact(FindString, curItemPointer)
+                If i <= curItemPointer Then
+                    Return -1
+                End If
+                curItemPointer = i
+            Loop Until String.Equals(inpLBox.GetItemText(inpLBox.Items.Item(i)), FindString, StringComparison.Ordinal)
             Return i
         End If
     End Function
@@ -370,6 +379,7 @@ eError:
             lgBrush = New System.Drawing.Drawing2D.LinearGradientBrush(New Point(0, 0), New Point(0, inpCtrl.Height), startColor, endColor)
         End If
         g.FillRectangle(lgBrush, inpCtrl.ClientRectangle)
+        lgBrush.Dispose()
     End Sub
     Public Sub Control_DrawText(ByVal inpCtrl As Control, ByVal eArgs As PaintEventArgs, ByVal drawFont As Font, ByVal drawText As String, ByVal drawColor As Color, ByVal drawX As Integer, ByVal drawY As Integer)
         Dim g As Graphics
@@ -378,5 +388,6 @@ eError:
         g = eArgs.Graphics
         foreBrush = New SolidBrush(drawColor)
         g.DrawString(drawText, drawFont, foreBrush, drawX, drawY)
+        foreBrush.Dispose()
     End Sub
 End Module
