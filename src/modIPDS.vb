@@ -199,7 +199,7 @@ Module modIPDS
                 ipds_Explanation = "Begin Page Segment"
                 ipds_cLevelChange = 1
             Case IPDS_DPS
-                ipds_MachineCode = "PDS"
+                ipds_MachineCode = "DPS"
                 ipds_Explanation = "Deactivate Page Segment"
                 ipds_cLevelChange = 0
             Case IPDS_IPS
@@ -341,6 +341,12 @@ Module modIPDS
         ' because the locals start at 0.
         inpImgWidth = iddWidth
         inpImgHeight = iddHeight
+        inpImgBitsPerPixel = 1
+        outImgWidth = iocWidth
+        outImgHeight = iocHeight
+        pelMagnification = 1
+        scanlineSequenceDirection = (iapOrientation + 90) Mod 360
+        outIPDScolorCode = &HFFFF
         outXpos = iapXposCM
         outYpos = iapYposCM
         scanlineDirection = iapOrientation
@@ -390,14 +396,14 @@ Module modIPDS
         'Image Data Descriptor
         Dim iddUnitBase As Integer = ipdsFieldBytes(iddStartByte + 6)
         Dim iddXdpi As Double = IPDS_4BytesToLONG(0, 0, ipdsFieldBytes(iddStartByte + 7), ipdsFieldBytes(iddStartByte + 8))
-        If iddUnitBase = 1 Then iddXdpi = IPDS_Cm2In(iddXdpi)
+        If iddUnitBase = 1 Then iddXdpi = iddXdpi * 2.54
         ' With unit base 0, a stored 2400 becomes 240. With unit base 1, the value is first
-        ' divided by 2.53999998. CInt then rounds to nearest with ties to even, so 36.5 becomes
+        ' multiplied by 2.54. CInt then rounds to nearest with ties to even, so 36.5 becomes
         ' 36.
         iddXdpi = iddXdpi / 10
         iddDPIx = CInt(iddXdpi)
         Dim iddYdpi As Double = IPDS_4BytesToLONG(0, 0, ipdsFieldBytes(iddStartByte + 9), ipdsFieldBytes(iddStartByte + 10))
-        If iddUnitBase = 1 Then iddYdpi = IPDS_Cm2In(iddYdpi)
+        If iddUnitBase = 1 Then iddYdpi = iddYdpi * 2.54
         iddYdpi = iddYdpi / 10
         iddDPIy = CInt(iddYdpi)
         iddWidth = IPDS_4BytesToLONG(0, 0, ipdsFieldBytes(iddStartByte + 11), ipdsFieldBytes(iddStartByte + 12))
@@ -423,7 +429,7 @@ Module modIPDS
         Dim iocUnitBase As Integer = ipdsFieldBytes(iocStartByte + 4)
         ' Same conversion as the IDD resolution: 3000 with unit base 0 gives 300.
         Dim iocDPitch As Double = IPDS_4BytesToLONG(0, 0, ipdsFieldBytes(iocStartByte + 5), ipdsFieldBytes(iocStartByte + 6))
-        If iocUnitBase = 1 Then iocDPitch = IPDS_Cm2In(iocDPitch)
+        If iocUnitBase = 1 Then iocDPitch = iocDPitch * 2.54
         iocDPitch = iocDPitch / 10
         iocDPI = CInt(iocDPitch)
         iocWidth = IPDS_4BytesToLONG(0, 0, ipdsFieldBytes(iocStartByte + 7), ipdsFieldBytes(iocStartByte + 8))
