@@ -24,7 +24,9 @@ Catch ex As Exception
 End Try
     
     ' The icon is scaled to exactly retWidth by retHeight; it is disposed once copied.
-    bmp = New Bitmap(ico.ToBitmap, retWidth, retHeight)
+    Using tmp As Bitmap = ico.ToBitmap
+        bmp = New Bitmap(tmp, retWidth, retHeight)
+    End Using
     Icon_GetImageFromFile = bmp
     ico.Dispose()
     bmp = Nothing
