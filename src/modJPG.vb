@@ -139,7 +139,7 @@ Module modJPG
         Dim tmpMarker As String
 
         iccProfilePresent = False
-        If jpgChunkBytes.Length < 17 Then Exit Sub
+        If jpgChunkBytes.Length < 18 Then Exit Sub
 
         'Search for 'ICC_PROFILE' marker to indicate embedded ICCprofile
         tmpMarker = ""
@@ -152,8 +152,8 @@ Module modJPG
             iccProfilePresent = True
 
             'Offset to current maker segment and chunk sequence number
-            iccChunkNum = jpgChunkBytes(15)
-            iccTotalChunks = jpgChunkBytes(16)
+            iccChunkNum = jpgChunkBytes(16)
+            iccTotalChunks = jpgChunkBytes(17)
         End If
     End Sub
 
@@ -163,7 +163,7 @@ Module modJPG
         Dim tmpMarker As String
 
         iccProfilePresent = False
-        If jpgChunkBytes.Length < 17 Then Exit Sub
+        If jpgChunkBytes.Length < 18 Then Exit Sub
 
         'Search for 'ICC_PROFILE' marker to indicate embedded ICCprofile
         tmpMarker = ""
@@ -176,13 +176,13 @@ Module modJPG
             iccProfilePresent = True
 
             'Offset to current maker segment and chunk sequence number
-            iccChunkNum = jpgChunkBytes(15)
-            iccTotalChunks = jpgChunkBytes(16)
+            iccChunkNum = jpgChunkBytes(16)
+            iccTotalChunks = jpgChunkBytes(17)
 
             'Copy the bytes for the ICCprofile chunk into the return array
-            iccByteCount = jpgChunkBytes.Length - 17
+            iccByteCount = jpgChunkBytes.Length - 18
             ReDim iccBytes(iccByteCount - 1)
-            Array.Copy(jpgChunkBytes, 17, iccBytes, 0, iccByteCount)
+            Array.Copy(jpgChunkBytes, 18, iccBytes, 0, iccByteCount)
         End If
     End Sub
 
@@ -419,6 +419,7 @@ ErrorGettingImageInfo:
         Else
             jpgFileNumber = jpgOpenFileNum
         End If
+        On Error GoTo ErrorGettingImageInfo
 
         'Make sure this is a JPG file
         Dim fileIDtestInt As Integer
@@ -563,6 +564,7 @@ ErrorReadingFileChunk:
         On Error GoTo ErrorGettingICCprofileInfo
         FileNum_OpenBINARY_ReadOnly(jpgFileName, jpgFileNumber, 100000)
         On Error GoTo 0
+        On Error GoTo ErrorGettingICCprofileInfo
         ReDim iccBytesFromChunk(0)
 
         'Make sure this is a JPG file
@@ -581,9 +583,11 @@ ErrorReadingFileChunk:
                 ReDim ChunkBytes(ChunkLength - 1)
                 FileNum_Binary_GetBytes(jpgFileNumber, tmpOffset, -1, ChunkBytes)
                 JPG_GetAPP2Info_ICCdata(ChunkBytes, JPGiccProfilePresent, JPGiccChunkNum, JPGiccTotalChunks, iccBytesFromChunk, iccNumBytesFromChunk)
-                ReDim Preserve iccByteArray(iccByteCount + iccNumBytesFromChunk - 1)
-                Array.Copy(iccBytesFromChunk, 0, iccByteArray, iccByteCount, iccNumBytesFromChunk)
-                iccByteCount += iccNumBytesFromChunk
+                If JPGiccProfilePresent Then
+                    ReDim Preserve iccByteArray(iccByteCount + iccNumBytesFromChunk - 1)
+                    Array.Copy(iccBytesFromChunk, 0, iccByteArray, iccByteCount, iccNumBytesFromChunk)
+                    iccByteCount += iccNumBytesFromChunk
+                End If
             End If
             tmpOffset += ChunkLength
         Loop Until ChunkType = JPG_EndOfImage Or ChunkType = JPG_StartOfScan
@@ -636,6 +640,7 @@ ErrorGettingICCprofileInfo:
         On Error GoTo ErrorGettingImageInfo
         FileNum_OpenBINARY(j2kFileName, j2kFileNumber)
         On Error GoTo 0
+        On Error GoTo ErrorGettingImageInfo
 
         'Make sure this is a J2K file
         Dim fileIDtestInt As Integer
@@ -757,8 +762,8 @@ ErrorReadingFileChunk:
         j2kBitsPerPixel = 0
         j2kBitsPerComponent = 0
         For i = 0 To Math.Min(j2kNumComponents, (j2kChunkBytes.Length - 40) \ 3) - 1
-            j2kBitsPerPixel = j2kBitsPerPixel + (j2kChunkBytes(40 + (i * 3)) + 1)
-            j2kBitsPerComponent = j2kChunkBytes(40 + (i * 3)) + 1
+            j2kBitsPerPixel = j2kBitsPerPixel + ((j2kChunkBytes(40 + (i * 3)) And &H7F) + 1)
+            j2kBitsPerComponent = (j2kChunkBytes(40 + (i * 3)) And &H7F) + 1
         Next i
         If j2kNumComponents = 1 Then j2kBitsPerComponent = j2kBitsPerPixel
     End Sub
@@ -797,7 +802,7 @@ ErrorReadingFileChunk:
         lastSegNum = -1
 
         'Read segment headers until we reach the 'end of file' segment
-        tmpOffset = jb2Offset
+        tmpOffset = jb2Offset + 1 'jb2Offset is zero-based, the segment reader's offsets are one-based
         Do
             If Not JB2stream_ReadSegment(jb2Stream, tmpOffset, tmpSegLength, tmpSegType, tmpSegNum, 0) Then Return False
             If firstSegNum = -1 Then firstSegNum = tmpSegNum
@@ -832,6 +837,8 @@ ErrorReadingFileChunk:
         Dim fileHeaderTypeByte(0) As Byte
         jb2Stream.Position = tmpOffset + 8
         jb2Stream.Read(fileHeaderTypeByte, 0, fileHeaderTypeByte.Length)
+        'Segments follow the 8-byte ID, the flags byte and the page count (when present); segment reader offsets are one-based
+        tmpOffset += 10 + If((fileHeaderTypeByte(0) And &H2) = 0, 4, 0)
 
         HasSegmentHeadersPresent = ((fileHeaderTypeByte(0) Mod 2) = 1)
         Dim HasNumPagesField As Integer = fileHeaderTypeByte(0) Mod 2
@@ -1061,6 +1068,7 @@ ErrorReadingFileChunk:
         On Error GoTo ErrorGettingImageInfo
         FileNum_OpenBINARY_ReadOnly(jp2FileName, jp2FileNumber, 100000)
         On Error GoTo 0
+        On Error GoTo ErrorGettingImageInfo
 
         'Read the first bytes of the JP2 file
         Dim ChunkType As String = ""
