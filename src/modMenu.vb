@@ -444,6 +444,7 @@ Public Function netMenu_AddMenuItem(ByRef netMenu As ContextMenuStrip, ByVal mnu
 
     ' Wires every item to the shared handler so a click is recorded for netMenu_ShowPopup.
     retMnu = netMenu.Items.Add(mnuText, Nothing, AddressOf netMenu_EventHandler)
+    netMenu_AddMenuItem = Not (retMnu Is Nothing)
 
 End Function
 
@@ -463,6 +464,7 @@ Dim mnu As ToolStripItem
 
         If mnu.Text = mnuText Then
             netMenu.Items.RemoveAt(i)
+            netMenu_DeleteMenuItem_ByText = True
         End If
 
     Next
