@@ -5,6 +5,8 @@ Partial Module modTIF
 
     'CCITT-relvant items
 
+    Private ReadOnly CCITT_InitLock As New Object()
+
     ''' <summary>
     ''' Fills the white and black code tables and builds their bit forms. Once CCITT_InitComplete is
     ''' True, later calls return without touching the tables.
@@ -12,7 +14,8 @@ Partial Module modTIF
     Private Sub CCITT_InitConstants()
 
         If CCITT_InitComplete = False Then
-            SyncLock CCITT_HuffmanCodesW
+            SyncLock CCITT_InitLock
+                If CCITT_InitComplete Then Exit Sub
                 ' ReDim sets bounds 0 to 103, and the assignments below fill every index. A table
                 ' grown past 103 needs a matching entry in both the white and the black table.
                 ReDim Preserve CCITT_HuffmanCodesW(0 To 103)
@@ -334,12 +337,15 @@ Partial Module modTIF
         If (ByteMidH And &H80) = &H80 Then fractionPart = ByteMidH Xor &H80 : decLeftPart = 1 Else fractionPart = ByteMidH : decLeftPart = 0
         Dim fractionInt, Exponent As Int32
         Dim b0 As Byte = 0
-        fractionInt = TIF_4BytesToINT(b0, ByteMidH, ByteMidL, ByteLow, 0, False)
+        fractionInt = TIF_4BytesToINT(b0, CByte(fractionPart), ByteMidL, ByteLow, 0, False)
         Exponent = ByteHigh * 2
         Exponent = Exponent + decLeftPart
         Exponent = Exponent - 127
 
-        Return fractionInt * (10.0R ^ Exponent)
+        Dim retValue As Double
+        If Exponent = -127 Then retValue = (fractionInt / 8388608.0R) * (2.0R ^ -126) Else retValue = (1.0R + fractionInt / 8388608.0R) * (2.0R ^ Exponent)
+        If isNegativeExponentSign Then retValue = -retValue
+        Return retValue
 
     End Function
 
