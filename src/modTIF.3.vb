@@ -181,13 +181,18 @@ Dim fieItem As Integer
 	
 	'check for file error
 	If (imgOffset = 0) Or (imgOffset > inpFileSize) Then
+		If (tifOpenFileNumber < 1) Then
+			FileNum_Close(inpFileNum)
+		End If
 		Return ""
 	End If
 	
 	TIFfile_ReadImageDir((tifFileName), (imgOffset), fieCount2, ((CLng(0))), (isBigEndian), (inpFileNum))
 	If (fieCount2 < 1) Then
 		
-		FileNum_Close(inpFileNum)
+		If (tifOpenFileNumber < 1) Then
+			FileNum_Close(inpFileNum)
+		End If
 		Return ""
 	End If
 	
