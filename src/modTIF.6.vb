@@ -386,7 +386,7 @@ Partial Module modTIF
 		Dim TIFFileHeaderLen As Integer
 
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_BMP_CMYK_4Layer(imgWidth, imgHeight, 0, 0, imgBitDepth, numBytesC, numBytesM, numBytesY, numBytesK)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_BMP_CMYK_4Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numBytesC, numBytesM, numBytesY, numBytesK)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = TIFFileHeaderLen + numBytesC + numBytesM + numBytesY + numBytesK
@@ -421,7 +421,7 @@ Partial Module modTIF
 		Dim TIFFileHeaderLen As Integer
 
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYK_4Layer2(imgWidth, imgHeight, 0, 0, imgBitDepth, numBytesC, numBytesM, numBytesY, numBytesK, dataIsPredicted)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYK_4Layer2(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numBytesC, numBytesM, numBytesY, numBytesK, dataIsPredicted)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = TIFFileHeaderLen + numBytesC + numBytesM + numBytesY + numBytesK
@@ -449,7 +449,7 @@ Partial Module modTIF
 		Dim TIFFileHeaderLen As Integer
 
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYKA_5Layer(imgWidth, imgHeight, 0, 0, imgBitDepth, numBytesC, numBytesM, numBytesY, numBytesK, numBytesA, dataIsPredicted)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYKA_5Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numBytesC, numBytesM, numBytesY, numBytesK, numBytesA, dataIsPredicted)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = TIFFileHeaderLen + numBytesC + numBytesM + numBytesY + numBytesK + numBytesA
@@ -479,7 +479,7 @@ Partial Module modTIF
 		Dim i As Integer
 		Dim TIFFileHeaderLen As Integer
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_G42D(imgWidth, imgHeight, 0, 0, imgBitDepth, numImageBytes, T6allowUncompressed, blackIs1)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_G42D(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numImageBytes, T6allowUncompressed, blackIs1)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = numImageBytes + TIFFileHeaderLen
@@ -504,7 +504,7 @@ Partial Module modTIF
         Dim i As Integer
         Dim TIFFileHeaderLen As Integer
 
-        Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_G3(imgWidth, imgHeight, 0, 0, imgBitDepth, numImageBytes, T4is2D, blackIs1)
+        Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_G3(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numImageBytes, T4is2D, blackIs1)
         TIFFileHeaderLen = Len(FileHeaderStr)
 
         retNumBytes = numImageBytes + TIFFileHeaderLen
@@ -530,7 +530,7 @@ Partial Module modTIF
 		Dim TIFFileHeaderLen As Integer
 
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_8bitGray(imgWidth, imgHeight, 0, 0, imgBitDepth, numImageBytes)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_8bitGray(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numImageBytes)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = numImageBytes + TIFFileHeaderLen
@@ -557,7 +557,7 @@ Partial Module modTIF
 		Dim TIFFileHeaderLen As Integer
 
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_24bitRGB_1Layer(imgWidth, imgHeight, 0, 0, imgBitDepth, numImageBytes, lzwPredictor)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_24bitRGB_1Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numImageBytes, lzwPredictor)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = numImageBytes + TIFFileHeaderLen
@@ -581,7 +581,7 @@ Partial Module modTIF
 		Dim TIFFileHeaderLen As Integer
 
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYK_1Layer(imgWidth, imgHeight, 0, 0, imgBitDepth, numBytesCMYK)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYK_1Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numBytesCMYK)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = numBytesCMYK + TIFFileHeaderLen
@@ -606,7 +606,7 @@ Partial Module modTIF
 		Dim TIFFileHeaderLen As Integer
 
 
-		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYKA_1Layer(imgWidth, imgHeight, 0, 0, imgBitDepth, numBytesCMYK)
+		Dim FileHeaderStr As String = TIF_BuildFileHeaderStr_LZW_CMYKA_1Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBitDepth, numBytesCMYK)
 		TIFFileHeaderLen = Len(FileHeaderStr)
 
 		retNumBytes = numBytesCMYK + TIFFileHeaderLen
