@@ -68,7 +68,7 @@ Partial Module modTIF
         Dim i As Integer
         Dim buildFileHDR As String = ""
 
-        buildFileHDR = TIF_BuildFileHeaderStr_JPG_CMYK_4Layer(imgWidth, imgHeight, 0, 0, tifHdrSizeEst, _
+        buildFileHDR = TIF_BuildFileHeaderStr_JPG_CMYK_4Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, tifHdrSizeEst, _
                                                               numBytesC, numBytesM, numBytesY, numBytesK)
 
         Dim TifHDRSize As Integer = Len(buildFileHDR)
@@ -122,9 +122,9 @@ Partial Module modTIF
 
         Dim numImageDirFields As Integer
         If imgCOMMENT <> "" Then
-            numImageDirFields = 16
+            numImageDirFields = 14
         Else
-            numImageDirFields = 15
+            numImageDirFields = 13
         End If
 
         Dim isLargeData As Boolean = False
@@ -656,7 +656,7 @@ ErrorHandler:
         ' A missing tag comes back as "", and Val("") is 0. An image without a width or height
         ' therefore fails with these outputs zeroed, while tifCompression keeps the value passed
         ' in.
-        If tifW = 0 Or tifH = 0 Then
+        If tifW <= 0 Or tifH <= 0 Then
             'returned an error
             tifW = 0
             tifH = 0
@@ -740,7 +740,7 @@ ErrorHandler:
         tifOrientationFlag = Val(tifTagValue)
 
 
-        If tifW = 0 Or tifH = 0 Then
+        If tifW <= 0 Or tifH <= 0 Then
             'returned an error
             tifW = 0
             tifH = 0
@@ -859,8 +859,8 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Stream form of TIFfile_ReadField with the same entry layout and the same +1 on stored
-    ''' pointers. tifFieldOffset is used directly as Stream.Position, and no handle is opened or
+    ''' Stream form of TIFfile_ReadField with the same entry layout; stored pointers are kept
+    ''' 0-based. tifFieldOffset is used directly as Stream.Position, and no handle is opened or
     ''' closed.
     ''' </summary>
     Public Function TIFstream_ReadField(tifStream As IO.Stream, _
@@ -888,7 +888,7 @@ ErrorHandler:
         Else
             'data is longer than 4 bytes so a pointer to the data-location is in the field
             tifFieldDataOffset = TIF_4BytesToINT(inBytes(8), inBytes(9), inBytes(10), inBytes(11), 0, _
-                                                 tifReverseBytes) + 1     '1-based offset
+                                                 tifReverseBytes)     '0-based offset
         End If
 
         Return True
@@ -948,7 +948,7 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Stream form of TIFfile_ReadImageDir; the next-directory value gets the same +1.
+    ''' Stream form of TIFfile_ReadImageDir; the next-directory value is kept as stored, a 0-based stream position.
     ''' </summary>
     Private Function TIFstream_ReadImageDir(tifStream As IO.Stream, _
                           tifImageDirOffset As Long, _
@@ -970,7 +970,7 @@ ErrorHandler:
         tifStream.Position = tifImageDirOffset + 2 + (12 * tifImageDirFieldCount)
         tifStream.Read(inBytes, 0, inBytes.Length)
         tifNextImageDirOffset = TIF_4BytesToINT(inBytes(0), inBytes(1), inBytes(2), inBytes(3), 0, _
-                                                tifReverseBytes) + 1 '1-based offset
+                                                tifReverseBytes) '0-based offset
 
         Return True
 
