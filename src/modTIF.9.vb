@@ -18,7 +18,8 @@ Partial Module modTIF
             ByRef retNumG4bits As Integer, _
             ByVal isFirstRow As Boolean)
 
-        ' Sized to the row width in bits. This buffer is not grown here.
+        ' Sized to the row width in bits. BitArray_SetBitsByString lengthens it when a code runs
+        ' past the end.
         retRowBitsG4 = New System.Collections.BitArray(currRowBits.Length)
         Dim g4bufPos As Integer = 0
 
@@ -535,7 +536,7 @@ Group4Evaluation:
                         ' Here a full row is not waiting for a second horizontal run, so it is
                         ' checked for a trailing EOL. If the EOL is present, its 12 bits are
                         ' skipped and reading continues. Otherwise the row is closed below.
-                        If BitArray_CompareToString(checker, currPos, "00000000000") = True Then
+                        If checker.Length - currPos >= 11 AndAlso BitArray_CompareToString(checker, currPos, "00000000000") Then
                             currPos += 12
                             Continue Do
                         Else
@@ -1050,7 +1051,7 @@ Group4Evaluation:
                     If elementSum >= imgWidth And (Not elementP) Then
                         elementSum = elementSum
 
-                        If BitArray_CompareToString(checker, currPos, "00000000000") = True Then
+                        If checker.Length - currPos >= 11 AndAlso BitArray_CompareToString(checker, currPos, "00000000000") Then
                             currPos += 12
                             Continue Do
                         Else
@@ -1108,7 +1109,7 @@ Group4Evaluation:
 
     ''' <summary>
     ''' Same walk over a binary string with eight characters per byte, refilled in batches.
-    ''' reverseBits sets the digit padding for each byte.
+    ''' reverseBits reverses the bit order of each byte.
     ''' </summary>
     Public Function CCITT_GetDecodedImageSize( _
             ByRef imgData() As Byte, _
@@ -1221,7 +1222,7 @@ Group4Evaluation:
                     If elementSum >= imgWidth And (Not elementP) Then
                         elementSum = elementSum
 
-                        If checker.ToString(currPos, 11) = "00000000000" Then
+                        If checker.Length - currPos >= 11 AndAlso checker.ToString(currPos, 11) = "00000000000" Then
                             currPos += 12
                             Continue Do
                         Else
@@ -1282,17 +1283,16 @@ Group4Evaluation:
 
     '' ----- Extract binary value from loop to expedite process
     Private Function Convert_Dec2Bin(ByVal lDec As Integer, Optional ByVal ReverseBits As Boolean = False) As String
-        ' Pads to whole bytes with zeros, in front normally and after the digits with ReverseBits.
-        ' Example: 6 gives 00000110, or 11000000 with ReverseBits. 0 gives 00000000 either way.
+        ' Pads to whole bytes with zeros in front, then reverses the digit order with ReverseBits.
+        ' Example: 6 gives 00000110, or 01100000 with ReverseBits. 0 gives 00000000 either way.
         Convert_Dec2Bin = Convert.ToString(lDec, 2)
         Dim l As Integer = Convert_Dec2Bin.Length
         Dim [rem] As Integer = l Mod 8
         If [rem] <> 0 Then
-            If ReverseBits Then
-                Convert_Dec2Bin &= New String("0"c, 8 - [rem])
-            Else
-                Convert_Dec2Bin = New String("0"c, 8 - [rem]) + Convert_Dec2Bin
-            End If
+            Convert_Dec2Bin = New String("0"c, 8 - [rem]) + Convert_Dec2Bin
+        End If
+        If ReverseBits Then
+            Convert_Dec2Bin = StrReverse(Convert_Dec2Bin)
         End If
 
     End Function
