@@ -743,7 +743,7 @@ nextGlyph:
 
 		'idDelta of 1st segment (as SIGNED int16!)...
 		Dim byteArr(0 To 1) As Byte
-		byteArr = System.BitConverter.GetBytes(CType(-cmapCharCodesCopy(0) + 1, Short))
+		byteArr = System.BitConverter.GetBytes(CType((-cmapCharCodesCopy(0) + 1) And &HFFFF, UShort))
 		msByte = byteArr(1)
 		lsByte = byteArr(0)
 		cmapBytes(36) = msByte
