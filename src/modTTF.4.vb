@@ -44,6 +44,7 @@ Partial Module modTTF
         '0x0008 Preview & Print embedding: The font may be embedded, and temporarily loaded on the remote system. Documents containing Preview & Print fonts must be opened "read-only." No edits can be applied to the document.
         If (tmpWord Mod 8 <> 0) Then
             os2embedAllowPrint = True
+            os2embedAllowEdit = False
             tmpWord = tmpWord - (tmpWord Mod 8)
         End If
         '0x0010 Editable embedding: The font may be embedded, and temporarily loaded on the remote system. Documents containing Editable fonts may be opened for reading, editing is permitted, and changes may be saved.
@@ -107,7 +108,7 @@ Partial Module modTTF
         '----------------------------------------------------------------------------------
 
         os2TypographicAscender = TTF_4BytesToINT(0, 0, os2Bytes(68), os2Bytes(69), 0)
-        os2TypographicDescender = TTF_4BytesToINT(0, 0, os2Bytes(70), os2Bytes(71), 0)
+        os2TypographicDescender = TTF_4BytesToINT(0, 0, os2Bytes(70), os2Bytes(71), 16)
         os2TypographicLineGap = TTF_4BytesToINT(0, 0, os2Bytes(72), os2Bytes(73), 0)
         os2WindowsAscender = TTF_4BytesToINT(0, 0, os2Bytes(74), os2Bytes(75), 0)
         os2WindowsDescender = TTF_4BytesToINT(0, 0, os2Bytes(76), os2Bytes(77), 0)
@@ -652,7 +653,7 @@ Partial Module modTTF
                     glyphNameIndex = tmpIndex(i)
                     If glyphNameIndex >= 258 Then
                         glyphNameIndex -= 258
-                        If glyphNameIndex <> 0 AndAlso glyphNameIndex < orderedNames.Length AndAlso glyphNameIndex < tmpStrings.Length Then orderedNames(glyphNameIndex) = tmpStrings(glyphNameIndex)
+                        If glyphNameIndex < tmpStrings.Length Then orderedNames(i) = tmpStrings(glyphNameIndex)
                     End If
                 Next
             End If
