@@ -12,7 +12,7 @@ Partial Module modTTF
     ''' charValsToKeep is rewritten in place. Windows-1252 codes are remapped for a Unicode cmap, 0
     ''' and 32 are added, unmapped values are removed, values of required component glyphs are
     ''' added, and the list is sorted. The caller sees this final list. Returns False only when the
-    ''' table directory fails the checks below.
+    ''' table directory cannot be read or fails the checks below.
     ''' </summary>
     Public Function TTFfile_CreateSubsetFont(ByVal ttfFileName As String, _
                                              ByVal newTTFfileName As String, _
@@ -39,6 +39,7 @@ Partial Module modTTF
         Dim EXTentryOK As Boolean
         '
         EXTentryOK = TTFfile_GetTableDirectoryInfo(ttfFileName, tableOffsetVals, tableLengthVals, tableTypes, tableChecksums, sizeTableDirectory)
+        If Not EXTentryOK Then Return False
 
         'every table named in the directory must lie inside the source file
         Dim srcFileLen As Long = FileLen(ttfFileName)
@@ -77,8 +78,8 @@ Partial Module modTTF
         'write the Offset Table (and Table Directory) to the new file
         Dim lenOffsetTable As Integer = 12 + sizeTableDirectory * 16
         Dim byOffsetTable(lenOffsetTable - 1) As Byte '0-based
-        ' The source header is copied as a template. Only numTables (bytes 4-5) and the directory
-        ' entries are rewritten below; bytes 0-3 and 6-11 keep the source values.
+        ' The source header is copied as a template. numTables and the search fields (bytes 4-11)
+        ' and the directory entries are rewritten below; bytes 0-3 keep the source values.
         Call FileNum_Binary_GetBytes(fTTF, 1, lenOffsetTable, byOffsetTable)
         filePosW = filePosW + lenOffsetTable
         ' Reserves room for the header so the first table is written right after it. The header
@@ -425,6 +426,7 @@ Partial Module modTTF
                                                     HMetric_Index)
 
         'calculate the checksums for each table-byte array
+        Array.Clear(byHEAD, 8, 4) 'checkSumAdjustment (offset 8 of the HEAD table) is zero while checksums are taken
         Dim tableLOCAchecksum As UInt32 = TTF_CalculateTableChecksum(byLOCA, byLOCA.Length)
         Dim tableGLYFchecksum As UInt32 = TTF_CalculateTableChecksum(byGLYF, byGLYF.Length)
         Dim tableHMTXchecksum As UInt32 = TTF_CalculateTableChecksum(byHMTX, byHMTX.Length)
@@ -452,8 +454,8 @@ Partial Module modTTF
                     newtableLengths(numTables) = byGLYF.Length
                     newtableOffsets(numTables) = filePosW
                     numTables = numTables + 1
-                    ' Tables are packed end to end: each one starts where the previous one ended,
-                    ' with no padding between them.
+                    ' Tables are placed in order: each one starts at the first 4-byte boundary
+                    ' after the previous one ended, with zero padding between them.
                     filePosW = filePosW + byGLYF.Length
 
                 Case TTF_LOCA
@@ -553,6 +555,12 @@ Partial Module modTTF
                     End If
 
             End Select
+            'pad with zeros so the next table starts on a 4-byte boundary (offsets are filePosW - 1)
+            If (filePosW - 1) Mod 4 <> 0 Then
+                Dim byPad(CInt(3 - (filePosW - 1) Mod 4)) As Byte
+                Call FileNum_Binary_PutBytes(fNewTTF, filePosW, byPad)
+                filePosW = filePosW + byPad.Length
+            End If
         Next iTable
 
         'recalc the Directory offsets (and lengths?) for new file
@@ -566,6 +574,10 @@ Partial Module modTTF
         filePosBuff2 = BitConverter.GetBytes(CShort(numTables))
         Array.Reverse(filePosBuff2) 'turn into Big-Endian order
         Array.Copy(filePosBuff2, 0, byOffsetTable, highIndexUsed, filePosBuff2.Length)
+        Dim largestPowerOf2 As Integer = CInt(TTF_GetLargestPowerOf2(numTables))
+        Call TTF_4BytesFromLONG(16 * largestPowerOf2, 0, 0, byOffsetTable(6), byOffsetTable(7))
+        Call TTF_4BytesFromLONG(CInt(Math.Log(largestPowerOf2, 2)), 0, 0, byOffsetTable(8), byOffsetTable(9))
+        Call TTF_4BytesFromLONG(16 * numTables - 16 * largestPowerOf2, 0, 0, byOffsetTable(10), byOffsetTable(11))
         highIndexUsed = 12
         ' Each 16-byte entry holds tag, checksum, offset and length, each 4 bytes big-endian.
         ' Entry n starts at 12 + 16 * n, so entry 1 starts at 28.
@@ -655,7 +667,7 @@ Partial Module modTTF
         Dim totalFileSize As Integer = FileHeaderSize
         'find the total size of the font-file so room can be made for it
         For iTable = 0 To numTables - 1
-            totalFileSize = totalFileSize + inpTables(iTable).ByteArray.Length
+            totalFileSize = totalFileSize + ((inpTables(iTable).ByteArray.Length + 3) And Not 3)
         Next iTable
 
         'allocate room for table-bytes
@@ -674,13 +686,18 @@ Partial Module modTTF
             'save table info
             tableOffsets(iTable) = fileIndex
             tableLength(iTable) = inpTables(iTable).ByteArray.Length
-            ' Table checksums are taken from the input arrays before the HEAD checkSumAdjustment
-            ' is zeroed below.
-            tableChecksums(iTable) = TTF_CalculateTableChecksum(inpTables(iTable).ByteArray, inpTables(iTable).ByteArray.Length)
+            ' Table checksums are taken from the input arrays; for HEAD a copy with the
+            ' checkSumAdjustment zeroed is used.
+            Dim bySumTable() As Byte = inpTables(iTable).ByteArray
+            If inpTableTypes(iTable) = TTF_HEAD Then
+                bySumTable = CType(bySumTable.Clone(), Byte())
+                Array.Clear(bySumTable, 8, 4)
+            End If
+            tableChecksums(iTable) = TTF_CalculateTableChecksum(bySumTable, bySumTable.Length)
             'copy the full table to the new file
             Array.Copy(inpTables(iTable).ByteArray, 0, _
                        newFILE, fileIndex, inpTables(iTable).ByteArray.Length)
-            fileIndex = fileIndex + inpTables(iTable).ByteArray.Length
+            fileIndex = fileIndex + ((inpTables(iTable).ByteArray.Length + 3) And Not 3)
         Next iTable
 
         'set the font-file header
