@@ -14,6 +14,7 @@ Partial Module modTTF
         Dim tblOffset(0) As Long, tblSize(0) As Integer, tblTag(0) As String, tblChecksum(0) As UInteger
         Dim numTables As Integer
         success = TTFfile_GetTableDirectoryInfo(ttfFileName, tblOffset, tblSize, tblTag, tblChecksum, numTables)
+        If Not success Then Return False
         Dim ttfTBLoffset((numTables - 1)) As Long, ttfTBLsize((numTables - 1)) As Integer, ttfTBLtag((numTables - 1)) As String, ttfTBLchecksum((numTables - 1)) As UInteger
         Dim ttfTotalTables As Integer = numTables
         ' Tags, sizes and checksums start out as the source values. Each table's offset is set as
@@ -96,7 +97,8 @@ Partial Module modTTF
 
         recordLocationHEAD = 0
 
-        ' Tables are written in directory order, each starting where the previous one ended.
+        ' Tables are written in directory order, each starting at the first 4-byte boundary after
+        ' the previous one ended.
         For ix = 0 To ttfTotalTables - 1
             Select Case tblTag(ix)
                 Case TTF_NAME
@@ -116,7 +118,8 @@ Partial Module modTTF
                     ReDim SRCbytes(tblSize(ix) - 1)
                     FileNum_Binary_GetBytes(srcTTF, tblOffset(ix), tblSize(ix), SRCbytes)
                     ' The directory gets the checksum of the bytes actually copied, not the value
-                    ' stored in the source.
+                    ' stored in the source; for head with checkSumAdjustment taken as zero.
+                    If tblTag(ix) = TTF_HEAD Then Array.Clear(SRCbytes, 8, 4)
                     cksum = TTF_CalculateTableChecksum(SRCbytes, SRCbytes.Length)
                     If cksum <> tblChecksum(ix) Then
                         tblChecksum(ix) = cksum
@@ -131,6 +134,12 @@ Partial Module modTTF
                     ttfTBLoffset(ix) = offsetFromBeginningOfFile
                     offsetFromBeginningOfFile = offsetFromBeginningOfFile + tblSize(ix)
             End Select
+            'pad with zeros so the next table starts on a 4-byte boundary (offsets are 1-based)
+            If (offsetFromBeginningOfFile - 1) Mod 4 <> 0 Then
+                Dim padBytes(CInt(3 - (offsetFromBeginningOfFile - 1) Mod 4)) As Byte
+                FileNum_Binary_PutBytes(NEWttf, offsetFromBeginningOfFile, padBytes)
+                offsetFromBeginningOfFile = offsetFromBeginningOfFile + padBytes.Length
+            End If
         Next
 
         Dim cntxt As Integer
@@ -196,7 +205,7 @@ Partial Module modTTF
         ' Flag 16 is FR_PRIVATE, so the font is visible only to this process and is released when
         ' the process ends. A return of 0 means no font was added.
         sts = AddFontResourceEx(ttfFileName & vbNullChar, 16, 0)
-        wndHandle = New IntPtr(-1)
+        wndHandle = New IntPtr(&HFFFF)
         PostMessage_Long(wndHandle, WM_FONTCHANGE, IntPtr.Zero, IntPtr.Zero)
         TTFfile_InstallFontFilePrivate = (sts <> 0)
     End Function
@@ -206,7 +215,7 @@ Partial Module modTTF
         Dim wndHandle As IntPtr
         ' Windows removes the font only if these flags match the ones used when it was added.
         sts = RemoveFontResourceEx(ttfFileName & vbNullChar, 16, 0)
-        wndHandle = New IntPtr(-1)
+        wndHandle = New IntPtr(&HFFFF)
         PostMessage_Long(wndHandle, WM_FONTCHANGE, IntPtr.Zero, IntPtr.Zero)
         TTFfile_UninstallFontFilePrivate = (sts <> 0)
     End Function
