@@ -411,50 +411,42 @@ Partial Module modTTF
     Private Sub TTF_DoubleToFIXED_Ints(inpDbl As Double, ByRef retFixedHI As Int32, ByRef retFixedLO As Int32)
         Dim tmpStr As String, tmpPtPos As Integer
         Dim tmpHI As Int16, tmpLO As UInt16
-        ' The value goes through its text form. The digits before "." become the high part, and
-        ' the digits after it are read as a whole number for the low part, so 2.25 gives 2 and 25.
-        ' Without a "." the low part is 0.
-        tmpStr = inpDbl
-        tmpPtPos = InStr(1, tmpStr, ".")
-        If tmpPtPos = 0 Then tmpPtPos = tmpStr.Length + 1
-        tmpHI = Val(Left(tmpStr, tmpPtPos - 1))
-        tmpLO = Val(Mid(tmpStr, tmpPtPos + 1))
+        ' The value is scaled by 65536 and rounded. The upper word becomes the high part and the
+        ' lower word the fraction of 65536, so 2.25 gives 2 and 16384.
+        Dim tmpFixed As Int32 = CInt(Math.Round(inpDbl * 65536))
+        tmpHI = tmpFixed >> 16
+        tmpLO = tmpFixed And &HFFFF
         retFixedHI = tmpHI
         retFixedLO = tmpLO
     End Sub
     Private Sub TTF_DoubleToFIXED_Shorts(inpDbl As Double, ByRef retFixedHI As Int16, ByRef retFixedLO As UInt16)
         Dim tmpStr As String, tmpPtPos As Integer
         Dim tmpHI As Int16, tmpLO As UInt16
-        tmpStr = inpDbl
-        tmpPtPos = InStr(1, tmpStr, ".")
-        If tmpPtPos = 0 Then tmpPtPos = tmpStr.Length + 1
-        tmpHI = Val(Left(tmpStr, tmpPtPos - 1))
-        tmpLO = Val(Mid(tmpStr, tmpPtPos + 1))
+        Dim tmpFixed As Int32 = CInt(Math.Round(inpDbl * 65536))
+        tmpHI = tmpFixed >> 16
+        tmpLO = tmpFixed And &HFFFF
         retFixedHI = tmpHI
         retFixedLO = tmpLO
     End Sub
     Private Sub TTF_DoubleToFIXED_Bytes(inpDbl As Double, ByRef ret4Bytes() As Byte)
         Dim tmpStr As String, tmpPtPos As Integer
         Dim tmpHI As Int16, tmpLO As Double
-        tmpStr = inpDbl
-        tmpPtPos = InStr(1, tmpStr, ".")
-        If tmpPtPos = 0 Then tmpPtPos = tmpStr.Length + 1
-        tmpHI = Val(Left(tmpStr, tmpPtPos - 1))
-        tmpLO = Val(Mid(tmpStr, tmpPtPos + 1))
+        Dim tmpFixed As Int32 = CInt(Math.Round(inpDbl * 65536))
+        tmpHI = tmpFixed >> 16
+        tmpLO = tmpFixed And &HFFFF
         Dim tmpL As UInt16
-        ' Fractions with more digits than fit in 16 bits, such as 123456, are clamped to 65535
-        ' before the UInt16 conversion.
+        ' The low part is clamped to 65535 before the UInt16 conversion.
         If tmpLO > 65535 Then tmpLO = 65535
         tmpL = (tmpLO)
         Dim tmpHIbytes() As Byte, tmpLObytes() As Byte
         tmpHIbytes = BitConverter.GetBytes(tmpHI)
         tmpLObytes = BitConverter.GetBytes(tmpL)
-        ' Each half is laid out in host byte order, high half first. 2.25 gives {2, 0, 25, 0}.
+        ' Each half is laid out big-endian, high half first. 2.25 gives {0, 2, 64, 0}.
         ReDim ret4Bytes(3)
-        ret4Bytes(0) = tmpHIbytes(0)
-        ret4Bytes(1) = tmpHIbytes(1)
-        ret4Bytes(2) = tmpLObytes(0)
-        ret4Bytes(3) = tmpLObytes(1)
+        ret4Bytes(0) = tmpHIbytes(1)
+        ret4Bytes(1) = tmpHIbytes(0)
+        ret4Bytes(2) = tmpLObytes(1)
+        ret4Bytes(3) = tmpLObytes(0)
     End Sub
     Private Function TTF_FIXEDtoDOUBLE(fixedHI As Int32, fixedLO As Int32) As Double
         Dim tmpDbl As Double
