@@ -14,7 +14,7 @@ Module modPFA
 
 	Private Const FR_PRIVATE As Integer = &H10
 	Private Const FR_NOT_ENUM As Integer = &H20
-    Private Const HWND_BROADCAST As Integer = -1
+    Private Const HWND_BROADCAST As Integer = &HFFFF
     Private Const WM_FONTCHANGE As Integer = &H1D
     Private Const SMTO_NORMAL As Integer = 0
 	Private Const SMTO_BLOCK As Integer = 1
