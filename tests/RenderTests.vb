@@ -38,6 +38,8 @@ Public Class RenderTests
         Assert.Equal(75, modDC.Coordinate_Translate(250, -500, 500, 0, 100, 0))
         Assert.Equal(25, modDC.Coordinate_Translate(250, 500, -500, 0, 100, 0))
         Assert.Equal(85, modDC.Coordinate_Translate(250, -500, 500, 0, 100, 10))
+        ' back from pixels onto a window whose top (500) is above its bottom (-500)
+        Assert.Equal(0, modDC.Coordinate_Translate(50, 0, 101, 500, -500, 0))
     End Sub
 
     Private Shared Function GrayBitmap(levels As Byte(), w As Integer, h As Integer) As Bitmap
