@@ -1,4 +1,4 @@
-' Tests of clsAFP's PTOCA, GOCA and IOCA decoders (issue 7), on data built from bytes.
+' Tests of clsAFP's PTOCA, GOCA and IOCA decoders, on data built from bytes.
 Public Class ContentDecoderTests
 
     Private Shared Function B(ParamArray values() As Integer) As Byte()
