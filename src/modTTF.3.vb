@@ -483,7 +483,7 @@ Partial Module modTTF
 
                 ' Only platform 3 with encoding 1 is decoded as 2-byte big-endian characters.
                 ' Every other combination maps one byte to one character.
-                If platformID = 3 Then
+                If platformID = TTF_PlatformID_Microsoft Then
                     If encodingID = 1 Then
                         thisString = ArrayB_GetUnicodeString(thisStringBytes, 0, nameStrLength)
                     Else
@@ -498,23 +498,23 @@ Partial Module modTTF
             thisString = Replace(thisString, vbNullChar, "")
 
             Select Case nameID
-                Case 0
+                Case TTF_NameID_Copyright
                     ' Only the first record for each name ID is kept. Later records, for example
                     ' the same name in another language, are ignored.
                     If nameCopyright = "" Then nameCopyright = thisString
-                Case 1
+                Case TTF_NameID_FontFamily
                     If nameFamily = "" Then nameFamily = thisString
-                Case 2
+                Case TTF_NameID_FontSubFamily
                     If nameSubFamily = "" Then nameSubFamily = thisString
-                Case 3
+                Case TTF_NameID_FontUniqueID
                     If nameUniqueName = "" Then nameUniqueName = thisString
-                Case 4
+                Case TTF_NameID_FontFullName
                     If nameFullName = "" Then nameFullName = thisString
-                Case 5
+                Case TTF_NameID_FontVersion
                     If nameVersion = "" Then nameVersion = thisString
-                Case 6
+                Case TTF_NameID_PostScriptName
                     If namePostScriptName = "" Then namePostScriptName = thisString
-                Case 7
+                Case TTF_NameID_Trademark
                     If nameTradeMark = "" Then nameTradeMark = thisString
                 Case Else
             End Select

@@ -164,13 +164,13 @@ Partial Module modTTF
 
             Dim SubOffset As UInteger = eblcSizeTables(i).indexSubTblArrayOffset
             Dim numOfSubs As Integer = eblcSizeTables(i).numberOfIndexSubTables
-            Dim sizeofIndxSuHe As Integer = Runtime.InteropServices.Marshal.SizeOf(New TTF_IndexSubTableArray)
+            Dim sizeofIndexSubTableArray As Integer = Runtime.InteropServices.Marshal.SizeOf(New TTF_IndexSubTableArray)
 
             Dim j As Integer
             For j = 0 To numOfSubs - 1
-                Dim IndxSuHeaderStruc_Array(0 To sizeofIndxSuHe - 1) As Byte
-                System.Array.Copy(eblcBytes, SubOffset, IndxSuHeaderStruc_Array, 0, IndxSuHeaderStruc_Array.Length)
-                Dim localtTTF_IndexSubTableArray As TTF_IndexSubTableArray = TTFmarshal_INDEXSUBTABLEARRAY_FromBytes(IndxSuHeaderStruc_Array)
+                Dim indexSubTableArrayBytes(0 To sizeofIndexSubTableArray - 1) As Byte
+                System.Array.Copy(eblcBytes, SubOffset, indexSubTableArrayBytes, 0, indexSubTableArrayBytes.Length)
+                Dim localtTTF_IndexSubTableArray As TTF_IndexSubTableArray = TTFmarshal_INDEXSUBTABLEARRAY_FromBytes(indexSubTableArrayBytes)
                 Dim actualOffsetForSub As Integer = SubOffset + localtTTF_IndexSubTableArray.AdditionalOffsetToIdxSubtable
                 Dim SizeofSNM As Integer = TTFmarshal_GetSizeOfIndexSubTable(localtTTF_IndexSubTableArray.FirstGlyphIndex, localtTTF_IndexSubTableArray.LastGlyphIndex, eblcBytes, actualOffsetForSub)
             Next
@@ -471,7 +471,7 @@ Partial Module modTTF
         Dim i As Integer, j As Integer, k1 As Integer, k2 As Integer
 
         Dim tmpL1 As Byte, tmpL2 As Byte, tmpL3 As Byte, tmpL4 As Byte
-        Dim tmpHi As Byte, tmpLo As Byte
+        Dim tmpLo As Byte, tmpHi As Byte
 
         Dim postTableVersion As Double
 
@@ -504,16 +504,16 @@ Partial Module modTTF
         'SINT16;  positive here is upwards, negative below baseline
         '---------------in design units ---------------------
         tmpL3 = 0 : tmpL4 = 0
-        TTF_4BytesFromLONG(postULposition_Funits, tmpL3, tmpL4, tmpLo, tmpHi)
-        postBytes(j) = tmpLo
-        postBytes(j + 1) = tmpHi
+        TTF_4BytesFromLONG(postULposition_Funits, tmpL3, tmpL4, tmpHi, tmpLo)
+        postBytes(j) = tmpHi
+        postBytes(j + 1) = tmpLo
         j += 2
 
         'suggested values for the underline thickness. In general, the underline thickness should match the thickness of the underscore character (U+005F LOW LINE), and should also match the strikeout thickness, which is specified in the OS/2 table.
         tmpL4 = 0 : tmpL3 = 0
-        TTF_4BytesFromLONG(postULwidth_Funits, tmpL4, tmpL3, tmpLo, tmpHi)
-        postBytes(j) = tmpLo
-        postBytes(j + 1) = tmpHi
+        TTF_4BytesFromLONG(postULwidth_Funits, tmpL4, tmpL3, tmpHi, tmpLo)
+        postBytes(j) = tmpHi
+        postBytes(j + 1) = tmpLo
         j += 2
 
         'isFixedPitch: 0 if the font is proportionally spaced, nonzero if the font is monospaced
@@ -561,9 +561,9 @@ Partial Module modTTF
             'numberOfGlyphs; USHORT
             tmpInt = postCharNames.Length
             tmpL3 = 0 : tmpL4 = 0
-            TTF_4BytesFromLONG(tmpInt, tmpL3, tmpL4, tmpLo, tmpHi)
-            postBytes(j) = tmpLo
-            postBytes(j + 1) = tmpHi
+            TTF_4BytesFromLONG(tmpInt, tmpL3, tmpL4, tmpHi, tmpLo)
+            postBytes(j) = tmpHi
+            postBytes(j + 1) = tmpLo
             j += 2
             For k1 = 0 To postCharNames.Length - 1
                 tmpInt = k1 + 258
@@ -571,9 +571,9 @@ Partial Module modTTF
                 'Array of indices into the string data; USHORT
                 'If the index number is >= 258, then it is an index into the list of Pascal strings at the end of the table. Subtract 258 from the index value, then index into the list of Pascal strings to find the custom glyph name to use for the glyph.
                 tmpL4 = 0 : tmpL3 = 0
-                TTF_4BytesFromLONG(tmpInt, tmpL4, tmpL3, tmpLo, tmpHi)
-                postBytes(j) = tmpLo
-                postBytes(j + 1) = tmpHi
+                TTF_4BytesFromLONG(tmpInt, tmpL4, tmpL3, tmpHi, tmpLo)
+                postBytes(j) = tmpHi
+                postBytes(j + 1) = tmpLo
                 j += 2
 
             Next

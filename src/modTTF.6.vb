@@ -88,7 +88,7 @@ Partial Module modTTF
 
         Dim byTable(0) As Byte 'bytes of a table being examined
         Dim NumGlyphs As Integer = 0
-        Dim NumGLYFs As Integer = 0
+        Dim IndexToLocFormat As Integer = 0
         Dim checkSumAdjustment As UInt32 = 0
         'info about each glyph
         Dim Loca_Offset(0) As Integer
@@ -99,7 +99,7 @@ Partial Module modTTF
         Dim cmapSubTableOffsets(0) As Long
         Dim cmapPlatformID As Integer = -1
         Dim cmapEncodingID As Integer = -1
-        Dim NumFonts As Integer
+        Dim NumCmapSubTables As Integer
         Dim HMetric_Index(0) As Integer
         Dim NumHMetrics As Integer
         'bytes for each table in the font
@@ -115,7 +115,7 @@ Partial Module modTTF
         Dim bOK As Boolean
 
         ' MAXP and HEAD are read in a separate first pass because the LOCA parse in the second
-        ' pass needs NumGlyphs and NumGLYFs. A directory sorted by tag lists "loca" before "maxp".
+        ' pass needs NumGlyphs and IndexToLocFormat. A directory sorted by tag lists "loca" before "maxp".
         For iTable = 0 To sizeTableDirectory - 1
             Select Case tableTypes(iTable)
 
@@ -146,13 +146,13 @@ Partial Module modTTF
                     ReDim byTable(tableLengthVals(iTable) - 1)
                     Call FileNum_Binary_GetBytes(fTTF, tableOffsetVals(iTable), _
                                                        tableLengthVals(iTable), byTable)
-                    ' NumGLYFs is needed by the LOCA parse, together with NumGlyphs from MAXP.
+                    ' IndexToLocFormat is needed by the LOCA parse, together with NumGlyphs from MAXP.
                     Call TTF_GetHEADinfo(byTable, _
                                              0, 0, _
                                              Date.MinValue, Date.MinValue, _
                                              0, 0, 0, 0, _
                                              False, False, 0, 0, _
-                                             NumGLYFs, checkSumAdjustment)
+                                             IndexToLocFormat, checkSumAdjustment)
 
             End Select
         Next
@@ -176,7 +176,7 @@ Partial Module modTTF
                     ReDim byTable(tableLengthVals(iTable) - 1)
                     Call FileNum_Binary_GetBytes(fTTF, tableOffsetVals(iTable), _
                                                        tableLengthVals(iTable), byTable)
-                    Call TTF_GetLOCAinfo(byTable, NumGLYFs, NumGlyphs, Loca_Offset, Loca_Length)
+                    Call TTF_GetLOCAinfo(byTable, IndexToLocFormat, NumGlyphs, Loca_Offset, Loca_Length)
 
                 Case TTF_HMTX
                     '
@@ -225,12 +225,12 @@ Partial Module modTTF
                                         cmapPlatformIDs, _
                                         cmapEncodingIDs, _
                                         cmapSubTableOffsets, _
-                                        NumFonts) 'fills in an array of info about the cmap encodings available
+                                        NumCmapSubTables) 'fills in an array of info about the cmap encodings available
 
                     'try to find a Unicode subtable
                     If cmapPlatformID = -1 And cmapEncodingID = -1 Then
-                        For i = 0 To NumFonts - 1 'find the PlatformID=3 & EncodingID=1
-                            If cmapPlatformIDs(i) = 3 And cmapEncodingIDs(i) = 1 Then
+                        For i = 0 To NumCmapSubTables - 1 'find the PlatformID=3 & EncodingID=1
+                            If cmapPlatformIDs(i) = TTF_PlatformID_Microsoft And cmapEncodingIDs(i) = 1 Then
                                 'get the info about this CMAP Subtable
                                 Call TTF_GetCMAPsubTableInfo(byTable, _
                                                              tableOffsetVals(iTable), _
@@ -245,8 +245,8 @@ Partial Module modTTF
 
                     'if no matching Unicode table, try for a Symbol table (platformID=3 & encodingID=0)
                     If cmapPlatformID = -1 And cmapEncodingID = -1 Then
-                        For i = 0 To NumFonts - 1 'now find the PlatformID=3 & EncodingID=0
-                            If cmapPlatformIDs(i) = 3 And cmapEncodingIDs(i) = 0 Then
+                        For i = 0 To NumCmapSubTables - 1 'now find the PlatformID=3 & EncodingID=0
+                            If cmapPlatformIDs(i) = TTF_PlatformID_Microsoft And cmapEncodingIDs(i) = 0 Then
                                 'get the info about this CMAP Subtable
                                 Call TTF_GetCMAPsubTableInfo(byTable, tableOffsetVals(iTable), _
                                                              cmapSubTableOffsets(i), 0, _
@@ -260,8 +260,8 @@ Partial Module modTTF
 
                     'if no matching Symbol table, try for Macintosh-Roman table (platformID=1 & encodingID=0)
                     If cmapPlatformID = -1 And cmapEncodingID = -1 Then
-                        For i = 0 To NumFonts - 1
-                            If cmapPlatformIDs(i) = 1 And cmapEncodingIDs(i) = 0 Then
+                        For i = 0 To NumCmapSubTables - 1
+                            If cmapPlatformIDs(i) = TTF_PlatformID_Macintosh And cmapEncodingIDs(i) = 0 Then
                                 'get the info about this CMAP Subtable
                                 Call TTF_GetCMAPsubTableInfo(byTable, tableOffsetVals(iTable), _
                                                              cmapSubTableOffsets(i), 0, _

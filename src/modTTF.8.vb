@@ -49,7 +49,7 @@ Partial Module modTTF
         Dim NAME_bytes() As Byte
         ReDim NAME_bytes(0)
 
-        Dim ttfPlatformID As String = ""
+        Dim ttfCopyright As String = ""
         Dim ttfFamilyName As String = ""
         Dim ttfSubFamilyName As String = ""
         Dim ttfFullFontName As String = ""
@@ -66,7 +66,7 @@ Partial Module modTTF
             End Select
         Next
 
-        TTF_GetNAMEinfo(NAME_bytes, ttfPlatformID, ttfFamilyName, ttfSubFamilyName, ttfFullFontName, ttfManufacturer, ttfVersion, ttfPostScriptName, ttfTrademark)
+        TTF_GetNAMEinfo(NAME_bytes, ttfCopyright, ttfFamilyName, ttfSubFamilyName, ttfFullFontName, ttfManufacturer, ttfVersion, ttfPostScriptName, ttfTrademark)
         ttfFullFontName = Replace(ttfFullFontName, ttfFamilyName, newFamilyName)
         If ttfFullFontName = "" Then
             ttfFullFontName = ttfFamilyName
@@ -89,7 +89,7 @@ Partial Module modTTF
         ttfFamilyName = newFamilyName
 
         ' Val reads only a leading number, so a version such as "2.1 beta" passes as 2.1.
-        TTF_BuildTable_NAME(NAME_bytes, ttfPlatformID, ttfFamilyName, ttfSubFamilyName, ttfFullFontName, ttfManufacturer, Val(ttfVersion), ttfPostScriptName, ttfTrademark)
+        TTF_BuildTable_NAME(NAME_bytes, ttfCopyright, ttfFamilyName, ttfSubFamilyName, ttfFullFontName, ttfManufacturer, Val(ttfVersion), ttfPostScriptName, ttfTrademark)
         Dim NAMEchecksum As UInteger
         ' The rebuilt name table can differ in length from the source, so its directory size, and
         ' the offsets of the tables after it, are taken from the new bytes.
@@ -202,9 +202,9 @@ Partial Module modTTF
     Public Function TTFfile_InstallFontFilePrivate(ttfFileName As String) As Boolean
         Dim sts As Integer
         Dim wndHandle As IntPtr
-        ' Flag 16 is FR_PRIVATE, so the font is visible only to this process and is released when
+        ' FR_PRIVATE makes the font visible only to this process, and it is released when
         ' the process ends. A return of 0 means no font was added.
-        sts = AddFontResourceEx(ttfFileName & vbNullChar, 16, 0)
+        sts = AddFontResourceEx(ttfFileName & vbNullChar, FR_PRIVATE, 0)
         wndHandle = New IntPtr(&HFFFF)
         PostMessage_Long(wndHandle, WM_FONTCHANGE, IntPtr.Zero, IntPtr.Zero)
         TTFfile_InstallFontFilePrivate = (sts <> 0)
@@ -214,7 +214,7 @@ Partial Module modTTF
         Dim sts As Integer
         Dim wndHandle As IntPtr
         ' Windows removes the font only if these flags match the ones used when it was added.
-        sts = RemoveFontResourceEx(ttfFileName & vbNullChar, 16, 0)
+        sts = RemoveFontResourceEx(ttfFileName & vbNullChar, FR_PRIVATE, 0)
         wndHandle = New IntPtr(&HFFFF)
         PostMessage_Long(wndHandle, WM_FONTCHANGE, IntPtr.Zero, IntPtr.Zero)
         TTFfile_UninstallFontFilePrivate = (sts <> 0)

@@ -400,11 +400,7 @@ Partial Module modTTF
         intPortion = (fHigh And &HC0) \ &H40
         ' Top-bit values 2 and 3 are two's-complement negatives, so subtracting 4 maps them to -2
         ' and -1.
-        If intPortion > 1 Then
-            Dim tmpNeg As Integer
-            tmpNeg = intPortion - 4
-            intPortion = tmpNeg
-        End If
+        If intPortion > 1 Then intPortion -= 4
         Return intPortion + (fracPortion / 16384D) ' &H4000
     End Function
 
