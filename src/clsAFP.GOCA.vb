@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-' clsAFP, part 3c: the GOCA drawing order decoders (Graphics Object Content Architecture, DR/2V).
+' clsAFP: the GOCA drawing order decoders (Graphics Object Content Architecture, DR/2V).
 ' Each decoder takes the graphics data, the position of one drawing order (its order code) as
 ' found by AFPfield_ReadGOCAorder_Bytes, and that order's length. The order formats:
 '   X'00'                         one byte (no operation)

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-' clsAFP, part 3c: the IOCA self-defining field decoders (Image Object Content Architecture).
+' clsAFP: the IOCA self-defining field decoders (Image Object Content Architecture).
 ' Each decoder takes the image data and the position of one self-defining field as found by
 ' AFPfield_ReadIOCAcommand_Bytes. A field is either a 1-byte code, a 1-byte length and the
 ' parameters, or (extended codes) X'FE', a code byte, a 2-byte length and the parameters.

@@ -1,4 +1,4 @@
-' clsAFP, part 4: the resources of a file (listed, found by name, extracted, added) and object
+' clsAFP: the resources of a file (listed, found by name, extracted, added) and object
 ' containers extracted to files.
 Partial Class clsAFP
 

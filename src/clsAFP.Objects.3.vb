@@ -1,4 +1,4 @@
-' clsAFP, part 4: fonts (FOCA): coded fonts, code pages and font character sets, as the renderer
+' clsAFP: fonts (FOCA): coded fonts, code pages and font character sets, as the renderer
 ' loads them (AFP2DC_GetAFPfont_FromFontName_v4) and the explorer's context menu looks at them.
 Partial Class clsAFP
 

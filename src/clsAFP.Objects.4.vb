@@ -1,4 +1,4 @@
-' clsAFP, part 4: image objects, as the renderer draws them (AFP2DC_DrawBIM, _v2, _v3 and
+' clsAFP: image objects, as the renderer draws them (AFP2DC_DrawBIM, _v2, _v3 and
 ' AFP2DC_DrawBII): the IOCA image of a BIM (its Image Picture Data fields joined and read segment
 ' by segment), its tiles, bands and transparency mask, and the extents of an IM image (BII).
 Partial Class clsAFP

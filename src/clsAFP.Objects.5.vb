@@ -1,4 +1,4 @@
-' clsAFP, part 4: the bars of a bar code object (BCOCA) as rectangles, for the renderer's
+' clsAFP: the bars of a bar code object (BCOCA) as rectangles, for the renderer's
 ' AFP2DC_DrawBBC_3: Code 39, Interleaved 2 of 5 and Code 128.
 Partial Class clsAFP
 

@@ -1,4 +1,4 @@
-' clsAFP, part 4: objects, resources, extraction and file edits. These members walk an AFP file
+' clsAFP: objects, resources, extraction and file edits. These members walk an AFP file
 ' structured field by structured field from a field's offset (1-based, as modFileAPI's FileNum_
 ' functions) and gather what a page, image, font, code page or object holds; they list, find and
 ' extract the resources of a file and add resources to it. Names are handed back as the raw

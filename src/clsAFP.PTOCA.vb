@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-' clsAFP, part 3c: the PTOCA control sequence decoders (Presentation Text Object Content Architecture).
+' clsAFP: the PTOCA control sequence decoders (Presentation Text Object Content Architecture).
 ' Each decoder takes the PTX data and the position of one control sequence, as handed on by
 ' AFPfield_ReadControlSequence_Bytes: the position may point at the escape sequence 2B D3 of an
 ' unchained sequence or at its length byte. A sequence is: LENGTH (1 byte, counting itself and

@@ -1,6 +1,6 @@
 Imports AFPexplorer
 
-' clsAFP, part 1: reading structured fields, EBCDIC text, explanations and code tables.
+' clsAFP: reading structured fields, EBCDIC text, explanations and code tables.
 Public Class AFPReaderTests
 
     Private ReadOnly AFP As New clsAFP
