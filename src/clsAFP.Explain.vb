@@ -278,7 +278,7 @@ Partial Friend Class clsAFP
     ''' sequence function type ptxCode (chained or not); 0 stands for text. False, with two empty
     ''' strings, for an unknown function type.
     ''' </summary>
-    Public Function PTOCA_GetContolSequenceExplanation(ByVal ptxCode As Integer, ByRef ptxMachineCode As String,
+    Public Function PTOCA_GetControlSequenceExplanation(ByVal ptxCode As Integer, ByRef ptxMachineCode As String,
                                                        ByRef ptxExplanation As String) As Boolean
         Dim n As String = "", e As String = ""
         Select Case ptxCode

@@ -620,9 +620,8 @@ Partial Class clsAFP
     Public Function AFP_GetBDDinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef retDpiX As Integer, ByRef retDpiY As Integer, ByRef retWidth As Integer, ByRef retHeight As Integer, ByRef retType As Integer, ByRef retModifier As Integer, ByRef retFontID As Integer, ByRef retColor As Integer, ByRef retModuleWidth As Double, ByRef retElementHeight As Double, ByRef retHeightMultiplier As Integer, ByRef retWideToNarrow As Double) As Boolean
         Dim p As Integer = AFPfield_GetDataStart(fieldData), e As Integer = AFPfield_GetDataEnd(fieldData, fieldLength)
         If e - p < 17 Then Return False
-        Dim unitsY As Long = ArrayB_GetBigEndian(fieldData, p + 4, 2, e)
         retDpiX = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndian(fieldData, p + 2, 2, e))
-        retDpiY = MODCA_PerInch(fieldData(p), unitsY)
+        retDpiY = MODCA_PerInch(fieldData(p), ArrayB_GetBigEndian(fieldData, p + 4, 2, e))
         retWidth = CInt(ArrayB_GetBigEndian(fieldData, p + 6, 2, e))
         retHeight = CInt(ArrayB_GetBigEndian(fieldData, p + 8, 2, e))
         retType = fieldData(p + 12)

@@ -40,7 +40,7 @@ Partial Class clsAFP
     ''' message (ASCII) and the bytes read. False when it is no bar code object or its
     ''' symbology is not one of those drawn here.</summary>
     Public Function AFPread_BBC_GetRectangles(ByVal afpFileNumber As Long, ByVal afpFileOffset As Long, ByVal afpFileLength As Long, ByRef retBytesRead As Long, ByRef retBoxes As List(Of RectangleF),
-                                              ByRef retDimX As Integer, ByRef retDimY As Integer, ByRef retRed As Integer, ByRef retGreen As Integer, ByRef retBlue As Integer, ByRef retIsShaded As Integer,
+                                              ByRef retDimX As Integer, ByRef retDimY As Integer, ByRef retRed As Integer, ByRef retGreen As Integer, ByRef retBlue As Integer, ByRef retHRIpresent As Integer,
                                               ByRef retRefX As Integer, ByRef retRefY As Integer, ByRef retRotation As Integer, ByRef retCodeScheme As String, ByRef retMessage As String) As Boolean
         Dim fields As List(Of AFPobj_FieldRef) = Nothing
         Dim nextOffset As Long
@@ -64,7 +64,7 @@ Partial Class clsAFP
                     Dim hri As Boolean, hriAbove As Boolean, hriBelow As Boolean, asterisk As Boolean
                     Dim bdaData(0) As Byte, bdaDataLen As Integer
                     AFP_GetBDAinfo_Bytes(fieldBytes, fr.Length, bcType, hri, hriAbove, hriBelow, asterisk, retRefX, retRefY, bdaData, bdaDataLen)
-                    retIsShaded = If(hri, 1, 0)
+                    retHRIpresent = If(hri, 1, 0)
                     message = AFP_ebcdic2ascii_String(modDC.ArrayB_GetString(bdaData, 0, Math.Min(bdaDataLen, bdaData.Length)))
             End Select
         Next

@@ -24,7 +24,7 @@ Partial Class clsAFP
         retNext = afpFileOffset
         If afpFileOffset < 1 Or afpFileOffset > fileSize Then Return False
         If Not AFPfile_ReadField("", afpFileOffset, retType, retLength, fileNumber, False) Then Return False
-        If retLength < 8 Or afpFileOffset + retLength - 1 > fileSize Then Return False
+        If retLength < AFPcore_IntroducerLength Or afpFileOffset + retLength - 1 > fileSize Then Return False
         retNext = afpFileOffset + retLength
         If retNext + 1 <= fileSize Then
             Dim lineEnd(1) As Byte
@@ -141,14 +141,14 @@ Partial Class clsAFP
                 Next
             Case &HD3A85F 'BPS: the area that its objects cover
                 Dim depth As Integer = 0
-                Dim objW As Integer, objH As Integer, objDx As Integer, objDy As Integer, objName As String = ""
+                Dim objW As Integer, objH As Integer, objDpiX As Integer, objDpiY As Integer, objName As String = ""
                 For i As Integer = 1 To fields.Count - 1
                     If AFPobj_IsBegin(fields(i).FieldType) Then
                         depth = depth + 1
-                        If depth = 1 AndAlso AFPobj_GetDimensions(fNum, fields(i).Offset, objW, objH, objDx, objDy, objName) Then
-                            If retDPIx = 0 Then retDPIx = objDx : retDPIy = objDy
-                            retWidth = Math.Max(retWidth, CInt(objW * CDbl(retDPIx) / objDx))
-                            retHeight = Math.Max(retHeight, CInt(objH * CDbl(retDPIy) / objDy))
+                        If depth = 1 AndAlso AFPobj_GetDimensions(fNum, fields(i).Offset, objW, objH, objDpiX, objDpiY, objName) Then
+                            If retDPIx = 0 Then retDPIx = objDpiX : retDPIy = objDpiY
+                            retWidth = Math.Max(retWidth, CInt(objW * CDbl(retDPIx) / objDpiX))
+                            retHeight = Math.Max(retHeight, CInt(objH * CDbl(retDPIy) / objDpiY))
                         End If
                     ElseIf AFPobj_IsEnd(fields(i).FieldType) Then
                         depth = depth - 1
@@ -163,7 +163,7 @@ Partial Class clsAFP
                 retHeight = retHeight + Math.Max(y, 0)
                 Return retDPIx > 0
             Case &HD3A8FB, &HD3A8BB, &HD3A8EB, &HD3A892 'BIM, BGR, BBC, BOC
-                Dim iddW As Integer, iddH As Integer, iddDx As Integer, iddDy As Integer, funcSet As Integer
+                Dim iddW As Integer, iddH As Integer, iddDpiX As Integer, iddDpiY As Integer, funcSet As Integer
                 Dim x As Integer, y As Integer, xRot As Integer, yRot As Integer, cx As Integer, cy As Integer, cxRot As Integer, cyRot As Integer, refSys As Integer
                 For Each fr As AFPobj_FieldRef In fields
                     If fr.FieldType = &HD3A66B AndAlso retDPIx = 0 Then 'OBD
@@ -174,11 +174,11 @@ Partial Class clsAFP
                         AFP_GetOBPinfo_Bytes(fieldBytes, x, y, xRot, yRot, cx, cy, cxRot, cyRot, refSys)
                     ElseIf fr.FieldType = &HD3A6FB Then 'IDD
                         fieldBytes = AFPobj_FieldBytes(fNum, fr)
-                        AFP_GetIDDinfo_Bytes(fieldBytes, fr.Length, iddW, iddH, iddDx, iddDy, funcSet, colorSpaceB, components)
+                        AFP_GetIDDinfo_Bytes(fieldBytes, fr.Length, iddW, iddH, iddDpiX, iddDpiY, funcSet, colorSpaceB, components)
                     End If
                 Next
-                If (retWidth = 0 Or retWidth = 65535 Or retDPIx = 0) And iddDx > 0 Then
-                    retWidth = iddW : retHeight = iddH : retDPIx = iddDx : retDPIy = iddDy
+                If (retWidth = 0 Or retWidth = 65535 Or retDPIx = 0) And iddDpiX > 0 Then
+                    retWidth = iddW : retHeight = iddH : retDPIx = iddDpiX : retDPIy = iddDpiY
                 End If
                 retWidth = retWidth + Math.Max(x, 0)
                 retHeight = retHeight + Math.Max(y, 0)

@@ -314,8 +314,8 @@ Partial Friend Class clsAFP
     ''' extension left out: 9 when it starts with the X'5A' (followed by the length and the X'D3'
     ''' class, as AFPcore_ReadIntroducer tells it), else 8.</summary>
     Private Function AFPfield_GetIntroducerLength(ByRef fieldBytes() As Byte) As Integer
-        If fieldBytes.Length >= 6 AndAlso fieldBytes(0) = AFPcore_CarriageControl AndAlso fieldBytes(3) = AFPcore_ClassCode Then Return 9
-        Return 8
+        If fieldBytes.Length >= 6 AndAlso fieldBytes(0) = AFPcore_CarriageControl AndAlso fieldBytes(3) = AFPcore_ClassCode Then Return AFPcore_IntroducerLength + 1
+        Return AFPcore_IntroducerLength
     End Function
 
     ''' <summary>Index of the first data byte of a structured field read whole into fieldBytes:
@@ -507,7 +507,7 @@ Partial Friend Class clsAFP
         fieldBytes(3) = CByte((fieldType >> 16) And &HFF)
         fieldBytes(4) = CByte((fieldType >> 8) And &HFF)
         fieldBytes(5) = CByte(fieldType And &HFF)
-        Array.Copy(fieldData, 0, fieldBytes, 9, fieldData.Length)
+        Array.Copy(fieldData, 0, fieldBytes, AFPcore_IntroducerLength + 1, fieldData.Length)
         Return fieldBytes
     End Function
 

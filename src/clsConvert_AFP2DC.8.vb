@@ -463,11 +463,11 @@ Partial Class clsConvert_AFP2DC
             bbcRotate As Integer, _
             bbcRefX As Integer, _
             bbcRefY As Integer, _
-            bbcIsShaded As Integer
+            bbcHRIpresent As Integer
         Dim txtCodeScheme As String = ""
         Dim txtMessage As String = ""
         modAFP.AFPread_BBC_GetRectangles(afpFileNumber, afpFileOffset, afpFileLength, retBBCbytesRead, bbcBoxes,
-                                          bbcDimX, bbcDimY, bbcColorRed, bbcColorGreen, bbcColorBlue, bbcIsShaded, bbcRefX, bbcRefY, bbcRotate,
+                                          bbcDimX, bbcDimY, bbcColorRed, bbcColorGreen, bbcColorBlue, bbcHRIpresent, bbcRefX, bbcRefY, bbcRotate,
                                           txtCodeScheme, txtMessage)
         '*************************************************************************************
         Dim bbcBoxes_rotRects As New List(Of RectangleF)

@@ -206,7 +206,7 @@ Partial Module modAFPexplorer
 
         Do
             modAFP.AFPfield_ReadControlSequence_Bytes(fieldData, pos, cmdCode, cmdLen, isCtrlSeq)
-            modAFP.PTOCA_GetContolSequenceExplanation(cmdCode, cmdName, "")
+            modAFP.PTOCA_GetControlSequenceExplanation(cmdCode, cmdName, "")
             sb.Append(cmdName)
 
             Select Case cmdCode

@@ -157,7 +157,7 @@ Public Class AFPReaderTests
         Do While pos < ptx.Length
             AFP.AFPfield_ReadControlSequence_Bytes(ptx, pos, code, len, isCS)
             Dim name = "", expl = ""
-            AFP.PTOCA_GetContolSequenceExplanation(code, name, expl)
+            AFP.PTOCA_GetControlSequenceExplanation(code, name, expl)
             items.Add(name & "/" & len & "/" & isCS)
             pos += len
         Loop
