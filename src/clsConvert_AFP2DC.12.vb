@@ -111,15 +111,15 @@ Partial Friend Class clsConvert_AFP2DC
       Dim barLoop As Integer
       Dim barlst As String
       barlst = ""
-      Dim barNewStartPos As Integer
-      barNewStartPos = 0
+      Dim charCode As Integer
+      charCode = 0
 
       Dim barTotalCount As Integer
       barTotalCount = bdaBCdata.Length
 
       For barLoop = 1 To barTotalCount
-         barNewStartPos = Asc(Mid$(bdaBCdata, barLoop, 1))   ' character code used as table index
-         barlst = barlst + aBarR(barNewStartPos) + " "
+         charCode = Asc(Mid$(bdaBCdata, barLoop, 1))   ' character code used as table index
+         barlst = barlst + aBarR(charCode) + " "
       Next
 
       ' Empty input leaves barlst empty.
@@ -141,9 +141,9 @@ Partial Friend Class clsConvert_AFP2DC
          code = AFP2DC_DrawBBC_RM4SCC_GetCheckDigitChar(barlst) ' already fit inside 3 digits
 
          ' Only the first character of the returned code is looked up.
-         barNewStartPos = Asc(Mid$(code, 1, 1))
+         charCode = Asc(Mid$(code, 1, 1))
          ' The trailing space keeps the check bars apart from the stop bar added next.
-         barlst = barlst + " " + aBarR(barNewStartPos) + " "
+         barlst = barlst + " " + aBarR(charCode) + " "
 
          ' Start and stop are single bars, not 4-bar characters, so 10 data characters give 10 × 4
          ' + 4 + 2 = 46 bars.

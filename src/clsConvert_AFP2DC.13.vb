@@ -350,7 +350,7 @@ Partial Friend Class clsConvert_AFP2DC
             foundChar = False
             For i = 0 To charset.Length - 1
                 If charset(i) = Mid(bdaBCdata, j, 1) Then
-                    sum += CInt(i * weight)
+                    sum += i * weight
                     foundChar = True
                     Exit For
                 End If
@@ -421,7 +421,7 @@ Partial Friend Class clsConvert_AFP2DC
         For j = bdaBCdata.Length To 1 Step -1
             For i = 0 To charset.Length - 1
                 If charset(i) = Mid(bdaBCdata, j, 1) Then
-                    sum += CInt(i * weight)
+                    sum += i * weight
                     Exit For
                 End If
             Next i
@@ -675,22 +675,22 @@ Partial Friend Class clsConvert_AFP2DC
     Private Function AFP2DC_DrawBBC_MSI_GetCheckDigit_IBM11remainder(ByVal bdaBCdata As String) As Integer
         Dim baseNum As Integer = 11
         Dim retCheckDigit As Integer
-        Dim weight As Integer = 0
-        Dim posWeight As Integer = 2
+        Dim sum As Integer = 0
+        Dim weight As Integer = 2
         Dim tmpDigit As String = ""
         '
         Dim dDigit As Integer
         ' Weights run 2 to 7 from the rightmost digit, then repeat. Example: 1234567 gives 106,
         ' and 106 Mod 11 = 7.
         For dDigit = bdaBCdata.Length To 1 Step -1
-            weight += Val(Mid(bdaBCdata, dDigit, 1)) * posWeight
-            posWeight += 1
-            If posWeight > 7 Then
-                posWeight = 2
+            sum += Val(Mid(bdaBCdata, dDigit, 1)) * weight
+            weight += 1
+            If weight > 7 Then
+                weight = 2
             End If
         Next dDigit
         '-
-        retCheckDigit = weight Mod baseNum
+        retCheckDigit = sum Mod baseNum
         Return retCheckDigit
     End Function
 

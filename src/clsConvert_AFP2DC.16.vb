@@ -27,9 +27,9 @@ Partial Friend Class clsConvert_AFP2DC
         ' Sizes are rounded to whole pixels, so every width is an exact multiple of the module. At
         ' 300 dpi the module is CInt(0.013*300) = CInt(3.9) = 4 px and the height is 180 px. At 96
         ' dpi the module is 1 px. CInt rounds halves to even.
-        Dim EAN13_height As Double = CInt(bddElementHeight_Inches * bddDPIy)
-        Dim EAN13_module As Double = CInt(bddModuleWidth_Inches * bddDPIx)                'width of narrow bar
-        Dim EAN13_modWide As Double = CInt((bddModuleWidth_Inches * bddDPIx) * bddWideToNarrowRatio)     'width of WIDE bar
+        Dim EAN5_height As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim EAN5_module As Double = CInt(bddModuleWidth_Inches * bddDPIx)                'width of narrow bar
+        Dim EAN5_modWide As Double = CInt((bddModuleWidth_Inches * bddDPIx) * bddWideToNarrowRatio)     'width of WIDE bar
 
         Dim retXshift As Integer = 0
         Dim retYshift As Integer = 0
@@ -46,11 +46,11 @@ Partial Friend Class clsConvert_AFP2DC
                 bdaBCdata = Mid(bdaBCdata, 13, 5)
                 ' A 3-module gap separates the add-on from the main code, e.g. 3 * 4 px = 12 px at
                 ' 300 dpi.
-                retXshift = retXshift + (EAN13_module * 3)
+                retXshift = retXshift + (EAN5_module * 3)
                 bddXpos += retXshift
                 ' Centers the add-on vertically on the main code: a main height of 200 and an
                 ' add-on height of 180 give +10. The result is rounded into the Integer position.
-                bddYpos += (retYshift / 2) - (EAN13_height / 2)
+                bddYpos += (retYshift / 2) - (EAN5_height / 2)
         End Select
 
         'Elements are indexed by the character code of the digit ("0" = 48 ... "9" = 57)
@@ -231,18 +231,18 @@ Partial Friend Class clsConvert_AFP2DC
                 barWidth = 0
                 isBar = False
                 If showDebugMarks = True Then
-                    hDC_DrawRect(barcodeDC, CInt(plotXpos), CInt(plotYpos) - 30, CInt(plotXpos + 2) - 1, CInt(plotYpos + EAN13_height) + 30, RGB(255, 0, 0), False)
+                    hDC_DrawRect(barcodeDC, CInt(plotXpos), CInt(plotYpos) - 30, CInt(plotXpos + 2) - 1, CInt(plotYpos + EAN5_height) + 30, RGB(255, 0, 0), False)
                 End If
 
             Else
                 barWidth = Val(Mid(BCsection, loopPos, 1))
-                barWidth = barWidth * EAN13_module
+                barWidth = barWidth * EAN5_module
 
                 ' Widths alternate space, bar, space, bar. Only bars are painted; spaces just
                 ' advance X.
                 If isBar = True Then
                     'Left, Top, Right, Bottom
-                    hDC_DrawRect(barcodeDC, CInt(plotXpos), CInt(plotYpos), CInt(plotXpos + barWidth) - 1, CInt(plotYpos + EAN13_height), bddColor, False)
+                    hDC_DrawRect(barcodeDC, CInt(plotXpos), CInt(plotYpos), CInt(plotXpos + barWidth) - 1, CInt(plotYpos + EAN5_height), bddColor, False)
                 End If
 
                 isBar = Not isBar
@@ -252,7 +252,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         ' When a main code was drawn, the width includes it and the 3-module gap.
         retWidth = CInt(plotXpos - bddXpos) + retXshift     'Used to determine the bounding box width of the bar code
-        retHeight = (EAN13_height)               'Used to determine the bounding box height of the bar code
+        retHeight = (EAN5_height)               'Used to determine the bounding box height of the bar code
         ' When a main code reported a height, that height is returned instead of the add-on's.
         If retYshift <> 0 Then retHeight = retYshift
 

@@ -46,16 +46,16 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
         Dim colorR As Integer, colorG As Integer, colorB As Integer
         Dim varColorSpec As String = ""
         Dim TRN_Byte(0) As Byte, TRN_Length As Integer
-        Dim MCFlocalLanguage As Integer
-        Dim DRplane As Integer
+        Dim rpsRepeatLength As Integer
+        Dim ruleWidth As Integer
         Dim tempAFPfont As AFPfont
 
-        Dim psfLocalDPIx As Single = CSng(PageDPIx / imageDPIx)
-        Dim psfLocalDPIy As Single = CSng(PageDPIy / imageDPIy)
-        pgWidth = CInt(pgWidth * psfLocalDPIx)
-        pgHeight = CInt(pgHeight * psfLocalDPIy)
+        Dim pageUnitsPerPixelX As Single = CSng(PageDPIx / imageDPIx)
+        Dim pageUnitsPerPixelY As Single = CSng(PageDPIy / imageDPIy)
+        pgWidth = CInt(pgWidth * pageUnitsPerPixelX)
+        pgHeight = CInt(pgHeight * pageUnitsPerPixelY)
 
-        Dim SF As Integer, thisLength As Integer, tempLength As Integer
+        Dim SF As Integer, thisLength As Integer, ruleLength As Integer
 
         While True
             If afpFileOffset > afpFileSize Then Exit While
@@ -88,7 +88,7 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
                     Dim SupVal As Integer
                     Dim SuiVal As Integer
                     Dim tempBLdelta As Integer
-                    Dim tempBLresetSpace As Boolean
+                    Dim tbmIsMove As Boolean
 
                     Select Case OBJfunction
                         Case &HF2
@@ -136,17 +136,17 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
                             AFP2DC_CurrTextState.ILposition = AFP2DC_CurrTextState.ILmargin
 
                         Case &HE6
-                            modAFP.PTOCA_GetDBRinfo_Bytes(objectData, currOffset, tempLength, DRplane)
+                            modAFP.PTOCA_GetDBRinfo_Bytes(objectData, currOffset, ruleLength, ruleWidth)
 
                             If Not AFP2DC_CurrTextState.SupressionEnabled Then
-                                AFP2DC_DoBPT_DrawDBR(imageDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, tempLength, DRplane, AFP2DC_CurrTextState.ColorRGB, psfLocalDPIx, psfLocalDPIy, lndOffsetIL, lndOffsetBL)
+                                AFP2DC_DoBPT_DrawDBR(imageDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ruleLength, ruleWidth, AFP2DC_CurrTextState.ColorRGB, pageUnitsPerPixelX, pageUnitsPerPixelY, lndOffsetIL, lndOffsetBL)
                             End If
 
                         Case &HE4
-                            modAFP.PTOCA_GetDIRinfo_Bytes(objectData, currOffset, tempLength, DRplane)
+                            modAFP.PTOCA_GetDIRinfo_Bytes(objectData, currOffset, ruleLength, ruleWidth)
 
                             If Not AFP2DC_CurrTextState.SupressionEnabled Then
-                                AFP2DC_DoBPT_DrawDIR(imageDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, tempLength, DRplane, AFP2DC_CurrTextState.ColorRGB, psfLocalDPIx, psfLocalDPIy, lndOffsetIL, lndOffsetBL)
+                                AFP2DC_DoBPT_DrawDIR(imageDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ruleLength, ruleWidth, AFP2DC_CurrTextState.ColorRGB, pageUnitsPerPixelX, pageUnitsPerPixelY, lndOffsetIL, lndOffsetBL)
                             End If
 
                         Case &HDA
@@ -158,9 +158,9 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
                             End If
 
                         Case &HEE
-                            modAFP.PTOCA_GetRPSinfo_Bytes(objectData, currOffset, TRN_Byte, TRN_Length, MCFlocalLanguage)
+                            modAFP.PTOCA_GetRPSinfo_Bytes(objectData, currOffset, TRN_Byte, TRN_Length, rpsRepeatLength)
 
-                            AFP2DC_DoBPT_DrawText(imageDC, TRN_Byte, TRN_Length, tempAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, MCFlocalLanguage)
+                            AFP2DC_DoBPT_DrawText(imageDC, TRN_Byte, TRN_Length, tempAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy, rpsRepeatLength)
 
                         Case &HC2
                             modAFP.PTOCA_GetSIAinfo_Bytes(objectData, currOffset, AFP2DC_CurrTextState.CharIncAdjust)
@@ -200,8 +200,8 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
                         Case &H2B
 
                         Case &H78
-                            modAFP.PTOCA_GetTBMinfo_Bytes(objectData, currOffset, tempBLdelta, tempBLresetSpace)
-                            If tempBLresetSpace = False Then
+                            modAFP.PTOCA_GetTBMinfo_Bytes(objectData, currOffset, tempBLdelta, tbmIsMove)
+                            If tbmIsMove = False Then
                                 AFP2DC_CurrTextState.tempBLoffset = 0
                             Else
                                 AFP2DC_CurrTextState.tempBLoffset = AFP2DC_CurrTextState.tempBLoffset + tempBLdelta
@@ -319,9 +319,7 @@ Partial Friend Class clsConvert_AFP2DC : Implements IDisposable
     Private Function ArrayB_GetString(ByRef byteArray() As Byte, strStartPos As Integer, strLength As Integer) As String
         If strLength < 1 Then Return ""
 
-        Dim tempString As String = Text.Encoding.Default.GetString(byteArray, strStartPos, strLength)
-
-        Return tempString
+        Return Text.Encoding.Default.GetString(byteArray, strStartPos, strLength)
     End Function
 
     Private Sub AFP2DC_ClearTextState(ByRef currTextState As AFP2DC_PTOCAstate)

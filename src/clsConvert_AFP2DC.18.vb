@@ -99,7 +99,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim OBPxcoor As Integer
         Dim OBPycoor As Integer
         Dim OBProtate As Integer
-        Dim OBPlinkT As Integer
+        Dim OBPyRot As Integer
 
 
         Dim MGOcolor As Byte
@@ -118,8 +118,8 @@ Partial Friend Class clsConvert_AFP2DC
 
         Dim leftOffset As Integer
         Dim topOffset As Integer
-        Dim rightOffset As Integer
-        Dim bottomOffset As Integer
+        Dim contentXrot As Integer
+        Dim contentYrot As Integer
 
         CurrState.patSymbol = 0
         CurrState.patHatch = modAFP.AFP_GetGOCApatternTypeAsHatchStyle(CurrState.patSymbol)
@@ -145,8 +145,8 @@ Partial Friend Class clsConvert_AFP2DC
                     Case &HD3AC6B ' Object Area Position
                         ReDim asif(structLen - 1)
                         modFileAPI.FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, asif)
-                        modAFP.AFP_GetOBPinfo_Bytes(asif, OBPxcoor, OBPycoor, OBProtate, OBPlinkT, _
-                                                    leftOffset, topOffset, rightOffset, bottomOffset, 0)
+                        modAFP.AFP_GetOBPinfo_Bytes(asif, OBPxcoor, OBPycoor, OBProtate, OBPyRot, _
+                                                    leftOffset, topOffset, contentXrot, contentYrot, 0)
                     Case &HD3A66B ' Object Area Descriptor
                         ReDim asif(structLen - 1)
                         modFileAPI.FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, asif)

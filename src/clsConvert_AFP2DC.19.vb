@@ -19,8 +19,8 @@ Partial Friend Class clsConvert_AFP2DC
         GCs.patSymbol = 0
         GCs.patHatch = modAFP.AFP_GetGOCApatternTypeAsHatchStyle(GCs.patSymbol)
 
-        Dim gocaObj_WinLeft As Integer, gocaObj_WinTop As Integer, gocaObj_WinRight As Integer, gocaObj_WinBottom As Integer
-        Dim gocaObj_x As Integer, gocaObj_y As Integer, gocaObj_width As Integer, gocaObj_height As Integer
+        Dim gocaObj_contentX As Integer, gocaObj_contentY As Integer, gocaObj_contentXrot As Integer, gocaObj_contentYrot As Integer
+        Dim gocaObj_x As Integer, gocaObj_y As Integer, gocaObj_Xrot As Integer, gocaObj_Yrot As Integer
         Dim objType As Integer, objLength As Integer
         Dim explicitXid As Byte
 
@@ -88,7 +88,7 @@ Partial Friend Class clsConvert_AFP2DC
                     ReDim varData(objLength - 1)
                     Call modFileAPI.FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, varData)
                     ' decode the OBP
-                    Call modAFP.AFP_GetOBPinfo_Bytes(varData, gocaObj_x, gocaObj_y, gocaObj_width, gocaObj_height, gocaObj_WinLeft, gocaObj_WinTop, gocaObj_WinRight, gocaObj_WinBottom, 0)
+                    Call modAFP.AFP_GetOBPinfo_Bytes(varData, gocaObj_x, gocaObj_y, gocaObj_Xrot, gocaObj_Yrot, gocaObj_contentX, gocaObj_contentY, gocaObj_contentXrot, gocaObj_contentYrot, 0)
 
                 Case &HD3A66B ' OBD
                     ReDim varData(objLength - 1)

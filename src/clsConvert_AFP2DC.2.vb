@@ -59,7 +59,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim tScale As Single
         Dim ttfFontSize0 As Double
         '.
-        Dim ttfSMAL0 As Boolean
+        Dim ttfBOLD0 As Boolean
         Dim ttfITAL0 As Boolean
         '.
         Dim dirLPOS As Double
@@ -112,17 +112,17 @@ Partial Friend Class clsConvert_AFP2DC
         ' pixels.
         ttfFontSize0 = ttfFontPointSize * tScale
 
-        ttfSMAL0 = False
+        ttfBOLD0 = False
         ttfITAL0 = False
         ' Matching ignores case. "Italique" needs its own test because it does not contain
         ' "Italic".
-        If (InStr(1, ttfFontName, "Bold", CompareMethod.Text) <> 0) Then ttfSMAL0 = True
+        If (InStr(1, ttfFontName, "Bold", CompareMethod.Text) <> 0) Then ttfBOLD0 = True
         If (InStr(1, ttfFontName, "Italic", CompareMethod.Text) <> 0) Then ttfITAL0 = True
         If (InStr(1, ttfFontName, "Italique", CompareMethod.Text) <> 0) Then ttfITAL0 = True
         If (InStr(1, ttfFontName, "Oblique", CompareMethod.Text) <> 0) Then ttfITAL0 = True
 
         '.
-        Call modDC.TTF_GetTextDimensions(TTFtextSTRING, ttfFontName, ttfFontSize0, ttfSMAL0, ttfITAL0, False, False, lfWidth, lfHeight)
+        Call modDC.TTF_GetTextDimensions(TTFtextSTRING, ttfFontName, ttfFontSize0, ttfBOLD0, ttfITAL0, False, False, lfWidth, lfHeight)
 
         ' Measured width from image pixels to page units, truncated by integer division: 500
         ' pixels at 300 dpi on a 1440 page gives 2400.
@@ -146,7 +146,7 @@ Partial Friend Class clsConvert_AFP2DC
 
             ' dirLPOS and dirBPOS are page units; dividing by offsetX and offsetY gives image
             ' pixels. The rotation is passed negated.
-            Call modDC.hDC_DrawText(imageDC, tempChar, dirLPOS / offsetX, dirBPOS / offsetY, ttfFontName, ttfFontSize0, ttfSMAL0, ttfITAL0,
+            Call modDC.hDC_DrawText(imageDC, tempChar, dirLPOS / offsetX, dirBPOS / offsetY, ttfFontName, ttfFontSize0, ttfBOLD0, ttfITAL0,
                                     AFP2DC_CurrTextState.UL_Enabled, AFP2DC_CurrTextState.OS_Enabled, -AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.ColorRGB)
 
             '.
@@ -208,7 +208,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim ttfFontPointSize As Double
         Dim tScale As Single
         '.
-        Dim ttfSMAL0 As Boolean
+        Dim ttfBOLD0 As Boolean
         Dim ttfITAL0 As Boolean
         '.
         Dim dCOL As Integer
@@ -250,15 +250,15 @@ Partial Friend Class clsConvert_AFP2DC
         '.
         tScale = imageDPIy / 72
 
-        ttfSMAL0 = False
+        ttfBOLD0 = False
         ttfITAL0 = False
-        If (InStr(1, ttfFontName, "Bold", CompareMethod.Text) <> 0) Then ttfSMAL0 = True
+        If (InStr(1, ttfFontName, "Bold", CompareMethod.Text) <> 0) Then ttfBOLD0 = True
         If (InStr(1, ttfFontName, "Italic", CompareMethod.Text) <> 0) Then ttfITAL0 = True
         If (InStr(1, ttfFontName, "Italique", CompareMethod.Text) <> 0) Then ttfITAL0 = True
         If (InStr(1, ttfFontName, "Oblique", CompareMethod.Text) <> 0) Then ttfITAL0 = True
 
         '.
-        Call modDC.TTF_GetTextDimensions(TTFtextSTRING, ttfFontName, ttfFontPointSize * tScale, ttfSMAL0, ttfITAL0, False, False, lfWidth, lfHeight)
+        Call modDC.TTF_GetTextDimensions(TTFtextSTRING, ttfFontName, ttfFontPointSize * tScale, ttfBOLD0, ttfITAL0, False, False, lfWidth, lfHeight)
 
         lfWidth = lfWidth * PageDPIx \ imageDPIx
 
@@ -269,7 +269,7 @@ Partial Friend Class clsConvert_AFP2DC
         ' Suppressed text is measured but not drawn. The position still advances by its width
         ' below.
         If (AFP2DC_CurrTextState.SupressionEnabled = False) Then
-            Call modDC.hDC_DrawText(imageDC, TTFtextSTRING, dirLPOS / offsetX, dirBPOS / offsetY, ttfFontName, ttfFontPointSize * tScale, ttfSMAL0, ttfITAL0,
+            Call modDC.hDC_DrawText(imageDC, TTFtextSTRING, dirLPOS / offsetX, dirBPOS / offsetY, ttfFontName, ttfFontPointSize * tScale, ttfBOLD0, ttfITAL0,
                                     AFP2DC_CurrTextState.UL_Enabled, AFP2DC_CurrTextState.OS_Enabled, -AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.ColorRGB)
         End If
 
@@ -343,7 +343,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim tempText As String
         Dim ttfFontName As String
         Dim ttfFontPointSize0 As Double
-        Dim ttfSMAL0 As Boolean
+        Dim ttfBOLD0 As Boolean
         Dim ttfITAL0 As Boolean
 
         ttfFontName = currAFPfont.TypeFaceName

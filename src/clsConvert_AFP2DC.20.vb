@@ -56,7 +56,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim coordConvY As Single
         Dim retStartTick As Integer = System.Environment.TickCount
         Dim fileFontMap() As AFPfont = New AFPfont(0) {}
-        Dim useBitsPerPix As Integer = -1
+        Dim pageBackColor As Integer = -1
         imagePageSizeW = afpPageWidth
         imagePageSizeH = afpPageHeight
         imagePageDpiX = scaleImageDPIx
@@ -66,10 +66,10 @@ Partial Friend Class clsConvert_AFP2DC
         If hDCpage <> IntPtr.Zero Then
             hDCpage = hDCpage
         End If
-        useBitsPerPix = -1
+        pageBackColor = -1
         If AFP2DC_CurrFileState.startFieldType = 13871199 Then
         End If
-        hDCpage = modDC.hDC_Create(imagePageSizeW, imagePageSizeH, bitsPerPix, useBitsPerPix, True)
+        hDCpage = modDC.hDC_Create(imagePageSizeW, imagePageSizeH, bitsPerPix, pageBackColor, True)
         ' Premultiplied ARGB page bitmap. The Clear call below makes every pixel fully
         ' transparent.
         Dim bBMP As New System.Drawing.Bitmap(imagePageSizeW, imagePageSizeH, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)

@@ -98,15 +98,15 @@ Partial Friend Class clsConvert_AFP2DC
         Dim dirX As Double, dirY As Double
         Dim currAFPchar As AFPchar
         Dim posX_charOrient As Double, posY_charOrient As Double, charWidth_img As Double, charHeight_img As Double
-        Dim charIncH, charIncV, underscoreStart As Double
-        Dim charIncSP As Double, underscoreThickness As Double, charInc_imageDevice As Double
+        Dim charIncH, charIncV, charImageHeight As Double
+        Dim underscoreStart As Double, underscoreThickness As Double, charInc_imageDevice As Double
         Dim charCode As Integer
         Dim charInc_presentationDevice As Double
 
         Call AFP2DC_GetCharPositioningInfo(currAFPfont, currAFPcharVal, AFP2DC_CurrTextState.VarSpaceInc,
                                            DCscaleX, DCscaleY, posX_charOrient, posY_charOrient, charWidth_img, charHeight_img,
-                                           charIncH, charIncV, dirX, dirY, underscoreStart, charCode,
-                                           charIncSP, underscoreThickness, charInc_presentationDevice)
+                                           charIncH, charIncV, dirX, dirY, charImageHeight, charCode,
+                                           underscoreStart, underscoreThickness, charInc_presentationDevice)
 
         charInc_imageDevice = posX_charOrient
         currAFPcharVal = charCode
@@ -375,7 +375,7 @@ Partial Friend Class clsConvert_AFP2DC
                 '-determine position of the underscoreStart in the Inline and BaseLine direction
                 Call AFP2DC_CoordinateMove(posX, posY, pgWidth_img, pgHeight_img,
                 AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
-                0, charIncSP / imgfontScaleY, posX, posY)
+                0, underscoreStart / imgfontScaleY, posX, posY)
 
                 Dim xorg As Integer, yorg As Integer, dwidth As Integer, dheight As Integer
                 Call modAFP.AFP_GetDIRrect(posX, posY, pgWidth_img, pgHeight_img,
@@ -509,16 +509,16 @@ Partial Friend Class clsConvert_AFP2DC
         Dim currAFPchar As AFPchar
 
         Dim posX_charOrient As Double, posY_charOrient As Double, charWidth_img As Double, charHeight_img As Double
-        Dim charIncH, charIncV, underscoreStart As Double
-        Dim charIncSP As Double, underscoreThickness As Double, charInc_imageDevice As Double
+        Dim charIncH, charIncV, charImageHeight As Double
+        Dim underscoreStart As Double, underscoreThickness As Double, charInc_imageDevice As Double
         Dim dirX As Double, dirY As Double
         Dim charCode As Integer
         Dim charInc_presentationDevice As Double
 
         Call AFP2DC_GetCharPositioningInfo(currAFPfont, currAFPcharVal, AFP2DC_CurrTextState.VarSpaceInc,
                                            DCscaleX, DCscaleY, posX_charOrient, posY_charOrient, charWidth_img, charHeight_img,
-                                           charIncH, charIncV, dirX, dirY, underscoreStart, charCode,
-                                           charIncSP, underscoreThickness, charInc_presentationDevice)
+                                           charIncH, charIncV, dirX, dirY, charImageHeight, charCode,
+                                           underscoreStart, underscoreThickness, charInc_presentationDevice)
 
         '- Added:
         'posX_charOrient: the movement of the character 'position' based on ED
@@ -784,7 +784,7 @@ Partial Friend Class clsConvert_AFP2DC
                 '-determine position of the underscoreStart in the Inline and BaseLine direction
                 Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                 AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
-                0, charIncSP / fontScaleY, posX, posY)
+                0, underscoreStart / fontScaleY, posX, posY)
 
                 Dim xorg As Integer, yorg As Integer, dwidth As Integer, dheight As Integer
                 Call modAFP.AFP_GetDIRrect(posX, posY, pwidth_img, pheight_img,

@@ -122,40 +122,40 @@ Partial Class clsConvert_AFP2DC
                 ' and newY keep whatever the caller passed in. Callers that pass fresh locals get
                 ' 0,0.
                 If RotationBL = 90 Then
-                    newX = CDbl(posX) + ILmove
-                    newY = CDbl(posY) + BLmove
+                    newX = posX + ILmove
+                    newY = posY + BLmove
                 ElseIf RotationBL = 270 Then
-                    newX = CDbl(posX) + ILmove
-                    newY = CDbl(posY) - BLmove
+                    newX = posX + ILmove
+                    newY = posY - BLmove
                 End If
             Case 90
                 If RotationBL = 180 Then
-                    newX = CDbl(posX) - BLmove
-                    newY = CDbl(posY) + ILmove
+                    newX = posX - BLmove
+                    newY = posY + ILmove
                 ElseIf RotationBL = 0 Then
-                    newX = CDbl(posX) + BLmove
-                    newY = CDbl(posY) + ILmove
+                    newX = posX + BLmove
+                    newY = posY + ILmove
                 End If
             Case 180
                 If RotationBL = 270 Then
-                    newX = CDbl(posX) - ILmove
-                    newY = CDbl(posY) - BLmove
+                    newX = posX - ILmove
+                    newY = posY - BLmove
                 ElseIf RotationBL = 90 Then
-                    newX = CDbl(posX) - ILmove
-                    newY = CDbl(posY) + BLmove
+                    newX = posX - ILmove
+                    newY = posY + BLmove
                 End If
             Case 270
                 If RotationBL = 0 Then
-                    newX = CDbl(posX) + BLmove
-                    newY = CDbl(posY) - ILmove
+                    newX = posX + BLmove
+                    newY = posY - ILmove
                 ElseIf RotationBL = 180 Then
-                    newX = CDbl(posX) - BLmove
-                    newY = CDbl(posY) - ILmove
+                    newX = posX - BLmove
+                    newY = posY - ILmove
                 End If
             ' Any IL rotation other than 0, 90, 180 or 270 leaves the position unmoved.
             Case Else
-                newX = CDbl(posX)
-                newY = CDbl(posY)
+                newX = posX
+                newY = posY
         End Select
     End Sub
 
@@ -480,15 +480,15 @@ Partial Class clsConvert_AFP2DC
         'We try and retrieve /read font metrics from a installed .ttf file. 
 
         'local vars
-        Dim PFB_InstallPath As String = ""
-        Dim macStyle As Integer, HtmpVal As Integer, defaultCharID As Integer, wTmpVal As Integer, macAdvance As Integer, textDPI As Integer, postScriptAngle As Integer
-        Dim descender As Integer, ascender As Integer, xHeight As Integer, maxCharWidth As Integer, bbox_Xmin As Integer, bbox_Xmax As Integer
-        Dim macName As String = ""
-        Dim bbox_Ymin As Integer, bbox_Ymax As Integer, firstChar As Integer, lastChar As Integer
-        Dim indices(0 To 0) As Integer
+        Dim psName As String = ""
+        Dim bbX As Integer, bbY As Integer, bbW As Integer, bbH As Integer, italicAngle As Integer, ascent As Integer, descent As Integer
+        Dim capHeight As Integer, stemV As Integer, fontFlags As Integer, maxWidth As Integer, avgWidth As Integer, missingWidth As Integer
+        Dim familyName As String = ""
+        Dim weightClass As Integer, widthClass As Integer, firstChar As Integer, lastChar As Integer
+        Dim charWidths(0 To 0) As Integer
 
         Dim controlvBnRetVal As Boolean
-        Dim PFM_InstallPath As String = ""
+        Dim nameFamily As String = ""
         Dim ttfFileName As String
 
         'retrieve font metrics from the installed TrueType font file
@@ -496,36 +496,34 @@ Partial Class clsConvert_AFP2DC
         ttfFileName = ttfInstalledInfo.FontFileName1
 
         Dim tempDFLTHvalue As Integer
-        Dim increaseVal As Integer
         Dim tempMAXW As Integer
         Dim tempMAXH As Integer
         Dim i_CHARS As Integer
 
-        Dim fontFamilyName As String = ""
-        Dim fontStyleName As String = ""
-        Dim fontFullName As String = ""
+        Dim nameSubFamily As String = ""
+        Dim nameUnique As String = ""
+        Dim nameFull As String = ""
 
-        controlvBnRetVal = TTFread_GetInfoForPDF(ttfFileName, PFB_InstallPath,
-                                       macStyle, HtmpVal, defaultCharID, wTmpVal, macAdvance,
-                                       textDPI, postScriptAngle,
-                                       descender, ascender, xHeight, maxCharWidth, bbox_Xmin, bbox_Xmax,
-                                       macName, bbox_Ymin, bbox_Ymax, firstChar, lastChar, indices,
-                                       PFM_InstallPath, fontFamilyName, fontStyleName, fontFullName)
+        controlvBnRetVal = TTFread_GetInfoForPDF(ttfFileName, psName,
+                                       bbX, bbY, bbW, bbH, italicAngle,
+                                       ascent, descent,
+                                       capHeight, stemV, fontFlags, maxWidth, avgWidth, missingWidth,
+                                       familyName, weightClass, widthClass, firstChar, lastChar, charWidths,
+                                       nameFamily, nameSubFamily, nameUnique, nameFull)
 
 
         'check existing def against this new info. to see if maximum values need to be increased 
-        ReDim retFont.Chars(indices.Length - 1)
-        '//Put indices into chars
+        ReDim retFont.Chars(charWidths.Length - 1)
+        '//Put charWidths into chars
 
         tempDFLTHvalue = firstChar
-        increaseVal = Math.Abs(wTmpVal - HtmpVal)
-        tempMAXW = Math.Abs(HtmpVal - wTmpVal)
-        tempMAXH = increaseVal
+        tempMAXW = Math.Abs(bbY - bbH)
+        tempMAXH = Math.Abs(bbH - bbY)
 
 
         ' The range is clamped to both arrays, so a firstChar or lastChar outside them is ignored.
-        For i_CHARS = Math.Max(firstChar, 0) To Math.Min(lastChar, Math.Min(indices.Length, retFont.Chars.Length) - 1)
-            retFont.Chars(i_CHARS).Increment = indices(i_CHARS)
+        For i_CHARS = Math.Max(firstChar, 0) To Math.Min(lastChar, Math.Min(charWidths.Length, retFont.Chars.Length) - 1)
+            retFont.Chars(i_CHARS).Increment = charWidths(i_CHARS)
             retFont.Chars(i_CHARS).Offset = 1    'initialized as unknown here
         Next
 
@@ -549,7 +547,7 @@ Partial Class clsConvert_AFP2DC
         retFont.fntFontName = outlineFontName
         retFont.TypeFaceName = outlineFontName
         retFont.fntTechnology = 31
-        retFont.MaxW = maxCharWidth
+        retFont.MaxW = maxWidth
         retFont.MaxH = tempMAXH
 
         ' A nonempty CP_FileName makes AFP2DC_DoBPT_DrawText_MissingFont take its first branch for
@@ -646,17 +644,17 @@ Partial Class clsConvert_AFP2DC
                 CodedFontName = afpCodedFontName
 
                 'now get CP filename
-                Dim cp_filestart As Long
+                Dim cfOpenFileNum As Long
                 ' When the coded font lives in the AFP file already open, that handle is reused.
                 ' -1 asks the reader to open the file itself.
                 If CF_ResourceFile = afpFileName Then
-                    cp_filestart = openAFPfileNumber
+                    cfOpenFileNum = openAFPfileNumber
                 Else
                     'file not yet open - open in Read mode
-                    cp_filestart = -1
+                    cfOpenFileNum = -1
                 End If
 
-                CFok = modAFP.AFPread_GetCodedFontInfo(CF_ResourceFile, afpCodedFontName, CF_CodePageName, CF_CharSetName, Nothing, Nothing, True, CP_Starts_CF, cp_filestart, CF_dbcsSection)
+                CFok = modAFP.AFPread_GetCodedFontInfo(CF_ResourceFile, afpCodedFontName, CF_CodePageName, CF_CharSetName, Nothing, Nothing, True, CP_Starts_CF, cfOpenFileNum, CF_dbcsSection)
                 If CFok Then
                     ' Names taken from the coded font replace the code page and character set
                     ' names passed in.

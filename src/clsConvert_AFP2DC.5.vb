@@ -65,16 +65,16 @@ Partial Friend Class clsConvert_AFP2DC
                                    ByRef biiNumBytesRead As Integer, ByRef colorToMakeTransparent As Integer) As Boolean
         'Print image to DC
 
-        Dim foreColor As Integer
+        Dim cellSizeX As Integer
         Dim foreColor2 As Integer
         Dim colorTable As Integer()
 
-        Dim biiXrot As Integer
-        Dim biiYrot As Integer
+        Dim biiDpiX As Integer
+        Dim biiDpiY As Integer
         Dim biiWidth As Integer
         Dim biiHeight As Integer
-        Dim biiDataLen As Integer
-        Dim biiDataByte As Integer
+        Dim cellSizeY As Integer
+        Dim biiColorCode As Integer
 
 
         Dim recType As Integer
@@ -83,16 +83,16 @@ Partial Friend Class clsConvert_AFP2DC
         Dim iocaXpos As Integer
         Dim iocaYpos As Integer
         Dim iocaAreaXrot As Integer
-        Dim iocaXrot As Integer
-        Dim iocaYrot As Integer
+        Dim fillWidth As Integer
+        Dim fillHeight As Integer
 
         Dim iocaWidth As Integer
         Dim iocaHeight As Integer
 
-        Dim dpxiX As Integer
-        Dim dpxiY As Integer
-        Dim iocaDpiX As Integer
-        Dim iocaDpiY As Integer
+        Dim icpXpos As Integer
+        Dim icpYpos As Integer
+        Dim cellXpos As Integer
+        Dim cellYpos As Integer
 
         Dim iocaDataLen As Integer
 
@@ -109,9 +109,9 @@ Partial Friend Class clsConvert_AFP2DC
         colorTable(0) = RGB(255, 255, 255)
         colorTable(1) = ColorTranslator.ToOle(Color.Black)
 
-        Call modAFP.AFPread_GetObjectExtents_BII("", afpFileOffset, biiWidth, biiHeight, biiXrot, biiYrot, 0, 0, biiNumBytesRead, "", biiDataByte, afpFileNumber)
-        foreColor2 = modAFP.AFP_ColorCode2ColorRGB(biiDataByte, 0, 0, 0)
-        If modAFP.AFP_ColorCode2ColorName(biiDataByte) = "BROWN" Then
+        Call modAFP.AFPread_GetObjectExtents_BII("", afpFileOffset, biiWidth, biiHeight, biiDpiX, biiDpiY, 0, 0, biiNumBytesRead, "", biiColorCode, afpFileNumber)
+        foreColor2 = modAFP.AFP_ColorCode2ColorRGB(biiColorCode, 0, 0, 0)
+        If modAFP.AFP_ColorCode2ColorName(biiColorCode) = "BROWN" Then
             foreColor2 = ColorTranslator.ToOle(AFP2DC_CurrFileState.colorForSpot)
         End If
         colorTable(1) = foreColor2
@@ -139,8 +139,8 @@ Partial Friend Class clsConvert_AFP2DC
                 Case &HD3A67B 'IID
                     ReDim biiDataBytes(recLen - 1)
                     Call modFileAPI.FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, biiDataBytes)
-                    Call modAFP.AFP_GetIIDinfo_Bytes(biiDataBytes, 0, 0, biiXrot, biiYrot, foreColor, biiDataLen, biiDataByte)
-                    foreColor2 = modAFP.AFP_ColorCode2ColorRGB(biiDataByte, 0, 0, 0)
+                    Call modAFP.AFP_GetIIDinfo_Bytes(biiDataBytes, 0, 0, biiDpiX, biiDpiY, cellSizeX, cellSizeY, biiColorCode)
+                    foreColor2 = modAFP.AFP_ColorCode2ColorRGB(biiColorCode, 0, 0, 0)
                     colorTable(1) = foreColor2
 
                 Case &HD3A77B 'IOC
@@ -152,13 +152,13 @@ Partial Friend Class clsConvert_AFP2DC
                 Case &HD3AC7B 'ICP
                     ReDim biiDataBytes(recLen - 1)
                     Call modFileAPI.FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, biiDataBytes)
-                    Call modAFP.AFP_GetICPinfo_Bytes(biiDataBytes, recLen, dpxiX, dpxiY, iocaWidth, iocaHeight, iocaXrot, iocaYrot)
-                    iocaDpiX = dpxiX
-                    iocaDpiY = dpxiY
+                    Call modAFP.AFP_GetICPinfo_Bytes(biiDataBytes, recLen, icpXpos, icpYpos, iocaWidth, iocaHeight, fillWidth, fillHeight)
+                    cellXpos = icpXpos
+                    cellYpos = icpYpos
                 Case &HD3EE7B 'IRD
                     If iocaWidth = 65535 Then
-                        If foreColor <> 0 Then
-                            iocaWidth = foreColor
+                        If cellSizeX <> 0 Then
+                            iocaWidth = cellSizeX
                         Else
                             iocaWidth = biiWidth
                         End If
@@ -166,19 +166,19 @@ Partial Friend Class clsConvert_AFP2DC
                         iocaWidth = biiWidth
                     End If
                     If iocaHeight = 65535 Then
-                        If biiDataLen <> 0 Then
-                            iocaHeight = biiDataLen
+                        If cellSizeY <> 0 Then
+                            iocaHeight = cellSizeY
                         Else
                             iocaHeight = biiHeight
                         End If
                     ElseIf iocaHeight = 0 Then
                         iocaHeight = biiHeight
                     End If
-                    If iocaXrot = 65535 Or iocaXrot = 0 Then iocaXrot = iocaWidth
-                    If iocaYrot = 65535 Or iocaYrot = 0 Then iocaYrot = iocaHeight
+                    If fillWidth = 65535 Or fillWidth = 0 Then fillWidth = iocaWidth
+                    If fillHeight = 65535 Or fillHeight = 0 Then fillHeight = iocaHeight
                     Call modAFP.AFP_GetBlockOfFields_Bytes("", afpFileOffset, biiDataBytes, recLen, 0, iocaDataLen, afpFileNumber)
 
-                    Call AFP2DC_DrawTiledImage(biiDataBytes, recLen, iocaWidth, iocaHeight, iocaXrot, iocaYrot, retImgDC, iocaDpiX, iocaDpiY, colorTable, False)
+                    Call AFP2DC_DrawTiledImage(biiDataBytes, recLen, iocaWidth, iocaHeight, fillWidth, fillHeight, retImgDC, cellXpos, cellYpos, colorTable, False)
                     recLen = iocaDataLen
 
             End Select
@@ -188,8 +188,8 @@ done:
         afpFileOffset = afpFileOffset + recLen
         retImgDCwidth = biiWidth
         retImgDCheight = biiHeight
-        retImgDCdpiX = biiXrot
-        retImgDCdpiY = biiYrot
+        retImgDCdpiX = biiDpiX
+        retImgDCdpiY = biiDpiY
         retImgXpos = iocaXpos
         retImgYpos = iocaYpos
         retAreaXrot = iocaAreaXrot
@@ -209,8 +209,8 @@ done:
         retImgDCwidth = 0
         retImgDCheight = 0
 
-        Dim transparencyMode As Integer
-        transparencyMode = 47624000
+        Dim maxImagePixels As Integer
+        maxImagePixels = 47624000
 
         Dim fileOffset As Long
         Dim bimNumBytesRead1 As Integer
@@ -331,8 +331,8 @@ done:
         tileDPXIy = dpxiY
 
         ' scale-to-resolution (upscale to output resolution)
-        Call modDC.Image_ScaleSizeAndResolution(biiWidth, biiHeight, dpxiX, dpxiY, transparencyMode, biiWidth, biiHeight, dpxiX, dpxiY, 0, 0, 0, 0)
-        Call modDC.Image_ScaleSizeAndResolution(iocaDerivedSrcWidth, iocaDerivedSrcHeight, iocaDerivedSrcDPXIx, iocaDerivedSrcDPXIy, transparencyMode, iocaDerivedSrcWidth, iocaDerivedSrcHeight, iocaDerivedSrcDPXIx, iocaDerivedSrcDPXIy, 0, 0, 0, 0)
+        Call modDC.Image_ScaleSizeAndResolution(biiWidth, biiHeight, dpxiX, dpxiY, maxImagePixels, biiWidth, biiHeight, dpxiX, dpxiY, 0, 0, 0, 0)
+        Call modDC.Image_ScaleSizeAndResolution(iocaDerivedSrcWidth, iocaDerivedSrcHeight, iocaDerivedSrcDPXIx, iocaDerivedSrcDPXIy, maxImagePixels, iocaDerivedSrcWidth, iocaDerivedSrcHeight, iocaDerivedSrcDPXIx, iocaDerivedSrcDPXIy, 0, 0, 0, 0)
         colorToMakeTransparent = -1
 
         lastRetDoProcess2 = False
@@ -374,7 +374,7 @@ done:
                                                             tileScanDataLen, tileDataOffset, tileBandDataBytes, 0, False, False,
                                                             False, afpFileNumber, 0, 0, True)
 
-                Call modDC.Image_ScaleSizeAndResolution(tileWidth, tileHeight, tileDPXIx, tileDPXIy, transparencyMode, tileWidth, tileHeight, tileDPXIx, tileDPXIy, 0, 0, 0, 0)
+                Call modDC.Image_ScaleSizeAndResolution(tileWidth, tileHeight, tileDPXIx, tileDPXIy, maxImagePixels, tileWidth, tileHeight, tileDPXIx, tileDPXIy, 0, 0, 0, 0)
 
                 If tileScanLen = 1 And bimForeColorB = RGB(255, 255, 255) Then
                     colorToMakeTransparent = RGB(127, 127, 127)

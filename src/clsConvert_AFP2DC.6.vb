@@ -2,7 +2,7 @@ Partial Class clsConvert_AFP2DC
     Implements IDisposable
 
     Public Function AFP2DC_DrawBIM_v2(ByVal afpFileNumber As Long, ByRef afpFileOffset As Long, ByVal afpFileSize As Long, ByRef retImgDC As IntPtr, ByRef retImgDCwidth As Integer, ByRef retImgDCheight As Integer, ByRef retImgDCdpiX As Integer, ByRef retImgDCdpiY As Integer, ByRef retImgXpos As Integer, ByRef retImgYpos As Integer, ByRef retAreaXrot As Integer, ByRef bimNumBytesRead As Integer, ByRef colorToMakeTransparent As Integer) As Boolean
-        Dim ImgDNdpi As Integer
+        Dim maxImagePixels As Integer
         Dim afpFileThisValue As Long
         Dim bimNumBytesTotal As Integer
         Dim newImgXcoord As Integer, newImgYcoord As Integer, areaXrot As Integer, areaYrot As Integer
@@ -70,7 +70,7 @@ Partial Class clsConvert_AFP2DC
         retImgDCwidth = 0
         retImgDCheight = 0
 
-        ImgDNdpi = 17624000
+        maxImagePixels = 17624000
 
         'Save the current byte-position.
         afpFileThisValue = afpFileOffset
@@ -113,12 +113,12 @@ Partial Class clsConvert_AFP2DC
         'Scale the area size.
         savedAreaXdpi = areaXdpi
         savedAreaYdpi = areaYdpi
-        Call Image_ScaleSizeAndResolution(areaWidth, areaHeight, areaXdpi, areaYdpi, ImgDNdpi, areaWidth, areaHeight, areaXdpi, areaYdpi, 0, 0, 0, 0)
+        Call Image_ScaleSizeAndResolution(areaWidth, areaHeight, areaXdpi, areaYdpi, maxImagePixels, areaWidth, areaHeight, areaXdpi, areaYdpi, 0, 0, 0, 0)
 
         'Save the image size, then scale it.
         bimImgWidth = ImgWidth
         bimObjImgHeight = ImgHeight
-        Call Image_ScaleSizeAndResolution(ImgWidth, ImgHeight, imgResX, imgResY, ImgDNdpi, ImgWidth, ImgHeight, imgResX, imgResY, 0, 0, 0, 0)
+        Call Image_ScaleSizeAndResolution(ImgWidth, ImgHeight, imgResX, imgResY, maxImagePixels, ImgWidth, ImgHeight, imgResX, imgResY, 0, 0, 0, 0)
 
         colorToMakeTransparent = -1
         bandInfoInclude = False

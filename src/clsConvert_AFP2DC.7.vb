@@ -23,7 +23,7 @@ Partial Friend Class clsConvert_AFP2DC
       retImgDCwidth = 0
       retImgDCheight = 0
 
-      Dim mioFix1BaseAdjust As Int32 = 17624000
+      Dim maxImagePixels As Int32 = 17624000
 
       Dim bimStartPos As Long = afpFileOffset
       Dim totalBytesread As Int32 = 0
@@ -133,13 +133,13 @@ Partial Friend Class clsConvert_AFP2DC
 
       Dim initAreaResolX As Int32 = arearesolX
       Dim initAreaResolY As Int32 = arearesolY
-      Call Image_ScaleSizeAndResolution(areaXSize, areaYSize, arearesolX, arearesolY, mioFix1BaseAdjust, areaXSize, areaYSize, arearesolX, arearesolY, 0, 0, Nothing, Nothing)
+      Call Image_ScaleSizeAndResolution(areaXSize, areaYSize, arearesolX, arearesolY, maxImagePixels, areaXSize, areaYSize, arearesolX, arearesolY, 0, 0, Nothing, Nothing)
 
       Dim origImgSizeX As Int32 = imgSizeX
       Dim origImgSizeY As Int32 = imgSizeY
       Dim origImgResolX As Int32 = imgResolX
       Dim origImgResolY As Int32 = imgResolY
-      Call Image_ScaleSizeAndResolution(imgSizeX, imgSizeY, imgResolX, imgResolY, mioFix1BaseAdjust, imgSizeX, imgSizeY, imgResolX, imgResolY, 0, 0, Nothing, Nothing)
+      Call Image_ScaleSizeAndResolution(imgSizeX, imgSizeY, imgResolX, imgResolY, maxImagePixels, imgSizeX, imgSizeY, imgResolX, imgResolY, 0, 0, Nothing, Nothing)
 
       colorToMakeTransparent = -1
 

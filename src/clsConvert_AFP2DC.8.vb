@@ -262,10 +262,10 @@ Partial Class clsConvert_AFP2DC
         Dim tmpLname As Integer
         Dim tmpLdata As Integer
         Dim subBuff() As Byte
-        Dim bboxBytes_Onedge(0) As Byte
-        Dim bboxBytes_Enlarged(0) As Byte
+        Dim ocdPartBytes(0) As Byte
+        Dim ocdDataBytes(0) As Byte
         Dim ocdPartLength As Integer
-        Dim currOCDruleCount As Integer = 0
+        Dim ocdDataLength As Integer = 0
         Dim ocdRuleString As String = ""
         Dim mcd_noOp As Byte = &H20
         Dim imageBmp As Bitmap = Nothing
@@ -304,15 +304,15 @@ Partial Class clsConvert_AFP2DC
                 Case &HD3EE92
                     ReDim subBuff(0 To tmpLdata - 1)
                     modFileAPI.FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, subBuff)
-                    Call modAFP.AFP_GetOCDinfo_Bytes(subBuff, tmpLdata, bboxBytes_Onedge, ocdPartLength)
+                    Call modAFP.AFP_GetOCDinfo_Bytes(subBuff, tmpLdata, ocdPartBytes, ocdPartLength)
                     ' Clamps the reported part length to the bytes actually returned, so
-                    ' Array.Copy cannot read past bboxBytes_Onedge.
-                    ocdPartLength = OCD_BoundPartLength(bboxBytes_Onedge, ocdPartLength)
+                    ' Array.Copy cannot read past ocdPartBytes.
+                    ocdPartLength = OCD_BoundPartLength(ocdPartBytes, ocdPartLength)
                     ' OCD parts are appended in file order. Parts of 100 and then 50 bytes give
                     ' upper bounds 99 and then 149, and the second part is copied in at index 100.
-                    ReDim Preserve bboxBytes_Enlarged(currOCDruleCount - 1 + ocdPartLength)
-                    Array.Copy(bboxBytes_Onedge, 0, bboxBytes_Enlarged, currOCDruleCount, ocdPartLength)
-                    currOCDruleCount += ocdPartLength
+                    ReDim Preserve ocdDataBytes(ocdDataLength - 1 + ocdPartLength)
+                    Array.Copy(ocdPartBytes, 0, ocdDataBytes, ocdDataLength, ocdPartLength)
+                    ocdDataLength += ocdPartLength
                 Case &HD3AB92
                     ReDim subBuff(0 To tmpLdata - 1)
                     modFileAPI.FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, subBuff)
@@ -346,11 +346,11 @@ Partial Class clsConvert_AFP2DC
             Case "06072B12000401010C"
             Case "06072B12000401010D"
             Case "06072B12000401010E"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, 0)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, 0)
             Case "06072B120004010116"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, 0)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, 0)
             Case "06072B120004010117"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, 0)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, 0)
             Case "06072B120004010119"
             Case "06072B120004010122"
             Case "06072B12000401012D"
@@ -358,24 +358,24 @@ Partial Class clsConvert_AFP2DC
             Case "06072B120004010131"
             Case "06072B120004010137"
             Case "06072B12000401013A"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, 0)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, 0)
             Case "06072B12000401013C"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, 0)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, 0)
             Case "06072B12000401013D"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, iobInternalOffset)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, iobInternalOffset)
             Case "06072B12000401013E"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, iobInternalOffset)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, iobInternalOffset)
             Case "06072B12000401013F"
             Case "06072B120004010140"
             Case "06072B120004010142"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, 0)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, 0)
             Case "06072B120004010141"
-                modDC.ArrayB_to_Image(bboxBytes_Enlarged, imageBmp, 0)
+                modDC.ArrayB_to_Image(ocdDataBytes, imageBmp, 0)
             Case "06072B120004010144"
             Case Else
         End Select
         ' Releases the gathered container bytes once decoding is done.
-        ReDim bboxBytes_Enlarged(0)
+        ReDim ocdDataBytes(0)
         '*************************************************************************
         retImgXpos = 0
         retImgYpos = 0

@@ -401,7 +401,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         Dim CwValue As String = ""
 
-        Dim ECCcodeWordCount As Integer
+        Dim padCodeWordCount As Integer
         Dim GR2stcwNo As Integer
         Dim DataCodeWordCount As Integer
         Dim randomValue As Integer
@@ -479,21 +479,21 @@ Partial Friend Class clsConvert_AFP2DC
 
 
         'ECC 200 PADDING PROCESS
-        ECCcodeWordCount = 0
+        padCodeWordCount = 0
         DataCodeWordCount = AFP2DC_DrawBBC_DataMatrix_GetDataCodeWordCount(boxSize)
         If cwCnt < DataCodeWordCount Then
             For i = 1 To DataCodeWordCount - cwCnt
                 cw(cwCnt) = "129"
                 If i = 2 Then GR2stcwNo = cwCnt
                 cwCnt = cwCnt + 1
-                ECCcodeWordCount = ECCcodeWordCount + 1
+                padCodeWordCount = padCodeWordCount + 1
             Next
         End If
 
 
         'generate prepad 2 value if needed
-        If GR2stcwNo <> 0 And ECCcodeWordCount >= 2 Then
-            For i = 1 To ECCcodeWordCount - 1
+        If GR2stcwNo <> 0 And padCodeWordCount >= 2 Then
+            For i = 1 To padCodeWordCount - 1
                 randomValue = 149 * (i + GR2stcwNo) Mod 253 + 1
                 charValue = Val(cw(i - 1 + GR2stcwNo)) + randomValue
                 If charValue > 254 Then

@@ -124,12 +124,12 @@ Partial Friend Class clsConvert_AFP2DC
         Dim sinPosx As Integer
         Dim sinRotationBL As Integer
         Dim sinRotationIL As Integer
-        Dim sinOddClass As Integer
+        Dim ruleLength As Integer
         Dim uscEnabled As Integer
         Dim ovsEnabled As Integer
         Dim tempBLoffsetImpliedBefore As Integer
         Dim tempBLoffsetImplied As Integer
-        Dim sicIncrement As Integer
+        Dim ruleWidth As Integer
         Dim sixPtrBytes As Integer
         Dim tmpOffsetBL As Integer
         Dim rps_RepeatChar() As Byte
@@ -216,24 +216,24 @@ Partial Friend Class clsConvert_AFP2DC
                             AFP2DC_CurrTextState.BLposition += AFP2DC_CurrTextState.BLincrement
                             AFP2DC_CurrTextState.ILposition = AFP2DC_CurrTextState.ILmargin
                         Case &HE6 '''' Draw Baseline Rule (DBR)
-                            Call modAFP.PTOCA_GetDBRinfo_Bytes(ptocaBIN, sixPtrBytes_new, sinOddClass, sicIncrement)
+                            Call modAFP.PTOCA_GetDBRinfo_Bytes(ptocaBIN, sixPtrBytes_new, ruleLength, ruleWidth)
                             If AFP2DC_CurrTextState.SupressionEnabled = True Then
                             Else
                                 If hDC = IntPtr.Zero Then
                                     gHDC = Graphics.FromImage(imageDC)
                                     hDC = gHDC.GetHdc
                                 End If
-                                Call AFP2DC_DoBPT_DrawDBR(hDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, sinOddClass, sicIncrement, AFP2DC_CurrTextState.ColorRGB, imageDPI_toPageDPIratioX, imageDPI_toPageDPIratioY, lndOffsetIL, lndOffsetBL)
+                                Call AFP2DC_DoBPT_DrawDBR(hDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ruleLength, ruleWidth, AFP2DC_CurrTextState.ColorRGB, imageDPI_toPageDPIratioX, imageDPI_toPageDPIratioY, lndOffsetIL, lndOffsetBL)
                             End If
                         Case &HE4 '''' Draw Inline Rule (DIR)
-                            Call modAFP.PTOCA_GetDIRinfo_Bytes(ptocaBIN, sixPtrBytes_new, sinOddClass, sicIncrement)
+                            Call modAFP.PTOCA_GetDIRinfo_Bytes(ptocaBIN, sixPtrBytes_new, ruleLength, ruleWidth)
                             If AFP2DC_CurrTextState.SupressionEnabled = True Then
                             Else
                                 If hDC = IntPtr.Zero Then
                                     gHDC = Graphics.FromImage(imageDC)
                                     hDC = gHDC.GetHdc
                                 End If
-                                Call AFP2DC_DoBPT_DrawDIR(hDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, sinOddClass, sicIncrement, AFP2DC_CurrTextState.ColorRGB, imageDPI_toPageDPIratioX, imageDPI_toPageDPIratioY, lndOffsetIL, lndOffsetBL)
+                                Call AFP2DC_DoBPT_DrawDIR(hDC, pgWidth, pgHeight, CInt(AFP2DC_CurrTextState.ILposition), CInt(AFP2DC_CurrTextState.BLposition), AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ruleLength, ruleWidth, AFP2DC_CurrTextState.ColorRGB, imageDPI_toPageDPIratioX, imageDPI_toPageDPIratioY, lndOffsetIL, lndOffsetBL)
                             End If
                         Case &HDA '''' Transparent Data (TRN)
                             Call modAFP.PTOCA_GetTRNinfo_Bytes(ptocaBIN, sixPtrBytes_new, trnText, txtTRNtextBytes)
