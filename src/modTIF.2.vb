@@ -330,8 +330,8 @@ Partial Module modTIF
         '   bit 30-23 = exponent (bias 127= 2^0) 
         '   bit 22-0 = fraction   (fraction is a decimal fraction) 
 
-        Dim isNegativeExponentSign As Boolean
-        If (ByteHigh And &H80) = &H80 Then isNegativeExponentSign = True : ByteHigh = CByte(ByteHigh Xor &H80) Else isNegativeExponentSign = False
+        Dim isNegative As Boolean
+        If (ByteHigh And &H80) = &H80 Then isNegative = True : ByteHigh = CByte(ByteHigh Xor &H80) Else isNegative = False
         Dim fractionPart As Int32
         Dim decLeftPart As Int32
         If (ByteMidH And &H80) = &H80 Then fractionPart = ByteMidH Xor &H80 : decLeftPart = 1 Else fractionPart = ByteMidH : decLeftPart = 0
@@ -344,7 +344,7 @@ Partial Module modTIF
 
         Dim retValue As Double
         If Exponent = -127 Then retValue = (fractionInt / 8388608.0R) * (2.0R ^ -126) Else retValue = (1.0R + fractionInt / 8388608.0R) * (2.0R ^ Exponent)
-        If isNegativeExponentSign Then retValue = -retValue
+        If isNegative Then retValue = -retValue
         Return retValue
 
     End Function
@@ -530,31 +530,31 @@ Partial Module modTIF
     Function TIF_GetCompressionString(ByVal tifCompressionCode As Integer) As String
 
         Select Case tifCompressionCode
-            Case 3
+            Case TIF_Compression_Group3
                 Return "Group3 Fax"
-            Case 4
+            Case TIF_Compression_Group4
                 Return "Group4 Fax"
-            Case 2
+            Case TIF_Compression_Huffman
                 Return "Huffman RLE"
-            Case 6
+            Case TIF_Compression_Jpeg_Old
                 Return "JPEG (old format)"
-            Case 7
+            Case TIF_Compression_Jpeg
                 Return "JPEG"
-            Case 5
+            Case TIF_Compression_LZW
                 Return "LZW"
-            Case 32766
+            Case TIF_Compression_NeXT
                 Return "NeXT"
-            Case 1
+            Case TIF_Compression_None
                 Return "None"
-            Case 32773
+            Case TIF_Compression_PackBits
                 Return "PackBits"
-            Case 34677
+            Case TIF_Compression_SGILog24
                 Return "SGILog24"
-            Case 34676
+            Case TIF_Compression_SGILog32
                 Return "SGILog32"
-            Case 32809
+            Case TIF_Compression_ThunderScan
                 Return "ThunderScan"
-            Case 32946
+            Case TIF_Compression_ZIP
                 Return "ZIP"
             Case Else
                 Return "Unknown"
@@ -570,29 +570,29 @@ Partial Module modTIF
     Private Function TIF_GetDataTypeSize(ByVal tifDataType As Integer) As Integer
 
         Select Case tifDataType
-            Case 1
+            Case TIF_DataType_Byte
                 Return 1 '8-bit unsigned integer
-            Case 2
+            Case TIF_DataType_ASCII
                 Return 1 '8-bit byte that contains a 7-bit ASCII code; the last byte must be NUL (binary zero)
-            Case 3
+            Case TIF_DataType_Short
                 Return 2 '16-bit (2-byte) unsigned integer
-            Case 4
+            Case TIF_DataType_Long
                 Return 4 '32-bit (4-byte) unsigned integer
-            Case 5
+            Case TIF_DataType_Rational
                 Return 8 '8-byte rational
-            Case 6
+            Case TIF_DataType_SByte
                 Return 1 '8-bit signed integer
-            Case 7
+            Case TIF_DataType_Undefined
                 Return 1 '8-bit byte that may contain anything, depending on the definition of the field
-            Case 8
+            Case TIF_DataType_SShort
                 Return 2 '16-bit (2-byte) signed integer
-            Case 9
+            Case TIF_DataType_SLong
                 Return 4 '32-bit (4-byte) signed integer (2's complement notation)
-            Case 10
+            Case TIF_DataType_SRational
                 Return 8 '8-byte signed rational
-            Case 11
+            Case TIF_DataType_Float
                 Return 4 '4-byte single precision (32-bit) floating point (IEEE format)
-            Case 12
+            Case TIF_DataType_Double
                 Return 8 '8-byte double precision (64-bit) floating point (IEEE format)
             Case Else
                 Return 0 'tifDataType invalid
@@ -780,9 +780,9 @@ L1:
 
         Call TIFread_GetImageDataPositions(tifFileName, imgOffsets(0), imgStripOffset, imgStripSize, stripCount, imgFillOrder, -1)
 
-        Dim imgWidth, imgHeight, imgBitsPerPixel, samplesPerPixel, imgCompressionCode As Int32
+        Dim imgWidth, imgHeight, imgDPIx, imgDPIy, imgBPP As Int32
         Dim imgCompressionString As String = ""
-        Call TIFread_GetImageInfo(tifFileName, imgOffsets(0), imgWidth, imgHeight, imgBitsPerPixel, samplesPerPixel, imgCompressionCode, imgCompressionString, -1)
+        Call TIFread_GetImageInfo(tifFileName, imgOffsets(0), imgWidth, imgHeight, imgDPIx, imgDPIy, imgBPP, imgCompressionString, -1)
 
         ' The compression test is a case-insensitive search for "Group4" anywhere in the name, not
         ' a check of the numeric code.
@@ -818,9 +818,9 @@ L1:
 
         Call TIFread_GetImageDataPositions(tifFileName, imgOffsets(0), imgStripOffset, imgStripSize, stripCount, imgFillOrder, -1)
 
-        Dim imgWidth, imgHeight, imgBitsPerPixel, samplesPerPixel, imgCompressionCode As Int32
+        Dim imgWidth, imgHeight, imgDPIx, imgDPIy, imgBPP As Int32
         Dim imgCompressionString As String = ""
-        Call TIFread_GetImageInfo(tifFileName, imgOffsets(0), imgWidth, imgHeight, imgBitsPerPixel, samplesPerPixel, imgCompressionCode, imgCompressionString, -1)
+        Call TIFread_GetImageInfo(tifFileName, imgOffsets(0), imgWidth, imgHeight, imgDPIx, imgDPIy, imgBPP, imgCompressionString, -1)
 
         If stripCount = 1 And (InStr(1, imgCompressionString, "Group4", CompareMethod.Text) <> 0) Then
 

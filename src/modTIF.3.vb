@@ -157,12 +157,12 @@ Dim FIEsize As Integer
 Dim FIEofs As Integer
 Dim FIEcount As Integer
 Dim fieType As Integer
-Dim fieBytes As Byte
+Dim fieDataType As Byte
 Dim fieCount2 As Integer
-Dim fieValue As Integer
+Dim fieDataCount As Integer
 Dim fieValue2 As Long
 Dim dataValueLong As Long
-Dim isBigEndian As Boolean
+Dim tifReverseBytes As Boolean
 Dim fieItem As Integer
 
 	' A number below 1 means this function opens the file itself and closes it before returning
@@ -176,8 +176,8 @@ Dim fieItem As Integer
 	End If
 	
 	' Arguments wrapped in extra parentheses are passed as values, so anything written back to
-	' those parameters is discarded; only isBigEndian and inpFileSize can come back.
-	TIFfile_GetFileInfo((tifFileName), isBigEndian, ((CLng(0))), inpFileSize, (inpFileNum))
+	' those parameters is discarded; only tifReverseBytes and inpFileSize can come back.
+	TIFfile_GetFileInfo((tifFileName), tifReverseBytes, ((CLng(0))), inpFileSize, (inpFileNum))
 	
 	'check for file error
 	If (imgOffset = 0) Or (imgOffset > inpFileSize) Then
@@ -187,7 +187,7 @@ Dim fieItem As Integer
 		Return ""
 	End If
 	
-	TIFfile_ReadImageDir((tifFileName), (imgOffset), fieCount2, ((CLng(0))), (isBigEndian), (inpFileNum))
+	TIFfile_ReadImageDir((tifFileName), (imgOffset), fieCount2, ((CLng(0))), (tifReverseBytes), (inpFileNum))
 	If (fieCount2 < 1) Then
 		
 		If (tifOpenFileNumber < 1) Then
@@ -200,13 +200,13 @@ Dim fieItem As Integer
 	imgOffsetPlus2 = imgOffset + 2
 	tempStr = ""
 	For fieItem = 0 To fieCount2 - 1
-		TIFfile_ReadField(tifFileName, imgOffsetPlus2, fieType, fieBytes, fieValue, dataValueLong, isBigEndian, inpFileNum)
+		TIFfile_ReadField(tifFileName, imgOffsetPlus2, fieType, fieDataType, fieDataCount, dataValueLong, tifReverseBytes, inpFileNum)
 		
 		'parse next field here (ASCII fields only)
-		If (fieBytes = 2) Then
+		If (fieDataType = TIF_DataType_ASCII) Then
 			'convert array to string
 			tempStr = tempStr &
-		  			TIFfile_ReadValue((tifFileName), ( dataValueLong), (fieBytes), (fieValue), (isBigEndian), (inpFileNum)) & vbCrLf
+		  			TIFfile_ReadValue((tifFileName), ( dataValueLong), (fieDataType), (fieDataCount), (tifReverseBytes), (inpFileNum)) & vbCrLf
 		End If
 		
 		imgOffsetPlus2 = imgOffsetPlus2 + 12
@@ -235,7 +235,7 @@ Public Function TIFread_GetImageValueCount(
 		Optional ByVal tifOpenFileNumber As Integer = - 1) As Integer
 
 Dim inpFileNum As Long
-Dim isBigEndian As Boolean
+Dim tifReverseBytes As Boolean
 Dim inpFileSize As Long
 Dim tempStrArray() As Byte
 Dim outValue As Integer
@@ -248,12 +248,12 @@ Dim outValue As Integer
 		inpFileNum = tifOpenFileNumber
 	End If
 	
-	TIFfile_GetFileInfo((tifFileName), isBigEndian, ((CLng(0))), inpFileSize, (inpFileNum))
+	TIFfile_GetFileInfo((tifFileName), tifReverseBytes, ((CLng(0))), inpFileSize, (inpFileNum))
 	
 	'get number of fields in file
 	ReDim tempStrArray(1)
 	FileNum_Binary_GetBytes((inpFileNum), (tifImageOffset), ( - 1), tempStrArray)
-	outValue = TIF_2BytesToINT(tempStrArray(0), tempStrArray(1), 0, isBigEndian)
+	outValue = TIF_2BytesToINT(tempStrArray(0), tempStrArray(1), 0, tifReverseBytes)
 	
 	'close input file
 	If (tifOpenFileNumber < 1) Then
@@ -319,7 +319,7 @@ Dim tempStrArray(11) As Byte
 	End If
 	outStrExtra = ""
 	outStrExtra = outStrExtra & TIF_2CharsFromLONG(tifFieldType, tifReverseBytes)
-	outStrExtra = outStrExtra & TIF_2CharsFromLONG(2, tifReverseBytes)   'type for ASCII string
+	outStrExtra = outStrExtra & TIF_2CharsFromLONG(TIF_DataType_ASCII, tifReverseBytes)
 	' The count is the text length without the added NUL or padding.
 	outStrExtra = outStrExtra & TIF_4CharsFromLONG(Len(tifFieldData), tifReverseBytes)
 	outStrExtra = outStrExtra & outStr
@@ -513,7 +513,7 @@ Public Function TIFwrite_CombineTIFfiles(
 		ByVal inpTIFfileCount As Integer) As Boolean
 
 Dim tempTIFfileName As String
-Dim tifIsBigEndian As Boolean
+Dim tifReverseBytes As Boolean
 Dim tifOffsetArray() As Long
 Dim tifOffsetCount As Integer
 Dim outFileNum As Long
@@ -563,18 +563,18 @@ Dim inpTIFheader As Long
 		On Error GoTo 0
        
 		inpTIFimageOffset = 1
-		retValue = (TIFfile_GetFileInfo((tempTIFfileName), tifIsBigEndian, ((CLng(0))), ((CLng(0))), (inpFileNum)))
+		retValue = (TIFfile_GetFileInfo((tempTIFfileName), tifReverseBytes, ((CLng(0))), ((CLng(0))), (inpFileNum)))
 		If retValue = False Then GoTo processFailed
 		For fieNum = 0 To tifOffsetCount - 1
 			'get image directory list
 			inpTIFimageOffset = (tifOffsetArray(fieNum))
-			retValue = (TIFfile_ReadImageDir( (tempTIFfileName), (inpTIFimageOffset), inpTIFfieldCount, ((CLng(0))), (tifIsBigEndian), (inpFileNum)))
+			retValue = (TIFfile_ReadImageDir( (tempTIFfileName), (inpTIFimageOffset), inpTIFfieldCount, ((CLng(0))), (tifReverseBytes), (inpFileNum)))
 			inpTIFimageOffset = inpTIFimageOffset + 2
            
 			'add image directory to output file
 			retValue = (TIFwrite_BeginImageDir((outTIFfileName), (inpTIFfieldCount), (False), (outFileNum)))
 			For inpTIFimageLoopNum = 0 To (CInt(inpTIFfieldCount) - 1)
-				retValue = (TIFfile_ReadField( (tempTIFfileName), inpTIFimageOffset, inpTIFfieldTag, inpTIFfieldType, inpTIFvalueCount, inpTIFfieldValue, (tifIsBigEndian), (inpFileNum)))
+				retValue = (TIFfile_ReadField( (tempTIFfileName), inpTIFimageOffset, inpTIFfieldTag, inpTIFfieldType, inpTIFvalueCount, inpTIFfieldValue, (tifReverseBytes), (inpFileNum)))
 				inpTIFimageOffset = inpTIFimageOffset + 12
 			Next inpTIFimageLoopNum
            
@@ -665,7 +665,7 @@ Dim imgFieldCount As Integer			'number of fields in image directory
 Dim imgIsFullPage As Boolean			'True if top-level img, false if thumbnail
 Dim imgIsBlackIsZero As Boolean		'0=white, 1=black (for 1-bit, or for grayscale array) (else false for WhiteIsZero)
 Dim imgIsSubRange As Boolean			'True if sub-page range
-Dim imgCOMMENTlen As Integer			'file position of the resolution data
+Dim imgResolutionDataPos As Integer			'file position of the resolution data
 Dim imgCompressionType As Integer	'compression type (3=CCITT Group3, 4=CCITT Group4)
 Dim imgNumberInArray As Integer	'number of pages in array being output
 Dim imgNumberInGroup As Integer        'number of pages in group being output
@@ -674,7 +674,7 @@ Dim tifImageOffset As Integer
 Dim imgDotsPerInchList() As Integer		'list of dots per inch for each imgDotsPerInchList entry
 Dim imgDotsPerInchFactor() As Integer	'list of multipliers for each imgDotsPerInchList entry
 Dim imgDataValue() As Integer
-Dim tifFormatIsBigEndian As Boolean
+Dim tifReverseBytes As Boolean
 Dim imgDataLocation As Integer
 Dim imgFillOrder As Integer
 Dim imgPageNumber() As Integer	'list of pageNumbers for each page in group
@@ -704,8 +704,8 @@ Dim padLen As Integer
 	imgIsFullPage = False				'page type = not full page
 	imgIsBlackIsZero = False			'WhiteIsZero photometric interpretation
 	imgIsSubRange = False         	'page is not a subrange
-	imgCOMMENTlen = 9					'file position of the resolution data
-	imgCompressionType = 3        	'compression type code (3=CCITT Group3, 4=CCITT Group4)
+	imgResolutionDataPos = 9					'file position of the resolution data
+	imgCompressionType = TIF_Compression_Group3
 
 	' 1-based position 25 is just past the 8-byte header and the 16 bytes of resolution data; the
 	' entry stores it as offset 24.
@@ -743,10 +743,10 @@ Dim padLen As Integer
 	End If
 
 	' *image header
-	Call TIFwrite_AddFileHeader(tifFileName, tifFormatIsBigEndian, tifHeaderOffset + 8 + padLen, tifOpenFileNumber)
+	Call TIFwrite_AddFileHeader(tifFileName, tifReverseBytes, tifHeaderOffset + 8 + padLen, tifOpenFileNumber)
 
 	' *image directory
-	Call TIFwrite_BeginImageDir(tifFileName, (imgFieldCount), (tifFormatIsBigEndian), (tifOpenFileNumber))
+	Call TIFwrite_BeginImageDir(tifFileName, (imgFieldCount), (tifReverseBytes), (tifOpenFileNumber))
 
 	' value types: 3=SHORT, 4=LONG, 5=RATIONAL
 	ReDim imgDataValue(0)
@@ -756,68 +756,68 @@ Dim padLen As Integer
 	' Entries follow in ascending tag order, 254 up to 297, as TIFF requires; new fields must keep
 	' that order.
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_NewSubFileType), 4, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** IMAGE WIDTH
 	imgDataValue(0) = imgWidth
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_ImageWidth), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** IMAGE HEIGHT
 	imgDataValue(0) = imgHeight
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_ImageHeight), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** IMAGE BIT DEPTH (BITMAP BPP)
 	imgDataValue(0) = imgBitDepth
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_BitsPerSample), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** Add field for compression type
 	imgDataValue(0) = imgCompressionType
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_Compression), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** Add field for photometric interpretation (WHITEISZERO)
 	imgDataValue(0) = 0
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_PhotoInterpret), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** Add field for fill order (Most-Significant-bit first)
 	imgDataValue(0) = 1
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_FillOrder), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' **Add field for "ImageDescription"
 	If (Len(imgCOMMENT) > 0) Then
 		imgCOMMENT_TIFFtag = TIF_FieldType_ImageDescription
 		Call TIFwrite_AddField_String((tifFileName), (imgCOMMENT_TIFFtag), imgCOMMENT, imgCOMMENT_minOFSET,
-		                              (tifFormatIsBigEndian), tifOpenFileNumber)
+		                              (tifReverseBytes), tifOpenFileNumber)
 
 	End If
 
 	' *Add field for StripOffset
 	imgDataValue(0) = tifImageOffset
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_StripOffsets), 4, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' *Add field for SamplesPerPixel
 	imgDataValue(0) = 1
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_SamplesPerPixel), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** All data is stored in one strip....
 	' *Add field for RowsPerStrip
 	imgDataValue(0) = imgHeight
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_RowsPerStrip), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' *Add field for StripByteCounts (postponed until after data is written to file)
 	SBCpos = FileNum_GetFileSize(tifOpenFileNumber) + 8 + 1
 	' Placeholder byte count, meant to be overwritten at SBCpos.
 	imgDataValue(0) = 0
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_StripByteCounts), 4, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** DOTS-PER-INCH INFO (X AND Y DIR WITH DIVISOR)
 	imgDotsPerInchList(0) = imgDPIx
@@ -825,12 +825,12 @@ Dim padLen As Integer
 	' and Y values get data positions 9 and 17.
 	Call TIFwrite_AddField_Rational((tifFileName), (TIF_FieldType_XResolution), 5,
 	                                imgDotsPerInchList,
-	                                imgDotsPerInchFactor, imgCOMMENTlen, 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                                imgDotsPerInchFactor, imgResolutionDataPos, 1, tifReverseBytes, tifOpenFileNumber)
 
 	imgDotsPerInchList(0) = imgDPIy
 	Call TIFwrite_AddField_Rational((tifFileName), (TIF_FieldType_YResolution), 5,
 	                                imgDotsPerInchList,
-	                                imgDotsPerInchFactor, imgCOMMENTlen + 8, 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                                imgDotsPerInchFactor, imgResolutionDataPos + 8, 1, tifReverseBytes, tifOpenFileNumber)
 
 	If (EncodingIs2D = False) Then
 		' T4Options bit 2 requests fill bits before each EOL; 5 also sets bit 0 for 2D coding.
@@ -839,12 +839,12 @@ Dim padLen As Integer
 		imgDataValue(0) = 5
 	End If
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_T4Options), 4, imgDataValue, (0),
-	                               1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               1, tifReverseBytes, tifOpenFileNumber)
 
 	'** Add field for ResolutionUnit (2=inches)
 	imgDataValue(0) = 2
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_ResolutionUnit), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** Add field for PageNumber
 	ReDim imgPageNumber(1)
@@ -852,10 +852,10 @@ Dim padLen As Integer
 	imgPageNumber(0) = 0
 	imgPageNumber(1) = 1
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_PageNumber), 3, imgPageNumber,
-	                               (0), 2, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 2, tifReverseBytes, tifOpenFileNumber)
 
 	'** End the image directory
-	Call TIFwrite_EndImageDir(tifFileName, (0), (tifFormatIsBigEndian), (tifOpenFileNumber))
+	Call TIFwrite_EndImageDir(tifFileName, (0), (tifReverseBytes), (tifOpenFileNumber))
 
 	FileNum_Close(tifOpenFileNumber)
 
@@ -889,7 +889,7 @@ Dim imgFieldCount As Integer			'number of fields in image directory
 Dim imgIsFullPage As Boolean			'True if top-level img, false if thumbnail
 Dim imgIsBlackIsZero As Boolean		'0=white, 1=black (for 1-bit, or for grayscale array) (else false for WhiteIsZero)
 Dim imgIsSubRange As Boolean			'True if sub-page range
-Dim imgCOMMENTlen As Integer			'file position of the resolution data
+Dim imgResolutionDataPos As Integer			'file position of the resolution data
 Dim imgCompressionType As Integer        'compression type (3=CCITT Group3, 4=CCITT Group4)
 Dim imgNumberInArray As Integer	'number of pages in array being output
 Dim imgNumberInGroup As Integer        'number of pages in group being output
@@ -898,7 +898,7 @@ Dim tifImageOffset As Integer
 Dim imgDotsPerInchList() As Integer		'list of dots per inch for each imgDotsPerInchList entry
 Dim imgDotsPerInchFactor() As Integer	'list of multipliers for each imgDotsPerInchList entry
 Dim imgDataValue() As Integer
-Dim tifFormatIsBigEndian As Boolean
+Dim tifReverseBytes As Boolean
 Dim imgDataLocation As Integer
 Dim imgFillOrder As Integer
 Dim imgPageNumber() As Integer	'list of pageNumbers for each page in group
@@ -930,8 +930,8 @@ Dim blankStr As String = ""
 	imgIsFullPage = False				'page type = not full page
 	imgIsBlackIsZero = False			'WhiteIsZero photometric interpretation
 	imgIsSubRange = False         	'page is not a subrange
-	imgCOMMENTlen = 9					'file position of the resolution data
-	imgCompressionType = 4        	'compression type code (3=CCITT Group3, 4=CCITT Group4)
+	imgResolutionDataPos = 9					'file position of the resolution data
+	imgCompressionType = TIF_Compression_Group4
 
 	imgCOMMENT_minOFSET = (9 + 16)
 
@@ -965,10 +965,10 @@ Dim blankStr As String = ""
 	End If
 
 	'*image header
-	Call TIFwrite_AddFileHeader(tifFileName, tifFormatIsBigEndian, tifHeaderOffset + 8 + padLen, tifOpenFileNumber)
+	Call TIFwrite_AddFileHeader(tifFileName, tifReverseBytes, tifHeaderOffset + 8 + padLen, tifOpenFileNumber)
 
 	'*image directory
-	Call TIFwrite_BeginImageDir(tifFileName, (imgFieldCount), (tifFormatIsBigEndian), (tifOpenFileNumber))
+	Call TIFwrite_BeginImageDir(tifFileName, (imgFieldCount), (tifReverseBytes), (tifOpenFileNumber))
 
 	' value types: 3=SHORT, 4=LONG, 5=RATIONAL
 	ReDim imgDataValue(0)
@@ -976,97 +976,97 @@ Dim blankStr As String = ""
 	' ** NEW SUBFILE TYPE (page of a multi-page image)
 	imgDataValue(0) = 2
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_NewSubFileType), 4, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** IMAGE WIDTH
 	imgDataValue(0) = imgWidth
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_ImageWidth), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** IMAGE HEIGHT
 	imgDataValue(0) = imgHeight
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_ImageHeight), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** IMAGE BIT DEPTH (BITMAP BPP)
 	imgDataValue(0) = imgBitDepth
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_BitsPerSample), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** Add field for compression type
 	imgDataValue(0) = imgCompressionType
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_Compression), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** Add field for photometric interpretation (WHITEISZERO)
 	imgDataValue(0) = 0
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_PhotoInterpret), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** Add field for fill order (Most-Significant-bit first)
 	imgDataValue(0) = 1
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_FillOrder), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' **Add field for "ImageDescription"
 	If (Len(imgCOMMENT) > 0) Then
 		imgCOMMENT_TIFFtag = TIF_FieldType_ImageDescription
 		Call TIFwrite_AddField_String((tifFileName), (imgCOMMENT_TIFFtag), imgCOMMENT, imgCOMMENT_minOFSET,
-		                              (tifFormatIsBigEndian), tifOpenFileNumber)
+		                              (tifReverseBytes), tifOpenFileNumber)
 
 	End If
 
 	'*Add field for StripOffset
 	imgDataValue(0) = tifImageOffset
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_StripOffsets), 4, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'*Add field for SamplesPerPixel
 	imgDataValue(0) = 1
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_SamplesPerPixel), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** All data is stored in one strip....
 	'*Add field for RowsPerStrip
 	imgDataValue(0) = imgHeight
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_RowsPerStrip), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'*Add field for StripByteCounts (postponed until after data is written to file)
 	SBCpos = FileNum_GetFileSize(tifOpenFileNumber) + 8 + 1
 	imgDataValue(0) = 0
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_StripByteCounts), 4, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** DOTS-PER-INCH INFO (X AND Y DIR WITH DIVISOR)
 	imgDotsPerInchList(0) = imgDPIx
 	Call TIFwrite_AddField_Rational((tifFileName), (TIF_FieldType_XResolution), 5,
 	                                imgDotsPerInchList,
-	                                imgDotsPerInchFactor, imgCOMMENTlen, 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                                imgDotsPerInchFactor, imgResolutionDataPos, 1, tifReverseBytes, tifOpenFileNumber)
 
 	imgDotsPerInchList(0) = imgDPIy
 	Call TIFwrite_AddField_Rational((tifFileName), (TIF_FieldType_YResolution), 5,
 	                                imgDotsPerInchList,
-	                                imgDotsPerInchFactor, imgCOMMENTlen + 8, 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                                imgDotsPerInchFactor, imgResolutionDataPos + 8, 1, tifReverseBytes, tifOpenFileNumber)
 
 	imgDataValue(0) = imgFormat
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_T6Options), 4, imgDataValue, (0),
-	                               1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               1, tifReverseBytes, tifOpenFileNumber)
 
 	' ** Add field for ResolutionUnit (2=inches)
 	imgDataValue(0) = 2
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_ResolutionUnit), 3, imgDataValue,
-	                               (0), 1, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 1, tifReverseBytes, tifOpenFileNumber)
 
 	'** Add field for PageNumber
 	ReDim imgPageNumber(1)
 	imgPageNumber(0) = 0
 	imgPageNumber(1) = 1
 	Call TIFwrite_AddField_Integer((tifFileName), (TIF_FieldType_PageNumber), 3, imgPageNumber,
-	                               (0), 2, tifFormatIsBigEndian, tifOpenFileNumber)
+	                               (0), 2, tifReverseBytes, tifOpenFileNumber)
 
 	'** End the image directory
-	Call TIFwrite_EndImageDir(tifFileName, (0), (tifFormatIsBigEndian), (tifOpenFileNumber))
+	Call TIFwrite_EndImageDir(tifFileName, (0), (tifReverseBytes), (tifOpenFileNumber))
 
 	FileNum_Close(tifOpenFileNumber)
 

@@ -28,7 +28,7 @@ Partial Module modTIF
             FieldCount = 15
         End If
 
-        Dim writeLayer2 As Boolean = False
+        Dim tifReverseBytes As Boolean = False
         Dim Layer1Pos As Integer = 9
         Dim SBR(0), DPI(0), SBC(0) As Integer
         SBC(0) = 1
@@ -58,93 +58,93 @@ Partial Module modTIF
         End If
 
         ' Comment_Len is still zero when there is no comment, so 16 is passed then.
-        Call TIFwrite_AddFileHeader(tifFileName, writeLayer2, 16 + Comment_Len, FileNum)
+        Call TIFwrite_AddFileHeader(tifFileName, tifReverseBytes, 16 + Comment_Len, FileNum)
 
         'IMAGE DIRECTORY
-        Call TIFwrite_BeginImageDir(tifFileName, FieldCount, writeLayer2, FileNum)
+        Call TIFwrite_BeginImageDir(tifFileName, FieldCount, tifReverseBytes, FileNum)
 
         'NewSubFileType (=donee already):
         SBR(0) = 2
         ' 2 marks a single page of a multi-page image, matching the PageNumber field at the end.
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, 4, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, 4, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'ImageWidth:
         SBR(0) = imgWidth
         ' Type 3 is a 16-bit SHORT, so width and height must stay within 0 to 65535 here.
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'ImageHeight:
         SBR(0) = imgHeight
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'BitsPerSample (= 1bpp (black&white = bits, 24bRGB= bytes))
         SBR(0) = imgBitDepth
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'Compression (= Uncompressed (BMP 24bit))
-        SBR(0) = 1
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, SBR, 0, 1, writeLayer2, FileNum)
+        SBR(0) = TIF_Compression_None
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'PhotoInterpret  (1bpp needs "White is Zero", 24bRGB="RGB")
         SBR(0) = 0
         ' 0 is WhiteIsZero, so a 0 bit in 1bpp data shows as white.
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'FillOrder (=doneee)
         SBR(0) = 1
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'ImageDescription (= optional ASCII TEXT)
         If Len(imgCOMMENT) > 0 Then
             ' The two 8-byte rationals sit at Layer1Pos and Layer1Pos + 8, so the text at + 16
             ' follows both. Moving one of them means moving the others.
-            Call TIFwrite_AddField_String(tifFileName, TIF_FieldType_ImageDescription, imgCOMMENT, Layer1Pos + 16, writeLayer2, FileNum)
+            Call TIFwrite_AddField_String(tifFileName, TIF_FieldType_ImageDescription, imgCOMMENT, Layer1Pos + 16, tifReverseBytes, FileNum)
         End If
 
         'StripOffsets (= 8 Byte of Pixel data for each line = ImageHeight*8 = differs with imgBitDepth, 1bpp=1, 24bRGB=3)
         SBR(0) = StripOff
         ' Type 4 is a 32-bit LONG, so offsets beyond 65535 still fit.
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'SamplesPerPixel (= B&W (black&white = 1), 24bRGB==3)
         SBR(0) = 1
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'RowsPerStrip (= ImageHeight)
         SBR(0) = imgHeight
         ' All rows go in one strip, so StripOffsets and StripByteCounts each carry exactly one
         ' value.
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'StripByteCounts (= filesize in bytes = ?)
         SBCpos = FileNum_GetFileSize(FileNum) + 8 + 1
         SBR(0) = 0
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'XResolution ( e.g. 400/1 or 72/1 )
         DPI(0) = imgDPIx
         ' Type 5 is RATIONAL, DPI over SBC(0) = 1, so 300 dpi is stored as 300/1 in 8 bytes
         ' outside the entry.
-        Call TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, tifReverseBytes, FileNum)
 
         'YResolution ( 400/1 or 72/1 )
         DPI(0) = imgDPIy
-        Call TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, tifReverseBytes, FileNum)
 
         'ResolutionUnit ( 2 )
         SBR(0) = 2
         ' 2 means inch, so the DPI values are read as dots per inch.
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, tifReverseBytes, FileNum)
 
         'PageNumber
         ReDim SBR(1)
         SBR(0) = 0
         SBR(1) = 1
         ' Count 2 gives page number 0 of 1 page in total; page numbers are zero-based.
-        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, 3, SBR, 0, 2, writeLayer2, FileNum)
+        Call TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, 3, SBR, 0, 2, tifReverseBytes, FileNum)
 
         'NextIFD   (=no more Image-Directories)
-        Call TIFwrite_EndImageDir(tifFileName, 0, writeLayer2, FileNum)
+        Call TIFwrite_EndImageDir(tifFileName, 0, tifReverseBytes, FileNum)
 
         Call FileNum_Close(FileNum)
         Return True
@@ -164,7 +164,7 @@ WRITE_ERROR:
                            ByVal imgBitDepth As Integer, ByVal imgNumBytes As Integer) As String
         Dim FieldCnt As Integer = 14
         Dim curFieldNum As Integer = 0
-        Dim writeLayer2 As Boolean = False
+        Dim tifReverseBytes As Boolean = False
         Dim Layer1Pos As Integer = 9
         Dim SBR(0), DPI(0), SBC(0) As Integer
         SBC(0) = 1
@@ -175,76 +175,76 @@ WRITE_ERROR:
 
         Dim imgHeaderStr As String = ""
         ' largeDataBytes is still zero here, so 16 is passed.
-        Call TIF_BuildFileHeaderStr(imgHeaderStr, writeLayer2, 16 + largeDataBytes)
-        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, writeLayer2)
+        Call TIF_BuildFileHeaderStr(imgHeaderStr, tifReverseBytes, 16 + largeDataBytes)
+        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, tifReverseBytes)
 
         'ImageWidth:
         curFieldNum += 1
         SBR(0) = imgWidth
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, tifReverseBytes)
 
         'ImageHeight:
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, tifReverseBytes)
 
         'BitsPerSample (= 8 for GRAY and us)
         curFieldNum += 1
         SBR(0) = imgBitDepth
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, tifReverseBytes)
 
         'Compression (= LZW is 5)
         curFieldNum += 1
         ' 5 is LZW in the TIFF standard, so the strip data must be LZW-encoded.
-        SBR(0) = 5
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, writeLayer2)
+        SBR(0) = TIF_Compression_LZW
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, tifReverseBytes)
 
         'PhotoInterpret  ( "BlackIsZero"=1)
         curFieldNum += 1
         ' 1 is BlackIsZero, so sample value 0 is black for grayscale.
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, tifReverseBytes)
 
         'FillOrder 
         curFieldNum += 1
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripOffsets (= 8 Byte of Pixel data for each line = ImageHeight*8 = differs with imgBitDepth, 1bpp=1, 24bRGB=3)
         curFieldNum += 1
         SBR(0) = StripOff
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, tifReverseBytes)
 
         'SamplesPerPixel (= 1 layer)
         curFieldNum += 1
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, tifReverseBytes)
 
         'RowsPerStrip (= ImageHeight)
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripByteCounts (= filesize in bytes = ?)
         curFieldNum += 1
         SBR(0) = imgNumBytes
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, tifReverseBytes)
 
         'XResolution ( e.g. 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIx
         ' The rationals go at Layer1Pos and Layer1Pos + 8, 8 bytes each.
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, tifReverseBytes)
 
         'YResolution ( 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, tifReverseBytes)
 
         'ResolutionUnit ( 2 )
         curFieldNum += 1
         SBR(0) = 2
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, tifReverseBytes)
 
         'PageNumber (= 0 to 1)
         curFieldNum += 1
@@ -252,10 +252,10 @@ WRITE_ERROR:
         SBR(0) = 0
         SBR(1) = 1
         ' Page 0 of 1 total.
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, tifReverseBytes)
 
         'NextIFD   (=no more Image-Directories)
-        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, writeLayer2)
+        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, tifReverseBytes)
 
         'Append large data
         'nothing to append
@@ -281,7 +281,7 @@ WRITE_ERROR:
         ' There are 16 entries: the 15 shared with CMYK plus Predictor.
         Dim FieldCnt As Integer = 16
         Dim curFieldNum As Integer = 0
-        Dim writeLayer2 As Boolean = False
+        Dim tifReverseBytes As Boolean = False
         Dim Layer1Pos As Integer = 9
         Dim SBR(0), DPI(0), SBC(0) As Integer
         SBC(0) = 1
@@ -301,89 +301,89 @@ WRITE_ERROR:
         Dim largeDataBytes As Integer
 
         Dim strImgP1Odd As String = "", strImgP2Odd As String = "", imgHeader2Str As String = "", imgHeaderStr As String = ""
-        Call TIF_BuildFileHeaderStr(imgHeaderStr, writeLayer2, 16 + largeDataBytes)
-        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, writeLayer2)
+        Call TIF_BuildFileHeaderStr(imgHeaderStr, tifReverseBytes, 16 + largeDataBytes)
+        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, tifReverseBytes)
 
         'ImageWidth:
         curFieldNum += 1
         SBR(0) = imgWidth
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, tifReverseBytes)
 
         'ImageHeight:
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, tifReverseBytes)
 
         'BitsPerSample (= imgBitDepth of PSD or 4x8bit CMYK)
         curFieldNum += 1
         SBR(0) = 8
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, tifReverseBytes)
 
         'Compression (= LZW is 5)
         curFieldNum += 1
-        SBR(0) = 5
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, writeLayer2)
+        SBR(0) = TIF_Compression_LZW
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, tifReverseBytes)
 
         'PhotoInterpret  
         curFieldNum += 1
         ' 2 is RGB.
         SBR(0) = 2
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, tifReverseBytes)
 
         'FillOrder (always 1)
         curFieldNum += 1
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripOffsets 
         curFieldNum += 1
         ' StripOffsets points past the 128-byte pad, at 350, where the caller's LZW data must
         ' begin.
         SBR(0) = imgP1Odd_StartPos
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, tifReverseBytes)
 
         'SamplesPerPixel (= 1 layer)
         curFieldNum += 1
         SBR(0) = 3
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, tifReverseBytes)
 
         'RowsPerStrip (= ImageHeight)
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripByteCounts (= filesize in bytes = ?)
         curFieldNum += 1
         SBR(0) = imgNumBytes
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, tifReverseBytes)
 
         'XResolution ( e.g. 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIx
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, tifReverseBytes)
 
         'YResolution ( 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, tifReverseBytes)
 
         'PlanarConfiguration (chunky format)
         curFieldNum += 1
         ' 1 is chunky, so the samples of each pixel lie together (RGBRGB...).
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PlanarConfig, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PlanarConfig, 3, SBR, 0, 1, tifReverseBytes)
 
         'ResolutionUnit ( 2 )
         curFieldNum += 1
         SBR(0) = 2
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, tifReverseBytes)
 
         'PageNumber (= 0 to 1)
         curFieldNum += 1
         ReDim SBR(1)
         SBR(0) = 0
         SBR(1) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, tifReverseBytes)
 
         'LZW Predictor (=1, no differencing)
         '(default = 1  =  1 bpp BW and 8 bpp Grayscale (1 color))
@@ -392,10 +392,10 @@ WRITE_ERROR:
         ' 2 is horizontal differencing. The data must have been differenced before LZW encoding,
         ' or readers decode wrong colours.
         SBR(0) = lzwPredictor
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Predictor, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Predictor, 3, SBR, 0, 1, tifReverseBytes)
 
         'NextIFD   (=no more Image-Directories)
-        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, writeLayer2)
+        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, tifReverseBytes)
 
         'Append large data
         imgHeaderStr &= New String(vbNullChar, imgResolutionDataPos) 'empty space to separate Layer1 Data + Resolution Data
@@ -423,7 +423,7 @@ WRITE_ERROR:
         ' There are 15 entries; there is no Predictor, so readers assume no differencing.
         Dim FieldCnt As Integer = 15
         Dim curFieldNum As Integer = 0
-        Dim writeLayer2 As Boolean = False
+        Dim tifReverseBytes As Boolean = False
         Dim Layer1Pos As Integer = 9
         Dim SBR(0), DPI(0), SBC(0) As Integer
         SBC(0) = 1
@@ -443,90 +443,90 @@ WRITE_ERROR:
         Dim largeDataBytes As Integer
 
         Dim strImgP1Odd As String = "", strImgP2Odd As String = "", imgHeader2Str As String = "", imgHeaderStr As String = ""
-        Call TIF_BuildFileHeaderStr(imgHeaderStr, writeLayer2, 16 + largeDataBytes)
-        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, writeLayer2)
+        Call TIF_BuildFileHeaderStr(imgHeaderStr, tifReverseBytes, 16 + largeDataBytes)
+        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, tifReverseBytes)
 
         'ImageWidth:
         curFieldNum += 1
         SBR(0) = imgWidth
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, tifReverseBytes)
 
         'ImageHeight:
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, tifReverseBytes)
 
         'BitsPerSample (= imgBitDepth of PSD or 4x8bit CMYK)
         curFieldNum += 1
         SBR(0) = 8
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, tifReverseBytes)
 
         'Compression (= LZW is 5)
         curFieldNum += 1
-        SBR(0) = 5
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, writeLayer2)
+        SBR(0) = TIF_Compression_LZW
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, tifReverseBytes)
 
         'PhotoInterpret  
         curFieldNum += 1
         ' 5 is Separated. With 4 samples per pixel, readers take them as C, M, Y and K inks.
         SBR(0) = 5  '-------------------------------------------<<<<<<<<<<<<<< / Here is our CMYK defined
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, tifReverseBytes)
 
         'FillOrder (always 1)
         curFieldNum += 1
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripOffsets 
         curFieldNum += 1
         SBR(0) = imgP1Odd_StartPos
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, tifReverseBytes)
 
         'SamplesPerPixel (= 1 layer)
         curFieldNum += 1
         ' This must stay 4 to match the CMYK interpretation.
         SBR(0) = 4
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, tifReverseBytes)
 
         'RowsPerStrip (= ImageHeight)
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripByteCounts (= filesize in bytes = ?)
         curFieldNum += 1
         SBR(0) = imgNumBytes
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, tifReverseBytes)
 
         'XResolution ( e.g. 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIx
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, tifReverseBytes)
 
         'YResolution ( 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, tifReverseBytes)
 
         'PlanarConfiguration (chunky format)
         curFieldNum += 1
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PlanarConfig, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PlanarConfig, 3, SBR, 0, 1, tifReverseBytes)
 
         'ResolutionUnit ( 2 )
         curFieldNum += 1
         SBR(0) = 2
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, tifReverseBytes)
 
         'PageNumber (= 0 to 1)
         curFieldNum += 1
         ReDim SBR(1)
         SBR(0) = 0
         SBR(1) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, tifReverseBytes)
 
         'NextIFD   (=no more Image-Directories)
-        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, writeLayer2)
+        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, tifReverseBytes)
 
         'Append large data
         imgHeaderStr &= New String(vbNullChar, imgResolutionDataPos) 'empty space to separate Layer1 Data + Resolution Data
@@ -554,7 +554,7 @@ WRITE_ERROR:
         ' There are 16 entries: the 15 CMYK fields plus ExtraSamples.
         Dim FieldCnt As Integer = 16
         Dim curFieldNum As Integer = 0
-        Dim writeLayer2 As Boolean = False
+        Dim tifReverseBytes As Boolean = False
         Dim Layer1Pos As Integer = 9
         Dim SBR(0), DPI(0), SBC(0) As Integer
         SBC(0) = 1
@@ -573,97 +573,97 @@ WRITE_ERROR:
         Dim largeDataBytes As Integer
 
         Dim strImgP1Odd As String = "", strImgP2Odd As String = "", imgHeader2Str As String = "", imgHeaderStr As String = ""
-        Call TIF_BuildFileHeaderStr(imgHeaderStr, writeLayer2, 16 + largeDataBytes)
-        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, writeLayer2)
+        Call TIF_BuildFileHeaderStr(imgHeaderStr, tifReverseBytes, 16 + largeDataBytes)
+        Call TIF_BuildBeginImageDirStr(imgHeaderStr, FieldCnt, tifReverseBytes)
 
         'ImageWidth:
         curFieldNum += 1
         SBR(0) = imgWidth
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageWidth, 3, SBR, 0, 1, tifReverseBytes)
 
         'ImageHeight:
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ImageHeight, 3, SBR, 0, 1, tifReverseBytes)
 
         'BitsPerSample (= imgBitDepth of PSD or 4x8bit CMYK)
         curFieldNum += 1
         SBR(0) = 8
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_BitsPerSample, 3, SBR, 0, 1, tifReverseBytes)
 
         'Compression (= LZW is 5)
         curFieldNum += 1
-        SBR(0) = 5
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, writeLayer2)
+        SBR(0) = TIF_Compression_LZW
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_Compression, 3, SBR, 0, 1, tifReverseBytes)
 
         'PhotoInterpret  
         curFieldNum += 1
         SBR(0) = 5  '-------------------------------------------<<<<<<<<<<<<<< / Here is our CMYK defined
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PhotoInterpret, 3, SBR, 0, 1, tifReverseBytes)
 
         'FillOrder (always 1)
         curFieldNum += 1
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_FillOrder, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripOffsets 
         curFieldNum += 1
         SBR(0) = imgP1Odd_StartPos
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripOffsets, 4, SBR, 0, 1, tifReverseBytes)
 
         'SamplesPerPixel (= 5 layer)
         curFieldNum += 1
         ' Five samples minus the four inks leaves exactly one extra sample, so the ExtraSamples
         ' count below is 1.
         SBR(0) = 5
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_SamplesPerPixel, 3, SBR, 0, 1, tifReverseBytes)
 
         'RowsPerStrip (= ImageHeight)
         curFieldNum += 1
         SBR(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_RowsPerStrip, 3, SBR, 0, 1, tifReverseBytes)
 
         'StripByteCounts (= filesize in bytes = ?)
         curFieldNum += 1
         SBR(0) = imgNumBytes
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_StripByteCounts, 4, SBR, 0, 1, tifReverseBytes)
 
         'XResolution ( e.g. 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIx
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_XResolution, 5, DPI, SBC, Layer1Pos, 1, tifReverseBytes)
 
         'YResolution ( 400/1 or 72/1 )
         curFieldNum += 1
         DPI(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, writeLayer2)
+        Call TIF_BuildRationalFieldStr(imgHeaderStr, TIF_FieldType_YResolution, 5, DPI, SBC, Layer1Pos + 8, 1, tifReverseBytes)
 
         'PlanarConfiguration (chunky format)
         curFieldNum += 1
         SBR(0) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PlanarConfig, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PlanarConfig, 3, SBR, 0, 1, tifReverseBytes)
 
         'ResolutionUnit ( 2 )
         curFieldNum += 1
         SBR(0) = 2
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ResolutionUnit, 3, SBR, 0, 1, tifReverseBytes)
 
         'PageNumber (= 0 to 1)
         curFieldNum += 1
         ReDim SBR(1)
         SBR(0) = 0
         SBR(1) = 1
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_PageNumber, 3, SBR, 0, 2, tifReverseBytes)
 
         'ExtraSamples + 1 additional K-Layer (5th Layer)
         curFieldNum += 1
         ' 2 marks the fifth sample as unassociated alpha, so readers keep it apart from the ink
         ' colours.
         SBR(0) = 2
-        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ExtraSamples, 3, SBR, 0, 1, writeLayer2)
+        Call TIF_BuildIntegerFieldStr(imgHeaderStr, TIF_FieldType_ExtraSamples, 3, SBR, 0, 1, tifReverseBytes)
 
         'NextIFD   (=no more Image-Directories)
-        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, writeLayer2)
+        Call TIF_BuildEndImageDirStr(imgHeaderStr, 0, tifReverseBytes)
 
         'Append large data
         If Not (FieldCnt = curFieldNum) Then

@@ -32,14 +32,14 @@ Partial Module modTIF
         ' fieldCount tallies the fields written. It must end equal to numDirEntries, which goes
         ' into the directory count before any field is written.
         Dim fieldCount As Integer = 0
-        Dim debug_print As Boolean = False
-        Dim resDenominator As Integer = bitsPerPixel + 1
+        Dim tifReverseBytes As Boolean = False
+        Dim resDataPos As Integer = bitsPerPixel + 1
         '
         Dim tempIntegers(0) As Integer
         Dim tempNumerators(0) As Integer
-        Dim tempLongs(0) As Integer
+        Dim resDenominators(0) As Integer
         '
-        tempLongs(0) = 1
+        resDenominators(0) = 1
         '
         Dim ifhSize As Integer = 210
         Dim padBytes As Integer = 128
@@ -59,34 +59,34 @@ Partial Module modTIF
         '
         Dim str_IFH As String = ""
         '
-        TIF_BuildFileHeaderStr(str_IFH, debug_print, 16 + The_IFD_Offset)
+        TIF_BuildFileHeaderStr(str_IFH, tifReverseBytes, 16 + The_IFD_Offset)
         '
-        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, debug_print)
+        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, tifReverseBytes)
         '
         tempIntegers(0) = imgWidth       ' get width in pixels
         ' The third argument is the TIFF field type: 3 SHORT, 4 LONG, 5 RATIONAL. As SHORT, width
         ' and height hold at most 65535.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = imgHeight      ' get height in pixels
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 8              ' bitsPerPixel (exactly 8)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
-        tempIntegers(0) = 5              ' LZW compression
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, debug_print)
+        tempIntegers(0) = TIF_Compression_LZW              ' LZW compression
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 5              ' PhotoInterpret: separated (CMYK)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 1              ' Default Option: FillOrder = 1
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Strip offsets, one per layer
@@ -101,18 +101,18 @@ Partial Module modTIF
         tempIntegers(3) = imgStartOffset + imgNumBytesC + imgNumBytesM + imgNumBytesY
         ' Four LONG values take 16 bytes, more than fit in the entry, so the entry gets arrOffset
         ' and the bytes come back in strStripOffsets to be written later.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, 4, debug_print, strStripOffsets)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, 4, tifReverseBytes, strStripOffsets)
         arrOffset = arrOffset + 32
         fieldCount = fieldCount + 1
 
         ' Samples per pixel: 4 (CMYK)
         tempIntegers(0) = 4
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Rows per strip = image height (one strip for whole layer)
         tempIntegers(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Strip byte counts, one per layer
@@ -121,28 +121,28 @@ Partial Module modTIF
         tempIntegers(1) = imgNumBytesM
         tempIntegers(2) = imgNumBytesY
         tempIntegers(3) = imgNumBytesK
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, 4, debug_print, strStripByteCounts)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, 4, tifReverseBytes, strStripByteCounts)
         arrOffset = arrOffset + 32
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIx (horizontal resolution) as a rational number
         tempNumerators(0) = imgDPIx
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, tempLongs, resDenominator, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, resDenominators, resDataPos, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIy (vertical resolution) as a rational number
         tempNumerators(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, tempLongs, resDenominator + 8, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, resDenominators, resDataPos + 8, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Planar configuration: 1 = contiguous, 2 = separate array for each layer
         tempIntegers(0) = 2
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Resolution Unit (Inches or cm.)
         tempIntegers(0) = 2     ' inches
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Page Number
@@ -151,10 +151,10 @@ Partial Module modTIF
         tempIntegers(1) = 1    ' Total Pages in the file = 1
         ' Two SHORT values fit in the entry's 4-byte value field, so no out-of-line offset is
         ' needed.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
-        Call TIF_BuildEndImageDirStr(str_IFH, 0, debug_print)
+        Call TIF_BuildEndImageDirStr(str_IFH, 0, tifReverseBytes)
         '
         If numDirEntries <> fieldCount Then
         End If
@@ -210,14 +210,14 @@ Partial Module modTIF
         Dim numDirEntries As Integer = 16 ' CMYK, 4 Layer w/Predictor
         ' fieldCount must end equal to numDirEntries (16), which is written before the fields.
         Dim fieldCount As Integer = 0
-        Dim debug_print As Boolean = False
-        Dim resDenominator As Integer = bitsPerPixel + 1
+        Dim tifReverseBytes As Boolean = False
+        Dim resDataPos As Integer = bitsPerPixel + 1
         '
         Dim tempIntegers(0) As Integer
         Dim tempNumerators(0) As Integer
-        Dim tempLongs(0) As Integer
+        Dim resDenominators(0) As Integer
         '
-        tempLongs(0) = 1
+        resDenominators(0) = 1
         '
         Dim ifhSize As Integer = 210
         ' Each directory entry is 12 bytes, so the Predictor entry moves the header end from 210
@@ -240,32 +240,32 @@ Partial Module modTIF
         '
         Dim str_IFH As String = ""
         '
-        TIF_BuildFileHeaderStr(str_IFH, debug_print, 16 + The_IFD_Offset)
+        TIF_BuildFileHeaderStr(str_IFH, tifReverseBytes, 16 + The_IFD_Offset)
         '
-        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, debug_print)
+        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, tifReverseBytes)
         '
         tempIntegers(0) = imgWidth       ' get width in pixels
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = imgHeight      ' get height in pixels
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 8              ' bitsPerPixel (exactly 8)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
-        tempIntegers(0) = 5              'LZW (5)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, debug_print)
+        tempIntegers(0) = TIF_Compression_LZW              'LZW (5)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 5              'CMYK (5)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 1              ' Default Option: FillOrder = 1
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Strip offsets, one per layer
@@ -278,18 +278,18 @@ Partial Module modTIF
         tempIntegers(3) = imgStartOffset + imgNumBytesC + imgNumBytesM + imgNumBytesY
         ' Four LONG values do not fit in the entry; the bytes come back in strStripOffsets and are
         ' written later at arrSize.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, 4, debug_print, strStripOffsets)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, 4, tifReverseBytes, strStripOffsets)
         arrOffset = arrOffset + 32
         fieldCount = fieldCount + 1
 
         ' Samples per pixel: 4 (CMYK)
         tempIntegers(0) = 4
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Rows per strip = image height (one strip for whole layer)
         tempIntegers(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Strip byte counts, one per layer
@@ -298,35 +298,35 @@ Partial Module modTIF
         tempIntegers(1) = imgNumBytesM
         tempIntegers(2) = imgNumBytesY
         tempIntegers(3) = imgNumBytesK
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, 4, debug_print, strStripByteCounts)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, 4, tifReverseBytes, strStripByteCounts)
         arrOffset = arrOffset + 32
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIx (horizontal resolution) as a rational number
         tempNumerators(0) = imgDPIx
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, tempLongs, resDenominator, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, resDenominators, resDataPos, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIy (vertical resolution) as a rational number
         tempNumerators(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, tempLongs, resDenominator + 8, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, resDenominators, resDataPos + 8, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Planar configuration: 1 = contiguous, 2 = separate array for each layer
         tempIntegers(0) = 2
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Resolution Unit (Inches or cm.)
         tempIntegers(0) = 2     ' inches
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Page Number
         ReDim tempIntegers(1)
         tempIntegers(0) = 0    ' First page in the file (zero indexed)
         tempIntegers(1) = 1    ' Total Pages in the file = 1
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         'Predictor
@@ -337,10 +337,10 @@ Partial Module modTIF
         End If
         ' In TIFF, predictor 2 is horizontal differencing and 1 is none. The value must match how
         ' the data was prepared before LZW, or readers rebuild wrong pixels.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Predictor, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Predictor, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
 
-        Call TIF_BuildEndImageDirStr(str_IFH, 0, debug_print)
+        Call TIF_BuildEndImageDirStr(str_IFH, 0, tifReverseBytes)
         '
         If numDirEntries <> fieldCount Then
         End If
@@ -395,14 +395,14 @@ Partial Module modTIF
         Dim numDirEntries As Integer = 17 ' CMYKA, 5 Layer w/Predictor and ExtraSamples
         ' fieldCount must end equal to numDirEntries (17), which is written before the fields.
         Dim fieldCount As Integer = 0
-        Dim debug_print As Boolean = False
-        Dim resDenominator As Integer = bitsPerPixel + 1
+        Dim tifReverseBytes As Boolean = False
+        Dim resDataPos As Integer = bitsPerPixel + 1
         '
         Dim tempIntegers(0) As Integer
         Dim tempNumerators(0) As Integer
-        Dim tempLongs(0) As Integer
+        Dim resDenominators(0) As Integer
         '
-        tempLongs(0) = 1
+        resDenominators(0) = 1
         '
         Dim ifhSize As Integer = 210
         ' Two more 12-byte entries: 210 + 12 + 12 = 234.
@@ -428,16 +428,16 @@ Partial Module modTIF
 
         Dim str_IFH As String = ""
         '
-        TIF_BuildFileHeaderStr(str_IFH, debug_print, 16 + The_IFD_Offset)
+        TIF_BuildFileHeaderStr(str_IFH, tifReverseBytes, 16 + The_IFD_Offset)
         '
-        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, debug_print)
+        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, tifReverseBytes)
         '
         tempIntegers(0) = imgWidth       ' get width in pixels
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = imgHeight      ' get height in pixels
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
 
@@ -449,7 +449,7 @@ Partial Module modTIF
         tempIntegers(4) = 8              '8 BitsPerPixel per Color Layer
         ' Five SHORT values take 10 bytes, more than the 4-byte value field of an entry, so they
         ' go out of line at arrOffset (236). arrOffset then moves on by exactly 10.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, arrOffset, tempIntegers.Length, debug_print, strBitsPerSample)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, arrOffset, tempIntegers.Length, tifReverseBytes, strBitsPerSample)
         ' The position is kept because arrOffset moves on before the array is written into the
         ' padding.
         bitsPosition0 = arrOffset
@@ -457,16 +457,16 @@ Partial Module modTIF
         fieldCount = fieldCount + 1
 
 
-        tempIntegers(0) = 5              ' LZW compression
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, debug_print)
+        tempIntegers(0) = TIF_Compression_LZW              ' LZW compression
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = CMYKA_Ctype    ' PhotoInterpret: separated (CMYK)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 1              ' Default Option: FillOrder = 1
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
 
@@ -480,19 +480,19 @@ Partial Module modTIF
         tempIntegers(4) = imgStartOffset + imgNumBytesC + imgNumBytesM + imgNumBytesY + imgNumBytesK
         ' Five LONG values take 20 bytes and follow BitsPerSample at 246. arrOffset moves on by
         ' exactly 20.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, tempIntegers.Length, debug_print, strStripOffsets)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, tempIntegers.Length, tifReverseBytes, strStripOffsets)
         bitsPosition1 = arrOffset
         arrOffset = arrOffset + 20
         fieldCount = fieldCount + 1
 
         ' Samples per pixel: 5 (CMYKA)
         tempIntegers(0) = 5
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Rows per strip = image height (one strip for whole layer)
         tempIntegers(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Strip byte counts, one per layer
@@ -505,36 +505,36 @@ Partial Module modTIF
 
         ' The counts follow at 266 and take 20 bytes, ending at 286, well before the image start
         ' at 362.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, tempIntegers.Length, debug_print, strStripByteCounts)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, tempIntegers.Length, tifReverseBytes, strStripByteCounts)
         bitsPosition2 = arrOffset
         arrOffset = arrOffset + 20
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIx (horizontal resolution) as a rational number
         tempNumerators(0) = imgDPIx
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, tempLongs, resDenominator, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, resDenominators, resDataPos, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIy (vertical resolution) as a rational number
         tempNumerators(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, tempLongs, resDenominator + 8, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, resDenominators, resDataPos + 8, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Planar configuration: 1 = contiguous, 2 = separate array for each layer
         tempIntegers(0) = 2
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Resolution Unit (Inches or cm.)
         tempIntegers(0) = 2     ' inches
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Page Number
         ReDim tempIntegers(1)
         tempIntegers(0) = 0    ' First Page in the file.
         tempIntegers(1) = 1    ' Total Pages in the file = 1
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         'Predictor
@@ -545,17 +545,17 @@ Partial Module modTIF
         End If
         ' The predictor value must match how the plane data was prepared before LZW: 2 for
         ' horizontal differencing, 1 for none.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Predictor, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Predictor, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         'Extra Samples 
         tempIntegers(0) = 2    'Unassociated alpha
         ' There is one value because SamplesPerPixel 5, less the four CMYK inks, leaves one extra
         ' channel.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ExtraSamples, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ExtraSamples, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
-        Call TIF_BuildEndImageDirStr(str_IFH, 0, debug_print)
+        Call TIF_BuildEndImageDirStr(str_IFH, 0, tifReverseBytes)
         '
         If numDirEntries <> fieldCount Then
             ' A mismatch means the count at the head of the directory disagrees with the entries
@@ -610,14 +610,14 @@ Partial Module modTIF
         Dim numDirEntries As Integer = 15 ' CMYK, 4 Layer
         ' fieldCount must end equal to numDirEntries (15), which is written before the fields.
         Dim fieldCount As Integer = 0
-        Dim debug_print As Boolean = False
-        Dim resDenominator As Integer = bitsPerPixel + 1
+        Dim tifReverseBytes As Boolean = False
+        Dim resDataPos As Integer = bitsPerPixel + 1
         '
         Dim tempIntegers(0) As Integer
         Dim tempNumerators(0) As Integer
-        Dim tempLongs(0) As Integer
+        Dim resDenominators(0) As Integer
         '
-        tempLongs(0) = 1
+        resDenominators(0) = 1
         '
         Dim ifhSize As Integer = 210
         Dim padBytes As Integer = 128
@@ -634,34 +634,34 @@ Partial Module modTIF
         '
         Dim str_IFH As String = ""
         '
-        TIF_BuildFileHeaderStr(str_IFH, debug_print, 16 + The_IFD_Offset)
+        TIF_BuildFileHeaderStr(str_IFH, tifReverseBytes, 16 + The_IFD_Offset)
         '
-        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, debug_print)
+        TIF_BuildBeginImageDirStr(str_IFH, numDirEntries, tifReverseBytes)
         '
         tempIntegers(0) = imgWidth       ' get width in pixels
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageWidth, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = imgHeight      ' get height in pixels
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ImageHeight, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 8              ' bitsPerPixel (exactly 8)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_BitsPerSample, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
-        tempIntegers(0) = 1     'CMYK, no compression
+        tempIntegers(0) = TIF_Compression_None     'CMYK, no compression
         ' Without compression each strip is raw bytes. With 8 bits per sample each count should be
         ' width × height, e.g. 100 × 50 = 5000.
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_Compression, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 5              ' PhotoInterpret: separated (CMYK)
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PhotoInterpret, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         tempIntegers(0) = 1              ' Default Option: FillOrder = 1
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_FillOrder, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Strip offsets, one per layer
@@ -672,18 +672,18 @@ Partial Module modTIF
         tempIntegers(1) = imgStartOffset + imgNumBytesC
         tempIntegers(2) = imgStartOffset + imgNumBytesC + imgNumBytesM
         tempIntegers(3) = imgStartOffset + imgNumBytesC + imgNumBytesM + imgNumBytesY
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, 4, debug_print, strStripOffsets)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripOffsets, 4, tempIntegers, arrOffset, 4, tifReverseBytes, strStripOffsets)
         arrOffset = arrOffset + 32
         fieldCount = fieldCount + 1
 
         ' Samples per pixel: 4 (CMYK)
         tempIntegers(0) = 4
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_SamplesPerPixel, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Rows per strip = image height (one strip for whole layer)
         tempIntegers(0) = imgHeight
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_RowsPerStrip, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Strip byte counts, one per layer
@@ -692,38 +692,38 @@ Partial Module modTIF
         tempIntegers(1) = imgNumBytesM
         tempIntegers(2) = imgNumBytesY
         tempIntegers(3) = imgNumBytesK
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, 4, debug_print, strStripByteCounts)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_StripByteCounts, 4, tempIntegers, arrOffset, 4, tifReverseBytes, strStripByteCounts)
         arrOffset = arrOffset + 32
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIx (horizontal resolution) as a rational number
         tempNumerators(0) = imgDPIx
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, tempLongs, resDenominator, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_XResolution, 5, tempNumerators, resDenominators, resDataPos, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Write imgDPIy (vertical resolution) as a rational number
         tempNumerators(0) = imgDPIy
-        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, tempLongs, resDenominator + 8, 1, debug_print)
+        Call TIF_BuildRationalFieldStr(str_IFH, TIF_FieldType_YResolution, 5, tempNumerators, resDenominators, resDataPos + 8, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Planar configuration: 1 = contiguous, 2 = separate array for each layer
         tempIntegers(0) = 2
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PlanarConfig, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Resolution Unit (Inches or cm.)
         tempIntegers(0) = 2     ' inches
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_ResolutionUnit, 3, tempIntegers, 0, 1, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
         ' Page Number
         ReDim tempIntegers(1)
         tempIntegers(0) = 0    ' First page in the file (zero indexed)
         tempIntegers(1) = 1    ' Total Pages in the file = 1
-        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, debug_print)
+        Call TIF_BuildIntegerFieldStr(str_IFH, TIF_FieldType_PageNumber, 3, tempIntegers, 0, 2, tifReverseBytes)
         fieldCount = fieldCount + 1
         '
-        Call TIF_BuildEndImageDirStr(str_IFH, 0, debug_print)
+        Call TIF_BuildEndImageDirStr(str_IFH, 0, tifReverseBytes)
         '
         If numDirEntries <> fieldCount Then
         End If

@@ -11,12 +11,12 @@ Partial Module modTIF
 		' of fields emitted below. tmp counts them.
 		Dim numFields As Integer = 16
 		Dim tmp As Integer = 0
-		Dim bIsBigEndian As Boolean = False 'true for motorola, false for intel
-		Dim numRationalPowersOf10 As Integer = 9
+		Dim tifReverseBytes As Boolean = False
+		Dim resDataPos As Integer = 9
 		Dim ints(0) As Integer
 		Dim ints2(0) As Integer
-		Dim ints3(0) As Integer
-		ints3(0) = 1
+		Dim resDenominators(0) As Integer
+		resDenominators(0) = 1
 		' Fixed length of the directory part. 222 is 12 more than the 210 of the 15-field
 		' builders, which is one TIFF directory entry for the extra field. Adding or removing a
 		' field changes it.
@@ -42,33 +42,33 @@ Partial Module modTIF
 		Dim retStr As String = ""
 
 
-		TIF_BuildFileHeaderStr(retStr, bIsBigEndian, 16 + numBytesStrOffsets)
-		TIF_BuildBeginImageDirStr(retStr, numFields, bIsBigEndian)
+		TIF_BuildFileHeaderStr(retStr, tifReverseBytes, 16 + numBytesStrOffsets)
+		TIF_BuildBeginImageDirStr(retStr, numFields, tifReverseBytes)
 
 		ints(0) = imgWidth
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageWidth, 3, ints, 0, 1, bIsBigEndian) '3=long
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageWidth, 3, ints, 0, 1, tifReverseBytes) '3=long
 		tmp += 1
 		ints(0) = imgHeight
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageHeight, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageHeight, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		ints(0) = 8
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_BitsPerSample, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_BitsPerSample, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		' Compression 6 is the old-style JPEG scheme, which goes with the JPEGProc field added at
 		' the end.
-		ints(0) = 6			 'jpeg lossy compression
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_Compression, 3, ints, 0, 1, bIsBigEndian)
+		ints(0) = TIF_Compression_Jpeg_Old			 'jpeg lossy compression
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_Compression, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		ints(0) = 5				 '5=seperated
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PhotoInterpret, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PhotoInterpret, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		' FillOrder 1 means the most significant bit comes first.
 		ints(0) = 1
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_FillOrder, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_FillOrder, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		' Four LONG values do not fit in a 4-byte entry, so the array is placed at
@@ -80,7 +80,7 @@ Partial Module modTIF
 		ints(1) = JPGdataStartPos + imgNumBytesC
 		ints(2) = JPGdataStartPos + imgNumBytesC + imgNumBytesM
 		ints(3) = JPGdataStartPos + imgNumBytesC + imgNumBytesM + imgNumBytesY
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripOffsets, 4, ints, TIFTempStripOffsetsDataStartPos, 4, bIsBigEndian, tmpstrOffsets)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripOffsets, 4, ints, TIFTempStripOffsetsDataStartPos, 4, tifReverseBytes, tmpstrOffsets)
 		' 32 bytes are reserved per array although four LONGs use 16. The byte counts go at 256,
 		' still inside the pad that ends at 350.
 		TIFTempStripOffsetsDataStartPos += 32
@@ -89,12 +89,12 @@ Partial Module modTIF
 
 		' ints still has four elements here; count 1 writes only ints(0).
 		ints(0) = 4
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_SamplesPerPixel, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_SamplesPerPixel, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		' One strip per plane, covering every row.
 		ints(0) = imgHeight
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_RowsPerStrip, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_RowsPerStrip, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		ReDim ints(3)
@@ -103,42 +103,42 @@ Partial Module modTIF
 		ints(2) = imgNumBytesY
 		ints(3) = imgNumBytesK
 
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripByteCounts, 4, ints, TIFTempStripOffsetsDataStartPos, 4, bIsBigEndian, tmpstrByteCnts)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripByteCounts, 4, ints, TIFTempStripOffsetsDataStartPos, 4, tifReverseBytes, tmpstrByteCnts)
 		TIFTempStripOffsetsDataStartPos += 32
 		tmp += 1
 
-		' Resolution is stored as the rational imgDPIx / ints3(0), which is 1.
+		' Resolution is stored as the rational imgDPIx / resDenominators(0), which is 1.
 		ints2(0) = imgDPIx
-		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_XResolution, 5, ints2, ints3, numRationalPowersOf10, 1, bIsBigEndian)
+		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_XResolution, 5, ints2, resDenominators, resDataPos, 1, tifReverseBytes)
 		tmp += 1
 		ints2(0) = imgDPIy
-		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_YResolution, 5, ints2, ints3, numRationalPowersOf10 + 8, 1, bIsBigEndian)
+		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_YResolution, 5, ints2, resDenominators, resDataPos + 8, 1, tifReverseBytes)
 		tmp += 1
 
 		' PlanarConfig 2 stores each component as its own strip, which is why there are four
 		' offsets and four counts.
 		ints(0) = 2
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PlanarConfig, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PlanarConfig, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		' ResolutionUnit 2 means inch.
 		ints(0) = 2
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ResolutionUnit, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ResolutionUnit, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		ReDim ints(1)
 		ints(0) = 0
 		ints(1) = 1
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PageNumber, 3, ints, 0, 2, bIsBigEndian)		'0=default page number, 1=total
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PageNumber, 3, ints, 0, 2, tifReverseBytes)		'0=default page number, 1=total
 		tmp += 1
 
 
 		' JPEGProc 1 is baseline sequential. ints keeps two elements from the ReDim above, and
 		' count 1 writes only the first.
 		ints(0) = 1
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_JPGProc, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_JPGProc, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
-		TIF_BuildEndImageDirStr(retStr, 0, bIsBigEndian)
+		TIF_BuildEndImageDirStr(retStr, 0, tifReverseBytes)
 
 		If numFields <> tmp Then
 		End If
@@ -185,16 +185,16 @@ Partial Module modTIF
 
 		Dim numFields As Integer = 15
 		Dim tmp As Integer = 0
-		Dim bIsBigEndian As Boolean = False 'true for motorola, false for intel
-		Dim numRationalPowersOf10 As Integer = 9
+		Dim tifReverseBytes As Boolean = False
+		Dim resDataPos As Integer = 9
 		Dim ints(0) As Integer
 		Dim ints2(0) As Integer
-		Dim ints3(0) As Integer
+		Dim resDenominators(0) As Integer
 		' T6Options bit 1 (value 2) allows uncompressed mode in the encoded data.
 		Dim t6option As Integer = 0
 		If T6allowUncompressed Then t6option = 2
 		Dim TIFDataStartPos As Integer = 210
-		ints3(0) = 1
+		resDenominators(0) = 1
 		' There is no pad here, so the strip starts right at TIFDataStartPos.
 		Dim TIFPadLen As Integer = 0
 		Dim TIFStripDataPos As Integer = TIFDataStartPos + TIFPadLen
@@ -202,69 +202,69 @@ Partial Module modTIF
 		Dim retStr As String = ""
 
 
-		TIF_BuildFileHeaderStr(retStr, bIsBigEndian, 16)
-		TIF_BuildBeginImageDirStr(retStr, numFields, bIsBigEndian)
+		TIF_BuildFileHeaderStr(retStr, tifReverseBytes, 16)
+		TIF_BuildBeginImageDirStr(retStr, numFields, tifReverseBytes)
 
 		ints(0) = imgWidth
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageWidth, 3, ints, 0, 1, bIsBigEndian) '3=long
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageWidth, 3, ints, 0, 1, tifReverseBytes) '3=long
 		tmp += 1
 		ints(0) = imgHeight
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageHeight, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageHeight, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		ints(0) = imgBitDepth
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_BitsPerSample, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_BitsPerSample, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		' Compression 4 is CCITT T.6 (Group 4).
-		ints(0) = 4
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_Compression, 3, ints, 0, 1, bIsBigEndian)
+		ints(0) = TIF_Compression_Group4
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_Compression, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		' PhotometricInterpretation 0 (WhiteIsZero) makes 1 bits black. 1 (BlackIsZero) is used
 		' when blackIs1 is False.
 		ints(0) = 0
 		If blackIs1 = False Then ints(0) = 1
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PhotoInterpret, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PhotoInterpret, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		ints(0) = 1
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_FillOrder, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_FillOrder, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		ints(0) = TIFStripDataPos
 		' Type 4 (LONG), so offsets and byte counts above 65535 fit.
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripOffsets, 4, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripOffsets, 4, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		ints(0) = 1
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_SamplesPerPixel, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_SamplesPerPixel, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		ints(0) = imgHeight
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_RowsPerStrip, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_RowsPerStrip, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 		ints(0) = imgNumBytes
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripByteCounts, 4, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripByteCounts, 4, ints, 0, 1, tifReverseBytes)
 
 
 		tmp += 1
 		ints2(0) = imgDPIx
-		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_XResolution, 5, ints2, ints3, numRationalPowersOf10, 1, bIsBigEndian)
+		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_XResolution, 5, ints2, resDenominators, resDataPos, 1, tifReverseBytes)
 		tmp += 1
 		ints2(0) = imgDPIy
-		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_YResolution, 5, ints2, ints3, numRationalPowersOf10 + 8, 1, bIsBigEndian)
+		TIF_BuildRationalFieldStr(retStr, TIF_FieldType_YResolution, 5, ints2, resDenominators, resDataPos + 8, 1, tifReverseBytes)
 		tmp += 1
 		' The options field is a 32-bit flag set, written as LONG.
 		ints(0) = t6option
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_T6Options, 4, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_T6Options, 4, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		ints(0) = 2
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ResolutionUnit, 3, ints, 0, 1, bIsBigEndian)
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ResolutionUnit, 3, ints, 0, 1, tifReverseBytes)
 		tmp += 1
 
 		ReDim ints(1)
 		ints(0) = 0
 		ints(1) = 1
-		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PageNumber, 3, ints, 0, 2, bIsBigEndian)		'0=default page number, 1=total
+		TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PageNumber, 3, ints, 0, 2, tifReverseBytes)		'0=default page number, 1=total
 		tmp += 1
 
-		TIF_BuildEndImageDirStr(retStr, 0, bIsBigEndian)
+		TIF_BuildEndImageDirStr(retStr, 0, tifReverseBytes)
 
 		If numFields <> tmp Then
 		End If
@@ -288,81 +288,81 @@ Partial Module modTIF
 
         Dim numFields As Integer = 15
         Dim tmp As Integer = 0
-        Dim bIsBigEndian As Boolean = False 'true for motorola, false for intel
-        Dim numRationalPowersOf10 As Integer = 9
+        Dim tifReverseBytes As Boolean = False
+        Dim resDataPos As Integer = 9
         Dim ints(0) As Integer
         Dim ints2(0) As Integer
-        Dim ints3(0) As Integer
+        Dim resDenominators(0) As Integer
         ' T4Options bit 0 (value 1) marks 2-D coding; 0 means 1-D only.
         Dim t4option As Integer = 0
         If T4is2D Then t4option = 1
         Dim TIFDataStartPos As Integer = 210
-        ints3(0) = 1
+        resDenominators(0) = 1
         Dim TIFPadLen As Integer = 0
         Dim TIFStripDataPos As Integer = TIFDataStartPos + TIFPadLen
 
         Dim retStr As String = ""
 
 
-        TIF_BuildFileHeaderStr(retStr, bIsBigEndian, 16)
-        TIF_BuildBeginImageDirStr(retStr, numFields, bIsBigEndian)
+        TIF_BuildFileHeaderStr(retStr, tifReverseBytes, 16)
+        TIF_BuildBeginImageDirStr(retStr, numFields, tifReverseBytes)
 
         ints(0) = imgWidth
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageWidth, 3, ints, 0, 1, bIsBigEndian) '3=long
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageWidth, 3, ints, 0, 1, tifReverseBytes) '3=long
         tmp += 1
         ints(0) = imgHeight
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageHeight, 3, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ImageHeight, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
 
         ints(0) = imgBitDepth
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_BitsPerSample, 3, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_BitsPerSample, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
         ' Compression 3 is CCITT T.4 (Group 3).
-        ints(0) = 3
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_Compression, 3, ints, 0, 1, bIsBigEndian)
+        ints(0) = TIF_Compression_Group3
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_Compression, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
         ints(0) = 0
         If blackIs1 = False Then ints(0) = 1
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PhotoInterpret, 3, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PhotoInterpret, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
         ints(0) = 1
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_FillOrder, 3, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_FillOrder, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
         ints(0) = TIFStripDataPos
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripOffsets, 4, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripOffsets, 4, ints, 0, 1, tifReverseBytes)
         tmp += 1
         ints(0) = 1
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_SamplesPerPixel, 3, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_SamplesPerPixel, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
         ints(0) = imgHeight
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_RowsPerStrip, 3, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_RowsPerStrip, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
         ints(0) = imgNumBytes
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripByteCounts, 4, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_StripByteCounts, 4, ints, 0, 1, tifReverseBytes)
 
 
         tmp += 1
         ints2(0) = imgDPIx
-        TIF_BuildRationalFieldStr(retStr, TIF_FieldType_XResolution, 5, ints2, ints3, numRationalPowersOf10, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(retStr, TIF_FieldType_XResolution, 5, ints2, resDenominators, resDataPos, 1, tifReverseBytes)
         tmp += 1
         ints2(0) = imgDPIy
-        TIF_BuildRationalFieldStr(retStr, TIF_FieldType_YResolution, 5, ints2, ints3, numRationalPowersOf10 + 8, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(retStr, TIF_FieldType_YResolution, 5, ints2, resDenominators, resDataPos + 8, 1, tifReverseBytes)
         tmp += 1
         ints(0) = t4option
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_T4Options, 4, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_T4Options, 4, ints, 0, 1, tifReverseBytes)
         tmp += 1
 
         ints(0) = 2
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ResolutionUnit, 3, ints, 0, 1, bIsBigEndian)
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_ResolutionUnit, 3, ints, 0, 1, tifReverseBytes)
         tmp += 1
 
         ReDim ints(1)
         ints(0) = 0
         ints(1) = 1
-        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PageNumber, 3, ints, 0, 2, bIsBigEndian)     '0=default page number, 1=total
+        TIF_BuildIntegerFieldStr(retStr, TIF_FieldType_PageNumber, 3, ints, 0, 2, tifReverseBytes)     '0=default page number, 1=total
         tmp += 1
 
-        TIF_BuildEndImageDirStr(retStr, 0, bIsBigEndian)
+        TIF_BuildEndImageDirStr(retStr, 0, tifReverseBytes)
 
         If numFields <> tmp Then
         End If

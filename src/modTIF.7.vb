@@ -127,7 +127,7 @@ Partial Module modTIF
             numImageDirFields = 13
         End If
 
-        Dim isLargeData As Boolean = False
+        Dim tifReverseBytes As Boolean = False
         Dim imgDataOffset As Integer = 9
         Dim int_values(0) As Integer
         Dim int_numerators(0) As Integer
@@ -150,11 +150,11 @@ Partial Module modTIF
         End If
 
         'add file header        
-        TIFwrite_AddFileHeader(tifFileName, isLargeData, _
+        TIFwrite_AddFileHeader(tifFileName, tifReverseBytes, _
                                16 + imgCommentLen, ff)
 
         'add image file directory
-        TIFwrite_BeginImageDir(tifFileName, numImageDirFields, isLargeData, ff)
+        TIFwrite_BeginImageDir(tifFileName, numImageDirFields, tifReverseBytes, ff)
 
 
         'add field 
@@ -162,56 +162,56 @@ Partial Module modTIF
         ' Entries are appended in call order, and TIFF requires them sorted by ascending tag, so
         ' keep these calls in tag order (256, 257 ... 296) when adding one. Type 3 is SHORT, so
         ' values above 65535 do not fit; the strip offset and byte count use type 4 (LONG).
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         int_values(0) = imgHeight
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         int_values(0) = imgBitDepth
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, int_values, 0, 1, tifReverseBytes, ff)
 
-        int_values(0) = 5           'LZW       1=none, 2=Huffman CCITT Group 3, 3=CCITT Group 3, 4=CCITT Group 4, 5=LZW, 6=Old JPEG, 7=JPEG, 8=Adobe deflate, 32773 = PackBits compression
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, int_values, 0, 1, isLargeData, ff)
+        int_values(0) = TIF_Compression_LZW           'LZW       1=none, 2=Huffman CCITT Group 3, 3=CCITT Group 3, 4=CCITT Group 4, 5=LZW, 6=Old JPEG, 7=JPEG, 8=Adobe deflate, 32773 = PackBits compression
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         int_values(0) = 0           'photo-interpret       0 = white as low,   1 = black as low,   2 = RGB,   3 = palette
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         int_values(0) = 1           'fill-order
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         If Len(imgCOMMENT) > 0 Then
             ' The string follows the two 8-byte resolution values. With imgDataOffset 9, X sits at
             ' 9, Y at 17 and the comment at 25.
-            TIFwrite_AddField_String(tifFileName, TIF_FieldType_ImageDescription, imgCOMMENT, imgDataOffset + 16, isLargeData, ff)
+            TIFwrite_AddField_String(tifFileName, TIF_FieldType_ImageDescription, imgCOMMENT, imgDataOffset + 16, tifReverseBytes, ff)
         End If
 
         int_values(0) = imgDataStartOffset
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, int_values, 0, 1, tifReverseBytes, ff)
 
         int_values(0) = 1           'number of samples   1
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         ' Rows per strip equal to the height makes the whole image one strip, so StripOffsets and
         ' StripByteCounts each carry a single value.
         int_values(0) = imgHeight   'rows per strip
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         int_values(0) = imgNumBytes 'strip byte count
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, int_values, 0, 1, tifReverseBytes, ff)
 
         ' The denominator stays 1, so the resolution is stored as DPI/1, e.g. 300/1, in the unit
         ' set by ResolutionUnit.
         int_numerators(0) = imgDPIx
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, int_numerators, int_denominators, imgDataOffset, 1, isLargeData, ff)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, int_numerators, int_denominators, imgDataOffset, 1, tifReverseBytes, ff)
 
         int_numerators(0) = imgDPIy
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, int_numerators, int_denominators, imgDataOffset + 8, 1, isLargeData, ff)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, int_numerators, int_denominators, imgDataOffset + 8, 1, tifReverseBytes, ff)
 
         int_values(0) = 2           'resolution unit  '1 = None,  2 = inch,  3 = centimeter
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, int_values, 0, 1, isLargeData, ff)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, int_values, 0, 1, tifReverseBytes, ff)
 
         ' A next-directory value of 0 marks this as the only image in the file.
-        TIFwrite_EndImageDir(tifFileName, 0, isLargeData, ff)
+        TIFwrite_EndImageDir(tifFileName, 0, tifReverseBytes, ff)
 
         FileNum_Close(ff)
 
@@ -471,9 +471,9 @@ ErrorHandler:
         Dim tifNextImageDirOffset As Long
         Dim tifImageFieldCount As Integer
 
-        Dim imageArraySizePlusOne As Integer = 5000 - 1
+        Dim imageArrayUpperBound As Integer = 5000 - 1
         Dim imageArraySize As Integer
-        ReDim imageOffsetArray(imageArraySizePlusOne)
+        ReDim imageOffsetArray(imageArrayUpperBound)
         imageArraySize = imageOffsetArray.Length - 1
         imageOffsetCount = 0
 
@@ -570,9 +570,9 @@ ErrorHandler:
                                             Optional tifDataOffset As Long = 0, _
                                             Optional StopAtImage As Integer = 0) As Boolean
 
-        Dim imageArraySizePlusOne As Integer = 5000 - 1
+        Dim imageArrayUpperBound As Integer = 5000 - 1
         Dim imageArraySize As Integer
-        ReDim imageOffsetArray(imageArraySizePlusOne)
+        ReDim imageOffsetArray(imageArrayUpperBound)
         imageArraySize = imageOffsetArray.Length - 1
         imageOffsetCount = 0
 
@@ -1140,27 +1140,27 @@ ErrorHandler:
                                      tifReverseBytes As Boolean, _
                                      Optional ByRef retJustData As String = "")
         
-        Dim numByes As String = ""
+        Dim dataStr As String = ""
         Dim tifFieldDataItemSize As Integer = TIF_GetDataTypeSize(tifFieldDataType)
         
         Dim i As Integer
         For i = 0 To tifFieldDataCount - 1
             If tifFieldDataItemSize = 1 Then
-                numByes = numByes & Chr(tifFieldDataArray(i))
+                dataStr = dataStr & Chr(tifFieldDataArray(i))
             ElseIf tifFieldDataItemSize = 2 Then
-                numByes = numByes & TIF_2CharsFromLONG(tifFieldDataArray(i), tifReverseBytes)
+                dataStr = dataStr & TIF_2CharsFromLONG(tifFieldDataArray(i), tifReverseBytes)
             ElseIf tifFieldDataItemSize = 4 Then
-                numByes = numByes & TIF_4CharsFromLONG(tifFieldDataArray(i), tifReverseBytes)
+                dataStr = dataStr & TIF_4CharsFromLONG(tifFieldDataArray(i), tifReverseBytes)
             Else
-                numByes = "" 'unknown Rational type
+                dataStr = "" 'unknown Rational type
             End If
         Next i
 
 
         'pad data-string to 4-bytes
-        If Len(numByes) Mod 4 Then numByes = numByes & New String(Chr(0), 4 - (Len(numByes) Mod 4))
+        If Len(dataStr) Mod 4 Then dataStr = dataStr & New String(Chr(0), 4 - (Len(dataStr) Mod 4))
         ' retJustData gets the padded bytes whether or not the value ends up inline.
-        retJustData = numByes
+        retJustData = dataStr
 
         'get actual data-bytes
         Dim imgData As String
@@ -1170,8 +1170,8 @@ ErrorHandler:
         If (tifFieldDataItemSize * tifFieldDataCount) > 4 Then
             imgData = TIF_4CharsFromLONG(tifOffsetForLargeData - 1, tifReverseBytes)
         Else
-            imgData = numByes
-            numByes = ""
+            imgData = dataStr
+            dataStr = ""
         End If
 
 

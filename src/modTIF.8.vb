@@ -39,7 +39,7 @@ Partial Module modTIF
         End If
 
         outStr = outStr & TIF_2CharsFromLONG(tifFieldType, tifReverseBytes)
-        outStr = outStr & TIF_2CharsFromLONG(2, tifReverseBytes)
+        outStr = outStr & TIF_2CharsFromLONG(TIF_DataType_ASCII, tifReverseBytes)
         ' The count is the length of the text as passed, without the NUL or padding added
         ' above.
         outStr = outStr & TIF_4CharsFromLONG(Len(tifFieldData), tifReverseBytes)
@@ -574,13 +574,13 @@ PROC_ERR:
         Next i
         Array.Copy(lzwBytes, 0, tmpBytes, hdrLength, lzwByteCount)
 
-        Dim str As MemoryStream = Nothing
+        Dim tifStream As MemoryStream = Nothing
         Dim img As Image = Nothing
         Try
             ' An array with fewer than two elements is not decoded.
             If lzwBytes.GetUpperBound(0) > 0 Then
-                str = New MemoryStream(tmpBytes)
-                img = Image.FromStream(str)
+                tifStream = New MemoryStream(tmpBytes)
+                img = Image.FromStream(tifStream)
             Else
                 img = Nothing
             End If
@@ -600,8 +600,8 @@ PROC_ERR:
         t.Dispose()
         ' The source stream is closed only after the image is saved, because an Image from
         ' Image.FromStream needs its stream for as long as the image is in use.
-        str.Close()
-        str.Dispose()
+        tifStream.Close()
+        tifStream.Dispose()
         img.Dispose()
         LZWbytes_to_JPEGbytes = True
     End Function
@@ -676,7 +676,7 @@ PROC_ERR:
                                  int32SingleValArray, 0, 1,
                                  tifReverseBytes)
 
-        int32SingleValArray(0) = 5 'Lempel-Ziv & Welch compression
+        int32SingleValArray(0) = TIF_Compression_LZW 'Lempel-Ziv & Welch compression
         ' (see TIFF Rev 6,  p. 61)
 
         TIF_BuildIntegerFieldStr(tmpByteStr, TIF_FieldType_Compression, _

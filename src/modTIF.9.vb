@@ -613,11 +613,11 @@ Group4Evaluation:
         ' ----- White=0, Black=1
 
         ' ----- Vars
-        Dim byteOffset As Integer = imgWidth \ 8
-        ' byteOffset is imgWidth / 8 rounded up. Example: 100 pixels gives 13 bytes.
+        Dim bytesPerRow As Integer = imgWidth \ 8
+        ' bytesPerRow is imgWidth / 8 rounded up. Example: 100 pixels gives 13 bytes.
         Dim FloatValue As Double = imgWidth / 8
-        If FloatValue > byteOffset Then
-            byteOffset += 1
+        If FloatValue > bytesPerRow Then
+            bytesPerRow += 1
         End If
 
         ' ----- Insert the img width in bits, padded to bytes.
@@ -627,8 +627,8 @@ Group4Evaluation:
             ' throws DivideByZeroException.
             Dim nb As Integer = rowsPaddedToBits \ 8
             ' Any non-zero remainder counts as True.
-            If byteOffset Mod nb Then
-                byteOffset += nb - (byteOffset Mod nb)
+            If bytesPerRow Mod nb Then
+                bytesPerRow += nb - (bytesPerRow Mod nb)
             End If
         End If
 
@@ -688,7 +688,7 @@ Group4Evaluation:
 
             ' Each row starts at a multiple of the padded row size. Example: 16 bytes per row puts
             ' row 3 at byte 48.
-            byteOffsetCount += byteOffset
+            byteOffsetCount += bytesPerRow
 
         Next
 
@@ -1317,27 +1317,27 @@ Group4Evaluation:
             Optional ByVal dstFirstItem As Integer = 0) _
             As Boolean
 
-        Dim srcLB As Integer = -1
-        Dim dstLB As Integer = -1
+        Dim srcUB As Integer = -1
+        Dim dstUB As Integer = -1
         Dim cISize As Integer
 
         ' ----- QuickElement bound checks.
-        srcLB = ArrayL_GetUBound(srcArray)
+        srcUB = ArrayL_GetUBound(srcArray)
         ' An upper bound of -1 from ArrayL_GetUBound is treated as an empty source, and nothing is
         ' copied.
-        If srcLB = -1 Then Return False
+        If srcUB = -1 Then Return False
         ' A srcLastItem of -1 means through the last source element.
-        If srcLastItem = -1 Then srcLastItem = srcLB
+        If srcLastItem = -1 Then srcLastItem = srcUB
         If srcFirstItem > srcLastItem Then Return False
         cISize = srcLastItem - srcFirstItem + 1
 
         ' ----- Verify that array is sized large enough.
-        dstLB = ArrayL_GetUBound(dstArray)
+        dstUB = ArrayL_GetUBound(dstArray)
         ' The destination is only grown, never shrunk. Example: 5 source items at dstFirstItem 2
         ' need an upper bound of at least 6.
-        If dstLB < dstFirstItem + cISize - 1 Then
+        If dstUB < dstFirstItem + cISize - 1 Then
             ReDim Preserve dstArray(dstFirstItem + cISize - 1)
-            dstLB = dstFirstItem + cISize - 1
+            dstUB = dstFirstItem + cISize - 1
         End If
 
         ' ----- Do the copy.
