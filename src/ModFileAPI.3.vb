@@ -701,10 +701,9 @@ Partial Module modFileAPI
 		' Delete the files.
 		Dim retValue As Boolean = True
 		For Each tmpFileNameX As String In theFileNames
-			Dim targetFile As String = tmpFileNameX
 			' Every file is tried even after a failure. The result is True only if all of them
 			' succeeded.
-			Dim success As Boolean = File_Delete(targetFile)
+			Dim success As Boolean = File_Delete(tmpFileNameX)
 			If success = False Then
 				retValue = False
 			End If

@@ -25,9 +25,9 @@ Partial Module modFileAPI
 
       theByteCount = Len(theString)
       ReDim theByteArray(theByteCount - 1)
-      Dim StringBuilder As System.Text.Encoding =
+      Dim win1252 As System.Text.Encoding =
          System.Text.Encoding.GetEncoding(1252) 'handles both Ascii and high-ascii chars
-      theByteArray = StringBuilder.GetBytes(theString)
+      theByteArray = win1252.GetBytes(theString)
 
    End Sub
 

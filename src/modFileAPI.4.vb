@@ -11,24 +11,24 @@ Partial Module modFileAPI
                      ByVal outStreamPos As Long, ByVal copyLen As Long)
   Dim lp1 As Long 'loop pointer
   Dim numBytesToRead As Integer
-  Dim streamLen As Long
+  Dim copyEndPos As Long
   Dim bBuff() As Byte
   Dim blockSize As Integer
   Dim cont As Boolean
 
   inpStream.Position = inpStreamPos
   outStream.Position = outStreamPos
-  streamLen = inpStreamPos + copyLen
+  copyEndPos = inpStreamPos + copyLen
 
   ReDim bBuff(0)
   ' Copies in blocks of up to 32000 bytes, so the buffer size does not depend on copyLen.
   blockSize = 32000
   cont = True
-  Do While inpStreamPos < streamLen
+  Do While inpStreamPos < copyEndPos
    inpStream.Position = inpStreamPos
    outStream.Position = outStreamPos
-   If (streamLen - inpStreamPos - 1) < blockSize Then
-     numBytesToRead = CInt(streamLen - inpStreamPos)
+   If (copyEndPos - inpStreamPos - 1) < blockSize Then
+     numBytesToRead = CInt(copyEndPos - inpStreamPos)
    Else
      numBytesToRead = blockSize
    End If
@@ -564,12 +564,12 @@ NoResults:
   Return True
  End Function
 
- Public Function StreamFilter_PDFAESV3_EncryptBytes(ByVal inpKey As String, ByRef encryptedBytes() As Byte, ByRef retBytes() As Byte) As Boolean
+ Public Function StreamFilter_PDFAESV3_EncryptBytes(ByVal inpKey As String, ByRef unencryptedBytes() As Byte, ByRef retBytes() As Byte) As Boolean
   Dim keyBytes(inpKey.Length - 1) As Byte
   Dim keyLen As Integer = 0
 
   ArrayB_FromString(inpKey, keyBytes, keyLen)
-  Return StreamFilter_PDFAESV3_EncryptBytes(keyBytes, encryptedBytes, retBytes)
+  Return StreamFilter_PDFAESV3_EncryptBytes(keyBytes, unencryptedBytes, retBytes)
  End Function
 
  Public Function StreamFilter_PDFAESV3_EncryptBytes(ByVal keyBytes() As Byte, ByRef unencryptedBytes() As Byte, ByRef retBytes() As Byte) As Boolean
@@ -652,12 +652,12 @@ NoResults:
   Return True
  End Function
 
- Public Function StreamFilter_PDFAESV2_EncryptBytes(ByVal inpKey As String, ByRef encryptedBytes() As Byte, ByRef retBytes() As Byte) As Boolean
+ Public Function StreamFilter_PDFAESV2_EncryptBytes(ByVal inpKey As String, ByRef unencryptedBytes() As Byte, ByRef retBytes() As Byte) As Boolean
   Dim keyBytes(inpKey.Length - 1) As Byte
   Dim keyLen As Integer = 0
 
   ArrayB_FromString(inpKey, keyBytes, keyLen)
-  Return StreamFilter_PDFAESV2_EncryptBytes2(keyBytes, encryptedBytes, retBytes)
+  Return StreamFilter_PDFAESV2_EncryptBytes2(keyBytes, unencryptedBytes, retBytes)
  End Function
 
  Public Function StreamFilter_PDFAESV2_EncryptBytes(ByVal keyBytes() As Byte, ByRef unencryptedBytes() As Byte, ByRef retBytes() As Byte) As Boolean

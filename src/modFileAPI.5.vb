@@ -401,8 +401,7 @@ Partial Module modFileAPI
         ' Return:
         '   None
         '-------------------------------------------------------------------    
-        Dim codeWordValue As Integer = codeVal
-        Dim cwBitArray As BitArray = BitArray_GetBitsFromLong(codeWordValue, numBits)
+        Dim cwBitArray As BitArray = BitArray_GetBitsFromLong(codeVal, numBits)
         If (outBitArray.Length < (outBitIdx + numBits)) Then outBitArray.Length += 1000
         BitArray_SetBits(outBitArray, cwBitArray, outBitIdx, numBits)
         outBitIdx += numBits
@@ -956,10 +955,10 @@ Partial Module modFileAPI
         ''result = (currByte + nearest) Mod 256
 
 
-        Dim prevAvg As Integer = prevHbyte + prevVbyte - prevVbyteLeft
-        Dim prevAvgdMinusleft As Integer = Math.Abs(prevAvg - prevHbyte)
-        Dim prevAvgdMinusAbove As Integer = Math.Abs(prevAvg - prevVbyte)
-        Dim prevAvgdMinusUpperLeft As Integer = Math.Abs(prevAvg - prevVbyteLeft)
+        Dim paethEstimate As Integer = prevHbyte + prevVbyte - prevVbyteLeft
+        Dim prevAvgdMinusleft As Integer = Math.Abs(paethEstimate - prevHbyte)
+        Dim prevAvgdMinusAbove As Integer = Math.Abs(paethEstimate - prevVbyte)
+        Dim prevAvgdMinusUpperLeft As Integer = Math.Abs(paethEstimate - prevVbyteLeft)
 
         Dim tvInt As Integer = 0
         If prevAvgdMinusleft <= prevAvgdMinusAbove And prevAvgdMinusleft <= prevAvgdMinusUpperLeft Then

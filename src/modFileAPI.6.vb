@@ -707,11 +707,11 @@ Partial Module modFileAPI
     ''' when imgPadToBytes is 4.
     ''' </summary>
     Public Sub ArrayB_AddImageRowPadding(ByRef imageBytes() As Byte, imageBPP As Integer, imageWidth As Integer, imgPadToBytes As Integer)
-        Dim numBytesPerChannel As Integer
-        numBytesPerChannel = imageBPP \ 8
+        Dim numBytesPerPixel As Integer
+        numBytesPerPixel = imageBPP \ 8
 
         Dim numBytesPerImgRow As Integer
-        numBytesPerImgRow = imageWidth * numBytesPerChannel
+        numBytesPerImgRow = imageWidth * numBytesPerPixel
 
         Dim numBytesPerRowPadded As Integer
         numBytesPerRowPadded = numBytesPerImgRow

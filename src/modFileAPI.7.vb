@@ -37,74 +37,74 @@ Partial Module modFileAPI
 
                 Case 8 '1 byte/val per pixel
                     'first bytes always added up without condition
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteRed
+                    byteVal = CInt(inpBytes(i)) + sglByteRed
                     ' Wraps modulo 256: 200 + 100 = 300 becomes 44.
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
+                    outBytes(i) = CByte(byteVal)
                     ' The running value is the reconstructed byte, not the input byte. Each
                     ' pixel adds onto the decoded value of the pixel to its left in the same
                     ' channel.
-                    sglByteRed = outBytes(CInt(i))
+                    sglByteRed = outBytes(i)
 
                 Case 16 'RED and GREEN
                     'first bytes always added up without condition
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteRed
+                    byteVal = CInt(inpBytes(i)) + sglByteRed
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteRed = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteRed = outBytes(i)
 
                     ' Advancing i inside the For moves to the next channel. Each loop pass
                     ' consumes one whole pixel, so the input length must be a multiple of the
                     ' bytes per pixel.
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteGrn
+                    byteVal = CInt(inpBytes(i)) + sglByteGrn
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteGrn = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteGrn = outBytes(i)
 
                 Case 24 'RED and GREEN and BLUE
                     'first bytes always added up without condition
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteRed
+                    byteVal = CInt(inpBytes(i)) + sglByteRed
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteRed = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteRed = outBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteGrn
+                    byteVal = CInt(inpBytes(i)) + sglByteGrn
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteGrn = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteGrn = outBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteBlu
+                    byteVal = CInt(inpBytes(i)) + sglByteBlu
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteBlu = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteBlu = outBytes(i)
 
                 Case 32 'RED and GREEN and BLUE and ALPHA
                     'first bytes always added up without condition
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteRed
+                    byteVal = CInt(inpBytes(i)) + sglByteRed
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteRed = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteRed = outBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteGrn
+                    byteVal = CInt(inpBytes(i)) + sglByteGrn
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteGrn = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteGrn = outBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteBlu
+                    byteVal = CInt(inpBytes(i)) + sglByteBlu
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteBlu = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteBlu = outBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) + sglByteAlp
+                    byteVal = CInt(inpBytes(i)) + sglByteAlp
                     If byteVal > 255 Then byteVal = byteVal - 256
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteAlp = outBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteAlp = outBytes(i)
 
             End Select
 
@@ -150,67 +150,67 @@ Partial Module modFileAPI
             Select Case bitsPerPixel
 
                 Case 8 '1 byte/val per pixel
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteRed
+                    byteVal = CInt(inpBytes(i)) - sglByteRed
                     ' Wraps modulo 256: 9 - 15 = -6 becomes 250.
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
+                    outBytes(i) = CByte(byteVal)
                     ' The running value is the original input byte. Differences are then taken
                     ' between source pixels, which is what ArrayB_DeDifference_Horz undoes.
-                    sglByteRed = inpBytes(CInt(i))
+                    sglByteRed = inpBytes(i)
 
                 Case 16 'RED and GREEN
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteRed
+                    byteVal = CInt(inpBytes(i)) - sglByteRed
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteRed = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteRed = inpBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteGrn
+                    byteVal = CInt(inpBytes(i)) - sglByteGrn
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteGrn = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteGrn = inpBytes(i)
 
                 Case 24 'RED and GREEN and BLUE
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteRed
+                    byteVal = CInt(inpBytes(i)) - sglByteRed
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteRed = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteRed = inpBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteGrn
+                    byteVal = CInt(inpBytes(i)) - sglByteGrn
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteGrn = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteGrn = inpBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteBlu
+                    byteVal = CInt(inpBytes(i)) - sglByteBlu
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteBlu = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteBlu = inpBytes(i)
 
                 Case 32 'RED and GREEN and BLUE and ALPHA
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteRed
+                    byteVal = CInt(inpBytes(i)) - sglByteRed
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteRed = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteRed = inpBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteGrn
+                    byteVal = CInt(inpBytes(i)) - sglByteGrn
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteGrn = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteGrn = inpBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteBlu
+                    byteVal = CInt(inpBytes(i)) - sglByteBlu
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteBlu = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteBlu = inpBytes(i)
 
                     i += 1
-                    byteVal = CInt(inpBytes(CInt(i))) - sglByteAlp
+                    byteVal = CInt(inpBytes(i)) - sglByteAlp
                     If byteVal < 0 Then byteVal = 256 + byteVal
-                    outBytes(CInt(i)) = CByte(byteVal)
-                    sglByteAlp = inpBytes(CInt(i))
+                    outBytes(i) = CByte(byteVal)
+                    sglByteAlp = inpBytes(i)
 
             End Select
 
@@ -524,10 +524,10 @@ Partial Module modFileAPI
         ' with AllDirectories, yields duplicates. A missing folder throws from
         ' Directory.GetFiles.
         For Each oneDir In inpPaths
-            Dim arrThereIZfile() As String =
+            Dim dirFiles() As String =
                 Directory.GetFiles(oneDir, searchPattern, searchOptions)
 
-            fileList.AddRange(arrThereIZfile)
+            fileList.AddRange(dirFiles)
         Next
 
         Return fileList.ToArray
@@ -616,7 +616,7 @@ Partial Module modFileAPI
         For i As Integer = 0 To CInt(inpSB.Length - 1)
             ' Asc uses the current ANSI code page, unlike ArrayB_FromString, which always uses
             ' 1252. An empty builder gives an empty array and a count of 0.
-            retByteArray(CInt(i)) = CByte(Asc(inpSB(CInt(i))))
+            retByteArray(i) = CByte(Asc(inpSB(i)))
         Next
 
         retNumBytes = CInt(retByteArray.Length)
@@ -650,13 +650,13 @@ Partial Module modFileAPI
 
         For i = 0 To (inpBytes.Length - 1)
 
-            Select Case inpBytes(CInt(i))
+            Select Case inpBytes(i)
 
                 Case 0, 9, 10, 12, 13, 32 ' 0: null, 9: tab, 10: lf, 12: ff, 13: cr, 32: sp
                     trimCount += 1
 
                 Case Else
-                    outBytes(CInt(iTrimmed)) = inpBytes(CInt(i))
+                    outBytes(CInt(iTrimmed)) = inpBytes(i)
                     iTrimmed += 1
 
             End Select
@@ -1065,10 +1065,10 @@ Partial Module modFileAPI
 
         'Process any the startPos up to INT32 boundary bits
         For i = startPos To skipBitCnt - 1
-            If bits(CInt(i)) = valToFind Then
+            If bits(i) = valToFind Then
                 If findTransition = False Then
                     'Leading bit match found, return first match
-                    BitArray_Instr_INT_2 = CInt(i)
+                    BitArray_Instr_INT_2 = i
                     Exit Function
                 Else
                     'Check if bit before here is a transition
@@ -1078,7 +1078,7 @@ Partial Module modFileAPI
                         prevTransitionBit = False
                     End If
                     If Not (prevTransitionBit = valToFind) Then
-                        BitArray_Instr_INT_2 = CInt(i)
+                        BitArray_Instr_INT_2 = i
                         Exit Function
                     End If
                 End If
@@ -1113,8 +1113,8 @@ Next32BitArray:
             If findTransition = False Then
                 'Find first matching bit starting with the CURRENT bit
                 For i = llIdx To allBitsCnt - 1
-                    If bits(CInt(i)) = valToFind Then
-                        BitArray_Instr_INT_2 = CInt(i)
+                    If bits(i) = valToFind Then
+                        BitArray_Instr_INT_2 = i
                         Exit Function
                     End If
                 Next i
@@ -1133,11 +1133,11 @@ Next32BitArray:
                 End If
 
                 For i = llIdx To allBitsCnt - 1
-                    bitVal = CBool(bits.Get(CInt(i)))
+                    bitVal = CBool(bits.Get(i))
                     If bitVal = valToFind Then
                         If Not (prevLLbit = valToFind) Then
                             'Found transition
-                            BitArray_Instr_INT_2 = CInt(i)
+                            BitArray_Instr_INT_2 = i
                             Exit Function
                         Else
                             If i = nextBitVal Then
@@ -1173,10 +1173,10 @@ Next32BitArray:
         ' 0. The bit before startPos is checked too. Example: bits 0,0,1,1 searching True
         ' gives 2. Starting at 3 gives -1, since bit 2 is also True.
         For i = startPos To allBitsCnt - 1
-            If bits(CInt(i)) = valToFind Then
+            If bits(i) = valToFind Then
                 If findTransition = False Then
                     'Leading bit match found, return first match
-                    BitArray_Instr = CInt(i)
+                    BitArray_Instr = i
                     Exit Function
                 Else
                     'Check if bit before here is a transition
@@ -1186,7 +1186,7 @@ Next32BitArray:
                         prevBitVal = False
                     End If
                     If Not (prevBitVal = valToFind) Then
-                        BitArray_Instr = CInt(i)
+                        BitArray_Instr = i
                         Exit Function
                     End If
                 End If

@@ -30,10 +30,10 @@ Partial Module modFileAPI
         Dim curBit As Integer = 0
 
         Dim arrLen As Integer = numBits \ 8
-        Dim modulus As Double = numBits / 8
+        Dim exactByteCount As Double = numBits / 8
         ' Rounds up so a partial last byte gets its own entry. Example: 13 bits gives 13 \ 8 = 1,
         ' and 13 / 8 = 1.625 > 1, so 2 bytes. The unused low bits of the last byte stay 0.
-        If modulus > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
+        If exactByteCount > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
         ReDim retBytes(arrLen - 1)
 
         Dim idx As Integer, val As Integer
@@ -414,9 +414,9 @@ Friend Class BitBoolArray
         Dim curBit As Integer = 0
 
         Dim arrLen As Integer = numBits \ 8
-        Dim modulus As Double = numBits / 8
+        Dim exactByteCount As Double = numBits / 8
         ' Rounds up. Example: 20 bits gives 3 bytes, and the last 4 bits of the third byte are 0.
-        If modulus > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
+        If exactByteCount > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
         ReDim retBytes(arrLen - 1)
 
         Dim idx As Integer, val As Byte
@@ -753,9 +753,9 @@ Friend Class BitByteArray8
         'Add cache update
         If prvCachedNumericIdx >= 0 Then prvBytes(prvCachedNumericIdx) = prvCachedNumericVal
 
-        Dim modulus As Double = prvLength_Bits / 8
+        Dim exactByteCount As Double = prvLength_Bits / 8
         Dim arrLen As Integer = prvLength_Bits \ 8
-        If modulus > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
+        If exactByteCount > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
         Dim retBytes(arrLen - 1) As Byte
         Return retBytes
 
@@ -765,9 +765,9 @@ Friend Class BitByteArray8
     ''' is the internal one itself, which may be longer than numBytesUsed.
     ''' </summary>
     Public Function GetInternalNumericArray(ByRef numBytesUsed As Integer) As Byte()
-        Dim modulus As Double = prvLength_Bits / 8
+        Dim exactByteCount As Double = prvLength_Bits / 8
         Dim arrLen As Integer = prvLength_Bits \ 8
-        If modulus > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
+        If exactByteCount > arrLen Then arrLen += 1 'If NumBits lenGth Is Not evenly divisible by 8, add 1 To the byte lenGth
         numBytesUsed = arrLen
         Return prvBytes
     End Function

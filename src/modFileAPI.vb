@@ -863,7 +863,7 @@ Partial Module modFileAPI
         ' Same dispositions as FileAPI_OpenFile, but the handle can only read.
         hFile = CreateFile_NoUDT(theFileName, GENERIC_READ, 3, IntPtr.Zero, CreationDisposition, 0, IntPtr.Zero)
         If hFile = New IntPtr(-1) Then hFile = System.IntPtr.Zero
-        If Not (CBool(hFile = System.IntPtr.Zero)) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
+        If Not (hFile = System.IntPtr.Zero) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         FileAPI_OpenFile_READONLY = hFile.ToInt64()
         Exit Function
     End Function
@@ -882,7 +882,7 @@ Partial Module modFileAPI
         ' Share mode 0 denies every other open of the file until this handle is closed.
         hFile = CreateFile_NoUDT(theFileName, &HC0000000, 0, IntPtr.Zero, CreationDisposition, 0, IntPtr.Zero)
         If hFile = New IntPtr(-1) Then hFile = System.IntPtr.Zero
-        If Not (CBool(hFile = System.IntPtr.Zero)) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
+        If Not (hFile = System.IntPtr.Zero) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         FileAPI_OpenFile_LockAll = hFile.ToInt64()
         Exit Function
     End Function
