@@ -79,7 +79,7 @@ Friend Class frmFieldData
 				
 		' The dialog starts from invisLabel's current font. Only the name, size, bold and italic
 		' are used, and strikeout, underline and colour are dropped.
-		okClicked = CmDlgDLL_ShowFont(Me, sFontName, nFontSizePts, bIsBold, bIsItalic, bIsStrikeout, bIsUnderline, lFontColor, True)
+		okClicked = CmDlgDLL_ShowFont(Me, sFontName, nFontSizePts, bIsBold, bIsItalic, bIsUnderline, bIsStrikeout, lFontColor, True)
 		If okClicked = False Then Exit Sub
 		
 		' Decode the choices

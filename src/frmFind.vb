@@ -10,7 +10,7 @@ Friend Class frmFind
 		
 		Dim l_searchaddress As Long
 		Dim l_foundaddress As Long
-		Dim X As Integer
+		Dim l_bytesread As Integer
 		
 		Dim AFP As clsAFP
 		
@@ -19,7 +19,7 @@ Friend Class frmFind
 		Dim l_findfieldnum As Integer
 		Dim buffer_s As String
 		Dim buffer_b() As Byte
-		Dim L_addr As Integer
+		Dim l_fieldsize As Integer
 		Dim l_length As Integer
 		Dim s_find As String
 		Dim i_findtype As Short
@@ -53,12 +53,12 @@ Friend Class frmFind
         ' The search starts at the selected line's Tag plus the number in its Text. Val gives 0
         ' for text that is not numeric.
         l_searchaddress = Val(frmMain.aFStext(AFPexp_SelLine).Tag)
-        L_addr = Val(frmMain.aFStext(AFPexp_SelLine).Text)
-        l_searchaddress = l_searchaddress + L_addr
+        l_fieldsize = Val(frmMain.aFStext(AFPexp_SelLine).Text)
+        l_searchaddress = l_searchaddress + l_fieldsize
 
         AFP = New clsAFP
 
-        X = 0
+        l_bytesread = 0
 
         Select Case Combo1.Text
 
@@ -67,7 +67,7 @@ Friend Class frmFind
                     l_tempaddr = AFP.AFPfile_FindFieldByType(AFPexp_FileName, &HD3EE9B, l_searchaddress, AFPexp_FileNumber, 0, False)
                     If l_tempaddr <> -1 Then
                         '   read the data in to the buffer
-                        AFP.AFPfile_ReadFieldData_Segmented(AFPexp_FileName, l_searchaddress, buffer_b, l_length, 0, X, AFPexp_FileNumber)
+                        AFP.AFPfile_ReadFieldData_Segmented(AFPexp_FileName, l_searchaddress, buffer_b, l_length, 0, l_bytesread, AFPexp_FileNumber)
                         '   decode the text
                         AFP.AFP_GetPTXinfo_Text_String(buffer_b, l_length, s_text, False)
                         If (Check2.CheckState = System.Windows.Forms.CheckState.Unchecked) Then
@@ -85,7 +85,7 @@ Friend Class frmFind
                             l_foundaddress = l_tempaddr
                             Exit Do
                         End If
-                        l_searchaddress = l_tempaddr + X
+                        l_searchaddress = l_tempaddr + l_bytesread
                     End If
                     If l_tempaddr = -1 Then
                         Exit Do
@@ -202,7 +202,7 @@ Friend Class frmFind
 	Private Sub frmFind_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 		Dim i As Integer
 		Dim s_name As String
-		Dim s_decsription As String
+		Dim s_description As String
 		
 		
 		Me.Icon = frmMain.Icon
@@ -228,17 +228,17 @@ Friend Class frmFind
 		Combo2.BeginUpdate()
 		Combo2.Items.Clear()
 		s_name = ""
-		s_decsription = ""
+		s_description = ""
 		
 		' This checks all 65537 numbers from &HD30000 to &HD40000 inclusive and lists those with a
 		' name or description.
 		For i = &HD30000 To &HD40000
-			AFPexp_GetFieldExplanation(i, "", s_name, s_decsription, 0, 0)
-			If s_name <> "" Or s_decsription <> "" Then
+			AFPexp_GetFieldExplanation(i, "", s_name, s_description, 0, 0)
+			If s_name <> "" Or s_description <> "" Then
 				' The field number goes last, after 100 spaces, so the list shows only name and
 				' description while the Find handler can read the number back from the last 15
 				' characters. Changing this layout breaks that parse.
-				Combo2.Items.Add(s_name & "   (" & s_decsription & ")" & Space(100) & i)
+				Combo2.Items.Add(s_name & "   (" & s_description & ")" & Space(100) & i)
 			End If
 		Next i
 		Combo2.EndUpdate()

@@ -75,23 +75,22 @@ Partial Friend Class frmMain
         Dim KeyCode As Short = eventArgs.KeyCode
         Dim Shift As Short = eventArgs.KeyData \ &H10000
         If eventArgs.Control Then
-            ' Key codes 33, 34, 35 and 36 are PageUp, PageDown, End and Home. They act only with
-            ' Ctrl held.
-            If KeyCode = 34 Then
+            ' PageUp, PageDown, End and Home act only with Ctrl held.
+            If KeyCode = Keys.PageDown Then
                 mnuContents_NextPage_Click(mnuContents_NextPage, New System.EventArgs())
                 KeyCode = 0
                 Shift = 0
             End If
-            If KeyCode = 33 Then
+            If KeyCode = Keys.PageUp Then
                 mnuContents_PrevPage_Click(mnuContents_PrevPage, New System.EventArgs())
                 KeyCode = 0
                 Shift = 0
             End If
-            If KeyCode = 36 Then
+            If KeyCode = Keys.Home Then
                 AFPexp_DisplayFields(0, 1)
                 AFPexp_SetCurrField(0, AFPexp_SelColumn)
             End If
-            If KeyCode = 35 Then
+            If KeyCode = Keys.End Then
                 ' With at least a screenful of fields, show the last screen and select its bottom
                 ' row. Otherwise show from field 0 and select the last field.
                 If AFPexp_FileFieldCount - AFPexp_VisLines > -1 Then
@@ -252,7 +251,7 @@ Partial Friend Class frmMain
 
         End If
 
-        If Button = 1 Then
+        If Button = VB6.MouseButtonConstants.LeftButton Then
 
             If AFPexp_ResizeColumn = 0 Then
 
@@ -636,7 +635,7 @@ Partial Friend Class frmMain
         Dim Button As Short = eventArgs.Button \ &H100000
         Dim Y As Single = VB6.PixelsToTwipsY(eventArgs.Y)
 
-        If Button <> 1 Then
+        If Button <> VB6.MouseButtonConstants.LeftButton Then
 
             Exit Sub
 
@@ -661,7 +660,7 @@ Partial Friend Class frmMain
         Dim Button As Short = eventArgs.Button \ &H100000
         Dim Y As Single = VB6.PixelsToTwipsY(eventArgs.Y)
 
-        If Button <> 1 Then
+        If Button <> VB6.MouseButtonConstants.LeftButton Then
 
             Exit Sub
 

@@ -237,16 +237,15 @@ Partial Friend Class frmMain
         If inReference = "" Then Exit Sub
 
         Dim offset As Long
-        Dim filePageNumber As Integer
+        Dim fieldNum As Integer
         modAFP.AFPread_GetResourceInfo_ASCII(AFPexp_FileName, inReference, "", offset, 0, "", False, 0)
         ' An offset below 1 is treated as not found. Offsets past the loaded bytes are also
         ' rejected, because no displayed field covers them.
         If offset < 1 Then Exit Sub
         If offset < 0 Or offset >= AFPexp_BytesLoaded Then Exit Sub
-        ' Despite the variable name, the result is a field number, and it becomes the top field
-        ' shown.
-        filePageNumber = AFPexp_FindFieldNumber(offset)
-        AFPexp_DisplayFields(filePageNumber, -1)
+        ' The field number becomes the top field shown.
+        fieldNum = AFPexp_FindFieldNumber(offset)
+        AFPexp_DisplayFields(fieldNum, -1)
         AFPexp_SetCurrField(0, AFPexp_SelColumn)
 
     End Sub
@@ -407,10 +406,10 @@ Partial Friend Class frmMain
         frmFieldData.ShowDialog()
         Me.TopMost = Me.mnuView_OnTop.Checked
 
-        Dim curPage As Integer
-        curPage = AFPexp_TopFieldNum
+        Dim topFieldCopy As Integer
+        topFieldCopy = AFPexp_TopFieldNum
         AFPexp_TopFieldNum = -1
-        AFPexp_DisplayFields(curPage, -1)
+        AFPexp_DisplayFields(topFieldCopy, -1)
 
     End Sub
 
@@ -483,7 +482,7 @@ Partial Friend Class frmMain
         Dim fieldBuffer(0) As Byte
         Dim bufSuccess As Boolean
         Dim replaceBuff As String = ""
-        Dim ccBuff As String = AFPexp_FileName
+        Dim origFN As String = AFPexp_FileName
         Dim tmpFN As String = modFileAPI.TempFile_GetTempFile
         ' The buffer is sized from the length shown in the selected line's size box.
         ReDim fieldBuffer(fieldLength - 1)
@@ -502,18 +501,18 @@ Partial Friend Class frmMain
             ' the original from fieldOffset + fieldLength. For a 20-byte field at 101, that is
             ' bytes 1 to 100, the new record at 101, then the original from 121 on. The new record
             ' may differ in length from the old one.
-            modFileAPI.FileNum_AppendFileWithFile(tmpFN, ccBuff, 1, fieldOffset - 1, -1)
+            modFileAPI.FileNum_AppendFileWithFile(tmpFN, origFN, 1, fieldOffset - 1, -1)
             replaceBuff = modAFP.AFP_BuildIMMstring(inRef1)
             modFileAPI.FileNum_OpenBINARY(tmpFN, fieldFID)
             modFileAPI.FileNum_Binary_PutString(fieldFID, fieldOffset, replaceBuff)
             modFileAPI.FileNum_Close(fieldFID)
-            modFileAPI.FileNum_AppendFileWithFile(tmpFN, ccBuff, fieldOffset + fieldLength, -1, -1)
+            modFileAPI.FileNum_AppendFileWithFile(tmpFN, origFN, fieldOffset + fieldLength, -1, -1)
             ' The original is replaced only if reading the old field succeeded.
             If bufSuccess Then
                 AFPexp_CloseFile()
-                System.IO.File.Delete(ccBuff)
-                System.IO.File.Move(tmpFN, ccBuff)
-                AFPexp_OpenFile(ccBuff)
+                System.IO.File.Delete(origFN)
+                System.IO.File.Move(tmpFN, origFN)
+                AFPexp_OpenFile(origFN)
             End If
         End If
 

@@ -10,7 +10,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim pos As Integer
         Dim height As Double
         Dim scaleX As Double
-        Dim scaleXnar As Double
+        Dim scaleXwide As Double
         Dim i As Integer
 
         ' A value of &HFFFF (&HFF for the module width) is taken as not given and replaced with
@@ -27,7 +27,7 @@ Partial Friend Class clsConvert_AFP2DC
         ' Sizes are rounded to whole pixels before use. With the defaults at 600 DPI: height
         ' 0.3*600 = 180, narrow 0.009*600 = 5.4 -> 5, wide 5.4*2.25 = 12.15 -> 12.
         scaleX = CInt(bddModuleWidth_Inches * bddDPIx)
-        scaleXnar = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
+        scaleXwide = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
 
         ' The table is indexed by character code, so only "0" to "9" (48 to 57) have patterns.
         ' Each entry gives five element widths: 1 is narrow and 2 is wide.
@@ -47,11 +47,9 @@ Partial Friend Class clsConvert_AFP2DC
         If bddModifier = 1 Then
 
         ElseIf bddModifier = 2 Then 'This is CheckSum Value
-            Dim z As Integer = 0
             ' The check digit is appended before the even-length padding, so any padding zero goes
             ' in front of the data rather than after the check digit.
-            z = AFP2DC_DrawBBC_UPC_GetCheckDigit(bdaBCdata)
-            bdaBCdata &= z
+            bdaBCdata &= AFP2DC_DrawBBC_UPC_GetCheckDigit(bdaBCdata)
         End If
 
         ' Characters are read in pairs, so an odd length would make pos + 1 run past the end. A
@@ -92,44 +90,44 @@ Partial Friend Class clsConvert_AFP2DC
         'finally put on the Start and Stop Codes
         a = "1111 " & a & " 211"
 
-        Dim cWidth As Double
-        Dim Xpos3 As Double
+        Dim penX As Double
+        Dim elementWidth As Double
         Dim Ypos3 As Double
         Dim TempTakip As Boolean
         'now loop through the string
-        Xpos3 = 0
+        elementWidth = 0
         Ypos3 = bddYpos
-        cWidth = bddXpos
-        ' TempTakip flips after every element. Only bars are drawn; spaces just advance cWidth.
+        penX = bddXpos
+        ' TempTakip flips after every element. Only bars are drawn; spaces just advance penX.
         TempTakip = True 'Program begins printing with STREAK,KOZA
 
         For pos = 1 To a.Length
             If Mid(a, pos, 1) = " " Then 'KOZA
-                Xpos3 = 0
+                elementWidth = 0
                 TempTakip = True 'Beginning of next char must be STREAK
 
-                If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3) - 30, CInt(cWidth + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
+                If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3) - 30, CInt(penX + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
             Else 'STREAK
-                Xpos3 = Val(Mid(a, pos, 1)) * scaleX 'set normal width
+                elementWidth = Val(Mid(a, pos, 1)) * scaleX 'set normal width
 
                 If Mid(a, pos, 1) = "2" Then
                     ' A 2 uses the separately rounded wide width rather than twice the narrow one,
                     ' so in the example above it is 12 px, not 10.
-                    Xpos3 = scaleXnar 'set expanded Width
+                    elementWidth = scaleXwide 'set expanded Width
                 End If
 
                 If TempTakip = True Then 'if true the 1 or 2 is a pixeled STREAK
-                    ' The right edge stops one pixel short of cWidth + Xpos3, where the next
+                    ' The right edge stops one pixel short of penX + elementWidth, where the next
                     ' element begins.
-                    hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3), CInt(cWidth + Xpos3) - 1, CInt(Ypos3 + height), bddColor, False)
+                    hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3), CInt(penX + elementWidth) - 1, CInt(Ypos3 + height), bddColor, False)
                 End If
                 TempTakip = Not TempTakip
             End If
-            cWidth += Xpos3
+            penX += elementWidth
         Next
         ' The width runs from bddXpos to the end of the stop code. Debug marks are not included in
         ' the width or the height.
-        retWidth = CInt(cWidth - bddXpos)
+        retWidth = CInt(penX - bddXpos)
         retHeight = CInt(height)
     End Sub
 
@@ -174,9 +172,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         Dim i1 As Integer = 0
 
-        Dim i2 As Integer = AFP2DC_DrawBBC_UPC_GetCheckDigit(bdaBCdata)
-
-        bdaBCdata &= i2
+        bdaBCdata &= AFP2DC_DrawBBC_UPC_GetCheckDigit(bdaBCdata)
         '------------------------------------------------------
         Dim s1 As String = ""
         Dim i3 As Integer = 0
@@ -196,19 +192,19 @@ Partial Friend Class clsConvert_AFP2DC
         'finally put on the Start and Stop Codes
         s1 = "111 " & s1 & " 111" ' <--- left & Right GuardBarCodes are the same
 
-        Dim cWidth As Double
-        Dim Xpos3 As Double
+        Dim penX As Double
+        Dim elementWidth As Double
         Dim Ypos3 As Double
         Dim TempTakip As Boolean
         'now loop through the string
-        Xpos3 = 0
+        elementWidth = 0
         Ypos3 = bddYpos
-        cWidth = bddXpos
+        penX = bddXpos
         TempTakip = True 'Program begins printing with 1,STREAK,SPACE,SPACE,STREAK...
 
         For pos = 1 To s1.Length
             If Mid(s1, pos, 1) = " " Then 'KOZA
-                Xpos3 = 0
+                elementWidth = 0
                 TempTakip = True 'Beginning of next char must be STREAK
 
                 ' Separators from 4 to 34 make the next group start with a space. This covers the
@@ -220,19 +216,19 @@ Partial Friend Class clsConvert_AFP2DC
                     TempTakip = False
                 End If
 
-                If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3) - 30, CInt(cWidth + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
+                If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3) - 30, CInt(penX + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
             Else 'STREAK
-                Xpos3 = Val(Mid(s1, pos, 1)) * scaleX 'set normal width
+                elementWidth = Val(Mid(s1, pos, 1)) * scaleX 'set normal width
 
                 If TempTakip = True Then 'if true the 1 or 2 is a pixeled STREAK
-                    hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3), CInt(cWidth + Xpos3) - 1, CInt(Ypos3 + height), bddColor, False)
+                    hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3), CInt(penX + elementWidth) - 1, CInt(Ypos3 + height), bddColor, False)
                 End If
                 TempTakip = Not TempTakip
             End If
-            cWidth += Xpos3
+            penX += elementWidth
         Next
-        ' cWidth only grows by whole-pixel amounts, so converting it to Integer loses no fraction.
-        retWidth = cWidth - bddXpos
+        ' penX only grows by whole-pixel amounts, so converting it to Integer loses no fraction.
+        retWidth = penX - bddXpos
         retHeight = height
     End Sub
 
@@ -467,33 +463,33 @@ Partial Friend Class clsConvert_AFP2DC
         'finally put on the Start and Stop Codes
         sUPCE2 = "111 " & sUPCE2 & " 111111" ' <--- left & Right GuardBarCodes are different
 
-        Dim cWidth As Double
-        Dim Xpos3 As Double
+        Dim penX As Double
+        Dim elementWidth As Double
         Dim Ypos3 As Double
         Dim TempTakip As Boolean
         'now loop through the string
-        Xpos3 = 0
+        elementWidth = 0
         Ypos3 = bddYpos
-        cWidth = bddXpos
+        penX = bddXpos
         TempTakip = True 'Program begins printing with 1,STREAK,SPACE,SPACE,STREAK...
 
         For pos = 1 To sUPCE2.Length
             If Mid(sUPCE2, pos, 1) = " " Then 'KOZA
-                Xpos3 = 0
+                elementWidth = 0
                 TempTakip = False 'Beginning of next char must be SPACE
 
-                If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3) - 30, CInt(cWidth + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
+                If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3) - 30, CInt(penX + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
             Else 'STREAK
-                Xpos3 = Val(Mid(sUPCE2, pos, 1)) * scaleX 'set normal width
+                elementWidth = Val(Mid(sUPCE2, pos, 1)) * scaleX 'set normal width
 
                 If TempTakip = True Then 'if true the 1 or 2 is a pixeled STREAK
-                    hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3), CInt(cWidth + Xpos3) - 1, CInt(Ypos3 + height), bddColor, False)
+                    hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3), CInt(penX + elementWidth) - 1, CInt(Ypos3 + height), bddColor, False)
                 End If
                 TempTakip = Not TempTakip
             End If
-            cWidth += Xpos3
+            penX += elementWidth
         Next
-        retWidth = cWidth - bddXpos
+        retWidth = penX - bddXpos
         retHeight = height
     End Sub
 
@@ -546,8 +542,8 @@ Partial Friend Class clsConvert_AFP2DC
                 'postnet barcode requires a checksum code for length 5 to length 9 and 11 code code
         End Select
 
-        Dim cWidth As Double
-        Dim Xpos3 As Double
+        Dim penX As Double
+        Dim elementWidth As Double
         Dim Ypos3 As Double
         Dim TempTakip As Boolean
         Dim i1 As Integer = 0
@@ -586,27 +582,27 @@ Partial Friend Class clsConvert_AFP2DC
 
         'now loop through the string
 
-        Xpos3 = 0
+        elementWidth = 0
         Ypos3 = bddYpos
-        cWidth = bddXpos
+        penX = bddXpos
         TempTakip = True 'Program begins printing with 1,STREAK,SPACE,SPACE,STREAK...
         For pos = 1 To s1.Length
             Select Case Mid(s1, pos, 1)
                 Case " " 'KOZA
-                    If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3) - 30, CInt(cWidth + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
+                    If showDebugMarks = True Then hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3) - 30, CInt(penX + 2) - 1, CInt(Ypos3 + height) + 30, RGB(255, 0, 0), False)
                 Case "0"
                     ' A short bar covers the lower 45% of the height. At the default height its
                     ' top is 114*0.55 = 62.7 -> 63 px below Ypos3.
-                    hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3 + height * 0.55), CInt(cWidth + scaleX) - 1, CInt(Ypos3 + height), bddColor, False)
+                    hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3 + height * 0.55), CInt(penX + scaleX) - 1, CInt(Ypos3 + height), bddColor, False)
                     ' The pen advances by the pitch scaleXnar while the bar is only scaleX wide,
                     ' and the difference is the gap between bars. Separators advance nothing.
-                    cWidth += scaleXnar
+                    penX += scaleXnar
                 Case "1"
-                    hDC_DrawRect(barcodeDC, CInt(cWidth), CInt(Ypos3), CInt(cWidth + scaleX) - 1, CInt(Ypos3 + height), bddColor, False)
-                    cWidth += scaleXnar
+                    hDC_DrawRect(barcodeDC, CInt(penX), CInt(Ypos3), CInt(penX + scaleX) - 1, CInt(Ypos3 + height), bddColor, False)
+                    penX += scaleXnar
             End Select
         Next
-        retWidth = cWidth - bddXpos
+        retWidth = penX - bddXpos
         retHeight = height
     End Sub
 End Class

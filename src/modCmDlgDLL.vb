@@ -146,7 +146,6 @@ Friend Module modCmDlgDLL
 
         'DESC: Allows the handling textsize for the specified control via the mousewheel.
         Dim textSize As Single
-        Dim Fold As Font
         Dim ctlListView As ListView
 
         'Below: ADDED for using mousewheel to adjust the TextSize of the selected control.
@@ -163,8 +162,7 @@ Friend Module modCmDlgDLL
                 End If
             End If
             ' Only the family and size carry over, so the new font is in regular style.
-            Fold = New Font(ctlToAdjust.Font.FontFamily, textSize)
-            ctlToAdjust.Font = Fold
+            ctlToAdjust.Font = New Font(ctlToAdjust.Font.FontFamily, textSize)
             If TypeOf ctlToAdjust Is ListView Then
                 ctlListView = ctlToAdjust
             End If
@@ -238,7 +236,7 @@ Friend Module modCmDlgDLL
             retStrike = dlgFont.Font.Strikeout
             ' The color is returned as a packed ARGB integer, which Color.FromArgb turns back into
             ' a Color.
-            retColor = CInt(dlgFont.Color.ToArgb)
+            retColor = dlgFont.Color.ToArgb
             retValue = True
         End If
 

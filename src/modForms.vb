@@ -98,18 +98,15 @@ Module modForms
     ''' and A,B,C,D plus E gives E,A,B,C, dropping D.
     ''' </summary>
     Public Sub Form_AddMRUitem(ByRef filePathArray() As String, ByVal newFilePath As String)
-        Dim arrUbound As Integer
+        Dim arrCount As Integer
         Dim lngI As Integer
         Dim intIndexHit As Integer
-        Dim tmpStr As String
-        arrUbound = UBound(filePathArray) + 1
-        tmpStr = ""
-        tmpStr = Form_GetLongFileName(newFilePath)
-        newFilePath = tmpStr
+        arrCount = UBound(filePathArray) + 1
+        newFilePath = Form_GetLongFileName(newFilePath)
         ' A path that cannot be resolved to its long form is not added.
         If newFilePath = "" Then Exit Sub
         intIndexHit = -1
-        For lngI = 0 To arrUbound - 1
+        For lngI = 0 To arrCount - 1
             ' Paths are compared case-insensitively, so a path differing only in case counts as
             ' already listed.
             If LCase(filePathArray(lngI)) = LCase(newFilePath) Then
@@ -119,7 +116,7 @@ Module modForms
         Next
         If intIndexHit <> 0 Then
             ' A new path takes the last slot, so the oldest entry drops off.
-            If intIndexHit = -1 Then intIndexHit = arrUbound - 1
+            If intIndexHit = -1 Then intIndexHit = arrCount - 1
             For lngI = intIndexHit To 1 Step -1
                 ' Empty slots are not copied down.
                 If filePathArray(lngI - 1) <> "" Then filePathArray(lngI) = filePathArray(lngI - 1)
@@ -135,7 +132,7 @@ Module modForms
 
         Dim outstr As String
         Dim nextbit As String
-        Dim nextlen As Integer
+        Dim prevpos As Integer
         Dim nextpos As Integer
         Dim tmpstr As String
 
@@ -144,25 +141,25 @@ Module modForms
             ShortPath = ShortPath & "\"
         End If
         ' The search starts at position 3 to step past a drive prefix such as "C:".
-        nextlen = InStr(3, ShortPath, "\")
-        If nextlen = 0 Then
+        prevpos = InStr(3, ShortPath, "\")
+        If prevpos = 0 Then
             Form_GetLongFileName = ShortPath
             Exit Function
         End If
-        outstr = Left$(ShortPath, nextlen - 1)
+        outstr = Left$(ShortPath, prevpos - 1)
         ' For a UNC path the server and share are kept as given, because only the parts after them
         ' are looked up.
         If Left$(outstr, 2) = "\\" Then
-            nextlen = InStr(nextlen + 1, ShortPath, "\")
-            If nextlen = 0 Then
+            prevpos = InStr(prevpos + 1, ShortPath, "\")
+            If prevpos = 0 Then
                 Form_GetLongFileName = ShortPath
                 Exit Function
             End If
-            outstr = Left$(ShortPath, nextlen - 1)
+            outstr = Left$(ShortPath, prevpos - 1)
         End If
         Do
             tmpstr = ""
-            nextpos = InStr(nextlen + 1, ShortPath, "\")
+            nextpos = InStr(prevpos + 1, ShortPath, "\")
             If nextpos < 1 Then Exit Do
             tmpstr = Left$(ShortPath, nextpos - 1)
             On Error GoTo eError
@@ -174,7 +171,7 @@ Module modForms
             End If
 
             outstr = outstr & "\" & nextbit
-            nextlen = nextpos
+            prevpos = nextpos
 
         Loop
         Form_GetLongFileName = outstr
