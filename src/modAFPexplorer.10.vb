@@ -126,7 +126,7 @@ Partial Module modAFPexplorer
 
             End If
 
-            My.Forms.frmMain.fiTextOnPage.Text = AFPexp_FindFieldPageNumber(Val(My.Forms.frmMain.aFStext(CInt(txboxIndex)).Tag))
+            My.Forms.frmMain.fiTextOnPage.Text = AFPexp_FindFieldPageNumber(Val(My.Forms.frmMain.aFStext(txboxIndex).Tag))
             My.Forms.frmMain.fiLabelDesc.Text = My.Forms.frmMain.aFDtext(txboxIndex).Tag
         End If
     End Sub
@@ -152,10 +152,10 @@ Partial Module modAFPexplorer
 
 #Region "Most-Recently-Used File list"
     Private Sub AFPexp_Handlers_OpenRecent(sender As Object, e As EventArgs)
-        Dim mnuIndex As ToolStripItem = sender
+        Dim mnuItem As ToolStripItem = sender
         Dim fname As String
 
-        fname = mnuIndex.Tag.ToString
+        fname = mnuItem.Tag.ToString
 
         AFPexp_OpenFile(fname)
 

@@ -39,7 +39,7 @@ Partial Module modAFPexplorer
         Dim wid As Integer, hgt As Integer, wid0 As Integer, hgt0 As Integer
         Dim anArray() As Integer
         Dim encScheme As Byte
-        Dim areByytes() As Byte
+        Dim imageDataBytes() As Byte
         Dim bottomToTop As Boolean, bitsRightToLeft As Boolean, ridic As Boolean
         Dim bandIdx As Integer
 
@@ -58,7 +58,7 @@ Partial Module modAFPexplorer
             zCmdStart = 9
             If byts(3) <> &HD3 Then zCmdStart = zCmdStart - 1
             ReDim anArray(0)
-            ReDim areByytes(0)
+            ReDim imageDataBytes(0)
             s = ""
             Do
                 ' A nonzero dataContinue means the previous command's image data ran past the end
@@ -147,17 +147,17 @@ Partial Module modAFPexplorer
                         ' The first call supplies the two values shown in the text. The second
                         ' call supplies the lengths whose difference becomes dataContinue, which
                         ' is zero when all of the data fits in this field.
-                        modAFP.IOCA_GetIMAGEDATAinfo_Bytes(byts, iFieldLen, zCmdStart, areByytes, wid, hgt)
+                        modAFP.IOCA_GetIMAGEDATAinfo_Bytes(byts, iFieldLen, zCmdStart, imageDataBytes, wid, hgt)
                         sb.Append(Space(4) & "DataLength=" & hgt & "/" & wid & "  <Image Data>")
-                        modAFP.IOCA_GetIMAGEDATAinfo_Bytes(byts, iFieldLen, zCmdStart, areByytes, dataLengthRet, dataOffsetRet)
+                        modAFP.IOCA_GetIMAGEDATAinfo_Bytes(byts, iFieldLen, zCmdStart, imageDataBytes, dataLengthRet, dataOffsetRet)
                         dataContinue = dataLengthRet - dataOffsetRet
                     Case &H9C ''band image data
                         ' This follows the same two-call pattern as the image data command, with
                         ' the band number also included in the text.
-                        modAFP.IOCA_GetBANDIMAGEDATAinfo_Bytes(byts, zCmdStart, wid0, areByytes, wid, hgt)
+                        modAFP.IOCA_GetBANDIMAGEDATAinfo_Bytes(byts, zCmdStart, wid0, imageDataBytes, wid, hgt)
                         sb.Append(Space(4) & "BandNumber=" & wid0 & _
                             "  DataLength=" & hgt & "/" & wid & "  <ImageData>")
-                        modAFP.IOCA_GetBANDIMAGEDATAinfo_Bytes(byts, zCmdStart, 0, areByytes, dataLengthRet, dataOffsetRet)
+                        modAFP.IOCA_GetBANDIMAGEDATAinfo_Bytes(byts, zCmdStart, 0, imageDataBytes, dataLengthRet, dataOffsetRet)
                         dataContinue = dataLengthRet - dataOffsetRet
                         If (dataOffsetRet = 0) Or (dataLengthRet = 0) Then dataOffsetRet = dataOffsetRet
                     Case &HB8
@@ -300,17 +300,17 @@ Partial Module modAFPexplorer
         Dim byts() As Byte
         Dim gcgidArr(0) As String
 
-        Dim p2 As Integer
-        Dim todel_recLen As Integer
+        Dim fieldType As Integer
+        Dim fieldLen As Integer
         Dim sAscender As Integer, sDescender As Integer
         Dim sIncrement As Integer, zBLoffset As Integer, sFNMindex As Integer
         Dim a0 As Integer, a1 As Integer, a2 As Integer
         AFPexp_GetExpandedData_FNI = ""
-        modAFP.AFPfile_ReadField(AFPexp_FileName, afpFieldOffset, p2, todel_recLen, AFPexp_FileNumber, False)
-        ReDim byts(0 To todel_recLen - 1)
+        modAFP.AFPfile_ReadField(AFPexp_FileName, afpFieldOffset, fieldType, fieldLen, AFPexp_FileNumber, False)
+        ReDim byts(0 To fieldLen - 1)
         FileNum_Binary_GetBytes(AFPexp_FileNumber, afpFieldOffset, -1, byts)
 
-        Call modAFP.AFP_GetFNIinfo_GCGIDarray_Bytes(byts, todel_recLen, gcgidArr, dd)
+        Call modAFP.AFP_GetFNIinfo_GCGIDarray_Bytes(byts, fieldLen, gcgidArr, dd)
         r = dd - 1
         For a = 0 To r
             ' Character properties are looked up by loop index, so they must line up with the

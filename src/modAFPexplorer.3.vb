@@ -59,7 +59,7 @@ Partial Module modAFPexplorer
         Dim byte_Orders_ORDR(0) As Integer
         Dim byte_Orders_ORDY(0) As Integer
 
-        Dim orderCodeBytes(0) As Byte
+        Dim imageDataBytes(0) As Byte
 
         Dim textTemp As String = ""
         ' Order parsing restarts at offset 0 of byte_Orders after this call, so the first order is
@@ -181,18 +181,18 @@ Partial Module modAFPexplorer
                     sb_fieldText.Append(Space(4) & "MultINT=" & xPosition2 & "  MultFRAC=" & yPosition2)
 
                 Case &H92
-                    modAFP.GOCA_GetIMDinfo_Bytes(byte_Orders, offset_Order, fieldOrderLength, orderCodeBytes, xPosition1)
+                    modAFP.GOCA_GetIMDinfo_Bytes(byte_Orders, offset_Order, fieldOrderLength, imageDataBytes, xPosition1)
 
                     sb_fieldText.Append(Space(4))
                     ' Here xPosition1 is the number of image data bytes returned in
-                    ' orderCodeBytes, and each byte is written as two hex digits followed by a
+                    ' imageDataBytes, and each byte is written as two hex digits followed by a
                     ' space.
                     For endpoints = 0 To xPosition1 - 1
-                        textTemp = Hex(orderCodeBytes(endpoints))
+                        textTemp = Hex(imageDataBytes(endpoints))
 
                         ' Hex gives no leading zero, so single-digit values are padded to two
                         ' characters. For example, &H0A becomes "A" and is then written as "0A".
-                        If orderCodeBytes(endpoints) < &H10 Then textTemp = "0" & textTemp
+                        If imageDataBytes(endpoints) < &H10 Then textTemp = "0" & textTemp
                         sb_fieldText.Append(textTemp & " ")
                     Next
 

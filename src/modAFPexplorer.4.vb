@@ -772,15 +772,15 @@ Partial Module modAFPexplorer
         Dim i, ii As Integer
         Dim fieldLen As Integer
         Dim fndField, lastFieldOffset As Long
-        Dim setOffset, currOffset As Long
+        Dim setOffset, fileNumber As Long
         Dim tid As Integer
 
         ' Start by assuming that the field is last field in the file
         AFPexp_FindFieldNumber = -1
 
-        ' currOffset carries the open file handle into AFPexp_ReadFileField. It takes the same
+        ' fileNumber carries the open file handle into AFPexp_ReadFileField. It takes the same
         ' argument position that AFPexp_FindFieldOffset fills with the handle, not an offset.
-        currOffset = AFPexp_FileNumber
+        fileNumber = AFPexp_FileNumber
 
         ' Since the preceding function tried to load the offset, it must be here
         For i = 0 To UBound(AFPexp_FileFieldOffsets100)
@@ -807,7 +807,7 @@ Partial Module modAFPexplorer
 
                     ' The field at setOffset is read only for its length, so that setOffset steps
                     ' from one field start to the next.
-                    Call AFPexp_ReadFileField(AFPexp_FileName, setOffset, 0, "", tid, fieldLen, "", currOffset, False)
+                    Call AFPexp_ReadFileField(AFPexp_FileName, setOffset, 0, "", tid, fieldLen, "", fileNumber, False)
 
                     ' Move on to next offset
                     lastFieldOffset = setOffset
@@ -844,7 +844,7 @@ Partial Module modAFPexplorer
                     Exit For
                 End If
 
-                Call AFPexp_ReadFileField(AFPexp_FileName, setOffset, 0, "", tid, fieldLen, "", currOffset, False)
+                Call AFPexp_ReadFileField(AFPexp_FileName, setOffset, 0, "", tid, fieldLen, "", fileNumber, False)
 
                 ' Move on to next offset
                 lastFieldOffset = setOffset
@@ -866,12 +866,12 @@ ExitFindFieldNumber:
     '-------------------------------------------------------------------------------------------------------------------
     Public Function AFPexp_FindFieldOffset(fieldNum As Integer) As Long
         Dim i As Integer
-        Dim tmpRetFieldDataLen As Integer
+        Dim tmpRetOffsetIncrement As Integer
         Dim tmpStartNum As Integer
         Dim tmpListOffset As Integer
-        Dim tmpOffStartNum As Long
+        Dim tmpFieldOffset As Long
         Dim tmpFileNumber As Long
-        Dim tmpRetFieldNum As Integer
+        Dim tmpRetFieldLen As Integer
 
         ' With no file open the function returns its default of 0.
         If AFPexp_FileName = "" Then
@@ -883,7 +883,7 @@ ExitFindFieldNumber:
         tmpStartNum = fieldNum \ 100
         tmpListOffset = fieldNum Mod 100
 
-        tmpOffStartNum = AFPexp_FileFieldOffsets100(tmpStartNum)
+        tmpFieldOffset = AFPexp_FileFieldOffsets100(tmpStartNum)
         tmpFileNumber = AFPexp_FileNumber
 
         ' The loop exits on i = tmpListOffset before reading, so exactly tmpListOffset fields are
@@ -893,13 +893,13 @@ ExitFindFieldNumber:
                 Exit For
             End If
 
-            Call AFPexp_ReadFileField(AFPexp_FileName, tmpOffStartNum, 0, "", tmpRetFieldNum, tmpRetFieldDataLen, "", tmpFileNumber, False)
+            Call AFPexp_ReadFileField(AFPexp_FileName, tmpFieldOffset, 0, "", tmpRetFieldLen, tmpRetOffsetIncrement, "", tmpFileNumber, False)
 
-            tmpOffStartNum = tmpOffStartNum + tmpRetFieldDataLen
+            tmpFieldOffset = tmpFieldOffset + tmpRetOffsetIncrement
 
         Next i
 
-        AFPexp_FindFieldOffset = tmpOffStartNum
+        AFPexp_FindFieldOffset = tmpFieldOffset
 
     End Function
 

@@ -198,21 +198,21 @@ errHandler2:
         Dim myInfo As String = ""
         Select Case fieldType
             Case &HD63D
-                Dim myHres As Integer
-                Dim myVres As Integer
+                Dim myInWidth As Integer
+                Dim myInHeight As Integer
                 Dim myBPP As Integer
                 Dim myMag As Integer
                 Dim myColor As Integer
                 Dim myPosX As Integer
                 Dim myPosY As Integer
-                Dim myImageHeight As Integer
+                Dim myOutWidth As Integer
                 Dim myImageWidth As Integer
-                Dim myDeviceHeight As Integer
+                Dim myOutHeight As Integer
                 Dim myDeviceWidth As Integer
                 Dim myColorCode As String = ""
-                Call modIPDS.IPDS_GetWICinfo(fieldData, myHres, myVres, myBPP, myImageHeight, myDeviceHeight, myMag, Nothing, Nothing, Nothing, myPosX, myPosY, myColor)
+                Call modIPDS.IPDS_GetWICinfo(fieldData, myInWidth, myInHeight, myBPP, myOutWidth, myOutHeight, myMag, Nothing, Nothing, Nothing, myPosX, myPosY, myColor)
                 myColorCode = modIPDS.IPDS_ColorCode2ColorName(myColor)
-                myInfo = "InputImageSize=" & myHres & "x" & myVres & "  OutputImageSize=" & myImageHeight & "x" & myDeviceHeight & "  Position=" & myPosX & "," & myPosY & "  BitsPerPixel=" & myBPP & "  Color=" & myColorCode & "  Magnification=" & myMag
+                myInfo = "InputImageSize=" & myInWidth & "x" & myInHeight & "  OutputImageSize=" & myOutWidth & "x" & myOutHeight & "  Position=" & myPosX & "," & myPosY & "  BitsPerPixel=" & myBPP & "  Color=" & myColorCode & "  Magnification=" & myMag
             Case &HD64D
                 myInfo = "<Image Data>"
         End Select

@@ -331,14 +331,14 @@ Partial Module modAFPexplorer
     ''' </summary>
     Private Function ArrayB_GetString(ByRef byteArray() As Byte, ByVal strStartPos As Integer, ByVal strLength As Integer) As String
         Dim resultSTR As String = ""
-        Dim cntr As Integer
+        Dim arrayLen As Integer
 
-        cntr = byteArray.Length
+        arrayLen = byteArray.Length
         ' This is true when strStartPos + strLength is greater than the array length. For example,
         ' with a 10-byte array, start 6 and length 8, the length is cut to 4 so that bytes 6 to 9
         ' are read.
-        If cntr - (strStartPos + strLength - 1) < 1 Then
-            strLength = cntr - strStartPos
+        If arrayLen - (strStartPos + strLength - 1) < 1 Then
+            strLength = arrayLen - strStartPos
         End If
         ' When strStartPos is at or past the end of the array, the clamped length is zero or
         ' negative. Returning here keeps GetString from being called with an invalid count.

@@ -24,8 +24,8 @@ Partial Module modAFPexplorer
         Dim retFlagKeepPars As Integer = Nothing
         ' These start with one element each. The header loops below index up to retLinesW - 1, so
         ' they depend on the header reader holding at least retLinesW entries in both arrays.
-        Dim bufLenWhereFound(0) As Long
-        Dim rawDataBuf(0) As Integer
+        Dim pageOffsets(0) As Long
+        Dim pageLengths(0) As Integer
         Dim arrByte() As Byte
 
         '// DMF name for field type.
@@ -156,12 +156,12 @@ Partial Module modAFPexplorer
             Case Else                   '// Case Else for Cmd Headers.
                 ' Every type outside the listed cases lands here, including unknown or corrupt
                 ' ones, and is decoded as a page header.
-                DMF_ReadCmd_HEADER(fieldData, fieldDataLen, retLinesW, bufLenWhereFound, rawDataBuf)      '// DMF Header.
+                DMF_ReadCmd_HEADER(fieldData, fieldDataLen, retLinesW, pageOffsets, pageLengths)      '// DMF Header.
                 retInfo = "NumPages=" & retLinesW & "  Offsets="
                 ' With zero pages this loop does not run, and the result reads "NumPages=0
                 ' Offsets=  Lengths=".
                 For i = 0 To retLinesW - 1
-                    retInfo = retInfo & bufLenWhereFound(i) & ","
+                    retInfo = retInfo & pageOffsets(i) & ","
                 Next
                 ' The trailing comma is removed only when a value was added. For example, offsets
                 ' 10 and 250 give "10,250," and then "10,250". With no values the last character
@@ -171,7 +171,7 @@ Partial Module modAFPexplorer
                 End If
                 retInfo = retInfo & "  Lengths="
                 For i = 0 To retLinesW - 1
-                    retInfo = retInfo & rawDataBuf(i) & ","
+                    retInfo = retInfo & pageLengths(i) & ","
                 Next
                 If Right(retInfo, 1) = "," Then
                     retInfo = Left(retInfo, Len(retInfo) - 1)

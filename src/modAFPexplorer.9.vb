@@ -79,11 +79,11 @@ Partial Module modAFPexplorer
     ''' "110" gives 6, or 3 reversed. Any character other than "1" counts as a zero bit.
     ''' </summary>
     Public Function AFPexp_ConvertBinToLong(ByRef sBin$, Optional ByVal ReverseBits As Boolean = False) As Integer
-        Dim strLen%, lng%
+        Dim charPos%, bitIndex%
         Dim loopStart%, loopEnd%, loopInc%
 
         AFPexp_ConvertBinToLong = 0
-        lng% = 0
+        bitIndex% = 0
         If ReverseBits Then
             loopStart = 1
             loopEnd = Len(sBin$)
@@ -93,11 +93,11 @@ Partial Module modAFPexplorer
             loopEnd = 1
             loopInc = -1
         End If
-        For strLen% = loopStart To loopEnd Step loopInc
+        For charPos% = loopStart To loopEnd Step loopInc
             ' The sum is converted back to Integer, so a "1" at bit 31 or higher raises an
             ' overflow.
-            If StrComp(Mid$(sBin$, strLen%, 1), "1", vbBinaryCompare) = 0 Then AFPexp_ConvertBinToLong = AFPexp_ConvertBinToLong + (2 ^ lng%)
-            lng = lng + 1
+            If StrComp(Mid$(sBin$, charPos%, 1), "1", vbBinaryCompare) = 0 Then AFPexp_ConvertBinToLong = AFPexp_ConvertBinToLong + (2 ^ bitIndex%)
+            bitIndex = bitIndex + 1
         Next
     End Function
 
@@ -282,13 +282,13 @@ ErrCloseAndRethrow:
     '                                           SORTED ARRAY SUBROUTINES.
     '****************************************************************************************************************************
     '
-    '(1a) ArrayINT32sorted_FindItemPos(lngArray%(), lngArrayItemCount%, lngToFindPos%)
+    '(1a) ArrayINT32sorted_FindItemPos(lngArray%(), lngArrayItemCount%, lngItemToFind%)
     'Returns the index position of the item, or the position where the item would be inserted if it is not in the array;
     'that position could be at the last array element + 1.
     'Function results are undefined if the array is not kept sorted in ascending order.
     'Returns 0 if the array has no bounds or lngArrayItemCount% is less than 1.
     'To actually add the item into the array use ArrayINT32sorted_AddItem(dstArray%(), dstItemCount%, lngItemToAdd%, NoDupesAllowed)
-    Private Function ArrayINT32sorted_FindItemPos(ByRef lngArray%(), ByVal lngArrayItemCount%, ByVal lngToFindPos%) As Integer
+    Private Function ArrayINT32sorted_FindItemPos(ByRef lngArray%(), ByVal lngArrayItemCount%, ByVal lngItemToFind%) As Integer
         ' Binary search that returns either the match index or the insertion index. Example: in
         ' [3, 7], searching 5 returns 1 and searching 9 returns 2, one past the last item.
         Dim LoBound%
@@ -316,12 +316,12 @@ ErrCloseAndRethrow:
         high% = lngArrayItemCount% - 1 + LoBound%
         Do
             mid% = (high + low) \ 2
-            If lngToFindPos% > lngArray(mid%) Then 'so look in higher section of array for it
+            If lngItemToFind% > lngArray(mid%) Then 'so look in higher section of array for it
                 low% = mid% + 1
                 ' The search ran past the last larger item, so the insertion point is one past
                 ' high%.
                 If low% > high% Then mid% = low% : Exit Do
-            ElseIf lngToFindPos% < lngArray(mid%) Then 'so look in lower portion
+            ElseIf lngItemToFind% < lngArray(mid%) Then 'so look in lower portion
                 ' high% is set to mid%, not mid% - 1, so the search settles on the first larger
                 ' item, which is the insertion point.
                 high% = mid%
@@ -407,7 +407,7 @@ ErrCloseAndRethrow:
     End Sub
 
     '(4a) lngArrayIndexPos% = ArrayINT32sorted_FindItem(lngArray%(), lngArrayItemCount%, lngItemToFind%)
-    'This function uses ArrayINT32sorted_FindItemPos(lngArray%(), lngArrayItemCount%, lngToFindPos%) to return the index position of the item.
+    'This function uses ArrayINT32sorted_FindItemPos(lngArray%(), lngArrayItemCount%, lngItemToFind%) to return the index position of the item.
     'If the item is not in the array then return -1.
     'Only useful if the array has been kept sorted in ascending item order.
     Private Function ArrayINT32sorted_FindItem(ByRef lngArray%(), ByVal lngArrayItemCount%, ByVal lngItemToFind%) As Integer
@@ -515,7 +515,7 @@ ErrCloseAndRethrow:
         '
         Dim i%, j%, localStart&, k%
         Dim tmp() As Byte, tmpStr$
-        Dim arrayBounds#, arrayCols%
+        Dim exactRowCount#, rowCount%
         '
         If HEXvwr_LineLength < 1 Then HEXvwr_LineLength = 16
         localStart& = lineOffset&
@@ -526,11 +526,11 @@ ErrCloseAndRethrow:
         ' The row count is the ceiling of RangeSize / LineLength. Example: 40 bytes at 16 per row
         ' gives 2.5, which the Integer conversion rounds to 2 and the check below raises to 3. A
         ' value like 3.5 rounds up to 4 and is left as it is.
-        arrayBounds# = HEXvwr_RangeSize / HEXvwr_LineLength
-        arrayCols% = HEXvwr_RangeSize / HEXvwr_LineLength
-        If arrayBounds# > arrayCols% Then arrayCols% = arrayCols% + 1
+        exactRowCount# = HEXvwr_RangeSize / HEXvwr_LineLength
+        rowCount% = HEXvwr_RangeSize / HEXvwr_LineLength
+        If exactRowCount# > rowCount% Then rowCount% = rowCount% + 1
         '
-        HEXvwr_RangeLineCount = arrayCols%
+        HEXvwr_RangeLineCount = rowCount%
         ' The label is kept off screen. Its text is the widest value for the current view, because
         ' its Font is the cells' font and its Width the width of every cell. Each row is a line of
         ' that font and 5 pixels more: a cell's text is drawn only where its whole line fits

@@ -333,7 +333,7 @@ Module modIPDS
         If iocWidth = 0 Or iocHeight = 0 Then
             iocWidth = iddWidth
             iocHeight = iddHeight
-            iocImageMappingTypeCode = &H10 'MappingCode=16
+            iocImageMappingTypeCode = IPDS_IMAP_POSANDTRIM
             iocXoffset = 0
             iocYoffset = 0
         End If
@@ -445,13 +445,13 @@ Module modIPDS
     Public Function IPDS_GetImageMappingCodeString(ByVal mappingTypeCode As Byte) As String
         Dim strMappingCode As String = ""
         Select Case CInt(mappingTypeCode)
-            Case CInt(&H10) : strMappingCode = "Postion and trim"
-            Case CInt(&H20) : strMappingCode = "Scale to fit"
-            Case CInt(&H30) : strMappingCode = "Center and Trim"
-            Case CInt(&H41) : strMappingCode = "Point To pel"
-            Case CInt(&H42) : strMappingCode = "Point to pel with double-dot"
-            Case CInt(&H50) : strMappingCode = "Replicate and trim"
-            Case CInt(&H60) : strMappingCode = "Scale to fill"
+            Case IPDS_IMAP_POSANDTRIM : strMappingCode = "Postion and trim"
+            Case IPDS_IMAP_SCALETOFIT : strMappingCode = "Scale to fit"
+            Case IPDS_IMAP_CTRANDTRIM : strMappingCode = "Center and Trim"
+            Case IPDS_IMAP_PNTTOPEL : strMappingCode = "Point To pel"
+            Case IPDS_IMAP_PNTTOPELDD : strMappingCode = "Point to pel with double-dot"
+            Case IPDS_IMAP_REPANDTRIM : strMappingCode = "Replicate and trim"
+            Case IPDS_IMAP_SCALETOFIL : strMappingCode = "Scale to fill"
         End Select
         Return strMappingCode
     End Function
@@ -531,7 +531,7 @@ L1:
                           ByRef pelMagnification As Integer,
                           ByRef scanlineDirection As Integer,
                           ByRef scanlineSequenceDirection As Integer,
-                          ByRef refCoordinateSytemCode As Integer,
+                          ByRef refCoordinateSystemCode As Integer,
                           ByRef outXpos As Integer,
                           ByRef outYpos As Integer,
                           ByRef outIPDScolorCode As Integer)
@@ -544,7 +544,7 @@ L1:
         pelMagnification = ipdsFieldBytes(15)
         scanlineDirection = ipdsFieldBytes(17) * 2
         scanlineSequenceDirection = ipdsFieldBytes(19) * 2
-        refCoordinateSytemCode = ipdsFieldBytes(21)
+        refCoordinateSystemCode = ipdsFieldBytes(21)
         ' Positions are 3-byte unsigned values taken from bytes 22-24 and 26-28; byte 25 is not
         ' read.
         outXpos = IPDS_4BytesToLONG(&H0, ipdsFieldBytes(22), ipdsFieldBytes(23), ipdsFieldBytes(24))
@@ -560,17 +560,17 @@ L1:
     ''' get an unsigned 16-bit value; D6 01 gives 54785, which equals IPDS_MID.
     ''' </summary>
     Private Function IPDS_4BytesToLONG(ByVal ByteHigh As Byte, ByVal ByteMidH As Byte, ByVal ByteMidL As Byte, ByVal ByteLow As Byte) As Integer
-        Dim MsbByte As Integer = CInt(ByteHigh)
-        Dim MidhByte As Integer = CInt(ByteMidH)
-        Dim MidlByte As Integer = CInt(ByteMidL)
-        Dim LsbByte As Integer = CInt(ByteLow)
+        Dim MsbByte As Integer = ByteHigh
+        Dim MidhByte As Integer = ByteMidH
+        Dim MidlByte As Integer = ByteMidL
+        Dim LsbByte As Integer = ByteLow
         Dim Value As Integer
         If (MsbByte > 127) Then
             MsbByte = MsbByte Xor 128
-            Value = MsbByte * CInt(16777216) + MidhByte * 65536 + MidlByte * 256 + LsbByte
+            Value = MsbByte * 16777216 + MidhByte * 65536 + MidlByte * 256 + LsbByte
             Value = CInt(Value - 2147483648L)
         Else
-            Value = MsbByte * CInt(16777216) + MidhByte * 65536 + MidlByte * 256 + LsbByte
+            Value = MsbByte * 16777216 + MidhByte * 65536 + MidlByte * 256 + LsbByte
         End If
         Return Value
     End Function
