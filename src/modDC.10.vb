@@ -26,8 +26,7 @@ Partial Module modDC
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'BeginPath opens a path bracket: the moveTo/lineTo/arc calls that follow only record the path
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = BeginPath(hDC)
-        Return i
+        Return BeginPath(hDC)
     End Function
 
     Public Function hDC_Path_MoveTo(ByVal hDC As IntPtr, ByVal posX As Integer, ByVal posY As Integer) As Integer
@@ -36,16 +35,14 @@ Partial Module modDC
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         Dim lpPoint() As Byte = {0}
         Call UDT_InitPOINTAPI(lpPoint)
-        Dim i As Integer = MoveToEx_NoUDT(hDC, posX, posY, lpPoint)
-        Return i
+        Return MoveToEx_NoUDT(hDC, posX, posY, lpPoint)
     End Function
 
     Public Function hDC_Path_LineTo(ByVal hDC As IntPtr, ByVal posX As Integer, ByVal posY As Integer) As Integer
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'a line from the current position to posX,posY, which becomes the current position
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = LineTo(hDC, posX, posY)
-        Return i
+        Return LineTo(hDC, posX, posY)
     End Function
 
     ''' <summary>
@@ -53,8 +50,7 @@ Partial Module modDC
     ''' position to the start of the arc, and the end of the arc becomes the current position.
     ''' </summary>
     Public Function hDC_Path_AngleArcTo(ByVal hDC As IntPtr, ByVal centerX As Integer, ByVal centerY As Integer, ByVal arcRadius As Integer, ByVal startAngle As Single, ByVal sweepAngle As Single) As Integer
-        Dim i As Integer = AngleArc(hDC, centerX, centerY, arcRadius, startAngle, sweepAngle)
-        Return i
+        Return AngleArc(hDC, centerX, centerY, arcRadius, startAngle, sweepAngle)
     End Function
 
     Public Sub hDC_Path_GetCurrentXY(ByVal hDC As IntPtr, ByRef retX As Integer, ByRef retY As Integer)
@@ -124,8 +120,7 @@ Partial Module modDC
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'CloseFigure draws a line from the current position to the first element of the path
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = CloseFigure(hDC)
-        Return i
+        Return CloseFigure(hDC)
     End Function
 
     ''' <summary>
@@ -134,8 +129,7 @@ Partial Module modDC
     Public Function hDC_Path_End(ByVal hDC As IntPtr) As Integer
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = EndPath(hDC)
-        Return i
+        Return EndPath(hDC)
     End Function
 
 
@@ -144,8 +138,7 @@ Partial Module modDC
         'StrokeAndFillPath closes any open figures in a path, strokes the outline of the path by using
         'the current pen, and fills its interior by using the current brush.
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = StrokeAndFillPath(hDC)
-        Return i
+        Return StrokeAndFillPath(hDC)
     End Function
 
     Public Function hDC_Path_Fill(ByVal hDC As IntPtr) As Integer
@@ -153,8 +146,7 @@ Partial Module modDC
         'The FillPath function closes any open figures in the current path and fills the path's interior
         'by using the current brush and polygon-filling mode
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = FillPath(hDC)
-        Return i
+        Return FillPath(hDC)
     End Function
 
     ''' <summary>
@@ -166,8 +158,7 @@ Partial Module modDC
         'WINDING This mode fills any region that has a nonzero winding value 
         'ALTERNATE This mode fills the area between odd-numbered and even-numbered polygon sides on each scan line(that is, the area is filled in an alternating fashion)
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = SetPolyFillMode(hDC, polyFillMode)
-        Return i
+        Return SetPolyFillMode(hDC, polyFillMode)
     End Function
 
 
@@ -175,8 +166,7 @@ Partial Module modDC
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'The StrokePath function draws the path by using the current pen
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim i As Integer = StrokePath(hDC)
-        Return i
+        Return StrokePath(hDC)
     End Function
 
     Public Sub hDC_Path_Box(ByVal hDC As IntPtr, ByVal x2 As Integer, ByVal y2 As Integer, Optional ByVal roundingX As Integer = 0, Optional ByVal roundingY As Integer = 0)
@@ -322,7 +312,7 @@ Partial Module modDC
         Dim TIFresYpintsPerInch_actual As Integer = 0
 
         Dim dcHeight2 As Integer = 0
-        Call Display_GetInfo(CInt(0), dcHeight2, TIFresXpintsPerInch_actual, TIFresYpintsPerInch_actual, CInt(0))
+        Call Display_GetInfo(0, dcHeight2, TIFresXpintsPerInch_actual, TIFresYpintsPerInch_actual, 0)
 
         Dim fileAPI_c_bytes(0) As Byte
         Dim stride2 As Integer

@@ -31,8 +31,8 @@ Partial Module modDC
         Dim tempImg1PxlColor As Integer
         Dim tempImg2PxlColor As Integer
 
-        Dim tempTotalBorderPxlsOnImg1DC As Integer
-        Dim tempTotalBorderPxlsOnImg2DC As Integer
+        Dim tempTotalPxls As Integer
+        Dim tempMatchedPxls As Integer
 
         If highlightRadiusPixels < 1 Then highlightRadiusPixels = 20 ' set default radius of highlight arc circle, 0 is interpreted as 1-pixel circle
 
@@ -49,7 +49,7 @@ Partial Module modDC
         Dim dcCompare1 As IntPtr = gfxWhiteBkgdCompare.GetHdc()
         ' RGB builds a COLORREF with red in the low byte, the order GDI brushes and pens take.
         Dim hBr As IntPtr = hBrush_CreateSolidBrush(RGB(highlightColor.R, highlightColor.G, highlightColor.B))
-        Dim hPN As IntPtr = hPen_Create(1, RGB(highlightColor.R, highlightColor.G, highlightColor.B), 0)
+        Dim hPN As IntPtr = hPen_Create(1, RGB(highlightColor.R, highlightColor.G, highlightColor.B), PS_SOLID)
         Dim tempRECT(0) As Byte
         UDT_InitRECT(tempRECT)
         Dim tempHiliteRadius As Integer = highlightRadiusPixels
@@ -215,9 +215,9 @@ Partial Module modDC
         ' Ignored pixels count as matches. Example: 1000 x 1000 with 2500 counted differences
         ' gives 997500 / 1000000 * 100 = 99.75. width * height is Integer math and overflows
         ' beyond Integer.MaxValue pixels.
-        tempTotalBorderPxlsOnImg1DC = (imgWidth * imgHeight)
-        tempTotalBorderPxlsOnImg2DC = (tempTotalBorderPxlsOnImg1DC - tempCounterX)
-        retMatchedPct = ((tempTotalBorderPxlsOnImg2DC / tempTotalBorderPxlsOnImg1DC) * 100)
+        tempTotalPxls = (imgWidth * imgHeight)
+        tempMatchedPxls = (tempTotalPxls - tempCounterX)
+        retMatchedPct = ((tempMatchedPxls / tempTotalPxls) * 100)
         ' With returnNothingIfMatch100pct True and a full match, retComparedImage is not assigned.
         ' The wrappers set it to Nothing beforehand, so their callers get Nothing.
         If (returnNothingIfMatch100pct = False) Or retMatchedPct < 100 Then
@@ -273,17 +273,17 @@ Partial Module modDC
                 retComparedImage = Nothing
 
                 Dim pxlStride1 As Integer
-                Dim pxlByteCount1() As Integer = {0}
-                Image_GetBytes_AsINTs(DirectCast(img1DC, Bitmap), pxlByteCount1, imgPixelFormat, pxlStride1)
+                Dim pxlBytes1() As Integer = {0}
+                Image_GetBytes_AsINTs(DirectCast(img1DC, Bitmap), pxlBytes1, imgPixelFormat, pxlStride1)
                 Dim pxlStrideABS_1 As Integer = Math.Abs(pxlStride1)
 
                 Dim pxlStride2 As Integer
-                Dim pxlByteCount2() As Integer = {0}
-                Image_GetBytes_AsINTs(DirectCast(img2DC, Bitmap), pxlByteCount2, imgPixelFormat, pxlStride2)
+                Dim pxlBytes2() As Integer = {0}
+                Image_GetBytes_AsINTs(DirectCast(img2DC, Bitmap), pxlBytes2, imgPixelFormat, pxlStride2)
                 Dim pxlStrideABS_2 As Integer = Math.Abs(pxlStride2)
                 ' Only img1's stride is passed. Both were locked with the same width and format,
                 ' so their strides agree.
-                Dim tempReturnBool As Boolean = ImageINTs_Compare_GetComparedImage(img1SamePxlFrmtWidth, img1SamePxlFrmtHeight, pxlStrideABS_1, pxlByteCount1, pxlByteCount2, imgPixelFormat, highlightColor, highlightRadiusPixels, retComparedImage, retMatchedPct, rectsIgnoreAreas, rectCount, returnNothingIfMatch100pct)
+                Dim tempReturnBool As Boolean = ImageINTs_Compare_GetComparedImage(img1SamePxlFrmtWidth, img1SamePxlFrmtHeight, pxlStrideABS_1, pxlBytes1, pxlBytes2, imgPixelFormat, highlightColor, highlightRadiusPixels, retComparedImage, retMatchedPct, rectsIgnoreAreas, rectCount, returnNothingIfMatch100pct)
 
                 Return tempReturnBool
 
@@ -325,16 +325,16 @@ Partial Module modDC
                 retComparedImage = Nothing
 
                 Dim pxlStride1 As Integer
-                Dim pxlByteCount1() As Byte = {0}
-                Image_GetBytes(DirectCast(img1DC, Bitmap), pxlByteCount1, imgPixelFormat, pxlStride1)
+                Dim pxlBytes1() As Byte = {0}
+                Image_GetBytes(DirectCast(img1DC, Bitmap), pxlBytes1, imgPixelFormat, pxlStride1)
                 Dim pxlStrideABS_1 As Integer = Math.Abs(pxlStride1)
 
                 Dim pxlStride2 As Integer
-                Dim pxlByteCount2() As Byte = {0}
-                Image_GetBytes(DirectCast(img2DC, Bitmap), pxlByteCount2, imgPixelFormat, pxlStride2)
+                Dim pxlBytes2() As Byte = {0}
+                Image_GetBytes(DirectCast(img2DC, Bitmap), pxlBytes2, imgPixelFormat, pxlStride2)
                 Dim pxlStrideABS_2 As Integer = Math.Abs(pxlStride2)
 
-                Dim tempReturnBool As Boolean = ImageBytes_Compare_GetComparedImage(img1SamePxlFrmtWidth, img1SamePxlFrmtHeight, pxlStrideABS_1, pxlByteCount1, pxlByteCount2,
+                Dim tempReturnBool As Boolean = ImageBytes_Compare_GetComparedImage(img1SamePxlFrmtWidth, img1SamePxlFrmtHeight, pxlStrideABS_1, pxlBytes1, pxlBytes2,
                                                                                 imgPixelFormat, highlightColor, highlightRadiusPixels,
                                                                                 retComparedImage, retMatchedPct, rectsIgnoreAreas, rectCount, returnNothingIfMatch100pct,
                                                                                tolerance_XYpixels, tolerance_ColorPct, compareWhitePixels, compareGrayPixels,
@@ -379,16 +379,16 @@ Partial Module modDC
                 retComparedImage = Nothing
 
                 Dim pxlStride1 As Integer
-                Dim pxlByteCount1() As Byte = {0}
-                hDC_GetImageBytes(img1DC, pxlByteCount1, imgPixelFormat, pxlStride1)
+                Dim pxlBytes1() As Byte = {0}
+                hDC_GetImageBytes(img1DC, pxlBytes1, imgPixelFormat, pxlStride1)
                 Dim pxlStrideABS_1 As Integer = Math.Abs(pxlStride1)
 
                 Dim pxlStride2 As Integer
-                Dim pxlByteCount2() As Byte = {0}
-                hDC_GetImageBytes(img2DC, pxlByteCount2, imgPixelFormat, pxlStride2)
+                Dim pxlBytes2() As Byte = {0}
+                hDC_GetImageBytes(img2DC, pxlBytes2, imgPixelFormat, pxlStride2)
                 Dim pxlStrideABS_2 As Integer = Math.Abs(pxlStride2)
 
-                Dim tempReturnBool As Boolean = ImageBytes_Compare_GetComparedImage(img1SamePxlFrmtWidth, img1SamePxlFrmtHeight, pxlStrideABS_1, pxlByteCount1, pxlByteCount2,
+                Dim tempReturnBool As Boolean = ImageBytes_Compare_GetComparedImage(img1SamePxlFrmtWidth, img1SamePxlFrmtHeight, pxlStrideABS_1, pxlBytes1, pxlBytes2,
                                                                                 imgPixelFormat, highlightColor, highlightRadiusPixels,
                                                                                 retComparedImage, retMatchedPct, rectsIgnoreAreas, rectCount, returnNothingIfMatch100pct,
                                                                                 tolerance_XYpixels, tolerance_ColorPct, True, True, False)
@@ -429,13 +429,13 @@ Partial Module modDC
                 retComparedImage = Nothing
 
                 Dim pxlStride1 As Integer
-                Dim pxlByteCount1() As Byte = {0}
-                hDC_GetImageBytes(img1DC, pxlByteCount1, imgPixelFormat, pxlStride1)
+                Dim pxlBytes1() As Byte = {0}
+                hDC_GetImageBytes(img1DC, pxlBytes1, imgPixelFormat, pxlStride1)
                 Dim pxlStrideABS_1 As Integer = Math.Abs(pxlStride1)
 
                 Dim pxlStride2 As Integer
-                Dim pxlByteCount2() As Byte = {0}
-                hDC_GetImageBytes(img2DC, pxlByteCount2, imgPixelFormat, pxlStride2)
+                Dim pxlBytes2() As Byte = {0}
+                hDC_GetImageBytes(img2DC, pxlBytes2, imgPixelFormat, pxlStride2)
                 Dim pxlStrideABS_2 As Integer = Math.Abs(pxlStride2)
 
                 Dim idBytes1 As Integer = 0
@@ -464,7 +464,7 @@ Partial Module modDC
 
                 Dim dcCompare1 As IntPtr = gfxWhiteBkgdCompare.GetHdc()
                 Dim hBr As IntPtr = hBrush_CreateSolidBrush(RGB(highlightColor.R, highlightColor.G, highlightColor.B))
-                Dim hPN As IntPtr = hPen_Create(1, RGB(highlightColor.R, highlightColor.G, highlightColor.B), 0)
+                Dim hPN As IntPtr = hPen_Create(1, RGB(highlightColor.R, highlightColor.G, highlightColor.B), PS_SOLID)
                 Dim tempRECT(0) As Byte
                 UDT_InitRECT(tempRECT)
                 Dim tempHiliteRadius As Integer = highlightRadiusPixels
@@ -488,8 +488,8 @@ Partial Module modDC
                 Dim tempCounterX As Integer = 0
                 Dim onlyHiliteBorderRectPixels As Boolean = False
 
-                Dim tempTotalBorderPxlsOnImg1DC As Integer
-                Dim tempTotalBorderPxlsOnImg2DC As Integer
+                Dim tempTotalPxls As Integer
+                Dim tempMatchedPxls As Integer
 
                 For y = 0 To img1SamePxlFrmtHeight - 1 ' Down -> UP
                     tempNewPxlLocInArray1 = idBytes1
@@ -503,9 +503,9 @@ Partial Module modDC
                         ' Only three bytes are copied into tempPxlBytes and its fourth byte is
                         ' never written. It stays 0, so ToUInt32 yields a 24-bit value: bytes FF
                         ' FF FF give &HFFFFFF, which the white tests below rely on.
-                        Array.Copy(pxlByteCount1, tempNewPxlLocInArray1, tempPxlBytes, 0, pxlByteLength)
+                        Array.Copy(pxlBytes1, tempNewPxlLocInArray1, tempPxlBytes, 0, pxlByteLength)
                         tempImg1PxlColor = BitConverter.ToUInt32(tempPxlBytes, 0)
-                        Array.Copy(pxlByteCount2, tempNewPxlLocInArray2, tempPxlBytes, 0, pxlByteLength)
+                        Array.Copy(pxlBytes2, tempNewPxlLocInArray2, tempPxlBytes, 0, pxlByteLength)
                         tempImg2PxlColor = BitConverter.ToUInt32(tempPxlBytes, 0)
 
                         ' 20200809 implementing rect's ignore for drawing
@@ -555,9 +555,9 @@ Partial Module modDC
                                 tempBytes(idBytesDstStep1 + 3) = 127
                                 ' Other colors copy img2's B, G, R bytes at alpha 127, about half
                                 ' opaque.
-                                tempBytes((idBytesDstStep1) + 0) = pxlByteCount2((tempNewPxlLocInArray2) + 0)
-                                tempBytes((idBytesDstStep1) + 1) = pxlByteCount2((tempNewPxlLocInArray2) + 1)
-                                tempBytes((idBytesDstStep1) + 2) = pxlByteCount2((tempNewPxlLocInArray2) + 2)
+                                tempBytes((idBytesDstStep1) + 0) = pxlBytes2((tempNewPxlLocInArray2) + 0)
+                                tempBytes((idBytesDstStep1) + 1) = pxlBytes2((tempNewPxlLocInArray2) + 1)
+                                tempBytes((idBytesDstStep1) + 2) = pxlBytes2((tempNewPxlLocInArray2) + 2)
 
                             End If
 
@@ -567,9 +567,9 @@ Partial Module modDC
                             ' Both matched pixels and differing pixels inside ignore areas are
                             ' drawn here. img2's green byte (offset 1) is used as the gray level
                             ' for all three channels.
-                            tempBytes((idBytesDstStep1) + 0) = pxlByteCount2((tempNewPxlLocInArray2) + 1)
-                            tempBytes((idBytesDstStep1) + 1) = pxlByteCount2((tempNewPxlLocInArray2) + 1)
-                            tempBytes((idBytesDstStep1) + 2) = pxlByteCount2((tempNewPxlLocInArray2) + 1)
+                            tempBytes((idBytesDstStep1) + 0) = pxlBytes2((tempNewPxlLocInArray2) + 1)
+                            tempBytes((idBytesDstStep1) + 1) = pxlBytes2((tempNewPxlLocInArray2) + 1)
+                            tempBytes((idBytesDstStep1) + 2) = pxlBytes2((tempNewPxlLocInArray2) + 1)
                             ' Only img1 decides transparency, so inside an ignore area a pixel
                             ' where img1 is white becomes transparent even if img2 differs there.
                             If tempImg1PxlColor = &HFFFFFF Then tempBytes(idBytesDstStep1 + 3) = 0
@@ -603,9 +603,9 @@ Partial Module modDC
 
                 bmpForDrawingHighlights.Dispose()
 
-                tempTotalBorderPxlsOnImg1DC = (img1SamePxlFrmtWidth * img1SamePxlFrmtHeight)
-                tempTotalBorderPxlsOnImg2DC = (tempTotalBorderPxlsOnImg1DC - tempCounterX)
-                retMatchedPct = ((tempTotalBorderPxlsOnImg2DC / tempTotalBorderPxlsOnImg1DC) * 100)
+                tempTotalPxls = (img1SamePxlFrmtWidth * img1SamePxlFrmtHeight)
+                tempMatchedPxls = (tempTotalPxls - tempCounterX)
+                retMatchedPct = ((tempMatchedPxls / tempTotalPxls) * 100)
 
                 Return (retMatchedPct = 100)
 
@@ -639,13 +639,13 @@ Partial Module modDC
             Else
                 ' 20200221 selected images have same width and height, proceed with comparison
                 Dim pxlStride1 As Integer
-                Dim pxlByteCount1() As Byte = {0}
-                hDC_GetImageBytes(img1DC, pxlByteCount1, imgPixelFormat, pxlStride1)
+                Dim pxlBytes1() As Byte = {0}
+                hDC_GetImageBytes(img1DC, pxlBytes1, imgPixelFormat, pxlStride1)
                 Dim pxlStrideABS_1 As Integer = Math.Abs(pxlStride1)
 
                 Dim pxlStride2 As Integer
-                Dim pxlByteCount2() As Byte = {0}
-                hDC_GetImageBytes(img2DC, pxlByteCount2, imgPixelFormat, pxlStride2)
+                Dim pxlBytes2() As Byte = {0}
+                hDC_GetImageBytes(img2DC, pxlBytes2, imgPixelFormat, pxlStride2)
                 Dim pxlStrideABS_2 As Integer = Math.Abs(pxlStride2)
 
                 Dim idBytes1 As Integer = 0
@@ -668,7 +668,7 @@ Partial Module modDC
                     For x = 0 To img1SamePxlFrmtWidth - 1
                         For tempByteIndex = 0 To pxlByteLength - 1
                             ' Only the first three bytes of each pixel are compared.
-                            If Not pxlByteCount1((tempNewPxlLocInArray1) + tempByteIndex) = pxlByteCount2((tempNewPxlLocInArray2) + tempByteIndex) Then
+                            If Not pxlBytes1((tempNewPxlLocInArray1) + tempByteIndex) = pxlBytes2((tempNewPxlLocInArray2) + tempByteIndex) Then
                                 tempIsComparedIdentical = False
                                 ' img 1 and 2 DO NOT MATCH pixel colors <<<<<<<<<<<<
                                 retNonMatchingPixelXY = New Point(x, y)
@@ -825,15 +825,14 @@ Partial Module modDC
         If imgStride < 0 Then
 
             Dim j As Integer = 0
-            Dim bottomRowPtr As IntPtr
-            bottomRowPtr = IntPtr_Add(srcScan0, (imgStrideABS * (objBMP.Height - 1)))
-            bottomRowPtr = bmpDat.Scan0
+            Dim rowPtr As IntPtr
+            rowPtr = bmpDat.Scan0
             ' For a negative stride Scan0 is the top row, and adding the negative stride steps to
             ' the next row down. Rows land at ascending offsets in retBytes, so the result reads
             ' top-down.
             For i = 0 To objBMP.Height - 1
-                Marshal.Copy(bottomRowPtr, retBytes, j, Math.Abs(imgStride))
-                bottomRowPtr = New IntPtr(bottomRowPtr.ToInt64 + imgStride)
+                Marshal.Copy(rowPtr, retBytes, j, Math.Abs(imgStride))
+                rowPtr = New IntPtr(rowPtr.ToInt64 + imgStride)
                 j += Math.Abs(imgStride)
             Next
         Else
@@ -863,11 +862,11 @@ Partial Module modDC
         If imgStride < 0 Then
 
             Dim j As Integer = 0
-            Dim bottomRowPtr As IntPtr
-            bottomRowPtr = srcScan0
+            Dim rowPtr As IntPtr
+            rowPtr = srcScan0
             For i = 0 To objBMP.Height - 1
-                Marshal.Copy(bottomRowPtr, retINTs, j, imgStrideABS \ 4)
-                bottomRowPtr = IntPtr_Add(bottomRowPtr, imgStride)
+                Marshal.Copy(rowPtr, retINTs, j, imgStrideABS \ 4)
+                rowPtr = IntPtr_Add(rowPtr, imgStride)
                 j += imgStrideABS \ 4
             Next
         Else

@@ -196,9 +196,9 @@ Partial Module modDC
     ''' </summary>
     Public Sub ImageBytes_GetCropRect(ByRef imageBytes() As Byte, imgBPP As Integer, imgStrideABS As Integer, backColorINT As Integer, ByRef retRect As System.Drawing.Rectangle, makeMod8 As Boolean)
 
-        ' img_Width here holds the row count (length over stride) and imgPixelWidth the pixels per
+        ' imgPixelHeight is the row count (length over stride) and imgPixelWidth the pixels per
         ' row. For example, a 100-byte stride at 1 bpp gives 800 pixels.
-        Dim img_Width As Integer = imageBytes.Length \ imgStrideABS
+        Dim imgPixelHeight As Integer = imageBytes.Length \ imgStrideABS
         Dim sngPixStride As Double = imgBPP / 8.0
         Dim imgPixelWidth As Integer = imgStrideABS / sngPixStride
 
@@ -208,7 +208,7 @@ Partial Module modDC
         Dim retColor As Integer
         Dim retX1, retX2, retY1, retY2, retW, retH As Integer
 
-        For y = 0 To img_Width - 1
+        For y = 0 To imgPixelHeight - 1
             allBlank = True
             For x = 0 To imgPixelWidth - 1
                 ImageBytes_GetPixel(imageBytes, x, y, imgBPP, imgStrideABS, retColor)
@@ -220,7 +220,7 @@ Partial Module modDC
         Next
 
         ' Stopping at retY1 avoids rescanning rows already found blank.
-        For y = img_Width - 1 To retY1 Step -1
+        For y = imgPixelHeight - 1 To retY1 Step -1
             allBlank = True
             For x = 0 To imgPixelWidth - 1
                 ImageBytes_GetPixel(imageBytes, x, y, imgBPP, imgStrideABS, retColor)
@@ -405,7 +405,7 @@ Partial Module modDC
             Array.Reverse(pixelColorBytes)
             Select Case imgBPP
                 Case 8
-                    imageBytes(CInt(offsetB)) = CByte(pixelColorBytes(3))
+                    imageBytes(CInt(offsetB)) = pixelColorBytes(3)
                 Case 16
                     Array.Copy(pixelColorBytes, 2, imageBytes, CInt(offsetB), 2)
                 Case 24

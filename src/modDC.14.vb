@@ -512,8 +512,7 @@ Partial Module modDC
     ''' </summary>
     Public Sub hDC_SetTextAlign_BASELINE(hDC As IntPtr)
 
-        ' TA_BASELINE Or TA_LEFT
-        SetTextAlign(hDC, 24UI)
+        SetTextAlign(hDC, TA_BASELINE Or TA_LEFT)
 
     End Sub
 
@@ -522,8 +521,7 @@ Partial Module modDC
     ''' </summary>
     Public Sub hDC_SetTextAlign_TOPLEFT(hDC As IntPtr)
 
-        ' TA_TOP Or TA_LEFT
-        SetTextAlign(hDC, 0UI)
+        SetTextAlign(hDC, TA_TOP Or TA_LEFT)
 
     End Sub
 

@@ -138,13 +138,13 @@ Partial Module modDC
 
     Private Sub UDT_InitRGBQUAD(ByRef udtBytes() As Byte)
 
-        ReDim udtBytes(3)
+        ReDim udtBytes(RGBQUAD_UDTsize - 1)
 
     End Sub
 
     Private Sub UDT_InitPALETTEENTRY(ByRef udtBytes() As Byte)
 
-        ReDim udtBytes(3)
+        ReDim udtBytes(PALETTEENTRY_UDTsize - 1)
 
     End Sub
 
@@ -554,14 +554,13 @@ Partial Module modDC
 
         ' Unsupported depths fall back to 1 bit per pixel.
         If imgBPP <> 1 And imgBPP <> 4 And imgBPP <> 8 And imgBPP <> 16 Then imgBPP = 1
-        ' tImgHeight is the byte size of the pixel data, bytes per scan line times rows, not a
-        ' height.
-        Dim tImgHeight As Int32 = DIB_GetBytesPerScanLine(imgW, imgBPP) * imgH
+        ' The byte size of the pixel data is bytes per scan line times rows.
+        Dim tImgDataSize As Int32 = DIB_GetBytesPerScanLine(imgW, imgBPP) * imgH
 
         'Also create a proper BITMAPINFO header with the correct color table
         Dim cTableSize As Int32 = 2 ^ imgBPP
         Call UDT_InitBITMAPINFO_WithColorTable(retBitmapInfoBytes, numColors)
-        Call UDT_SetBITMAPINFO_WithColorTable(retBitmapInfoBytes, imgW, imgH, 1, imgBPP, 0, tImgHeight, 0, 0, cTableSize, imgColorTable)
+        Call UDT_SetBITMAPINFO_WithColorTable(retBitmapInfoBytes, imgW, imgH, 1, imgBPP, 0, tImgDataSize, 0, 0, cTableSize, imgColorTable)
 
     End Sub
     ''' <summary>
@@ -828,8 +827,6 @@ Partial Module modDC
         'hatchPatternDC will hold the hatch pattern information -- one byte per pixel, in a grayscale of 256 colors. 
         'This is the DC whose pattern determines the hatch bit patterns for the image.  Note that CreateDibSection may bead too slow for realtime use??
 
-        Dim tBackColor As Int32
-
         'make sure that the hatchPatternStr has no Chr(10) or Chr(13) values; trim out
         hatchPatternStr = Replace(hatchPatternStr, vbCrLf, "")
 
@@ -860,10 +857,8 @@ Partial Module modDC
             'This is not a pattern brush, but rather a native brush
 
             'This region handles only native pattern brushes
-            tBackColor = brushColor
-
             'Create the brush for the appropriate hatch style
-            hBrush_CreateHatchBrush = CreateHatchBrush(hatchType, tBackColor)
+            hBrush_CreateHatchBrush = CreateHatchBrush(hatchType, brushColor)
 
         End If
 
@@ -1104,16 +1099,16 @@ Partial Module modDC
         Dim bCol As Int32
         Dim rVal As Int32
         Dim gVal As Int32
-        Dim tCol As Int32
-        Dim bVal As Int32
         Dim bVal2 As Int32
+        Dim bVal As Int32
+        Dim gVal2 As Int32
         Dim eCol As Int32
         Dim rVal2 As Int32
         Dim RGBDivisor As Int32
 
         'Get the three color values for the start and end of the gradient
-        bCol = CInt(startColor)
-        eCol = CInt(endColor)
+        bCol = startColor
+        eCol = endColor
 
         'Get the RGB tricolors (#"### ### ###")
         rVal = bCol Mod 256
@@ -1124,9 +1119,9 @@ Partial Module modDC
 
         rVal2 = eCol Mod 256
         eCol = (eCol - rVal2) \ 256
+        gVal2 = eCol Mod 256
+        eCol = (eCol - gVal2) \ 256
         bVal2 = eCol Mod 256
-        eCol = (eCol - bVal2) \ 256
-        tCol = eCol Mod 256
 
         'Non-absolutized values
         Dim rV As Double, gV As Double, bV As Double
@@ -1152,8 +1147,8 @@ Partial Module modDC
 
             'Set the gradient values at 2STEP (half way del) and a divided dV for the double gradient.
             rV = ((rVal2 - rVal) / h) * RGBDivisor
-            gV = ((bVal2 - gVal) / h) * RGBDivisor
-            bV = ((tCol - bVal) / h) * RGBDivisor
+            gV = ((gVal2 - gVal) / h) * RGBDivisor
+            bV = ((bVal2 - bVal) / h) * RGBDivisor
 
             'Render the TTB gradient
             For tLong = 0 To h - 1
@@ -1183,8 +1178,8 @@ Partial Module modDC
 
             'Set the gradient values at 2STEP (half way del) and a divided dV for the double gradient.
             rV = ((rVal2 - rVal) / w) * RGBDivisor
-            gV = ((bVal2 - gVal) / w) * RGBDivisor
-            bV = ((tCol - bVal) / w) * RGBDivisor
+            gV = ((gVal2 - gVal) / w) * RGBDivisor
+            bV = ((bVal2 - bVal) / w) * RGBDivisor
 
             'Render the LTR gradient
             For tLong = 0 To w - 1
@@ -1235,16 +1230,16 @@ Partial Module modDC
         Dim bCol As Int32
         Dim rVal As Int32
         Dim gVal As Int32
-        Dim tCol As Int32
-        Dim bVal As Int32
         Dim bVal2 As Int32
+        Dim bVal As Int32
+        Dim gVal2 As Int32
         Dim eCol As Int32
         Dim rVal2 As Int32
         Dim RGBDivisor As Int32
 
         'Get the three color values for the start and end of the gradient
-        bCol = CInt(startColor)
-        eCol = CInt(endColor)
+        bCol = startColor
+        eCol = endColor
 
         'Get the RGB tricolors (#"### ### ###")
         rVal = bCol Mod 256
@@ -1255,9 +1250,9 @@ Partial Module modDC
 
         rVal2 = eCol Mod 256
         eCol = (eCol - rVal2) \ 256
+        gVal2 = eCol Mod 256
+        eCol = (eCol - gVal2) \ 256
         bVal2 = eCol Mod 256
-        eCol = (eCol - bVal2) \ 256
-        tCol = eCol Mod 256
 
         'Non-absolutized values
         Dim rV As Double, gV As Double, bV As Double
@@ -1281,8 +1276,8 @@ Partial Module modDC
 
             'Set the gradient values at 2STEP (half way del) and a divided dV for the double gradient.
             rV = ((rVal2 - rVal) / h) * RGBDivisor
-            gV = ((bVal2 - gVal) / h) * RGBDivisor
-            bV = ((tCol - bVal) / h) * RGBDivisor
+            gV = ((gVal2 - gVal) / h) * RGBDivisor
+            bV = ((bVal2 - bVal) / h) * RGBDivisor
 
             'Render the TTB gradient
             For tLong = 0 To h - 1
@@ -1312,8 +1307,8 @@ Partial Module modDC
 
             'Set the gradient values at 2STEP (half way del) and a divided dV for the double gradient.
             rV = ((rVal2 - rVal) / w) * RGBDivisor
-            gV = ((bVal2 - gVal) / w) * RGBDivisor
-            bV = ((tCol - bVal) / w) * RGBDivisor
+            gV = ((gVal2 - gVal) / w) * RGBDivisor
+            bV = ((bVal2 - bVal) / w) * RGBDivisor
 
             'Render the LTR gradient
             For tLong = 0 To w - 1
@@ -1360,8 +1355,8 @@ Partial Module modDC
         Dim tX21 As Int32, tY21 As Int32
         Dim tX12 As Int32, tY12 As Int32
         Dim tX22 As Int32, tY22 As Int32
-        Dim t1 As Int32 = 32767, t2 As Int32 = -32768
         Dim tLeft As Int32 = 32767, tRight As Int32 = -32768
+        Dim tTop As Int32 = 32767, tBottom As Int32 = -32768
 
         'Get the required points
         Call Rotation_RotatePoint(rectX1, rectY1, rotationAngle, tX11, tY11, rotationPointX, rotationPointY, False)
@@ -1370,29 +1365,29 @@ Partial Module modDC
         Call Rotation_RotatePoint(rectX2, rectY2, rotationAngle, tX22, tY22, rotationPointX, rotationPointY, False)
 
         'Find the left, top, bottom, and right points
-        If tX11 < t1 Then t1 = tX11
-        If tX11 > t2 Then t2 = tX11
-        If tX21 < t1 Then t1 = tX21
-        If tX21 > t2 Then t2 = tX21
-        If tX12 < t1 Then t1 = tX12
-        If tX12 > t2 Then t2 = tX12
-        If tX22 < t1 Then t1 = tX22
-        If tX22 > t2 Then t2 = tX22
+        If tX11 < tLeft Then tLeft = tX11
+        If tX11 > tRight Then tRight = tX11
+        If tX21 < tLeft Then tLeft = tX21
+        If tX21 > tRight Then tRight = tX21
+        If tX12 < tLeft Then tLeft = tX12
+        If tX12 > tRight Then tRight = tX12
+        If tX22 < tLeft Then tLeft = tX22
+        If tX22 > tRight Then tRight = tX22
 
-        If tY11 < tLeft Then tLeft = tY11
-        If tY11 > tRight Then tRight = tY11
-        If tY21 < tLeft Then tLeft = tY21
-        If tY21 > tRight Then tRight = tY21
-        If tY12 < tLeft Then tLeft = tY12
-        If tY12 > tRight Then tRight = tY12
-        If tY22 < tLeft Then tLeft = tY22
-        If tY22 > tRight Then tRight = tY22
+        If tY11 < tTop Then tTop = tY11
+        If tY11 > tBottom Then tBottom = tY11
+        If tY21 < tTop Then tTop = tY21
+        If tY21 > tBottom Then tBottom = tY21
+        If tY12 < tTop Then tTop = tY12
+        If tY12 > tBottom Then tBottom = tY12
+        If tY22 < tTop Then tTop = tY22
+        If tY22 > tBottom Then tBottom = tY22
 
         'Return the required new dimensions for the strectched rectangle
-        newTop = tLeft
-        newLeft = t1
-        newBottom = tRight
-        newRight = t2
+        newTop = tTop
+        newLeft = tLeft
+        newBottom = tBottom
+        newRight = tRight
 
     End Sub
 

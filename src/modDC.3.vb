@@ -824,7 +824,7 @@ Partial Module modDC
         Dim pointCount As Integer
         Dim POINTAPIsarray(,) As Byte
         Dim errorIDnumber As Integer
-        Dim prevObjH, prevObjH_Pen As IntPtr
+        Dim prevObjH, prevObjH_Brush As IntPtr
         Dim pointReturned As Integer
         Dim lastParam As Integer
 
@@ -900,12 +900,12 @@ Partial Module modDC
                 Next coordIDX
                 errorIDnumber = 1
                 ' Select an empty pen and save the initial pen in the DeviceContext
-                prevObjH = IntPtr.Zero : prevObjH_Pen = IntPtr.Zero
+                prevObjH = IntPtr.Zero : prevObjH_Brush = IntPtr.Zero
                 ' Put the requested pen into the device context
                 If hPen <> IntPtr.Zero Or drawBorder = False Then prevObjH = SelectObject(imageDC, hPen)
 
                 ' Select the brush so it can be used to fill the interior of the polygon
-                If hBrush <> IntPtr.Zero Or fillInside = False Then prevObjH_Pen = SelectObject(imageDC, hBrush)
+                If hBrush <> IntPtr.Zero Or fillInside = False Then prevObjH_Brush = SelectObject(imageDC, hBrush)
 
                 If fillInside = True Then
                     pointReturned = Polygon_NoUDT(imageDC, POINTAPIsarray, pointCount)
@@ -915,7 +915,7 @@ Partial Module modDC
                 End If
                 ' restore system to initial DC state
                 If hPen <> IntPtr.Zero Then SelectObject(imageDC, prevObjH)
-                If hBrush <> IntPtr.Zero Then SelectObject(imageDC, prevObjH_Pen)
+                If hBrush <> IntPtr.Zero Then SelectObject(imageDC, prevObjH_Brush)
 
             End If
 
@@ -971,13 +971,13 @@ Partial Module modDC
 
             ' Set pen and brush to be used in drawing
             ' This is a device context function, not a path function
-            Dim prevObjH, prevObjH_Pen As IntPtr : prevObjH = IntPtr.Zero : prevObjH_Pen = IntPtr.Zero
+            Dim prevObjH, prevObjH_Brush As IntPtr : prevObjH = IntPtr.Zero : prevObjH_Brush = IntPtr.Zero
 
             ' Put the requested pen into the device context
             If hPen <> IntPtr.Zero Or drawBorder = False Then prevObjH = SelectObject(imageDC, hPen)
 
             ' Select the brush so it can be used to fill the interior of the polygon
-            If hBrush <> IntPtr.Zero Or fillInside = False Then prevObjH_Pen = SelectObject(imageDC, hBrush)
+            If hBrush <> IntPtr.Zero Or fillInside = False Then prevObjH_Brush = SelectObject(imageDC, hBrush)
 
             Dim pointReturned As Integer
 
@@ -990,7 +990,7 @@ Partial Module modDC
 
             ' restore system to initial DC state
             If hPen <> IntPtr.Zero Then SelectObject(imageDC, prevObjH)
-            If hBrush <> IntPtr.Zero Then SelectObject(imageDC, prevObjH_Pen)
+            If hBrush <> IntPtr.Zero Then SelectObject(imageDC, prevObjH_Brush)
 
         End If
 

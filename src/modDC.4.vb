@@ -1300,8 +1300,8 @@ Partial Module modDC
             Call SetStretchBltMode(imageDC, STRETCH_HALFTONE)
             Call SetBrushOrgEx_NoUDT(imageDC, 0, 0, bytePoint)
         Else
-            ' 3 is COLORONCOLOR, the same value as STRETCH_DELETESCANS.
-            Call SetStretchBltMode(imageDC, 3)     'STRETCH_DELETESCANS
+            ' COLORONCOLOR is the same value as STRETCH_DELETESCANS.
+            Call SetStretchBltMode(imageDC, COLORONCOLOR)
         End If
 
     End Sub
@@ -1316,7 +1316,7 @@ Partial Module modDC
         'initialize a udt to empty zero values
         '   the udt is an eight byte array
 
-        ReDim udtBytes(8 - 1)
+        ReDim udtBytes(POINTAPI_UDTsize - 1)
 
     End Sub
 
@@ -1325,7 +1325,7 @@ Partial Module modDC
         'initialize a udt to empty zero values
         '   the udt is an eight byte array
 
-        ReDim udtBytes(8 - 1)
+        ReDim udtBytes(SIZE_UDTsize - 1)
 
     End Sub
 
@@ -1334,7 +1334,7 @@ Partial Module modDC
         'initialize a udt to empty zero values
         '   the udt is a sixteen byte array
 
-        ReDim udtBytes(16 - 1)
+        ReDim udtBytes(RECT_UDTsize - 1)
 
 
     End Sub

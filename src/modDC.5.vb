@@ -219,7 +219,7 @@ Partial Module modDC
         SetTextColor(imageDC, txtForeColor)
         ' TRANSPARENT leaves the pixels behind the glyphs untouched. The mode stays set on the DC
         ' after return.
-        SetBkMode(imageDC, OneTwoThree.TRANSPARENT)
+        SetBkMode(imageDC, BackgroundMode.TRANSPARENT)
         TextOut(imageDC, txtX, txtY, txtText, Len(txtText))
 
         'clean up the font object
@@ -242,7 +242,7 @@ Partial Module modDC
 
         'Set the hDC to draw on.
         SetTextColor(imageDC, txtForeColor)
-        SetBkMode(imageDC, OneTwoThree.TRANSPARENT)
+        SetBkMode(imageDC, BackgroundMode.TRANSPARENT)
         TextOut(imageDC, txtX, txtY, txtText, Len(txtText))
 
         'clean up the font object
@@ -260,7 +260,7 @@ Partial Module modDC
 
         'Set the hDC to draw on.
         SetTextColor(imageDC, txtForeColor)
-        SetBkMode(imageDC, OneTwoThree.TRANSPARENT)
+        SetBkMode(imageDC, BackgroundMode.TRANSPARENT)
         TextOut(imageDC, txtX, txtY, txtText, Len(txtText))
 
         'clean up the font object

@@ -175,7 +175,7 @@ Partial Module modDC
     ''' Source corners are inclusive pixel coordinates. A -1 in srcX2 or srcY2 means the whole
     ''' image, and a -1 in destWidth or destHeight means the source size.
     ''' </summary>
-    Public Function Image_CopySection(ByVal srcImg As Image, ByVal destImg As Image, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = &H8800C6, Optional transparentColor As Integer = -1) As Boolean
+    Public Function Image_CopySection(ByVal srcImg As Image, ByVal destImg As Image, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = SRCAND, Optional transparentColor As Integer = -1) As Boolean
         Dim rasterOperator As Integer
         If pasteTransparent = True Then
             rasterOperator = rasterOp
@@ -286,7 +286,7 @@ Partial Module modDC
     ''' Works like Image_CopySection, but draws onto a Graphics the caller made. Its compositing,
     ''' smoothing and interpolation settings are used as they are, and it is not disposed here.
     ''' </summary>
-    Public Function Graphics_CopySection(ByVal srcImg As Image, ByVal destGfx As Graphics, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = &H8800C6, Optional transparentColor As Integer = -1) As Boolean
+    Public Function Graphics_CopySection(ByVal srcImg As Image, ByVal destGfx As Graphics, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = SRCAND, Optional transparentColor As Integer = -1) As Boolean
         Dim rasterOperator As Integer
         If pasteTransparent = True Then
             rasterOperator = rasterOp
@@ -368,7 +368,7 @@ Partial Module modDC
         Return True
     End Function
 
-    Public Function Image_CopyDCsection_GDIplus(ByVal srcDC As IntPtr, ByVal destImg As Image, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = &H8800C6, Optional transparentColor As Integer = -1) As Boolean
+    Public Function Image_CopyDCsection_GDIplus(ByVal srcDC As IntPtr, ByVal destImg As Image, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = SRCAND, Optional transparentColor As Integer = -1) As Boolean
         'Copies a bitmap of the DC into an image using GDI+
 
         Dim rasterOperator As Integer
@@ -491,7 +491,7 @@ Partial Module modDC
     ''' Works like Image_CopyDCsection_GDIplus, but draws onto the caller's Graphics with its
     ''' current quality settings and leaves it undisposed.
     ''' </summary>
-    Public Function Graphics_CopyDCsection(ByVal srcDC As IntPtr, ByVal destGfx As Graphics, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = &H8800C6, Optional transparentColor As Integer = -1) As Boolean
+    Public Function Graphics_CopyDCsection(ByVal srcDC As IntPtr, ByVal destGfx As Graphics, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = SRCAND, Optional transparentColor As Integer = -1) As Boolean
         'Copies a bitmap of the DC onto a graphics surface using GDI+
 
         Dim rasterOperator As Integer
@@ -587,7 +587,7 @@ Partial Module modDC
         Return True
     End Function
 
-    Public Function Image_CopyImage(ByVal srcImg As Image, ByVal destImg As Image, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = &H8800C6, Optional transparentColor As Integer = -1) As Boolean
+    Public Function Image_CopyImage(ByVal srcImg As Image, ByVal destImg As Image, Optional srcX1 As Single = 0, Optional srcY1 As Single = 0, Optional srcX2 As Single = -1, Optional srcY2 As Single = -1, Optional destX As Single = 0, Optional destY As Single = 0, Optional destWidth As Single = -1, Optional destHeight As Single = -1, Optional pasteTransparent As Boolean = False, Optional pasteAntiAlias As Boolean = False, Optional rasterOp As Integer = SRCAND, Optional transparentColor As Integer = -1) As Boolean
         Dim rasterOperator As Integer
         If pasteTransparent = True Then
             rasterOperator = rasterOp
@@ -715,7 +715,7 @@ Partial Module modDC
                         Optional ByVal destHeight As Integer = -1, _
                         Optional ByVal pasteTransparent As Boolean = False, _
                         Optional ByVal pasteAntiAlias As Boolean = False, _
-                        Optional ByVal rasterOp As Integer = &H8800C6, _
+                        Optional ByVal rasterOp As Integer = SRCAND, _
                         Optional ByVal transparentColor As Integer = -1 _
                                     ) As Boolean
 
@@ -764,7 +764,7 @@ Partial Module modDC
         Optional ByVal destHeight As Integer = -1, _
         Optional ByVal pasteTransparent As Boolean = False, _
         Optional ByVal pasteAntiAlias As Boolean = False, _
-        Optional ByVal rasterOp As Integer = &H8800C6, _
+        Optional ByVal rasterOp As Integer = SRCAND, _
         Optional ByVal transparentColor As Integer = -1 _
         ) As Boolean
 
@@ -1007,7 +1007,7 @@ Partial Module modDC
         Optional ByVal destHeight As Integer = -1, _
         Optional ByVal pasteTransparent As Boolean = False, _
         Optional ByVal pasteAntiAlias As Boolean = False, _
-        Optional ByVal rasterOp As Integer = &H8800C6 _
+        Optional ByVal rasterOp As Integer = SRCAND _
         ) As Boolean
 
         Call hDC_SetStretchToGray(destDC, pasteAntiAlias)
@@ -1090,7 +1090,7 @@ Partial Module modDC
 
     Private Function Convert_Deg2Rad(ByVal numDegrees As Double) As Double
         ' 180 degrees give π, and 90 degrees give about 1.5708.
-        Return CType((numDegrees * Math.PI / 180), Double)
+        Return numDegrees * Math.PI / 180
     End Function
 
     ''' <summary>
@@ -1282,21 +1282,20 @@ Partial Module modDC
             Return False
         End If
 
-        Dim lngBitmapBits As Integer = 0
-        Dim hdcMainImage As IntPtr = imgDC
-        Dim memBitmapIn As IntPtr = hDC_GetHBitMap(hdcMainImage)
-        Dim lngPhysBytesPerLine As Integer = 0
         Dim lngBitsPerPixel As Integer = 0
+        Dim memBitmapIn As IntPtr = hDC_GetHBitMap(imgDC)
+        Dim lngPhysBytesPerLine As Integer = 0
+        Dim lngPlanes As Integer = 0
         'get the image info
-        Call hDIB_GetInfo(memBitmapIn, lngW, lngH, lngPhysBytesPerLine, lngBitsPerPixel, lngBitmapBits)
+        Call hDIB_GetInfo(memBitmapIn, lngW, lngH, lngPhysBytesPerLine, lngPlanes, lngBitsPerPixel)
 
         ' 32 and 24 bits use the dedicated fills with the size from hDIB_GetInfo. Any other depth
         ' reads the size again from the DC and fills through a GDI brush.
-        If lngBitmapBits = 32 Then
+        If lngBitsPerPixel = 32 Then
             'if there are 32 bits per pixel (4 bytes * 8 = 32), then fill one 4-byte chunk at a time (1 pixel each)
             Call hDC_Clear32(imgDC, imgFillColor, lngW, lngH)
             Return True
-        ElseIf lngBitmapBits = 24 Then
+        ElseIf lngBitsPerPixel = 24 Then
             'if there are 24 bits per pixel (3 bytes * 8 = 24), then fill one 3-byte chunk at a time (1 pixel each)
             Call hDC_Clear24(imgDC, imgFillColor, lngW, lngH)
             Return True
@@ -1343,11 +1342,8 @@ Partial Module modDC
         'device context compatible with the application's current screen.
         lngNewDC = CreateCompatibleDC(IntPtr.Zero)
         'Now, create a bitmap big enough to draw into
-        Dim lngImgW As Integer = imgW
-        Dim lngImgH As Integer = imgH
-        Dim intBPP As Integer = imgBPP
         Dim bits_addr2 As IntPtr = IntPtr.Zero
-        lngNewBmp = hDIB_CreateForDC(lngImgW, lngImgH, intBPP, bits_addr2, lngNewDC)
+        lngNewBmp = hDIB_CreateForDC(imgW, imgH, imgBPP, bits_addr2, lngNewDC)
 
         'Select the PIC into the device context
         OldBMP = SelectObject(lngNewDC, lngNewBmp)

@@ -17,7 +17,7 @@ Partial Module modDC
 
     Public Function hDC_GetDIBpointer(ByVal hDC As IntPtr) As IntPtr
         'retrieve object handles currently selected into hDC
-        Dim tmpBMP As IntPtr = GetCurrentObject(hDC, 7)
+        Dim tmpBMP As IntPtr = GetCurrentObject(hDC, OBJ_BITMAP)
         Dim retVal As IntPtr
         Dim tmpInfo1 As Integer = 0
         Dim tmpInfo2 As Integer = 0
@@ -127,9 +127,8 @@ Partial Module modDC
     ''' input, so the result is the ceiling: 2.5 gives 2 then 3, 2.7 gives 3, -2.7 gives -3 then -2.
     ''' </summary>
     Private Function Math_RoundDecimalUp(ByVal inpDecVal As Double) As Integer
-        Dim tmpDec As Double = inpDecVal
         Dim tmpVal As Integer = inpDecVal
-        If tmpDec > tmpVal Then tmpVal += 1
+        If inpDecVal > tmpVal Then tmpVal += 1
         Return tmpVal
     End Function
 

@@ -123,7 +123,7 @@ Partial Module modDC
 
    Public Sub TTF_GetTextDimensions(ByVal ttfText As String, ByVal ttfFontName As String, ByVal ttfPtSize As Integer, ByVal ttfBold As Boolean, ByVal ttfItalic As Boolean, ByVal ttfULine As Boolean, ByVal ttfStrike As Boolean, ByRef ttfTextWidth As Integer, ByRef ttfTextHeight As Integer)
       '=== For when you only have a font name, and not a real .NET Font Object ===
-      Dim fObj As IntPtr, fObj_Orig As IntPtr        '--- font handle
+      Dim fObj As IntPtr, tmpDC As IntPtr        '--- font handle
       Dim fObj_New As IntPtr, fObj_Old As IntPtr
       Dim RetArr() As Byte              '--- return values from the GetTextExtentPoint32 API call
       Dim FW_nWeight As Integer           '--- font weight (FW_NORMAL=400, FW_BOLD=700)
@@ -145,16 +145,16 @@ Partial Module modDC
       ReDim RetArr(0)
       Call UDT_InitSIZE(RetArr)
 
-      fObj_Orig = CreateCompatibleDC(IntPtr.Zero)
-      fObj_Old = SelectObject(fObj_Orig, fObj_New)
+      tmpDC = CreateCompatibleDC(IntPtr.Zero)
+      fObj_Old = SelectObject(tmpDC, fObj_New)
 
-      Call GetTextExtentPoint32_NoUDT(fObj_Orig, ttfText, Len(ttfText), RetArr)
+      Call GetTextExtentPoint32_NoUDT(tmpDC, ttfText, Len(ttfText), RetArr)
 
       ' Reselects the original font, which returns the created font so it can be deleted while no
       ' longer in the DC.
-      fObj = SelectObject(fObj_Orig, fObj_Old)
+      fObj = SelectObject(tmpDC, fObj_Old)
       Call DeleteObject(fObj)
-      Call DeleteDC(fObj_Orig)
+      Call DeleteDC(tmpDC)
       Call DeleteObject(fObj_New)
 
       Call UDT_GetSIZE_Info(RetArr, ttfTextWidth, ttfTextHeight)
@@ -163,7 +163,7 @@ Partial Module modDC
 
    Public Sub TTF_GetTextDimensions_Bytes(ByRef ttfTextBytes() As Byte, ByVal ttfTextLength As Integer, ByVal ttfFontName As String, ByVal ttfPtSize As Integer, ByVal ttfBold As Boolean, ByVal ttfItalic As Boolean, ByVal ttfULine As Boolean, ByVal ttfStrike As Boolean, ByRef ttfTextWidth As Integer, ByRef ttfTextHeight As Integer)
       '=== For when you only have a font name, and not a real .NET Font Object ===
-      Dim fObj As IntPtr, fObj_Orig As IntPtr        '--- font handle
+      Dim fObj As IntPtr, tmpDC As IntPtr        '--- font handle
       Dim fObj_New As IntPtr, fObj_Old As IntPtr
       Dim RetArr() As Byte              '--- return values from the GetTextExtentPoint32 API call
       Dim FW_nWeight As Integer           '--- font weight (FW_NORMAL=400, FW_BOLD=700)
@@ -186,16 +186,16 @@ Partial Module modDC
       ReDim RetArr(0)
       Call UDT_InitSIZE(RetArr)
 
-      fObj_Orig = CreateCompatibleDC(IntPtr.Zero)
-      fObj_Old = SelectObject(fObj_Orig, fObj_New)
+      tmpDC = CreateCompatibleDC(IntPtr.Zero)
+      fObj_Old = SelectObject(tmpDC, fObj_New)
 
-      Call GetTextExtentPoint32_NoUDT(fObj_Orig, ttfText, Len(ttfText), RetArr)
+      Call GetTextExtentPoint32_NoUDT(tmpDC, ttfText, Len(ttfText), RetArr)
 
       ' Reselecting the original font returns the created one, which is deleted here once it is
       ' out of the DC.
-      fObj = SelectObject(fObj_Orig, fObj_Old)
+      fObj = SelectObject(tmpDC, fObj_Old)
       Call DeleteObject(fObj)
-      Call DeleteDC(fObj_Orig)
+      Call DeleteDC(tmpDC)
 
       Call UDT_GetSIZE_Info(RetArr, ttfTextWidth, ttfTextHeight)
 
@@ -315,7 +315,7 @@ L0:
         fileExt = UCase(Right$(imgFileName, 4))             '--- file extension determines file format
         Dim CodecInfoList As ImageCodecInfo() = ImageCodecInfo.GetImageEncoders()
 
-        Dim jpgEncoder As ImageCodecInfo = Nothing
+        Dim imgEncoder As ImageCodecInfo = Nothing
         Dim myEncoderParameters As New EncoderParameters()
         Dim i As Integer
         Dim useWPF As Boolean = False
@@ -347,17 +347,17 @@ L0:
 
                     For i = 0 To CodecInfoList.Length - 1
                         If CodecInfoList(i).MimeType = "image/jpeg" Then
-                            jpgEncoder = CodecInfoList(i)
+                            imgEncoder = CodecInfoList(i)
                             Exit For
                         End If
                     Next
 
                     ' The GDI+ JPEG Quality parameter takes values from 0 to 100.
                     myEncoderParameters.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, jpgQuality)
-                    retBMP.Save(imgFileName, jpgEncoder, myEncoderParameters)
+                    retBMP.Save(imgFileName, imgEncoder, myEncoderParameters)
                     myEncoderParameters.Dispose()
                     CodecInfoList = Nothing
-                    jpgEncoder = Nothing
+                    imgEncoder = Nothing
                 End If
 
             Case ".PNG"
@@ -395,7 +395,7 @@ L0:
 
                 For i = 0 To CodecInfoList.Length - 1
                     If CodecInfoList(i).MimeType = "image/tiff" Then
-                        jpgEncoder = CodecInfoList(i)
+                        imgEncoder = CodecInfoList(i)
                         Exit For
                     End If
                 Next
@@ -408,7 +408,7 @@ L0:
                 myEncoderParameters.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.ColorDepth, 1)
                 myEncoderParameters.Param(1) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, EncoderValue.CompressionCCITT4)
                 Try
-                    tifBMP.Save(imgFileName, jpgEncoder, myEncoderParameters)
+                    tifBMP.Save(imgFileName, imgEncoder, myEncoderParameters)
                 Catch
                     retBMP.Dispose()
                     Throw
@@ -418,7 +418,7 @@ L0:
                 End Try
                 myEncoderParameters.Dispose()
                 CodecInfoList = Nothing
-                jpgEncoder = Nothing
+                imgEncoder = Nothing
 
                 tifBMP = Nothing
 
@@ -454,7 +454,7 @@ L0:
 
         Dim CodecInfoList As ImageCodecInfo() = ImageCodecInfo.GetImageEncoders()
 
-        Dim jpgEncoder As ImageCodecInfo = Nothing
+        Dim imgEncoder As ImageCodecInfo = Nothing
         Dim myEncoderParameters As New EncoderParameters()
         Dim i As Integer
         Dim useWPF As Boolean = False
@@ -487,16 +487,16 @@ L0:
 
                     For i = 0 To CodecInfoList.Length - 1
                         If CodecInfoList(i).MimeType = "image/jpeg" Then
-                            jpgEncoder = CodecInfoList(i)
+                            imgEncoder = CodecInfoList(i)
                             Exit For
                         End If
                     Next
 
                     myEncoderParameters.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, jpgQuality)
-                    retBMP.Save(imgIOstream, jpgEncoder, myEncoderParameters)
+                    retBMP.Save(imgIOstream, imgEncoder, myEncoderParameters)
                     myEncoderParameters.Dispose()
                     CodecInfoList = Nothing
-                    jpgEncoder = Nothing
+                    imgEncoder = Nothing
                 End If
         ElseIf imgFormat Is ImageFormat.Tiff Then
 
@@ -521,7 +521,7 @@ L0:
 
                 For i = 0 To CodecInfoList.Length - 1
                     If CodecInfoList(i).MimeType = "image/tiff" Then
-                        jpgEncoder = CodecInfoList(i)
+                        imgEncoder = CodecInfoList(i)
                         Exit For
                     End If
                 Next
@@ -531,7 +531,7 @@ L0:
                 myEncoderParameters.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.ColorDepth, 1)
             myEncoderParameters.Param(1) = New EncoderParameter(System.Drawing.Imaging.Encoder.Compression, EncoderValue.CompressionCCITT4)
                 Try
-                    tifBMP.Save(imgIOstream, jpgEncoder, myEncoderParameters)
+                    tifBMP.Save(imgIOstream, imgEncoder, myEncoderParameters)
                 Catch
                     retBMP.Dispose()
                     Throw
@@ -541,7 +541,7 @@ L0:
                 End Try
                 myEncoderParameters.Dispose()
                 CodecInfoList = Nothing
-                jpgEncoder = Nothing
+                imgEncoder = Nothing
 
                 tifBMP = Nothing
         Else

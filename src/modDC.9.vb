@@ -117,7 +117,7 @@ Partial Module modDC
 
         Dim textHeight_Pixels As Integer,
             canHoldHeight_Pixels As Integer,
-            canHoldAlignPercent As Integer,
+            canHoldWidth_Pixels As Integer,
             textWidth_MAX As Integer,
             textHeight_MAX As Integer,
             textWidth As Integer,
@@ -168,7 +168,7 @@ Partial Module modDC
         horzLine_heightMAX = textHeight_MAX
 
         'use image width percentage for offset from left, allows for font resize
-        canHoldAlignPercent = CInt(imgWidth_Pixels - vertLine_widthMAX * 1.2)
+        canHoldWidth_Pixels = CInt(imgWidth_Pixels - vertLine_widthMAX * 1.2)
         ' Example: a 300 px image with 15 px labels leaves 270 px. One 15 px strip sits above the
         ' frame and one below it.
         canHoldHeight_Pixels = imgHeight_Pixels - textHeight_MAX * 2 '(*2 to leave room at bottom for horizontal labels)
@@ -180,14 +180,14 @@ Partial Module modDC
             xPosition As Double, yPosition As Double, yStep As Double,
             numVertElements As Integer
 
-        ' canHoldAlignPercent is the frame width in pixels: the image width minus 1.2 times the
+        ' canHoldWidth_Pixels is the frame width in pixels: the image width minus 1.2 times the
         ' widest vertical label. Example: 400 px wide with 50 px labels gives 340, so the frame
         ' starts at x = 60. With a 2 px border, graphStart_x = 62 and graphSpace_width = 336. With
         ' the heights above, graphStart_y = 282 (the last row inside the bottom border) and
         ' graphSpace_height = 266.
-        graphStart_x = CInt(imgWidth_Pixels - canHoldAlignPercent + graphBorderThickness_Pixels)
+        graphStart_x = CInt(imgWidth_Pixels - canHoldWidth_Pixels + graphBorderThickness_Pixels)
         graphStart_y = CInt(canHoldHeight_Pixels - graphBorderThickness_Pixels - 1 + horzLine_heightMAX)
-        graphSpace_width = CInt(canHoldAlignPercent - graphBorderThickness_Pixels * 2)
+        graphSpace_width = CInt(canHoldWidth_Pixels - graphBorderThickness_Pixels * 2)
         graphSpace_height = CInt(canHoldHeight_Pixels - graphBorderThickness_Pixels * 2)
 
         Dim graphSet_width As Double,
@@ -292,8 +292,8 @@ Partial Module modDC
             ' valValues is element-major: element e, value k is at e * horzNumValsPerElement + k.
             ' The colour depends only on k.
             currValIndex = i Mod horzNumValsPerElement
-            currColor = CInt(valColors(currValIndex))
-            val = CDbl(valValues(i)) - vertValMIN
+            currColor = valColors(currValIndex)
+            val = valValues(i) - vertValMIN
 
             ' Bar height in pixels above the baseline. Example: min 0, max 100, value 50, height
             ' 266 gives 133. If max equals min the quotient is infinite or NaN, and CInt throws
@@ -320,18 +320,18 @@ Partial Module modDC
         Next
 
         'create an effective border (erase top, then draw borders)
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, 0, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, imgBackColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, 0, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, imgBackColor, False)
         ' Borders are drawn after the bars and the top erase, so no bar covers them. The erase
         ' above clears anything drawn above the frame, such as values past vertValMAX.
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, 0 + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, 0 + horzLine_heightMAX, imgWidth_Pixels - canHoldAlignPercent + graphBorderThickness_Pixels - 1, canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, 0 + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, 0 + horzLine_heightMAX, imgWidth_Pixels - canHoldWidth_Pixels + graphBorderThickness_Pixels - 1, canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
 
         'erase bottom txt above/below line, draw bottom edge
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, imgHeight_Pixels, imgBackColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, imgHeight_Pixels, imgBackColor, False)
         ' The erase just above runs to the image bottom. Bars start at the zero row, which lies
         ' below the frame when vertValMIN > 0, so that overhang is cleared before the bottom
         ' border is drawn.
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
 
         'draw right edge
         hDC_DrawRect(hBmp, imgWidth_Pixels - graphBorderThickness_Pixels, 0 + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
@@ -377,7 +377,7 @@ Partial Module modDC
 
         Dim textHeight_Pixels As Integer,
             canHoldHeight_Pixels As Integer,
-            canHoldAlignPercent As Integer,
+            canHoldWidth_Pixels As Integer,
             textWidth_MAX As Integer,
             textHeight_MAX As Integer,
             textWidth As Integer,
@@ -424,7 +424,7 @@ Partial Module modDC
         horzLine_heightMAX = textHeight_MAX
 
         'use image width percentage for offset from left, allows for font resize
-        canHoldAlignPercent = CInt(imgWidth_Pixels - vertLine_widthMAX * 1.2)
+        canHoldWidth_Pixels = CInt(imgWidth_Pixels - vertLine_widthMAX * 1.2)
         canHoldHeight_Pixels = imgHeight_Pixels - textHeight_MAX * 2 '(*2 to leave room at bottom for horizontal labels)
 
         Dim graphStart_x As Integer,
@@ -434,9 +434,9 @@ Partial Module modDC
             xPosition As Double, yPosition As Double, yStep As Double,
             numVertElements As Integer
 
-        graphStart_x = CInt(imgWidth_Pixels - canHoldAlignPercent + graphBorderThickness_Pixels)
+        graphStart_x = CInt(imgWidth_Pixels - canHoldWidth_Pixels + graphBorderThickness_Pixels)
         graphStart_y = CInt(canHoldHeight_Pixels - graphBorderThickness_Pixels - 1 + horzLine_heightMAX)
-        graphSpace_width = CInt(canHoldAlignPercent - graphBorderThickness_Pixels * 2)
+        graphSpace_width = CInt(canHoldWidth_Pixels - graphBorderThickness_Pixels * 2)
         graphSpace_height = CInt(canHoldHeight_Pixels - graphBorderThickness_Pixels * 2)
 
         Dim graphSet_width As Double,
@@ -533,8 +533,8 @@ Partial Module modDC
         For i = 0 To graphSet_length - 1
 
             currValIndex = i Mod horzNumValsPerElement
-            currColor = CInt(valColors(currValIndex))
-            val = CDbl(valValues(i)) - vertValMIN
+            currColor = valColors(currValIndex)
+            val = valValues(i) - vertValMIN
 
             yPosition = CInt(val / (vertValMAX - vertValMIN) * graphSpace_height)
 
@@ -577,13 +577,13 @@ Partial Module modDC
         Next
 
         'create an effective border (erase top, then draw borders)
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, 0, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, imgBackColor, False)
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, 0 + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, 0 + horzLine_heightMAX, imgWidth_Pixels - canHoldAlignPercent + graphBorderThickness_Pixels - 1, canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, 0, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, imgBackColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, 0 + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + graphBorderThickness_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, 0 + horzLine_heightMAX, imgWidth_Pixels - canHoldWidth_Pixels + graphBorderThickness_Pixels - 1, canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
 
         'erase bottom txt above/below line, draw bottom edge
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, imgHeight_Pixels, imgBackColor, False)
-        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldAlignPercent, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, imgHeight_Pixels, imgBackColor, False)
+        hDC_DrawRect(hBmp, imgWidth_Pixels - canHoldWidth_Pixels, canHoldHeight_Pixels - graphBorderThickness_Pixels + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)
 
         'draw right edge
         hDC_DrawRect(hBmp, imgWidth_Pixels - graphBorderThickness_Pixels, 0 + horzLine_heightMAX, 0 + imgWidth_Pixels - 1, 0 + canHoldHeight_Pixels - 1 + horzLine_heightMAX, graphBorderColor, False)

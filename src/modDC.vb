@@ -307,7 +307,7 @@ Partial Module modDC
     ''' <summary>
     ''' SetBkMode value: TRANSPARENT leaves the background behind text untouched.
     ''' </summary>
-    Public Enum OneTwoThree As Integer
+    Public Enum BackgroundMode As Integer
         TRANSPARENT = BM_TRANSPARENT
     End Enum
 
