@@ -555,29 +555,15 @@ Partial Module modTTF
                     End If
 
             End Select
-            'pad with zeros so the next table starts on a 4-byte boundary (offsets are filePosW - 1)
-            If (filePosW - 1) Mod 4 <> 0 Then
-                Dim byPad(CInt(3 - (filePosW - 1) Mod 4)) As Byte
-                Call FileNum_Binary_PutBytes(fNewTTF, filePosW, byPad)
-                filePosW = filePosW + byPad.Length
-            End If
+            Call TTF_PadTo4ByteBoundary(fNewTTF, filePosW)
         Next iTable
 
         'recalc the Directory offsets (and lengths?) for new file
         Dim highIndexUsed As Integer = 12   'used to find where to stop reading bytes for the file checksum
 
         Dim offsetTableBytes(3) As Byte
-        Dim filePosBuff2(1) As Byte
-        highIndexUsed = 4
-        ' numTables goes into bytes 4-5 as a big-endian 16-bit value. It can be lower than the
-        ' source count because optional tables are dropped.
-        filePosBuff2 = BitConverter.GetBytes(CShort(numTables))
-        Array.Reverse(filePosBuff2) 'turn into Big-Endian order
-        Array.Copy(filePosBuff2, 0, byOffsetTable, highIndexUsed, filePosBuff2.Length)
-        Dim largestPowerOf2 As Integer = CInt(TTF_GetLargestPowerOf2(numTables))
-        Call TTF_4BytesFromLONG(16 * largestPowerOf2, 0, 0, byOffsetTable(6), byOffsetTable(7))
-        Call TTF_4BytesFromLONG(CInt(Math.Log(largestPowerOf2, 2)), 0, 0, byOffsetTable(8), byOffsetTable(9))
-        Call TTF_4BytesFromLONG(16 * numTables - 16 * largestPowerOf2, 0, 0, byOffsetTable(10), byOffsetTable(11))
+        ' numTables can be lower than the source count because optional tables are dropped.
+        Call TTF_SetOffsetTableCounts(byOffsetTable, numTables)
         highIndexUsed = 12
         ' Each 16-byte entry holds tag, checksum, offset and length, each 4 bytes big-endian.
         ' Entry n starts at 12 + 16 * n, so entry 1 starts at 28.
@@ -727,14 +713,11 @@ Partial Module modTTF
         Return True
     End Function
 
-    Private Sub TTF_BuildFileHeader(ByRef fileHeaderBytes() As Byte, _
-                                    ByRef inpTableTypes() As String, _
-                                    ByRef inpTableChecksums() As UInt32, _
-                                    ByRef inpTableOffsets() As Integer, _
-                                    ByRef inpTableLengths() As Integer)
-        'builds the Offset Table and Table Directory of a font file
-        Dim numTables As Integer = inpTableTypes.Length
-        Dim headerSize As Integer = 12 + numTables * 16
+    ''' <summary>
+    ''' Writes numTables and the search fields after it (searchRange, entrySelector, rangeShift)
+    ''' into bytes 4-11 of a font's Offset Table.
+    ''' </summary>
+    Private Sub TTF_SetOffsetTableCounts(ByRef fileHeaderBytes() As Byte, ByVal numTables As Integer)
         ' Example: if TTF_GetLargestPowerOf2 returns 8 for 9 tables, then searchRange = 128,
         ' entrySelector = 3 and rangeShift = 144 - 128 = 16.
         Dim largestPowerOf2 As Integer = CInt(TTF_GetLargestPowerOf2(numTables))
@@ -743,6 +726,33 @@ Partial Module modTTF
         ' 2.9999 still becomes 3.
         Dim entrySelector As Integer = CInt(Math.Log(largestPowerOf2, 2))
         Dim rangeShift As Integer = 16 * numTables - searchRange
+        ' These 16-bit fields pass throwaway zeros for the first two output bytes, so only the low
+        ' two bytes of each value land in the header, high byte first.
+        Call TTF_4BytesFromLONG(numTables, 0, 0, fileHeaderBytes(4), fileHeaderBytes(5))
+        Call TTF_4BytesFromLONG(searchRange, 0, 0, fileHeaderBytes(6), fileHeaderBytes(7))
+        Call TTF_4BytesFromLONG(entrySelector, 0, 0, fileHeaderBytes(8), fileHeaderBytes(9))
+        Call TTF_4BytesFromLONG(rangeShift, 0, 0, fileHeaderBytes(10), fileHeaderBytes(11))
+    End Sub
+
+    ''' <summary>
+    ''' Writes zeros at the 1-based fileOffset up to the next 4-byte boundary and moves fileOffset
+    ''' there, so the next table starts aligned.
+    ''' </summary>
+    Private Sub TTF_PadTo4ByteBoundary(ByVal fileNum As Long, ByRef fileOffset As Long)
+        If (fileOffset - 1) Mod 4 = 0 Then Exit Sub
+        Dim padBytes(CInt(3 - (fileOffset - 1) Mod 4)) As Byte
+        FileNum_Binary_PutBytes(fileNum, fileOffset, padBytes)
+        fileOffset += padBytes.Length
+    End Sub
+
+    Private Sub TTF_BuildFileHeader(ByRef fileHeaderBytes() As Byte, _
+                                    ByRef inpTableTypes() As String, _
+                                    ByRef inpTableChecksums() As UInt32, _
+                                    ByRef inpTableOffsets() As Integer, _
+                                    ByRef inpTableLengths() As Integer)
+        'builds the Offset Table and Table Directory of a font file
+        Dim numTables As Integer = inpTableTypes.Length
+        Dim headerSize As Integer = 12 + numTables * 16
 
         ReDim fileHeaderBytes(headerSize - 1)
 
@@ -754,13 +764,7 @@ Partial Module modTTF
 
         Dim iPos As Integer
         Dim iTable As Integer
-        ' These 16-bit fields pass throwaway zeros for the first two output bytes, so only the low
-        ' two bytes of each value land in the header. The byte order is the same high-to-low order
-        ' as the 32-bit calls below.
-        Call TTF_4BytesFromLONG(numTables, 0, 0, fileHeaderBytes(4), fileHeaderBytes(5))
-        Call TTF_4BytesFromLONG(searchRange, 0, 0, fileHeaderBytes(6), fileHeaderBytes(7))
-        Call TTF_4BytesFromLONG(entrySelector, 0, 0, fileHeaderBytes(8), fileHeaderBytes(9))
-        Call TTF_4BytesFromLONG(rangeShift, 0, 0, fileHeaderBytes(10), fileHeaderBytes(11))
+        Call TTF_SetOffsetTableCounts(fileHeaderBytes, numTables)
 
         'write the Table Directory entries
         iPos = 12

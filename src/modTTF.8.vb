@@ -134,12 +134,7 @@ Partial Module modTTF
                     ttfTBLoffset(ix) = offsetFromBeginningOfFile
                     offsetFromBeginningOfFile = offsetFromBeginningOfFile + tblSize(ix)
             End Select
-            'pad with zeros so the next table starts on a 4-byte boundary (offsets are 1-based)
-            If (offsetFromBeginningOfFile - 1) Mod 4 <> 0 Then
-                Dim padBytes(CInt(3 - (offsetFromBeginningOfFile - 1) Mod 4)) As Byte
-                FileNum_Binary_PutBytes(NEWttf, offsetFromBeginningOfFile, padBytes)
-                offsetFromBeginningOfFile = offsetFromBeginningOfFile + padBytes.Length
-            End If
+            TTF_PadTo4ByteBoundary(NEWttf, offsetFromBeginningOfFile)
         Next
 
         Dim cntxt As Integer
