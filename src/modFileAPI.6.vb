@@ -874,13 +874,6 @@ Partial Module modFileAPI
         Dim remainderNumBits As Integer
         remainderNumBits = rowNumBitsPADDED - inpWidth
 
-        Dim remainderNumBytesDbl As Double
-        remainderNumBytesDbl = remainderNumBits / 8
-
-        Dim remainderNumBytes As Integer
-        remainderNumBytes = remainderNumBits \ 8
-        If remainderNumBytesDbl > remainderNumBytes Then remainderNumBytes += 1
-
         Dim totalImgBits As Integer
         ' Example: width 10 with padRowToBits 8 gives 16 bits per row; with height 2 that is 32
         ' bits, or 4 bytes.
@@ -954,13 +947,6 @@ Partial Module modFileAPI
         ' calculate the remainder number of bits at the end of each row that will be padded
         Dim remainderNumBits As Integer
         remainderNumBits = rowNumBitsPADDED - width
-
-        Dim remainderNumBytesDbl As Double
-        remainderNumBytesDbl = remainderNumBits / 8
-
-        Dim remainderNumBytes As Integer
-        remainderNumBytes = remainderNumBits \ 8
-        If remainderNumBytesDbl > remainderNumBytes Then remainderNumBytes += 1
 
         Dim totalImgBits As Integer
         totalImgBits = rowNumBitsPADDED * height
