@@ -411,11 +411,6 @@ Module modIPDS
     End Sub
 
     '*** Begin IPDS acquired from 2.60 IPDS.BAS ***
-    Public Function IPDS_Cm2In(ByVal NumCentimeters As Double) As Double
-        ' Divides by 2.53999998, so 25.4 gives about 10.
-        Return NumCentimeters / 2.53999998
-    End Function
-
 
     Private Sub IPDS_SDF_GetIOCinfo(ByRef ipdsFieldBytes() As Byte,
                                    ByVal iocStartByte As Integer,
