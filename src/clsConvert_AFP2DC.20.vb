@@ -70,11 +70,6 @@ Partial Friend Class clsConvert_AFP2DC
         If AFP2DC_CurrFileState.startFieldType = 13871199 Then
         End If
         hDCpage = modDC.hDC_Create(imagePageSizeW, imagePageSizeH, bitsPerPix, pageBackColor, True)
-        ' Premultiplied ARGB page bitmap. The Clear call below makes every pixel fully
-        ' transparent.
-        Dim bBMP As New System.Drawing.Bitmap(imagePageSizeW, imagePageSizeH, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
-        Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bBMP)
-        g.Clear(System.Drawing.Color.FromArgb(0, 0, 0, 0))
         Dim nextSF_afpFileOffset As Integer
         Dim nextSF_type As Integer
         Dim nextSF_len As Integer
@@ -113,14 +108,9 @@ Partial Friend Class clsConvert_AFP2DC
             afpFileOffset = afpFileOffset + nextSF_len
         Loop
 
-        g.Dispose()
-
         ' Everything was drawn on hDCpage; the page bitmap is taken from it.
-        bBMP.Dispose()
-        bBMP = System.Drawing.Image.FromHbitmap(modDC.hDC_GetHBitMap(hDCpage))
+        retImgBMP = System.Drawing.Image.FromHbitmap(modDC.hDC_GetHBitMap(hDCpage))
         modDC.hDC_Destroy(hDCpage)
-
-        retImgBMP = bBMP
         retImgDCwidth = imagePageSizeW
         retImgDCheight = imagePageSizeH
         retImgDCdpiX = imagePageDpiX
