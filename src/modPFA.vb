@@ -329,6 +329,14 @@ Module modPFA
             Next
         End If
         '----------------------------------------------------------------------------------------------------------
+        ' The closing ASCII segment (the zeros and cleartomark) follows the binary one.
+        inpStream.Position = 6 + p + 6 + BodyLen
+        If inpStream.Read(ByteArr_06, 0, 6) = 6 AndAlso ByteArr_06(1) = 1 Then
+            r = PFA_4BytesToLONG(ByteArr_06(5), ByteArr_06(4), ByteArr_06(3), ByteArr_06(2), 0, False)
+            If r < 0 OrElse r > inpStream.Length - inpStream.Position Then r = CInt(inpStream.Length - inpStream.Position)
+            ReDim InpByteArrayH(0 To r)
+            outStream.Write(InpByteArrayH, 0, inpStream.Read(InpByteArrayH, 0, r))
+        End If
     End Function
 #End Region
 

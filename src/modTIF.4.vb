@@ -32,8 +32,9 @@ Partial Module modTIF
         Dim Layer1Pos As Integer = 9
         Dim SBR(0), DPI(0), SBC(0) As Integer
         SBC(0) = 1
-        ' This is 198 when there is no description. The pixel data is expected to start here.
-        Dim StripOff As Integer = 203 - 6 + 1 'Position of Pixel data in TIFF file
+        ' 24 bytes of header and rationals, then 2 + 15 * 12 + 4 bytes of directory, so 210 when
+        ' there is no description. The pixel data is expected to start here.
+        Dim StripOff As Integer = 210 'Position of Pixel data in TIFF file
 
         Dim Comment_Len As Integer
         If Len(imgCOMMENT) > 0 Then
@@ -46,12 +47,10 @@ Partial Module modTIF
 
             ' The 12 bytes are the one extra directory entry for ImageDescription.
             StripOff = StripOff + 8 + 4 'increase SO for +ImageHeight tag
-            ' Values of up to 4 bytes fit in the entry itself, so only a longer comment takes room
-            ' before the pixel data.
-            If Comment_Len > 4 Then
-                StripOff = StripOff + Comment_Len
-            End If
-            ' Example: "Page 1" gives 198 + 12 + 8 = 218, which is rounded up to 220.
+            ' The file header reserves Comment_Len bytes before the directory, even for a value
+            ' that fits in the entry itself.
+            StripOff = StripOff + Comment_Len
+            ' Example: "Page 1" gives 210 + 12 + 8 = 230, which is rounded up to 232.
             If (StripOff Mod 4 = 0) = False Then
                 StripOff = StripOff + (4 - (StripOff Mod 4))
             End If

@@ -610,7 +610,7 @@ PROC_ERR:
     ''' <summary>
     ''' Builds a big-endian, single-strip, LZW-compressed TIFF header as a string. Sixteen bytes
     ''' are reserved after the 8-byte header for the XResolution and YResolution rationals at
-    ''' file positions 9 and 17.
+    ''' file positions 9 and 17, and after them room for a comment of more than three characters.
     ''' </summary>
     Public Function TIF_BuildFileHeaderStr_LZW(ByVal imgWidth As Integer,
                                                ByVal imgHeight As Integer,
@@ -631,9 +631,9 @@ PROC_ERR:
         Dim tmpByteStr As String
 
         If imgCOMMENT <> "" Then
-            numDirEntries = 16
-        Else
             numDirEntries = 15
+        Else
+            numDirEntries = 14
         End If
 
         ' False selects "MM" (big-endian) for every field written below.
@@ -641,11 +641,11 @@ PROC_ERR:
         tifCommentOffset = 9
 
         int32DenominatorArray(0) = 1
-        ' The strip data is expected at this fixed byte offset, so adding, removing or
-        ' resizing any directory entry means this value must be worked out again.
-        tmpIMGstripOffset = 198
-
+        ' The strip data is expected after the 24 bytes of header and rationals, the comment
+        ' text that does not fit in its entry, and the directory of 2 + 12 per entry + 4 bytes.
         tifFileHeaderReservedBytes = 0
+        If Len(imgCOMMENT) > 3 Then tifFileHeaderReservedBytes = (Len(imgCOMMENT) \ 4 + 1) * 4
+        tmpIMGstripOffset = 30 + 12 * numDirEntries + tifFileHeaderReservedBytes
 
         tmpByteStr = ""
 

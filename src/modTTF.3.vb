@@ -108,8 +108,8 @@ Partial Module modTTF
         Dim currFileSize As Integer
         Dim prevOffsetValue As Integer
 
-        'initialize
-        currFileSize = 0
+        'initialize: the 8-byte index subtable header written below
+        currFileSize = 8
 
         ReDim eblcBytes(0 To currFileSize - 1)
 
