@@ -111,7 +111,8 @@ Partial Module modDC
     ''' Packs one byte per pixel, row-major with imgWidth pixels per row, into 1 bit per pixel,
     ''' first pixel in bit 7. Values above bwCutoff become 1 (white) and all others 0 (black). Each
     ''' row starts on a new byte, so unused low bits at the end of a row stay 0. For example, width
-    ''' 10 packs 8 pixels into the first byte and 2 into bits 7 and 6 of the second. mainArray is
+    ''' 10 packs 8 pixels into the first byte and 2 into bits 7 and 6 of the second. With
+    ''' startRowsOnByteBoundaries False the rows follow each other bit by bit. mainArray is
     ''' replaced by the packed result.
     ''' </summary>
     Public Sub ArrayB_8bitTo1bit(ByRef mainArray() As Byte, imgWidth As Integer, imgHeight As Integer, Optional bwCutoff As Integer = 127, Optional startRowsOnByteBoundaries As Boolean = True)
@@ -129,8 +130,6 @@ Partial Module modDC
 
         Dim tmpByte As Byte                             ' color byte value
         Dim tmpResult() As Byte                         ' monochrome result array
-        ' This flag only sizes the buffer. The loop below pads every row to a byte boundary
-        ' whatever its value.
         If startRowsOnByteBoundaries Then
             ReDim tmpResult(widthDivBytes * imgHeight - 1)
         Else
@@ -163,7 +162,7 @@ Partial Module modDC
                 ' The end-of-row jump sits in the Else branch so that a row ending exactly on a
                 ' byte boundary, which has just advanced through bitMask < 0, does not skip a
                 ' further byte.
-                If i > 0 Then
+                If i > 0 And startRowsOnByteBoundaries Then
                     If (i + 1) Mod imgWidth = 0 Then
                         ' end of row condition, start on the next byte no matter what
                         bitMask = 7
@@ -318,7 +317,7 @@ Partial Module modDC
             retCspaces(j) = widths(j).cSpace
         Next j
 
-        Return ret = 0
+        Return ret <> 0
 
     End Function
 
@@ -350,7 +349,7 @@ Partial Module modDC
             retCspaces(j) = widths(j).cSpace
         Next j
 
-        Return ret = 0
+        Return ret <> 0
 
     End Function
 
@@ -418,7 +417,7 @@ Partial Module modDC
             retCspaces(i) = widths(i).cSpace
         Next i
 
-        Return ret = 0
+        Return ret <> 0
 
     End Function
 
@@ -452,7 +451,7 @@ Partial Module modDC
             retCspaces(j) = widths(j).cSpace
         Next j
 
-        Return ret = 0
+        Return ret <> 0
 
     End Function
 
@@ -486,7 +485,7 @@ Partial Module modDC
             retCspaces(j) = widths(j).cSpace
         Next j
 
-        Return ret = 0
+        Return ret <> 0
 
     End Function
 

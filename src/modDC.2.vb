@@ -13,7 +13,7 @@ Partial Module modDC
     ''' This holds what SetThreadDpiAwarenessContext returned when awareness was first changed, so
     ''' Display_DPI_RestoreDPIawareness can put it back. 0 means nothing is stored.
     ''' </summary>
-    Private DPIawarenessPrev As Int32 = 0
+    Private DPIawarenessPrev As IntPtr = IntPtr.Zero
 
     'UDT SIZES
     Private Const numColors As Int32 = 24
@@ -203,7 +203,7 @@ Partial Module modDC
         ' Bit position 7 is the leftmost, most significant bit, so an offset counted from the left
         ' is mirrored: offset 2 within a byte becomes position 5.
         iBitWithinByte = 7 - iBitWithinByte
-        iByteWithinArray = (startBit_FromLeft - iBitWithinByte) \ 8
+        iByteWithinArray = startBit_FromLeft \ 8
 
         'Set the source (additive array) looping variables
         iSourceBit = 7
@@ -214,13 +214,13 @@ Partial Module modDC
             tBit = BYTE_GetBitAsBOOL(ByteArrayOfBits(iSourceByte), iSourceBit)
             'Now save the temporary bit to the target string
 
-            'Set the current bit value as FALSE
-            BYTE_SetBitAsBOOL(byteArray(iByteWithinArray), iBitWithinByte, False)
+            'Set the current bit value from the source bit
+            BYTE_SetBitAsBOOL(byteArray(iByteWithinArray), iBitWithinByte, tBit)
 
             'Decrement the bit within the byte
             iBitWithinByte = iBitWithinByte - 1
             'Increment the byte (if necessary) and reset the bit to seven (this is from the left).
-            If iBitWithinByte = 0 Then
+            If iBitWithinByte < 0 Then
                 iBitWithinByte = 7
                 'Increment to the next byte in the target array
                 iByteWithinArray = iByteWithinArray + 1
@@ -229,7 +229,7 @@ Partial Module modDC
             'Decrement the source information
             iSourceBit = iSourceBit - 1
             'Increment the byte (if necessary) and reset the bit to seven (this is from the left).
-            If iSourceBit = 0 Then
+            If iSourceBit < 0 Then
                 iSourceBit = 7
                 'Increment to the next byte in the target array
                 iSourceByte = iSourceByte + 1
@@ -687,7 +687,7 @@ Partial Module modDC
         DPIawarenessSet = True
 
         'Track the DPI awareness of the current thread
-        Dim nDPIawareness As Int32 = 0
+        Dim nDPIawareness As IntPtr = IntPtr.Zero
 
         'NOTE: This first line can cause an error on windows 8 systems.  This is because this is Windows 10 specific code
         'To compensate, add calls to windows 8.1 specific procedures (_SystemAware, msapp = PerMonitorAware)

@@ -322,11 +322,11 @@ Partial Module modDC
     ''' user32 lacks this export, the call throws EntryPointNotFoundException.
     ''' </summary>
     <DllImport("user32.dll", SetLastError:=True)>
-    Private Function SetThreadDpiAwarenessContext(ByVal dpiContext As Integer) As Integer
+    Private Function SetThreadDpiAwarenessContext(ByVal dpiContext As IntPtr) As IntPtr
     End Function
 
     <DllImport("user32.dll", SetLastError:=True)>
-    Private Function GetThreadDpiAwarenessContext() As Integer
+    Private Function GetThreadDpiAwarenessContext() As IntPtr
     End Function
 
     <DllImport("user32.dll", SetLastError:=True)>

@@ -74,6 +74,15 @@ Public Class RenderTests
             ' mid grey over whole 4x4 dither cells: half the pixels white
             Assert.Equal(24, whiteCount)
         End Using
+
+        ' 8-bit pixels packed to 1 bit, 10 x 2: each row from a new byte, or row after row
+        Dim px As Byte() = {255, 0, 255, 0, 255, 0, 255, 0, 255, 255, 0, 0, 0, 0, 0, 0, 0, 0, 0, 255}
+        Dim packed = CType(px.Clone(), Byte())
+        modDC.ArrayB_8bitTo1bit(packed, 10, 2)
+        Assert.Equal(New Byte() {&HAA, &HC0, 0, &H40}, packed)
+        packed = CType(px.Clone(), Byte())
+        modDC.ArrayB_8bitTo1bit(packed, 10, 2, 127, False)
+        Assert.Equal(New Byte() {&HAA, &HC0, &H10}, packed)
     End Sub
 
     <Fact>
