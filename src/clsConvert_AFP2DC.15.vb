@@ -501,11 +501,6 @@ Partial Friend Class clsConvert_AFP2DC
         Select Case bddModifier
             Case 1
             Case 2
-                ' Repeats the last data character as the first extra digit. With empty or
-                ' non-numeric data, Val gives 0 and a "0" is appended.
-                checknum = CInt(Val(Right(bdaBCdata, 1)))
-                bdaBCdata = bdaBCdata & checknum
-
                 checknum = AFP2DC_DrawBBC_MSI_GetCheckDigit_IBM10(bdaBCdata)
                 bdaBCdata = bdaBCdata & checknum
             Case 3

@@ -146,15 +146,19 @@ Partial Friend Class clsConvert_AFP2DC
 
             ' dirLPOS and dirBPOS are page units; dividing by offsetX and offsetY gives image
             ' pixels. The rotation is passed negated.
-            Call modDC.hDC_DrawText(imageDC, tempChar, dirLPOS / offsetX, dirBPOS / offsetY, ttfFontName, ttfFontSize0, ttfBOLD0, ttfITAL0,
-                                    AFP2DC_CurrTextState.UL_Enabled, AFP2DC_CurrTextState.OS_Enabled, -AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.ColorRGB)
+            If (AFP2DC_CurrTextState.SupressionEnabled = False) Then
+                Call modDC.hDC_DrawText(imageDC, tempChar, dirLPOS / offsetX, dirBPOS / offsetY, ttfFontName, ttfFontSize0, ttfBOLD0, ttfITAL0,
+                                        AFP2DC_CurrTextState.UL_Enabled, AFP2DC_CurrTextState.OS_Enabled, -AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.ColorRGB)
+            End If
 
-            '.
-            lfWidth = ttfFontPointSize * tScale / currAFPfont.Chars(ptxTRNtextBytes(i - 1)).Increment * PageDPIx
+            ' The increment is in 1000ths of the point size: 500 at 12 points on a 1440 page gives
+            ' 12 / 72 * 0.5 * 1440 = 120 page units.
+            lfWidth = ttfFontPointSize / 72 * currAFPfont.Chars(ptxTRNtextBytes(i - 1)).Increment / 1000 * PageDPIx
 
             '.
             Call AFP2DC_CoordinateMove(dirLPOS, dirBPOS, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
                                        lfWidth, 0, dirLPOS, dirBPOS)
+            Call AFP2DC_CoordinateMove(currXpos, currYpos, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, lfWidth, 0, currXpos, currYpos)
             '.
             AFP2DC_CurrTextState.ILposition = currXpos          'this code is required due to coordinate translations
             AFP2DC_CurrTextState.BLposition = currYpos
@@ -352,6 +356,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         tempText = ArrayB_GetString(ptxTRNtextBytes, 0, ptxTRNtextLength)
         Call modDC.TTF_GetTextDimensions(tempText, ttfFontName, ttfFontPointSize0 * tScale, False, False, False, False, lfWidth, lfHeight)
+        lfWidth = lfWidth * PageDPIx \ imageDPIx
 
         '.
         Call AFP2DC_CoordinateMove(currXpos, currYpos, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
@@ -364,6 +369,8 @@ Partial Friend Class clsConvert_AFP2DC
 
         '.
         Call AFP2DC_CoordinateMove(currXpos, currYpos, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, lfWidth, 0, currXpos, currYpos)
+        AFP2DC_CurrTextState.ILposition = currXpos
+        AFP2DC_CurrTextState.BLposition = currYpos
 
     End Sub
 #End Region
