@@ -728,15 +728,15 @@ Dim padLen As Integer
 	' increment offset if comment is large
 	If (Len(imgCOMMENT) > 0) Then
 		' Without a comment the offset is 8 + 16 + 2 + 192 + 4 = 222. A comment adds its 12-byte
-		' entry, plus its padded text when longer than 4 bytes, then the total is rounded up to a
-		' multiple of 4. Example: "Hello" gives padLen 6, padded to 8, and 222 + 12 + 8 = 242,
+		' entry, plus its padded text, which the file header reserves whatever its length, then the
+		' total is rounded up to a multiple of 4. Example: "Hello" gives padLen 6, padded to 8, and 222 + 12 + 8 = 242,
 		' rounded to 244.
 		padLen = (Len(imgCOMMENT) + 1)
 		If (padLen) Mod 4 <> 0 Then
 			padLen = padLen + (4 - (padLen) Mod 4)
 		End If
 		tifImageOffset = tifImageOffset + 12
-		If (padLen > 4) Then tifImageOffset = tifImageOffset + padLen
+		tifImageOffset = tifImageOffset + padLen
 		If (tifImageOffset) Mod 4 <> 0 Then
 			tifImageOffset = tifImageOffset + (4 - (tifImageOffset) Mod 4)
 		End If
@@ -958,7 +958,7 @@ Dim blankStr As String = ""
 			padLen = padLen + (4 - (padLen) Mod 4)
 		End If
 		tifImageOffset = tifImageOffset + 12
-		If (padLen > 4) Then tifImageOffset = tifImageOffset + padLen
+		tifImageOffset = tifImageOffset + padLen
 		If (tifImageOffset) Mod 4 <> 0 Then
 			tifImageOffset = tifImageOffset + (4 - (tifImageOffset) Mod 4)
 		End If
