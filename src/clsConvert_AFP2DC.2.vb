@@ -884,7 +884,7 @@ SKIP_CHARACTERS:
                 Call modAFP.AFP_GetDIRrect(btmImaX, btmImaY, pgXS, pgYS, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ptrncharINCR / pc_xScale, ptrncharIMGA / pc_yScale,
                                            dirLPOS, dirBPOS, dirWidth, dirHeight)
 
-                Call modDC.hDC_DrawRect(imageDC, CInt(Fix(dirLPOS / pc_xScale)), CInt(Fix(dirBPOS / pc_yScale)), CInt(Fix(dirWidth / pc_xScale)), CInt(Fix(dirHeight / pc_yScale)), AFP2DC_CurrTextState.ColorRGB, True)
+                Call modDC.hDC_DrawRect(imageDC, dirLPOS, dirBPOS, dirWidth, dirHeight, AFP2DC_CurrTextState.ColorRGB, True)
 
             End If
 

@@ -784,12 +784,12 @@ Partial Friend Class clsConvert_AFP2DC
                 '-determine position of the underscoreStart in the Inline and BaseLine direction
                 Call AFP2DC_CoordinateMove(posX, posY, pwidth_img, pheight_img,
                 AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
-                0, underscoreStart / fontScaleY, posX, posY)
+                0, underscoreStart, posX, posY)
 
                 Dim xorg As Integer, yorg As Integer, dwidth As Integer, dheight As Integer
                 Call modAFP.AFP_GetDIRrect(posX, posY, pwidth_img, pheight_img,
                 AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation,
-                posX_charOrient / fontScaleX, underscoreThickness / fontScaleY,
+                posX_charOrient, underscoreThickness,
                 xorg, yorg, dwidth, dheight)
 
                 '????This should be FP presentation area size (for AVG devices????)

@@ -305,7 +305,7 @@ Partial Module modDC
 
         Dim ret As Integer
         Dim widths(255) As ABC
-        ret = GetCharABCWidthsI(hDC, 0, CUInt(getCount), chars, widths)
+        ret = GetCharABCWidthsI(hDC, 0, CUInt(totCount), chars, widths)
 
         ReDim retAspaces(widths.Length - 1)
         ReDim retBspaces(widths.Length - 1)

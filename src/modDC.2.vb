@@ -1164,7 +1164,7 @@ Partial Module modDC
                 'This is double gradient code meant to address a parabolic curve on the first initial segment (curve shape as depicted to reflect the dividend in effect twice for the curve.  This causes a cumulative change as shown by the curve vs. the linear output)
                 If doubleGradient = True Then
                     'Change the gradient direction double gradient with a parabolic flairant faster and the the associated distance from the center point
-                    If tLong > h / RGBDivisor And rV > 0 Then
+                    If tLong + 1 = h \ RGBDivisor Then
                         'Change the color direction
                         rV = rV * -1
                         gV = gV * -1
@@ -1194,9 +1194,9 @@ Partial Module modDC
 
                 'This is double gradient code meant to address a parabolic curve on the first initial segment (curve shape as depicted to reflect the dividend in effect twice for the curve.  This causes a cumulative change as shown by the curve vs. the linear output)
                 If doubleGradient = True Then
-                    'Check to see if the distance is greater than the gradient portion of this (the distance is twice as long as the value, and we're only doing half the distance.
+                    'Check to see if the distance reaches the gradient portion of this (the distance is twice as long as the value, and we're only doing half the distance.
                     'Change the gradient direction double gradient with a parabolic flairant faster and the the associated distance from the center point
-                    If tLong > w / RGBDivisor And rV > 0 Then
+                    If tLong + 1 = w \ RGBDivisor Then
 
                         'Change the color direction
                         rV = rV * -1
@@ -1293,7 +1293,7 @@ Partial Module modDC
                 'This is double gradient code meant to address a parabolic curve on the first initial segment (curve shape as depicted to reflect the dividend in effect twice for the curve.  This causes a cumulative change as shown by the curve vs. the linear output)
                 If doubleGradient = True Then
                     'Change the gradient direction double gradient with a parabolic flairant faster and the the associated distance from the center point
-                    If tLong > h / RGBDivisor Then
+                    If tLong + 1 = h \ RGBDivisor Then
                         rV = rV * -1
                         gV = gV * -1
                         bV = bV * -1
@@ -1331,8 +1331,8 @@ Partial Module modDC
 
                 'This is double gradient code meant to address a parabolic curve on the first initial segment (curve shape as depicted to reflect the dividend in effect twice for the curve.  This causes a cumulative change as shown by the curve vs. the linear output)
                 If doubleGradient = True Then
-                    'Check to see if the distance is greater than the gradient portion of this (the distance is twice as long as the value, and we're only doing half the distance.
-                    If tLong > w / RGBDivisor Then
+                    'Check to see if the distance reaches the gradient portion of this (the distance is twice as long as the value, and we're only doing half the distance.
+                    If tLong + 1 = w \ RGBDivisor Then
                         rV = rV * -1
                         gV = gV * -1
                         bV = bV * -1

@@ -681,6 +681,18 @@ Module modPFA
 
 #Region "PFA File GetDecryptedInfo procedure"
 
+    ' The glyph names of the Type 1 standard encoding, one for each code from 0 to 255; codes
+    ' that it leaves unused are empty.
+    Private ReadOnly PFA_StandardEncoding As String = New String(","c, 32) &
+        "space,exclam,quotedbl,numbersign,dollar,percent,ampersand,quoteright,parenleft,parenright,asterisk,plus,comma,hyphen,period,slash," &
+        "zero,one,two,three,four,five,six,seven,eight,nine,colon,semicolon,less,equal,greater,question,at," &
+        "A,B,C,D,E,F,G,H,I,J,K,L,M,N,O,P,Q,R,S,T,U,V,W,X,Y,Z,bracketleft,backslash,bracketright,asciicircum,underscore,quoteleft," &
+        "a,b,c,d,e,f,g,h,i,j,k,l,m,n,o,p,q,r,s,t,u,v,w,x,y,z,braceleft,bar,braceright,asciitilde" & New String(","c, 35) &
+        "exclamdown,cent,sterling,fraction,yen,florin,section,currency,quotesingle,quotedblleft,guillemotleft,guilsinglleft,guilsinglright,fi,fl,," &
+        "endash,dagger,daggerdbl,periodcentered,,paragraph,bullet,quotesinglbase,quotedblbase,quotedblright,guillemotright,ellipsis,perthousand,,questiondown,," &
+        "grave,acute,circumflex,tilde,macron,breve,dotaccent,dieresis,,ring,cedilla,,hungarumlaut,ogonek,caron,emdash" & New String(","c, 17) &
+        "AE,,ordfeminine,,,,,Lslash,Oslash,OE,ordmasculine,,,,,,ae,,,,dotlessi,,,lslash,oslash,oe,germandbls,,,,"
+
     Public Function PFAfile_GetDecryptedInfo(ByVal pfaStream As System.IO.Stream, _
                                 ByRef pfaFontName As String, ByRef pfaBBox1 As Integer, _
                                      ByRef pfaBBox2 As Integer, ByRef pfaBBox3 As Integer, _
@@ -732,6 +744,12 @@ Module modPFA
                 pfaCharCount = Val(LineStr)
                 ReDim pfaCharWidths(0 To pfaCharCount - 1)
                 ReDim pfaCharNames(0 To pfaCharCount - 1)
+                ' The standard encoding lists no codes in the font; its names come from the table.
+                If Microsoft.VisualBasic.Left(LineStr, 16) = "StandardEncoding" Then
+                    pfaCharNames = Split(PFA_StandardEncoding, ",")
+                    pfaCharCount = pfaCharNames.Length
+                    ReDim pfaCharWidths(0 To pfaCharCount - 1)
+                End If
             End If
             'FontName
             LineNum = InStr(1, InpStr, "/FullName", CompareMethod.Text)

@@ -708,7 +708,6 @@ byteErr:
                                     ByRef os2UnicodeRanges() As Boolean,
                                     ByRef os2CodepageRanges() As Boolean)
 
-        'we won't deal with unicode ranges right now
         'US code page ranges based on cp 1252
 
         Dim os2FSselection As Integer  'see values from book page 133
@@ -767,9 +766,9 @@ byteErr:
         'panose 10 bytes
         Array.Copy(os2Panose10bytes, 0, os2Bytes, 32, 10)
 
-        'code page ranges, bytes 42 to 57
+        'unicode ranges, bytes 42 to 57
         ReDim cpByteWeb(0 To 16 - 1)
-        TTF_BoolArray_ToBytes(os2CodepageRanges, cpByteWeb)
+        TTF_BoolArray_ToBytes(os2UnicodeRanges, cpByteWeb)
         Array.Copy(cpByteWeb, 0, os2Bytes, 42, cpByteWeb.Length)
 
         'vendor id, bytes 58 59 60 61
